@@ -43,7 +43,7 @@ Partial Public Class OOCDocCommands
     ''' HYPOTHEK:VSTAT,1
     ''' HYPOTHEK:VO_IGF,0
     ''' </remarks>
-    Private Shared Function exportToISHSHP_Attributes(ByRef KernelConnDoc As OOCKernelConnDoc, _
+    Private Shared Function exportToISHSHP_Attributes(ByRef KernelConnDoc As OOCAcad.OOCKernelConnDoc, _
                                                       ByRef Geom As OOCGeomBase, _
                                                       ByVal GeomIsAnnotation As Boolean, _
                                                       ByRef TrAct As Transaction, _
@@ -103,7 +103,7 @@ Partial Public Class OOCDocCommands
                                 Dim formatStr As String = TORTERIO_StringPart2(ShpInfoAct1, 0, "<<OOCEntArea;", ">>", False)
 
                                 Try
-                                    Dim areaStr As String = Format(area, formatStr)
+                                    Dim areaStr As String = Microsoft.VisualBasic.Strings.Format(area, formatStr)
                                     ShpInfoAct1 = ShpInfoAct1.Replace("<<OOCEntArea;" & formatStr & ">>", areaStr.Replace(",", "."))
                                 Catch ex As Exception
                                     ' On a bad format string the error is logged and the
@@ -169,7 +169,7 @@ Partial Public Class OOCDocCommands
                             ' rotation at 0. "<<OOCEntRot;3>>" passes 3.
                             Dim pIdx As Integer = CInt(Val(parameterStr))
                             If pIdx > 0 Then
-                                Dim pts As TORTERIOArray = KernelConnDoc.Kernel_GetPointsInPolygon(CType(Geom, OOCGeomPoly), pIdx)
+                                Dim pts As OOCKernel.TORTERIOArray = KernelConnDoc.Kernel_GetPointsInPolygon(CType(Geom, OOCGeomPoly), pIdx)
                                 If Not pts Is Nothing AndAlso pts.Count > 0 Then
                                     ' Only the first returned point is used, and only if it is a
                                     ' node.
@@ -205,7 +205,7 @@ Partial Public Class OOCDocCommands
                                 If rotEval.Contains(",") Then rotEval = Split(rotEval, ",")(0)
 
                                 'Infos lesen:
-                                Dim info As OOCGeomInfo = OOCGeomInfo.getOOCGeomInfo( _
+                                Dim info As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo( _
                                                                 KernelConnDoc, _
                                                                 getObjectIDByHandle(AcadDoc.Database, Hex(DestRow("OOCExternalID"))), _
                                                                 TrAct)
@@ -246,7 +246,7 @@ Partial Public Class OOCDocCommands
                                 Dim params() As String = Split(ShpInfoAct1, ";")
 
                                 'Info lesen:
-                                Dim info As OOCGeomInfo = OOCGeomInfo.getOOCGeomInfo( _
+                                Dim info As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo( _
                                                                 KernelConnDoc, _
                                                                 getObjectIDByHandle(AcadDoc.Database, Hex(DestRow("OOCExternalID"))), _
                                                                 TrAct)
@@ -375,7 +375,7 @@ Partial Public Class OOCDocCommands
         Dim doc As Document = Nothing
         Dim docLock As DocumentLock = Nothing
 
-        Dim KernelConnDoc As OOCKernelConnDoc = Nothing
+        Dim KernelConnDoc As OOCAcad.OOCKernelConnDoc = Nothing
         Dim DispRep As OOCDispRep = Nothing
 
         Dim ExportAllToOneGroup_EsriSHP As Boolean = False

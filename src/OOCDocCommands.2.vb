@@ -1,4 +1,3 @@
-Imports Bricscad = Bricscad, Teigha = Teigha
 Imports TORTERIOTools = TORTERIO.TORTERIOTools, TORTERIOAcadConn = TORTERIO.TORTERIOAcadConn
 Imports OOCKernel = TORTERIO.OOC.OOCKernel, OOCConfig = TORTERIO.OOC.OOCConfig
 Imports OOCAcad = TORTERIO.OOC.OOCAcad
@@ -35,7 +34,7 @@ Partial Public Class OOCDocCommands
                     Dim pLinzugLine As Teigha.DatabaseServices.Curve = trans.GetObject(pLinzugID, Teigha.DatabaseServices.OpenMode.ForWrite)
                     If Not pLinzugLine Is Nothing Then
                         ' object is a curve
-                        Dim pOOCGeomInfo As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(ref_OOCKernelConnDoc:=thisOOCKernelConnDOC, _DBObjectID:=pLinzugLine.ObjectId, ref_trans:=trans)
+                        Dim pOOCGeomInfo As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(KernelConnDoc:=thisOOCKernelConnDOC, ObjID:=pLinzugLine.ObjectId, TrAct:=trans)
                         If Not pOOCGeomInfo Is Nothing Then
                             If pOOCGeomInfo.IsGisGeom Then
                                 If pOOCGeomInfo.OOCThemeGeomType = 2 Then
@@ -118,7 +117,7 @@ Partial Public Class OOCDocCommands
                     Dim pLinzugLine As Teigha.DatabaseServices.Curve = trans.GetObject(pLinzugID, Teigha.DatabaseServices.OpenMode.ForWrite)
                     If Not pLinzugLine Is Nothing Then
                         ' object is a curve
-                        Dim pOOCGeomInfo As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(ref_OOCKernelConnDoc:=thisOOCKernelConnDOC, _DBObjectID:=pLinzugLine.ObjectId, ref_trans:=trans)
+                        Dim pOOCGeomInfo As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(KernelConnDoc:=thisOOCKernelConnDOC, ObjID:=pLinzugLine.ObjectId, TrAct:=trans)
                         If Not pOOCGeomInfo Is Nothing Then
                             ' Unlike the split command, display geometry is accepted here as well
                             ' as GIS geometry.

@@ -385,7 +385,7 @@ Partial Public Class OOCDocCommands
                 ' A stored distance of zero or less falls back to 8 m.
                 If tDist <= 0 Then tDist = 8.0
                 tLastDist = tDist
-                If TORTERIOAcadConn.TORTERIOAcTools.getDouble(AcadDoc.Editor, "Abstand für Buffer (m): ", tDist, , , tLastDist) Then
+                If TORTERIOAcadConn.TORTERIOAcTools.getDouble(AcadDoc.Editor, "Abstand für Buffer (m): ", tLastDist, , , tDist) Then
                     Dim tLayerID As Teigha.DatabaseServices.ObjectId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(tTransaction, tDoc.Database,
                                                                     My.Settings.TempLayer_Name, My.Settings.TempLayer_Color,
                                                                     -1, 0.0)

@@ -432,7 +432,7 @@ Partial Public Class OOCDrawFunc
                                            ByRef RetPolysIslands As Teigha.DatabaseServices.DBObjectCollection,
                                            ByVal CalcIslands As Boolean,
                                            ByRef OffSetToOuterSign As Double,
-                                           ByVal HasToCalcOffsetSign As Boolean) As Boolean
+                                           Optional ByVal HasToCalcOffsetSign As Boolean = False) As Boolean
         prepareBasePoly = True
         RetPolys = New Teigha.DatabaseServices.DBObjectCollection
         RetPolysIslands = New Teigha.DatabaseServices.DBObjectCollection

@@ -224,7 +224,7 @@ Partial Public Class OOCDrawFunc
                     End If
 
                 Else
-                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("BlockReference could not be created", Err(), TORTERIOTools.TORTERIOMessaging.MsgTypes.Err, False, Nothing)
+                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("BlockReference could not be created", Microsoft.VisualBasic.Information.Err(), TORTERIOTools.TORTERIOMessaging.MsgTypes.Err, False, Nothing)
                 End If
 
             Catch ex As Exception

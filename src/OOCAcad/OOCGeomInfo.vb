@@ -915,7 +915,7 @@ Public Class OOCGeomInfo
     ''' All infos are assumed to share the kernel connection of the first one. Errors are logged as
     ''' information only, and focus goes back to the drawing in every case.
     ''' </summary>
-    Public Shared Sub AttChangedMultiple(ByRef GeomInfos As Collection, ByVal OOCAttributesModified As Boolean, ByVal InternalPropertiesModified As Boolean)
+    Public Shared Sub AttChangedMultiple(ByRef GeomInfos As Collection, ByVal OOCAttributesModified As Boolean, Optional ByVal InternalPropertiesModified As Boolean = False)
         Try
             If GeomInfos IsNot Nothing AndAlso GeomInfos.Count > 0 Then
 
@@ -1262,7 +1262,7 @@ Public Class OOCGeomInfo
                                             Dim tmpOOCAttributePair() As String = Split(tmpProp, ":")
                                             If tmpOOCAttributePair.GetUpperBound(0) > 1 Then
                                                 For j As Integer = 2 To tmpOOCAttributePair.GetUpperBound(0)
-                                                    tmpOOCAttributePair(1) &= tmpOOCAttributePair(j)
+                                                    tmpOOCAttributePair(1) &= ":" & tmpOOCAttributePair(j)
                                                 Next
                                                 ReDim Preserve tmpOOCAttributePair(1)
                                             End If
@@ -1372,7 +1372,7 @@ Public Class OOCGeomInfo
 
                                 If iOOCDispRepBaseHandles >= 0 Then
                                     'DispRep-Basis-Handles und DispRepID
-                                    getOOCGeomInfo.OOCDispRepID = CType(TypedValues(iOOCDispRepBaseHandles + 2).Value, Integer)
+                                    getOOCGeomInfo.OOCDispRepID = CType(TypedValues(iOOCDispRepBaseHandles + 1).Value, Integer)
                                     getOOCGeomInfo.DispRepBaseHandlesExists = True 'Definiert, dass noch nach xed eingelesen werden muss
                                 End If
 

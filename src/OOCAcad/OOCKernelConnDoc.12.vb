@@ -372,8 +372,9 @@ Namespace OOCAcad
                 '' überprüfen der Übergabe Layer-/ObjektName/Blockname/TextString/und Att-Values gegen einen vorgegebenen Block
                 Dim AcObjectName As String = DBObj.GetType.Name.ToUpper
 
-                ' The type name carries no namespace, e.g. "BLOCKREFERENCE" for a block reference.
-                If pAcObjectName = "*" OrElse AcObjectName = pAcObjectName OrElse AcObjectName Like pAcObjectName Then
+                ' The type name carries no namespace, e.g. "BLOCKREFERENCE" for a block reference; it is
+                ' compared with the same prefix that getAssignMatchItem gives the configured ObjectName.
+                If pAcObjectName = "*" OrElse ("Autodesk.AutoCAD.DatabaseServices." & AcObjectName).ToUpper Like pAcObjectName Then
                     ' The layer is read through the COM entity, so DBObj must be an entity. Both
                     ' sides are upper-cased so the comparison ignores case.
                     Dim AcLayerName As String = DirectCast(DBObj.AcadObject, BricscadDb.AcadEntity).Layer.ToUpper

@@ -335,7 +335,7 @@ Partial Public Class OOCKernelConnDoc
             End If
 
             'Call Add with kind of direct object transmit for Dop-Info        
-            pRet = Me.Kernel_GeomAnnotationAdd(pAnnoThemeIDColl, pAnnoIDColl, pAnnoPointsColl)
+            pRet = Me.Kernel_GeomAnnotationAdd(pAnnoThemeIDColl, pAnnoIDColl, pAnnoPointsColl, False)
 
             Me.pKernel.GeomAdd_CalcParentEnable = True
             Me.pKernel.GeomDrawEnable = True

@@ -33,7 +33,7 @@ Partial Public Class OOCKernelConnDoc
   ''' inserted before the Try and is not removed here if a later step fails; the caller's
   ''' transaction decides whether it is kept.
   ''' </summary>
-  Public Function OOCAnnotation_BlockCreate(ByRef TrAct As Transaction, ByRef ModelSpace As BlockTableRecord, ByVal GisGeomExternalID As Long, ByVal Pnt As Point3d, ByVal Rot As Double, ByRef OOCTheme As OOCConfig.OOCConfigData.OOCTheme, ByVal OffsetVec As Vector3d, Optional ByVal DisplayScaleFilter As String = "notDefined", Optional ByVal ScaleFactor As Double = -1) As OOCGeomInfo
+  Public Function OOCAnnotation_BlockCreate(ByRef TrAct As Transaction, ByRef ModelSpace As BlockTableRecord, ByVal GisGeomExternalID As Long, ByVal Pnt As Point3d, ByVal Rot As Double, ByRef OOCTheme As OOCConfig.OOCConfigData.OOCTheme, Optional ByVal OffsetVec As Vector3d = Nothing, Optional ByVal DisplayScaleFilter As String = "notDefined", Optional ByVal ScaleFactor As Double = -1) As OOCGeomInfo
     OOCAnnotation_BlockCreate = Nothing
     Dim LayerName As String
     Dim ObjID As ObjectId

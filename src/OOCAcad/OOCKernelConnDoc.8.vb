@@ -19,20 +19,6 @@ Namespace OOCAcad
 
     Partial Public Class OOCKernelConnDoc
 
-#Region "private declarations"
-
-        Friend BlInsert_SearchAllDirectories As Boolean
-
-        Private pAcadDoc As Bricscad.ApplicationServices.Document
-        Private pAcadDocDB As Teigha.DatabaseServices.Database
-        Private pDispRepDraw As Boolean
-        Friend pGeomIsInRepair As Boolean
-
-        Friend pCalcedDissolvedBaseHandles As Microsoft.VisualBasic.Collection
-        Friend pGeomDrawDoneHandles As Microsoft.VisualBasic.Collection
-
-        Friend pDispRepSearchDisabled As Boolean
-#End Region
 
 #Region "draw Objects"
 

@@ -64,7 +64,7 @@ Partial Public Class OOCKernelConnDoc
 
 
                     'Export--------------------------------------------
-                    If oSubType.GetType.Equals(GetType(OOCConfigData.OOCObjectExchangeFunc_ImportGeom)) Then
+                    If oSubType.GetType.Equals(GetType(OOCConfig.OOCConfigData.OOCObjectExchangeFunc_ImportGeom)) Then
 
                         ' The subtype must be exactly OOCObjectExchangeFunc_ImportGeom; a derived
                         ' type does not match.

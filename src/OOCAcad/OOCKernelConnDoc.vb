@@ -609,7 +609,7 @@ Namespace OOCAcad
         ''' the geometry's attributes before evaluation, and the matching keys are removed
         ''' afterwards.
         ''' </summary>
-        Friend Function Kernel_FormulaEval(ByVal FormulaStr As String, ByRef OOCAttributes As Collection, ByVal Pnt As OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR, ByVal OOCDispRepScale As Double, ByRef OOCGeomObj As OOC.OOCKernel.OOCGeom.OOCGeomBase) As String
+        Friend Function Kernel_FormulaEval(ByVal FormulaStr As String, Optional ByRef OOCAttributes As Collection = Nothing, Optional ByVal Pnt As OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR = Nothing, Optional ByVal OOCDispRepScale As Double = 0, Optional ByRef OOCGeomObj As OOC.OOCKernel.OOCGeom.OOCGeomBase = Nothing) As String
             Dim buf As String = ""
             ' The type test is exact, so a subclass of OOCGeomPoly or OOCGeomArc falls through to
             ' the plain evaluation without the added area or length attributes.

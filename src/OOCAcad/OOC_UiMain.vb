@@ -2218,8 +2218,8 @@ Public Class OOC_UiMain
                 Dim scale As New Scale3d(1.5)
                 Dim startPnt As New Point3d
                 BoolOK = TORTERIOAcadConn.TORTERIOAcTools.getPoint(acadDoc.Editor, "Startpunkt für Bilanzblöcke", startPnt)
+                Dim filter As String = "*_OOE_FLWI_*"
                 If BoolOK Then
-                    Dim filter As String = "*_OOE_FLWI_*"
                     Dim pPnt As New PromptStringOptions("Filter: ")
                     pPnt.DefaultValue = filter
                     Dim res As PromptResult = acadDoc.Editor.GetString(pPnt)
@@ -2233,10 +2233,10 @@ Public Class OOC_UiMain
                 If BoolOK Then
                     Dim pntPrevious As Point3d = startPnt
                     For Each OOCFlaechenThemeCfg As OOCConfig.OOCConfigData.OOCTheme In OOCConfigData.OOCThemeColl
-                        ' Only themes with DefThemeTypeVID 3 whose name matches "*_OOE_FLWI_*"
+                        ' Only themes with DefThemeTypeVID 3 whose name matches the filter
                         ' take part. Like compares both sides upper-cased, so case does not
                         ' matter.
-                        If OOCFlaechenThemeCfg.DefThemeTypeVID = 3 AndAlso CStr(OOCFlaechenThemeCfg.Name).ToUpper Like "*_OOE_FLWI_*".ToUpper Then
+                        If OOCFlaechenThemeCfg.DefThemeTypeVID = 3 AndAlso CStr(OOCFlaechenThemeCfg.Name).ToUpper Like filter.ToUpper Then
                             pntPrevious = New Point3d(pntPrevious.X, pntPrevious.Y - 7.5, pntPrevious.Z)
                             Dim objId_blockSumme As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.BlockRefInsert(acadTrans, acadBlockTableRecord, "OOCReportSumLine02", pntPrevious, objId_Layer, scale, 0, True, TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                             Dim SumBlockRef As BlockReference = Nothing

@@ -1,0 +1,17 @@
+Namespace OOCAcad
+
+    ''' <summary>
+    ''' Steps that depend on the process architecture of the host (x86 or x64).
+    ''' </summary>
+    Public Class AcadProcArchSpecific
+
+        ''' <summary>
+        ''' Hands the loaded configuration (OOC_UiMain.OOCConfigData) to the spatial database tab.
+        ''' </summary>
+        Public Shared Sub setConfigData()
+            Throw New NotImplementedException()
+        End Sub
+
+    End Class
+
+End Namespace

@@ -1,0 +1,586 @@
+' Stand-in for the CAD host's Bricscad.EditorInput namespace: the editor of a document (messages
+' on the command line, prompts, the implied selection, editor events), the prompt options and
+' results, selection sets and filters. Every prompt is answered from the host's typed input, one
+' line per answer, as the host does with FILEDIA=0: the ESC character, "^C" or "ESC" cancels, an
+' empty line is Enter, a keyword of the prompt (or an unambiguous start of it) answers with that
+' keyword. Points are typed "x,y" or "x,y,z" (in the current UCS).
+Namespace Bricscad.EditorInput
+
+    Public Enum PromptStatus
+        None = 5000
+        Modeless = 5027
+        Other = 5028
+        OK = 5100
+        Keyword = -5005
+        Cancel = -5002
+        [Error] = -5001
+    End Enum
+
+    ' ---------------- keywords and options ----------------
+
+    Public Class Keyword
+        Private ReadOnly _globalName As String
+
+        Friend Sub New(globalName As String)
+            _globalName = globalName
+        End Sub
+
+        Public ReadOnly Property GlobalName As String
+            Get
+                Return _globalName
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The keywords a prompt accepts.</summary>
+    Public Class KeywordCollection
+        Implements IEnumerable
+
+        Private ReadOnly _items As New List(Of Keyword)
+
+        Friend Sub New()
+        End Sub
+
+        Public Sub Add(globalAndLocalName As String)
+            If String.IsNullOrEmpty(globalAndLocalName) Then Throw New ArgumentException("Empty keyword", NameOf(globalAndLocalName))
+            _items.Add(New Keyword(globalAndLocalName))
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _items.GetEnumerator()
+        End Function
+
+        ''' <summary>The keyword typed (the whole name, or an unambiguous start of it, in any case);
+        ''' Nothing when the text names none.</summary>
+        Friend Function Match(text As String) As String
+            If String.IsNullOrEmpty(text) Then Return Nothing
+            For Each k In _items
+                If String.Equals(k.GlobalName, text, StringComparison.OrdinalIgnoreCase) Then Return k.GlobalName
+            Next
+            Dim found As String = Nothing
+            For Each k In _items
+                If k.GlobalName.StartsWith(text, StringComparison.OrdinalIgnoreCase) Then
+                    If found IsNot Nothing Then Return Nothing
+                    found = k.GlobalName
+                End If
+            Next
+            Return found
+        End Function
+
+        Friend Function Names() As String()
+            Return _items.Select(Function(k) k.GlobalName).ToArray()
+        End Function
+    End Class
+
+    Public MustInherit Class PromptOptions
+        Private _message As String
+        Private ReadOnly _keywords As New KeywordCollection()
+
+        Protected Sub New(message As String)
+            _message = message
+        End Sub
+
+        Public Property Message As String
+            Get
+                Return _message
+            End Get
+            Set(value As String)
+                _message = value
+            End Set
+        End Property
+
+        Public ReadOnly Property Keywords As KeywordCollection
+            Get
+                Return _keywords
+            End Get
+        End Property
+
+        ''' <summary>The prompt as the command line shows it: the message, the keywords in brackets,
+        ''' the default in angle brackets.</summary>
+        Friend Function PromptText(defaultText As String) As String
+            Dim text = If(_message, "")
+            If _keywords.Count = 0 AndAlso defaultText Is Nothing Then Return text
+            text = text.TrimEnd(" "c, ":"c)
+            If _keywords.Count > 0 Then text &= " [" & String.Join("/", _keywords.Names()) & "]"
+            If defaultText IsNot Nothing Then text &= " <" & defaultText & ">"
+            Return text & ": "
+        End Function
+    End Class
+
+    Public Class PromptKeywordOptions
+        Inherits PromptOptions
+
+        Public Sub New(messageAndKeywords As String)
+            MyBase.New(messageAndKeywords)
+        End Sub
+
+        Public Property AllowNone As Boolean
+    End Class
+
+    Public Class PromptStringOptions
+        Inherits PromptOptions
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Property AllowSpaces As Boolean
+        Public Property DefaultValue As String = ""
+        Public Property UseDefaultValue As Boolean
+    End Class
+
+    Public Class PromptDoubleOptions
+        Inherits PromptOptions
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Property AllowNone As Boolean
+        Public Property AllowZero As Boolean = True
+        Public Property AllowNegative As Boolean = True
+    End Class
+
+    Public Class PromptSelectionOptions
+        Public Sub New()
+        End Sub
+
+        Public Property MessageForAdding As String = ""
+    End Class
+
+    ' ---------------- results ----------------
+
+    Public Class PromptResult
+        Private ReadOnly _status As PromptStatus
+        Private ReadOnly _stringResult As String
+
+        Friend Sub New(status As PromptStatus, stringResult As String)
+            _status = status
+            _stringResult = stringResult
+        End Sub
+
+        Public ReadOnly Property Status As PromptStatus
+            Get
+                Return _status
+            End Get
+        End Property
+
+        Public ReadOnly Property StringResult As String
+            Get
+                Return _stringResult
+            End Get
+        End Property
+    End Class
+
+    Public Class PromptDoubleResult
+        Inherits PromptResult
+
+        Private ReadOnly _value As Double
+
+        Friend Sub New(status As PromptStatus, stringResult As String, value As Double)
+            MyBase.New(status, stringResult)
+            _value = value
+        End Sub
+
+        Public ReadOnly Property Value As Double
+            Get
+                Return _value
+            End Get
+        End Property
+    End Class
+
+    Public Class PromptIntegerResult
+        Inherits PromptResult
+
+        Private ReadOnly _value As Integer
+
+        Friend Sub New(status As PromptStatus, stringResult As String, value As Integer)
+            MyBase.New(status, stringResult)
+            _value = value
+        End Sub
+
+        Public ReadOnly Property Value As Integer
+            Get
+                Return _value
+            End Get
+        End Property
+    End Class
+
+    Public Class PromptEntityResult
+        Inherits PromptResult
+
+        Private ReadOnly _objectId As Teigha.DatabaseServices.ObjectId
+
+        Friend Sub New(status As PromptStatus, stringResult As String, objectId As Teigha.DatabaseServices.ObjectId)
+            MyBase.New(status, stringResult)
+            _objectId = objectId
+        End Sub
+
+        Public ReadOnly Property ObjectId As Teigha.DatabaseServices.ObjectId
+            Get
+                Return _objectId
+            End Get
+        End Property
+    End Class
+
+    Public Class PromptSelectionResult
+        Private ReadOnly _status As PromptStatus
+        Private ReadOnly _value As SelectionSet
+
+        Friend Sub New(status As PromptStatus, value As SelectionSet)
+            _status = status
+            _value = value
+        End Sub
+
+        Public ReadOnly Property Status As PromptStatus
+            Get
+                Return _status
+            End Get
+        End Property
+
+        ''' <summary>The selected objects; Nothing unless Status is OK.</summary>
+        Public ReadOnly Property Value As SelectionSet
+            Get
+                Return _value
+            End Get
+        End Property
+    End Class
+
+    ' ---------------- selection ----------------
+
+    Public Class SelectedObject
+        Private ReadOnly _objectId As Teigha.DatabaseServices.ObjectId
+
+        Friend Sub New(objectId As Teigha.DatabaseServices.ObjectId)
+            _objectId = objectId
+        End Sub
+
+        Public ReadOnly Property ObjectId As Teigha.DatabaseServices.ObjectId
+            Get
+                Return _objectId
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A set of selected objects, in the order of their selection.</summary>
+    Public Class SelectionSet
+        Implements IEnumerable
+
+        Private ReadOnly _items As New List(Of SelectedObject)
+
+        Friend Sub New(ids As IEnumerable(Of Teigha.DatabaseServices.ObjectId))
+            For Each id In ids
+                _items.Add(New SelectedObject(id))
+            Next
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        Public Function GetObjectIds() As Teigha.DatabaseServices.ObjectId()
+            Return _items.Select(Function(o) o.ObjectId).ToArray()
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _items.GetEnumerator()
+        End Function
+    End Class
+
+    ' ---------------- events ----------------
+
+    Public Delegate Sub SelectionAddedEventHandler(sender As Object, e As SelectionAddedEventArgs)
+    Public Delegate Sub SelectionRemovedEventHandler(sender As Object, e As SelectionRemovedEventArgs)
+
+    Public Class SelectionAddedEventArgs
+        Inherits EventArgs
+
+        Private ReadOnly _addedObjects As SelectionSet
+
+        Friend Sub New(addedObjects As SelectionSet)
+            _addedObjects = addedObjects
+        End Sub
+
+        ''' <summary>The objects just added to the selection.</summary>
+        Public ReadOnly Property AddedObjects As SelectionSet
+            Get
+                Return _addedObjects
+            End Get
+        End Property
+    End Class
+
+    Public Class SelectionRemovedEventArgs
+        Inherits EventArgs
+
+        Private ReadOnly _removedObjects As SelectionSet
+
+        Friend Sub New(removedObjects As SelectionSet)
+            _removedObjects = removedObjects
+        End Sub
+
+        ''' <summary>The objects just taken out of the selection.</summary>
+        Public ReadOnly Property RemovedObjects As SelectionSet
+            Get
+                Return _removedObjects
+            End Get
+        End Property
+    End Class
+
+    ' ---------------- the editor ----------------
+
+    ''' <summary>The editor of a document: the command line's messages and prompts, the implied
+    ''' (pick-first) selection.</summary>
+    Public NotInheritable Class Editor
+
+        Private ReadOnly _document As Bricscad.ApplicationServices.Document
+        Private _implied As Teigha.DatabaseServices.ObjectId() = New Teigha.DatabaseServices.ObjectId() {}
+        Private _ucs As Teigha.Geometry.Matrix3d
+
+        Public Event SelectionAdded As SelectionAddedEventHandler
+        Public Event SelectionRemoved As SelectionRemovedEventHandler
+        Public Event EnteringQuiescentState As EventHandler
+
+        Friend Sub New(document As Bricscad.ApplicationServices.Document)
+            _document = document
+        End Sub
+
+        Public ReadOnly Property Document As Bricscad.ApplicationServices.Document
+            Get
+                Return _document
+            End Get
+        End Property
+
+        ''' <summary>True while no command runs in the document.</summary>
+        Public ReadOnly Property IsQuiescent As Boolean
+            Get
+                Return _document.RunningCommands.Count = 0
+            End Get
+        End Property
+
+        ''' <summary>The current user coordinate system (the identity: the world system).</summary>
+        Public Property CurrentUserCoordinateSystem As Teigha.Geometry.Matrix3d
+            Get
+                Return _ucs
+            End Get
+            Set(value As Teigha.Geometry.Matrix3d)
+                _ucs = value
+            End Set
+        End Property
+
+        ''' <summary>Writes the text on the command line; with parameters, as a .NET format string.</summary>
+        Public Sub WriteMessage(message As String, ParamArray parameter As Object())
+            Dim text = If(message, "")
+            If parameter IsNot Nothing AndAlso parameter.Length > 0 Then text = String.Format(text, parameter)
+            CadHost.Host.CommandLine.Write(text)
+        End Sub
+
+        ''' <summary>Shows the command prompt again: the host ends the current line, so that its next
+        ''' prompt starts on a line of its own.</summary>
+        Public Sub PostCommandPrompt()
+            CadHost.Host.CommandLine.EndLine()
+        End Sub
+
+        ''' <summary>Brings the drawing's display up to date. The host stand-in has no display to refresh.</summary>
+        Public Sub UpdateScreen()
+        End Sub
+
+        ' ---- implied selection ----
+
+        Public Function SelectImplied() As PromptSelectionResult
+            If _implied.Length = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+            Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(_implied))
+        End Function
+
+        Public Sub SetImpliedSelection(selectedObjects As Teigha.DatabaseServices.ObjectId())
+            _implied = If(selectedObjects, New Teigha.DatabaseServices.ObjectId() {}).Distinct().ToArray()
+        End Sub
+
+        ' ---- prompts ----
+
+        Public Function GetString(message As String) As PromptResult
+            Return GetString(New PromptStringOptions(message))
+        End Function
+
+        Public Function GetString(options As PromptStringOptions) As PromptResult
+            Dim line = Ask(options.PromptText(If(options.UseDefaultValue, options.DefaultValue, Nothing)), options.AllowSpaces)
+            If line Is Nothing Then Return New PromptResult(PromptStatus.Cancel, "")
+            If line.Length = 0 AndAlso options.UseDefaultValue Then Return New PromptResult(PromptStatus.OK, options.DefaultValue)
+            Return New PromptResult(PromptStatus.OK, line)
+        End Function
+
+        Public Function GetKeywords(options As PromptKeywordOptions) As PromptResult
+            Do
+                Dim line = Ask(options.PromptText(Nothing), False)
+                If line Is Nothing Then Return New PromptResult(PromptStatus.Cancel, "")
+                If line.Length = 0 Then
+                    If options.AllowNone Then Return New PromptResult(PromptStatus.None, "")
+                Else
+                    Dim keyword = options.Keywords.Match(line)
+                    If keyword IsNot Nothing Then Return New PromptResult(PromptStatus.OK, keyword)
+                End If
+                Say("Invalid option keyword.")
+            Loop
+        End Function
+
+        Public Function GetKeywords(message As String, ParamArray globalKeywords As String()) As PromptResult
+            Dim options As New PromptKeywordOptions(message)
+            For Each k In If(globalKeywords, New String() {})
+                options.Keywords.Add(k)
+            Next
+            Return GetKeywords(options)
+        End Function
+
+        Public Function GetDouble(options As PromptDoubleOptions) As PromptDoubleResult
+            Do
+                Dim line = Ask(options.PromptText(Nothing), False)
+                If line Is Nothing Then Return New PromptDoubleResult(PromptStatus.Cancel, "", 0)
+                If line.Length = 0 Then
+                    If options.AllowNone Then Return New PromptDoubleResult(PromptStatus.None, "", 0)
+                    Say("Requires numeric value.")
+                    Continue Do
+                End If
+                Dim keyword = options.Keywords.Match(line)
+                If keyword IsNot Nothing Then Return New PromptDoubleResult(PromptStatus.Keyword, keyword, 0)
+                Dim value As Double
+                If Not TryParseDouble(line, value) Then
+                    Say("Requires numeric value.")
+                ElseIf value = 0 AndAlso Not options.AllowZero Then
+                    Say("Value must be nonzero.")
+                ElseIf value < 0 AndAlso Not options.AllowNegative Then
+                    Say("Value must be positive.")
+                Else
+                    Return New PromptDoubleResult(PromptStatus.OK, "", value)
+                End If
+            Loop
+        End Function
+
+        ''' <summary>A distance: a number (not negative), or two points typed one after the other.</summary>
+        Public Function GetDistance(message As String) As PromptDoubleResult
+            Do
+                Dim line = Ask(If(message, ""), False)
+                If line Is Nothing Then Return New PromptDoubleResult(PromptStatus.Cancel, "", 0)
+                Dim value As Double
+                Dim first As Teigha.Geometry.Point3d
+                If line.Length = 0 Then
+                    Say("Requires numeric distance or two points.")
+                ElseIf TryParseDouble(line, value) Then
+                    If value >= 0 Then Return New PromptDoubleResult(PromptStatus.OK, "", value)
+                    Say("Value must be positive.")
+                ElseIf TryParsePoint(line, first) Then
+                    Do
+                        Dim line2 = Ask("Second point: ", False)
+                        If line2 Is Nothing Then Return New PromptDoubleResult(PromptStatus.Cancel, "", 0)
+                        Dim second As Teigha.Geometry.Point3d
+                        If TryParsePoint(line2, second) Then Return New PromptDoubleResult(PromptStatus.OK, "", first.DistanceTo(second))
+                        Say("Requires a point.")
+                    Loop
+                Else
+                    Say("Requires numeric distance or two points.")
+                End If
+            Loop
+        End Function
+
+        Public Function GetInteger(message As String) As PromptIntegerResult
+            Do
+                Dim line = Ask(If(message, ""), False)
+                If line Is Nothing Then Return New PromptIntegerResult(PromptStatus.Cancel, "", 0)
+                Dim value As Integer
+                If line.Length > 0 AndAlso Integer.TryParse(line, Globalization.NumberStyles.Integer, Globalization.CultureInfo.InvariantCulture, value) Then
+                    Return New PromptIntegerResult(PromptStatus.OK, "", value)
+                End If
+                Say("Requires an integer value.")
+            Loop
+        End Function
+
+        ''' <summary>Picks one entity. Typing a point that picks the entity under it is not there yet.</summary>
+        Public Function GetEntity(message As String) As PromptEntityResult
+            Do
+                Dim line = Ask(If(message, ""), False)
+                If line Is Nothing Then Return New PromptEntityResult(PromptStatus.Cancel, "", Teigha.DatabaseServices.ObjectId.Null)
+                Dim pnt As Teigha.Geometry.Point3d
+                If TryParsePoint(line, pnt) Then Throw New NotImplementedException()
+                Say("Requires a point.")
+            Loop
+        End Function
+
+        ''' <summary>Selects objects. Enter with nothing selected answers Error; selecting by typed
+        ''' points or options is not there yet.</summary>
+        Public Function GetSelection(options As PromptSelectionOptions) As PromptSelectionResult
+            Dim line = Ask(If(String.IsNullOrEmpty(options.MessageForAdding), "Select entities: ", options.MessageForAdding), False)
+            If line Is Nothing Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)
+            If line.Length = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
+            Throw New NotImplementedException()
+        End Function
+
+        ' ---------------- host side ----------------
+
+        ''' <summary>Set when a prompt of the running command was cancelled.</summary>
+        Friend Property CancelledInCommand As Boolean
+
+        Friend Sub OnEnteringQuiescentState()
+            RaiseEvent EnteringQuiescentState(Me, EventArgs.Empty)
+        End Sub
+
+        Friend Sub OnSelectionAdded(added As SelectionSet)
+            RaiseEvent SelectionAdded(Me, New SelectionAddedEventArgs(added))
+        End Sub
+
+        Friend Sub OnSelectionRemoved(removed As SelectionSet)
+            RaiseEvent SelectionRemoved(Me, New SelectionRemovedEventArgs(removed))
+        End Sub
+
+        ''' <summary>Shows the prompt and reads the answer: Nothing for a cancel (or the end of the
+        ''' input), "" for Enter, else the trimmed text. Without allowSpaces a space ends the answer
+        ''' as Enter does, and the rest stays typed ahead.</summary>
+        Private Function Ask(prompt As String, allowSpaces As Boolean) As String
+            Dim line = CadHost.Host.CommandLine.ReadLine(prompt)
+            If line Is Nothing OrElse IsCancel(line) Then
+                CancelledInCommand = True
+                CadHost.Host.CommandLine.Write("*Cancel*" & vbLf)
+                Return Nothing
+            End If
+            If allowSpaces Then Return line.Trim()
+            line = line.Trim()
+            Dim sp = line.IndexOf(" "c)
+            If sp > 0 Then
+                CadHost.Host.CommandLine.TypeAhead(line.Substring(sp + 1).Trim())
+                line = line.Substring(0, sp)
+            End If
+            Return line
+        End Function
+
+        Private Shared Function IsCancel(line As String) As Boolean
+            Dim t = line.Trim()
+            Return line.IndexOf(ChrW(27)) >= 0 OrElse t = "^C" OrElse String.Equals(t, "ESC", StringComparison.OrdinalIgnoreCase)
+        End Function
+
+        Private Shared Sub Say(text As String)
+            CadHost.Host.CommandLine.Write(text & vbLf)
+        End Sub
+
+        Private Shared Function TryParseDouble(text As String, ByRef value As Double) As Boolean
+            Return Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value)
+        End Function
+
+        ''' <summary>"x,y" or "x,y,z" in the current UCS, answered in world coordinates.</summary>
+        Private Function TryParsePoint(text As String, ByRef point As Teigha.Geometry.Point3d) As Boolean
+            Dim parts = text.Split(","c)
+            If parts.Length < 2 OrElse parts.Length > 3 Then Return False
+            Dim xyz(2) As Double
+            For i = 0 To parts.Length - 1
+                If Not TryParseDouble(parts(i).Trim(), xyz(i)) Then Return False
+            Next
+            point = New Teigha.Geometry.Point3d(xyz(0), xyz(1), xyz(2)).TransformBy(_ucs)
+            Return True
+        End Function
+    End Class
+
+End Namespace

@@ -1,0 +1,503 @@
+' Stand-in for the CAD host's drawing database: an in-memory set of objects with handles, the symbol
+' tables and dictionaries of a new drawing, the transaction manager and the database events; and the
+' host application services (product name, working database).
+Namespace Teigha.DatabaseServices
+
+    Public Delegate Sub ObjectEventHandler(sender As Object, e As ObjectEventArgs)
+    Public Delegate Sub ObjectErasedEventHandler(sender As Object, e As ObjectErasedEventArgs)
+
+    Public Class ObjectEventArgs
+        Inherits EventArgs
+
+        Public Sub New(obj As DBObject)
+            DBObject = obj
+        End Sub
+
+        Public ReadOnly Property DBObject As DBObject
+    End Class
+
+    Public Class ObjectErasedEventArgs
+        Inherits ObjectEventArgs
+
+        Public Sub New(obj As DBObject, erased As Boolean)
+            MyBase.New(obj)
+            Me.Erased = erased
+        End Sub
+
+        ''' <summary>True when the object was erased, False when it was unerased.</summary>
+        Public ReadOnly Property Erased As Boolean
+    End Class
+
+    Public NotInheritable Class Database
+        Implements IDisposable
+
+        Private ReadOnly _objects As New Dictionary(Of Long, DBObject)
+        Private _nextHandle As Long = 1
+        Private ReadOnly _tm As TransactionManager
+
+        Private _blockTableId As ObjectId
+        Private _layerTableId As ObjectId
+        Private _regAppTableId As ObjectId
+        Private _textStyleTableId As ObjectId
+        Private _linetypeTableId As ObjectId
+        Private _namedObjectsDictionaryId As ObjectId
+        Private _layoutDictionaryId As ObjectId
+        Private _clayer As ObjectId
+
+        Public Event ObjectAppended As ObjectEventHandler
+        Public Event ObjectModified As ObjectEventHandler
+        Public Event ObjectErased As ObjectErasedEventHandler
+
+        ''' <summary>buildDefaultDrawing: create the tables, model and paper space, layer "0", the
+        ''' layouts and the named objects dictionary of a new drawing; otherwise the database is empty
+        ''' (to be filled by reading a drawing file).</summary>
+        Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
+            _tm = New TransactionManager(Me)
+            If buildDefaultDrawing Then BuildDefault()
+        End Sub
+
+        Private Sub BuildDefault()
+            DBObject.RunInternal(
+                Sub()
+                    Dim bt As New BlockTable()
+                    AddObject(bt, ObjectId.Null)
+                    _blockTableId = bt.ObjectId
+                    Dim lt As New LayerTable()
+                    AddObject(lt, ObjectId.Null)
+                    _layerTableId = lt.ObjectId
+                    Dim st As New TextStyleTable()
+                    AddObject(st, ObjectId.Null)
+                    _textStyleTableId = st.ObjectId
+                    Dim ltt As New LinetypeTable()
+                    AddObject(ltt, ObjectId.Null)
+                    _linetypeTableId = ltt.ObjectId
+                    Dim rt As New RegAppTable()
+                    AddObject(rt, ObjectId.Null)
+                    _regAppTableId = rt.ObjectId
+
+                    For Each n In {"ByBlock", "ByLayer", "Continuous"}
+                        ltt.Add(New LinetypeTableRecord() With {.Name = n})
+                    Next
+                    Dim layer0 As New LayerTableRecord() With {.Name = "0"}
+                    lt.Add(layer0)
+                    _clayer = layer0.ObjectId
+                    st.Add(New TextStyleTableRecord() With {.Name = "Standard"})
+                    rt.Add(New RegAppTableRecord() With {.Name = "ACAD"})
+
+                    Dim nod As New DBDictionary()
+                    AddObject(nod, ObjectId.Null)
+                    _namedObjectsDictionaryId = nod.ObjectId
+                    Dim layouts As New DBDictionary()
+                    nod.SetAt("ACAD_LAYOUT", layouts)
+                    _layoutDictionaryId = layouts.ObjectId
+
+                    Dim ms As New BlockTableRecord() With {.Name = BlockTableRecord.ModelSpace}
+                    bt.Add(ms)
+                    Dim ps As New BlockTableRecord() With {.Name = BlockTableRecord.PaperSpace}
+                    bt.Add(ps)
+                    Dim lm As New Layout() With {.LayoutName = "Model", .TabOrder = 0}
+                    layouts.SetAt("Model", lm)
+                    lm.BlockTableRecordId = ms.ObjectId
+                    ms._layoutId = lm.ObjectId
+                    Dim l1 As New Layout() With {.LayoutName = "Layout1", .TabOrder = 1}
+                    layouts.SetAt("Layout1", l1)
+                    l1.BlockTableRecordId = ps.ObjectId
+                    ps._layoutId = l1.ObjectId
+                End Sub)
+            ' the objects of a new drawing are closed
+            For Each o In _objects.Values
+                o._state.WriteEnabled = False
+                o._state.Modified = False
+                o._state.Resident = False
+            Next
+        End Sub
+
+        Public ReadOnly Property TransactionManager As TransactionManager
+            Get
+                Return _tm
+            End Get
+        End Property
+
+        Public ReadOnly Property BlockTableId As ObjectId
+            Get
+                Return _blockTableId
+            End Get
+        End Property
+
+        Public ReadOnly Property LayerTableId As ObjectId
+            Get
+                Return _layerTableId
+            End Get
+        End Property
+
+        Public ReadOnly Property RegAppTableId As ObjectId
+            Get
+                Return _regAppTableId
+            End Get
+        End Property
+
+        Public ReadOnly Property TextStyleTableId As ObjectId
+            Get
+                Return _textStyleTableId
+            End Get
+        End Property
+
+        Friend ReadOnly Property LinetypeTableId As ObjectId
+            Get
+                Return _linetypeTableId
+            End Get
+        End Property
+
+        Friend ReadOnly Property NamedObjectsDictionaryId As ObjectId
+            Get
+                Return _namedObjectsDictionaryId
+            End Get
+        End Property
+
+        Public ReadOnly Property LayoutDictionaryId As ObjectId
+            Get
+                Return _layoutDictionaryId
+            End Get
+        End Property
+
+        ''' <summary>The current layer.</summary>
+        Public Property Clayer As ObjectId
+            Get
+                Return _clayer
+            End Get
+            Set(value As ObjectId)
+                If value.IsNull OrElse value.Database IsNot Me OrElse Not TypeOf value.Target Is LayerTableRecord Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput)
+                _clayer = value
+            End Set
+        End Property
+
+        ''' <summary>The file the database was read from or last saved to ("" for a new drawing).</summary>
+        Public ReadOnly Property Filename As String = ""
+
+        Public ReadOnly Property IsDisposed As Boolean
+
+        ''' <summary>The id of the object with the given handle (erased objects too).</summary>
+        Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, identifier As Integer) As ObjectId
+            Dim o As DBObject = Nothing
+            If _objects.TryGetValue(objHandle.Value, o) Then Return New ObjectId(o)
+            If createIfNotFound Then Throw New NotImplementedException()
+            Throw DbError.Make(Teigha.Runtime.ErrorStatus.UnknownHandle, objHandle.ToString())
+        End Function
+
+        ' ---------------- files (not yet) ----------------
+
+        Public Sub ReadDwgFile(fileName As String, fileSharing As IO.FileShare, allowCPConversion As Boolean, password As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub SaveAs(fileName As String, version As DwgVersion)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub Wblock(outputDatabase As Database, outObjIds As ObjectIdCollection, basePoint As Teigha.Geometry.Point3d, cloning As DuplicateRecordCloning)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub WblockCloneObjects(identifiers As ObjectIdCollection, id As ObjectId, mapping As IdMapping, cloning As DuplicateRecordCloning, deferTranslation As Boolean)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub LoadLineTypeFile(linetypeName As String, filename As String)
+            Throw New NotImplementedException()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            _IsDisposed = True
+        End Sub
+
+        ' ---------------- internals ----------------
+
+        ''' <summary>Adds an object to the database: gives it the next handle and its owner, notes it in the
+        ''' top transaction and raises ObjectAppended.</summary>
+        Friend Sub AddObject(obj As DBObject, ownerId As ObjectId)
+            If obj._db IsNot Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.AlreadyInDb)
+            obj._db = Me
+            obj._handle = _nextHandle
+            _nextHandle += 1
+            obj._ownerId = ownerId
+            obj._erased = False
+            _objects(obj._handle) = obj
+            obj._state.WriteEnabled = True
+            Dim top = _tm.TopTransaction
+            If top IsNot Nothing Then top.NoteAdded(obj)
+            RaiseEvent ObjectAppended(Me, New ObjectEventArgs(obj))
+        End Sub
+
+        ''' <summary>Takes an object out again (abort of the transaction that added it).</summary>
+        Friend Sub RemoveObject(obj As DBObject)
+            If obj._db IsNot Me Then Return
+            _objects.Remove(obj._handle)
+            obj._db = Nothing
+            obj._ownerId = ObjectId.Null
+            obj._state = New DBObject.OpenState()
+        End Sub
+
+        Friend Sub OnObjectErased(obj As DBObject, erased As Boolean)
+            RaiseEvent ObjectErased(Me, New ObjectErasedEventArgs(obj, erased))
+        End Sub
+
+        Friend Sub OnObjectModified(obj As DBObject)
+            RaiseEvent ObjectModified(Me, New ObjectEventArgs(obj))
+        End Sub
+
+        Friend Function HasRegApp(name As String) As Boolean
+            If _regAppTableId.IsNull Then Return False
+            Return DirectCast(_regAppTableId.Target, RegAppTable).Has(name)
+        End Function
+
+        Friend Function FindLayer(name As String) As LayerTableRecord
+            If _layerTableId.IsNull OrElse name Is Nothing Then Return Nothing
+            Return DirectCast(DirectCast(_layerTableId.Target, LayerTable).FindRecord(name), LayerTableRecord)
+        End Function
+    End Class
+
+    ''' <summary>The transactions of one database (a stack; the last started is the top transaction).</summary>
+    Public Class TransactionManager
+        Private ReadOnly _db As Database
+        Private ReadOnly _stack As New List(Of Transaction)
+
+        Friend Sub New(db As Database)
+            _db = db
+        End Sub
+
+        Friend ReadOnly Property Database As Database
+            Get
+                Return _db
+            End Get
+        End Property
+
+        Public Function StartTransaction() As Transaction
+            Dim t As New Transaction(Me)
+            _stack.Add(t)
+            Return t
+        End Function
+
+        Public ReadOnly Property TopTransaction As Transaction
+            Get
+                If _stack.Count = 0 Then Return Nothing
+                Return _stack(_stack.Count - 1)
+            End Get
+        End Property
+
+        Public ReadOnly Property NumberOfActiveTransactions As Integer
+            Get
+                Return _stack.Count
+            End Get
+        End Property
+
+        Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
+            Dim top = TopTransaction
+            If top Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NoActiveTransactions)
+            top.AddNewlyCreatedDBObject(obj, add)
+        End Sub
+
+        Friend Function IsActive(t As Transaction) As Boolean
+            Return _stack.Contains(t)
+        End Function
+
+        ''' <summary>Ends the top transaction t. commit: its changes pass to the outer transaction (or
+        ''' stay, for the outermost); otherwise they are undone. The outermost end closes every object
+        ''' and raises ObjectModified for the changed ones.</summary>
+        Friend Sub EndTransaction(t As Transaction, commit As Boolean)
+            If TopTransaction IsNot t Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotTopTransaction)
+            _stack.RemoveAt(_stack.Count - 1)
+            Dim parent = TopTransaction
+            If commit Then
+                If parent IsNot Nothing Then
+                    t.MergeInto(parent)
+                    Return
+                End If
+                Dim modified As New List(Of DBObject)
+                For Each o In t.Opened
+                    If o._state.Modified AndAlso Not o._erased AndAlso Not t.Added.Contains(o) AndAlso o._db IsNot Nothing Then modified.Add(o)
+                    o._state.WriteEnabled = False
+                    o._state.Modified = False
+                    o._state.Resident = False
+                Next
+                For Each o In modified
+                    o._db.OnObjectModified(o)
+                Next
+            Else
+                t.Undo()
+                For Each o In t.Opened
+                    If parent IsNot Nothing AndAlso parent.HasOpened(o) Then Continue For
+                    o._state.WriteEnabled = False
+                    o._state.Modified = False
+                    o._state.Resident = False
+                Next
+            End If
+        End Sub
+    End Class
+
+    Public Class Transaction
+        Implements IDisposable
+
+        Private ReadOnly _tm As TransactionManager
+        Private _ended As Boolean
+        Friend ReadOnly Opened As New List(Of DBObject)
+        Private ReadOnly _openedSet As New HashSet(Of DBObject)
+        Friend ReadOnly Added As New HashSet(Of DBObject)
+        Private ReadOnly _addedOrder As New List(Of DBObject)
+        Private ReadOnly _snapshots As New Dictionary(Of DBObject, DBObject)
+
+        Friend Sub New(tm As TransactionManager)
+            _tm = tm
+        End Sub
+
+        Public ReadOnly Property TransactionManager As TransactionManager
+            Get
+                Return _tm
+            End Get
+        End Property
+
+        Public ReadOnly Property IsDisposed As Boolean
+
+        Public Function GetObject(id As ObjectId, mode As OpenMode) As DBObject
+            Return GetObject(id, mode, False, False)
+        End Function
+
+        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean) As DBObject
+            Return GetObject(id, mode, openErased, False)
+        End Function
+
+        Public Function GetObject(id As ObjectId, mode As OpenMode, openErased As Boolean, forceOpenOnLockedLayer As Boolean) As DBObject
+            If _IsDisposed OrElse _ended Then Throw New ObjectDisposedException("Transaction")
+            If id.IsNull Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectId)
+            If Not id.IsValid Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput)
+            Dim o = id.Target
+            If o._erased AndAlso Not openErased Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.WasErased)
+            NoteOpened(o, mode)
+            Return o
+        End Function
+
+        Public Sub AddNewlyCreatedDBObject(obj As DBObject, add As Boolean)
+            If _IsDisposed OrElse _ended Then Throw New ObjectDisposedException("Transaction")
+            If obj Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
+            If add Then
+                If Not _openedSet.Contains(obj) Then
+                    _openedSet.Add(obj)
+                    Opened.Add(obj)
+                End If
+                obj._state.Resident = True
+            Else
+                If _openedSet.Remove(obj) Then Opened.Remove(obj)
+                obj._state.Resident = False
+            End If
+        End Sub
+
+        Public Sub Commit()
+            If _IsDisposed OrElse _ended Then Throw New ObjectDisposedException("Transaction")
+            _tm.EndTransaction(Me, True)
+            _ended = True
+        End Sub
+
+        Public Sub Abort()
+            If _IsDisposed OrElse _ended Then Throw New ObjectDisposedException("Transaction")
+            _tm.EndTransaction(Me, False)
+            _ended = True
+        End Sub
+
+        ''' <summary>Ends the transaction; a transaction that was not committed is aborted. A second
+        ''' Dispose does nothing.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _IsDisposed Then Return
+            If Not _ended AndAlso _tm.IsActive(Me) Then
+                ' inner transactions left open end with this one
+                Do While _tm.TopTransaction IsNot Me
+                    _tm.TopTransaction.Dispose()
+                Loop
+                Abort()
+            End If
+            _ended = True
+            _IsDisposed = True
+        End Sub
+
+        ' ---------------- internals ----------------
+
+        Friend Sub NoteOpened(o As DBObject, mode As OpenMode)
+            If Not _openedSet.Contains(o) Then
+                _openedSet.Add(o)
+                Opened.Add(o)
+            End If
+            o._state.Resident = True
+            If mode = OpenMode.ForWrite Then
+                If Not _snapshots.ContainsKey(o) AndAlso Not Added.Contains(o) Then
+                    _snapshots(o) = o.CaptureState()
+                End If
+                o._state.WriteEnabled = True
+            End If
+        End Sub
+
+        Friend Sub NoteAdded(o As DBObject)
+            Added.Add(o)
+            _addedOrder.Add(o)
+            If Not _openedSet.Contains(o) Then
+                _openedSet.Add(o)
+                Opened.Add(o)
+            End If
+            o._state.Resident = True
+        End Sub
+
+        Friend Function HasOpened(o As DBObject) As Boolean
+            Return _openedSet.Contains(o)
+        End Function
+
+        Friend Sub MergeInto(parent As Transaction)
+            For Each o In Opened
+                If Not parent._openedSet.Contains(o) Then
+                    parent._openedSet.Add(o)
+                    parent.Opened.Add(o)
+                End If
+            Next
+            For Each o In _addedOrder
+                parent.Added.Add(o)
+                parent._addedOrder.Add(o)
+            Next
+            For Each kv In _snapshots
+                If Not parent._snapshots.ContainsKey(kv.Key) AndAlso Not parent.Added.Contains(kv.Key) Then parent._snapshots(kv.Key) = kv.Value
+            Next
+        End Sub
+
+        ''' <summary>Undoes the changes of this transaction: restores the objects it opened for write and
+        ''' takes out the objects it added.</summary>
+        Friend Sub Undo()
+            For Each kv In _snapshots
+                kv.Key.RestoreState(kv.Value)
+            Next
+            For i = _addedOrder.Count - 1 To 0 Step -1
+                Dim o = _addedOrder(i)
+                If o._db IsNot Nothing Then o._db.RemoveObject(o)
+            Next
+        End Sub
+    End Class
+
+    ''' <summary>The host program's services: its product name and the working database.</summary>
+    Public Class HostApplicationServices
+        Private Shared ReadOnly s_current As New HostApplicationServices()
+
+        Private Sub New()
+        End Sub
+
+        Public Shared ReadOnly Property Current As HostApplicationServices
+            Get
+                Return s_current
+            End Get
+        End Property
+
+        ''' <summary>The product name of the host program.</summary>
+        Public ReadOnly Property Product As String
+            Get
+                Return "CadHost"
+            End Get
+        End Property
+
+        ''' <summary>The database the host works on (the active document's); set by the host.</summary>
+        Public Shared Property WorkingDatabase As Database
+    End Class
+
+End Namespace

@@ -1,0 +1,331 @@
+' Stand-in for the CAD host's point and text entities: DBPoint, DBText, MText, and the attributes of
+' blocks (AttributeDefinition in a block definition, AttributeReference on a block reference).
+Namespace Teigha.DatabaseServices
+
+    Public Class DBPoint
+        Inherits Entity
+
+        Private _position As Teigha.Geometry.Point3d
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(position As Teigha.Geometry.Point3d)
+            _position = position
+        End Sub
+
+        Public Property Position As Teigha.Geometry.Point3d
+            Get
+                Return _position
+            End Get
+            Set(value As Teigha.Geometry.Point3d)
+                AssertWriteEnabled()
+                _position = value
+            End Set
+        End Property
+
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return New Extents3d(_position, _position)
+            End Get
+        End Property
+
+        Public Overrides Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
+            stretchPoints.Add(_position)
+        End Sub
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            _position = _position.TransformBy(transform)
+        End Sub
+    End Class
+
+    ''' <summary>A single-line text.</summary>
+    Public Class DBText
+        Inherits Entity
+
+        Private _position As Teigha.Geometry.Point3d
+        Private _alignmentPoint As Teigha.Geometry.Point3d
+        Private _height As Double = 2.5
+        Private _rotation As Double
+        Private _textString As String = ""
+        Private _horizontalMode As TextHorizontalMode = TextHorizontalMode.TextLeft
+        Private _verticalMode As TextVerticalMode = TextVerticalMode.TextBase
+        Private _normal As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.ZAxis
+        Private _textStyleId As ObjectId
+
+        Public Sub New()
+        End Sub
+
+        ''' <summary>The text style; until one is set, the "Standard" style of the (working) database.</summary>
+        Public Property TextStyleId As ObjectId
+            Get
+                If Not _textStyleId.IsNull Then Return _textStyleId
+                Return StandardStyle()
+            End Get
+            Set(value As ObjectId)
+                AssertWriteEnabled()
+                If value.IsNull OrElse Not TypeOf value.Target Is TextStyleTableRecord Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "no text style")
+                _textStyleId = value
+            End Set
+        End Property
+
+        Private Function StandardStyle() As ObjectId
+            Dim db = LookupDatabase
+            If db Is Nothing OrElse db.TextStyleTableId.IsNull Then Return Teigha.DatabaseServices.ObjectId.Null
+            Dim r = DirectCast(db.TextStyleTableId.Target, TextStyleTable).FindRecord("Standard")
+            If r Is Nothing Then Return Teigha.DatabaseServices.ObjectId.Null
+            Return r.ObjectId
+        End Function
+
+        Public Overrides Sub SetDatabaseDefaults()
+            MyBase.SetDatabaseDefaults()
+            _textStyleId = StandardStyle()
+        End Sub
+
+        Public Property Position As Teigha.Geometry.Point3d
+            Get
+                Return _position
+            End Get
+            Set(value As Teigha.Geometry.Point3d)
+                AssertWriteEnabled()
+                _position = value
+            End Set
+        End Property
+
+        Public Property AlignmentPoint As Teigha.Geometry.Point3d
+            Get
+                Return _alignmentPoint
+            End Get
+            Set(value As Teigha.Geometry.Point3d)
+                AssertWriteEnabled()
+                _alignmentPoint = value
+            End Set
+        End Property
+
+        Public Property Height As Double
+            Get
+                Return _height
+            End Get
+            Set(value As Double)
+                AssertWriteEnabled()
+                _height = value
+            End Set
+        End Property
+
+        ''' <summary>The angle of the text's base line in its plane (radians).</summary>
+        Public Property Rotation As Double
+            Get
+                Return _rotation
+            End Get
+            Set(value As Double)
+                AssertWriteEnabled()
+                _rotation = value
+            End Set
+        End Property
+
+        Public Property TextString As String
+            Get
+                Return _textString
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _textString = If(value, "")
+            End Set
+        End Property
+
+        Public Property HorizontalMode As TextHorizontalMode
+            Get
+                Return _horizontalMode
+            End Get
+            Set(value As TextHorizontalMode)
+                AssertWriteEnabled()
+                _horizontalMode = value
+            End Set
+        End Property
+
+        Public Property VerticalMode As TextVerticalMode
+            Get
+                Return _verticalMode
+            End Get
+            Set(value As TextVerticalMode)
+                AssertWriteEnabled()
+                _verticalMode = value
+            End Set
+        End Property
+
+        Public Property Normal As Teigha.Geometry.Vector3d
+            Get
+                Return _normal
+            End Get
+            Set(value As Teigha.Geometry.Vector3d)
+                AssertWriteEnabled()
+                _normal = value.Normalized()
+            End Set
+        End Property
+
+        ''' <summary>True for the left/base alignment, where only Position counts.</summary>
+        Friend ReadOnly Property IsDefaultAlignment As Boolean
+            Get
+                Return _horizontalMode = TextHorizontalMode.TextLeft AndAlso _verticalMode = TextVerticalMode.TextBase
+            End Get
+        End Property
+
+        Public Overrides Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
+            stretchPoints.Add(If(IsDefaultAlignment, _position, _alignmentPoint))
+        End Sub
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            If IsMirroring(transform) Then Throw New NotImplementedException()
+            Dim oldOcs As New Ocs(_normal)
+            Dim s = UniformScaleInPlane(transform, oldOcs)
+            Dim dir = oldOcs.VectorToWorld(Math.Cos(_rotation), Math.Sin(_rotation)).TransformBy(transform)
+            Dim n = oldOcs.XAxis.TransformBy(transform).Cross(oldOcs.YAxis.TransformBy(transform)).Normalized()
+            Dim newOcs As New Ocs(n)
+            _position = _position.TransformBy(transform)
+            _alignmentPoint = _alignmentPoint.TransformBy(transform)
+            _height *= s
+            _normal = n
+            _rotation = Math.Atan2(dir.Dot(newOcs.YAxis), dir.Dot(newOcs.XAxis))
+            If _rotation < 0 Then _rotation += 2 * Math.PI
+        End Sub
+    End Class
+
+    Public Class AttributeReference
+        Inherits DBText
+
+        Private _tag As String = ""
+
+        Public Sub New()
+        End Sub
+
+        Public Property Tag As String
+            Get
+                Return _tag
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _tag = If(value, "")
+            End Set
+        End Property
+    End Class
+
+    Public Class AttributeDefinition
+        Inherits DBText
+
+        Private _tag As String = ""
+        Private _prompt As String = ""
+
+        Public Sub New()
+        End Sub
+
+        Public Property Tag As String
+            Get
+                Return _tag
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _tag = If(value, "")
+            End Set
+        End Property
+
+        Public Property Prompt As String
+            Get
+                Return _prompt
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _prompt = If(value, "")
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>A multi-line text with formatting codes.</summary>
+    Public Class MText
+        Inherits Entity
+
+        Private _location As Teigha.Geometry.Point3d
+        Private _contents As String = ""
+
+        Public Sub New()
+        End Sub
+
+        Public Property Location As Teigha.Geometry.Point3d
+            Get
+                Return _location
+            End Get
+            Set(value As Teigha.Geometry.Point3d)
+                AssertWriteEnabled()
+                _location = value
+            End Set
+        End Property
+
+        ''' <summary>The text with its formatting codes.</summary>
+        Public Property Contents As String
+            Get
+                Return _contents
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _contents = If(value, "")
+            End Set
+        End Property
+
+        ''' <summary>The text without formatting codes (paragraph breaks as line breaks).</summary>
+        Public ReadOnly Property Text As String
+            Get
+                Return StripFormatting(_contents)
+            End Get
+        End Property
+
+        Friend Shared Function StripFormatting(s As String) As String
+            Dim sb As New System.Text.StringBuilder()
+            Dim i = 0
+            Do While i < s.Length
+                Dim c = s(i)
+                If c = "{"c OrElse c = "}"c Then
+                    i += 1
+                ElseIf c = "\"c AndAlso i + 1 < s.Length Then
+                    Dim k = s(i + 1)
+                    Select Case k
+                        Case "P"c, "X"c
+                            sb.Append(vbCrLf)
+                            i += 2
+                        Case "~"c
+                            sb.Append(ChrW(160))
+                            i += 2
+                        Case "\"c, "{"c, "}"c
+                            sb.Append(k)
+                            i += 2
+                        Case "L"c, "l"c, "O"c, "o"c, "K"c, "k"c
+                            i += 2
+                        Case "S"c
+                            ' stacked text "\Sa^b;" → "a/b"
+                            Dim e = s.IndexOf(";"c, i + 2)
+                            If e < 0 Then e = s.Length
+                            sb.Append(s.Substring(i + 2, e - i - 2).Replace("^"c, "/"c).Replace("#"c, "/"c))
+                            i = e + 1
+                        Case "U"c
+                            ' unicode "\U+XXXX"
+                            If s.Length >= i + 7 AndAlso s(i + 2) = "+"c Then
+                                sb.Append(ChrW(Convert.ToInt32(s.Substring(i + 3, 4), 16)))
+                                i += 7
+                            Else
+                                i += 2
+                            End If
+                        Case Else
+                            ' codes with an argument up to ";" (\f, \F, \H, \C, \c, \T, \Q, \W, \A, \p)
+                            Dim e = s.IndexOf(";"c, i + 2)
+                            i = If(e < 0, s.Length, e + 1)
+                    End Select
+                Else
+                    sb.Append(c)
+                    i += 1
+                End If
+            Loop
+            Return sb.ToString()
+        End Function
+    End Class
+
+End Namespace

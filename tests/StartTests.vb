@@ -1,0 +1,28 @@
+''' <summary>
+''' The start: the host loads the plug-in as its NETLOAD does. The licence stand-in always refuses,
+''' so Initialize ends in the plug-in's own licence message and exception, no palette is built, and
+''' the host goes on running commands.
+''' </summary>
+Public Class StartTests
+
+    <Fact>
+    Public Sub LoadingThePlugInEndsInTheLicenceRefusal()
+        Dim host = CadHost.Host.Create()
+        host.Output = New IO.StringWriter()
+
+        Dim printed = host.LoadPlugin(GetType(OOC_UiMain).Assembly.Location)
+
+        Assert.Contains("Fehler bei Registrierung der OoC-Lizenz", printed)
+        Assert.Equal("Fehler beim Registrieren von OoC", host.LastException.Message)
+        Assert.Null(OOC_UiMain.OOCMainUI)
+        Assert.Null(OOC_UiMain.OOCDrawingProperties)
+        Assert.Contains("OOCLOAD", host.CommandNames.Select(Function(n) n.ToUpperInvariant()))
+
+        Dim answer = host.RunCommand("OOCLoad")
+
+        Assert.Contains("Fehler bei Registrierung der OoC-Lizenz", answer)
+        Assert.Null(OOC_UiMain.OOCMainUI)
+        host.Quit()
+    End Sub
+
+End Class
