@@ -343,6 +343,17 @@ Namespace Bricscad.ApplicationServices
             End Get
         End Property
 
+        ''' <summary>The document's COM object (a BricscadApp.AcadDocument), the same on every read.</summary>
+        Public ReadOnly Property AcadDocument As Object
+            Get
+                If _acadDocument Is Nothing Then
+                    _acadDocument = New BricscadApp.AcadDocument(CType(Application.AcadApplication, BricscadApp.AcadApplication), _database,
+                                                                 AddressOf GetVariable, AddressOf SetVariable)
+                End If
+                Return _acadDocument
+            End Get
+        End Property
+
         Public ReadOnly Property TransactionManager As Teigha.DatabaseServices.TransactionManager
             Get
                 Return _database.TransactionManager

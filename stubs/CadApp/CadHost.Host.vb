@@ -175,7 +175,7 @@ Namespace CadHost
                 Catch ex As System.Exception
                     Dim inner = Unwrap(ex)
                     LastException = inner
-                    s_commandLine.WriteLineStart("Exception in " & t.FullName & ".Initialize: " & inner.Message & vbLf)
+                    s_commandLine.WriteLineStart("Exception in " & t.FullName.Replace("+"c, "."c) & ".Initialize: " & inner.Message & vbLf)
                 End Try
             Next
         End Sub
@@ -345,6 +345,7 @@ Namespace CadHost
             Catch ex As System.Exception
                 ReportException("a command event handler", ex)
             End Try
+            s_commandLine.EndLine()
             If doc.RunningCommands.Count = 0 Then
                 ' the command has ended: the queued lines become typed input, the editor is quiescent
                 Dim queued = _queued.ToList()

@@ -9,7 +9,7 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>The COM document of a managed document. The flag's meaning is not known; it has no effect here.</summary>
         Public Shared Function getAcadDocCOM(AcadDoc As Bricscad.ApplicationServices.Document, Optional b2 As Boolean = False) As BricscadApp.AcadDocument
-            Return DirectCast(CObj(AcadDoc).AcadDocument, BricscadApp.AcadDocument) ' LATE: until Document.AcadDocument exists
+            Return DirectCast(AcadDoc.AcadDocument, BricscadApp.AcadDocument)
         End Function
 
         ''' <summary>Opens the drawing file as a document, which becomes the active one.</summary>
