@@ -529,14 +529,6 @@ Namespace Bricscad.EditorInput
             RaiseEvent EnteringQuiescentState(Me, EventArgs.Empty)
         End Sub
 
-        Friend Sub OnSelectionAdded(added As SelectionSet)
-            RaiseEvent SelectionAdded(Me, New SelectionAddedEventArgs(added))
-        End Sub
-
-        Friend Sub OnSelectionRemoved(removed As SelectionSet)
-            RaiseEvent SelectionRemoved(Me, New SelectionRemovedEventArgs(removed))
-        End Sub
-
         ''' <summary>Shows the prompt and reads the answer: Nothing for a cancel (or the end of the
         ''' input), "" for Enter, else the trimmed text. Without allowSpaces a space ends the answer
         ''' as Enter does, and the rest stays typed ahead.</summary>

@@ -632,16 +632,6 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Friend Property Radius As Double
-            Get
-                Return _radius
-            End Get
-            Set(value As Double)
-                AssertWriteEnabled()
-                _radius = value
-            End Set
-        End Property
-
         Public Property Normal As Teigha.Geometry.Vector3d
             Get
                 Return _normal

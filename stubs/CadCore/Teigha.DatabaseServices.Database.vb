@@ -142,18 +142,6 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
-        Friend ReadOnly Property LinetypeTableId As ObjectId
-            Get
-                Return _linetypeTableId
-            End Get
-        End Property
-
-        Friend ReadOnly Property NamedObjectsDictionaryId As ObjectId
-            Get
-                Return _namedObjectsDictionaryId
-            End Get
-        End Property
-
         Public ReadOnly Property LayoutDictionaryId As ObjectId
             Get
                 Return _layoutDictionaryId

@@ -38,12 +38,6 @@ Namespace Teigha.DatabaseServices
             _loops = copies
         End Sub
 
-        Friend ReadOnly Property PatternType As HatchPatternType
-            Get
-                Return _patternType
-            End Get
-        End Property
-
         Public ReadOnly Property PatternName As String
             Get
                 Return _patternName

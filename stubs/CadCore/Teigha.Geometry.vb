@@ -303,12 +303,6 @@ Namespace Teigha.Geometry
             Return New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1}
         End Function
 
-        Friend Shared ReadOnly Property Identity As Matrix3d
-            Get
-                Return New Matrix3d(IdentityArray())
-            End Get
-        End Property
-
         ''' <summary>The element in row, column (0 .. 3).</summary>
         Friend Function Element(row As Integer, column As Integer) As Double
             Return M(row * 4 + column)
