@@ -116,7 +116,7 @@ Partial Public Class OOCDocCommands
             Dim ObjIDsLayer As New ObjectIdCollection
 
 
-            If (TORTERIO.OOC.OOCPlot.PrintPrepare(acDoc)) = True Then
+            If (PrintPrepare(acDoc)) = True Then
 
                 Dim BlockNameMbl As String = ""
                 Dim LayerNameMbl As String = ""
@@ -139,7 +139,7 @@ Partial Public Class OOCDocCommands
                                     LayerNameMbl = CType(PlotLoopEnt, BlockReference).Layer
                                 End If
                                 Dim acBlkRef As BlockReference = CType(PlotLoopEnt, BlockReference)
-                                Dim MblInfos As TORTERIO.OOC.OOCPlot.OOCMblPlotInfo = TORTERIO.OOC.OOCPlot.OOCMblPlotInfo.getMblInfo(acTrans, acBlkRef)
+                                Dim MblInfos As OOCMblPlotInfo = OOCMblPlotInfo.getMblInfo(acTrans, acBlkRef)
                                 If MblInfos IsNot Nothing Then
                                     colMblInfo.Add(MblInfos)
                                 End If
@@ -169,7 +169,7 @@ Partial Public Class OOCDocCommands
                                     If MblRefID.IsValid = True Then
                                         If MblRefID.IsErased = False Then
                                             Dim acBlkRef As BlockReference = CType(acTrans.GetObject(MblRefID, OpenMode.ForRead), BlockReference)
-                                            Dim MblInfos As TORTERIO.OOC.OOCPlot.OOCMblPlotInfo = TORTERIO.OOC.OOCPlot.OOCMblPlotInfo.getMblInfo(acTrans, acBlkRef)
+                                            Dim MblInfos As OOCMblPlotInfo = OOCMblPlotInfo.getMblInfo(acTrans, acBlkRef)
                                             If MblInfos IsNot Nothing Then
                                                 colMblInfoAdd.Add(MblInfos)
                                             End If
@@ -211,7 +211,7 @@ Partial Public Class OOCDocCommands
                 If colMblInfo IsNot Nothing Then
                     If colMblInfo.Count > 0 Then
 
-                        For Each onePrint As TORTERIO.OOC.OOCPlot.OOCMblPlotInfo In colMblInfo
+                        For Each onePrint As OOCMblPlotInfo In colMblInfo
 
                             ' A sheet can be both written as a raster file and created as a
                             ' layout. Each is counted separately.
@@ -281,7 +281,7 @@ Partial Public Class OOCDocCommands
                             If onePrint.isForLayoutCreate = True Then
                                 ' Every layout receives the full collection of additional
                                 ' sheets found by block name.
-                                If TORTERIO.OOC.OOCPlot.createLayout(KernelConnDoc, acDoc, onePrint, colMblInfoAdd, False, True, bPlotConfigChanged) = True Then
+                                If createLayout(KernelConnDoc, acDoc, onePrint, colMblInfoAdd, False, True, bPlotConfigChanged) = True Then
                                     iLayoutsOk += 1
                                 End If
                             End If

@@ -288,8 +288,8 @@ Partial Public Class OOCDocCommands
                                                                         My.Settings.TempLayer_Name, My.Settings.TempLayer_Color,
                                                                         -1, 0.0)
                 If tLayerID.IsValid Then
-                    Dim tpArr As OOCKernel.TORTERIOArray = OOCAcad.OOC_UiMain.OOCMainUI.OOCKernelConnDoc.
-                        getOOCPointsFromLinework(tPoly)
+                    Dim tpArr As OOCKernel.TORTERIOArray = OOCDrawFunc.getPointsFromEntity(tPoly,
+                        OOCAcad.OOC_UiMain.OOCMainUI.OOCKernelConnDoc.Tolerance)
                     ' At least three vertices are needed to describe an area.
                     If tpArr IsNot Nothing AndAlso tpArr.Count > 2 Then
                         Dim bContinue As Boolean = False
@@ -527,7 +527,7 @@ Partial Public Class OOCDocCommands
                             tPolyLineUpd.RemoveVertexAt(0)
                         End While
                         Dim iAddVertNo As Integer = 1
-                        Dim tArr As OOCKernel.TORTERIOArray = tOOCKernelConnDoc.getOOCPointsFromLinework(tPolyline)
+                        Dim tArr As OOCKernel.TORTERIOArray = OOCDrawFunc.getPointsFromEntity(tPolyline, tOOCKernelConnDoc.Tolerance)
                         For i As Integer = 0 To tArr.Count - 1
                             ' Empty entries are skipped. The insert index advances only for
                             ' vertices actually added.

@@ -161,10 +161,6 @@ Namespace OOCConfig
             Inherits TORTERIO.TORTERIOTools.TORTERIOTypeDescriptor.TORTERIOTypeDesc
         End Class
 
-        ''' <summary>Layer definition row of the configuration.</summary>
-        Public Class OOCConfigLayerA
-        End Class
-
     End Class
 
 End Namespace

@@ -37,7 +37,6 @@ Namespace OOCKernel
         Private ReadOnly pConfigData As Global.TORTERIO.OOC.OOCConfig.OOCConfigData
         Private ReadOnly pExtents As Double()
         Private pThemes As TORTERIOArray
-        Private pIsInitialized As Boolean
 
         ''' <summary>
         ''' A kernel for the configuration ConfigData and the drawing extents Extents
@@ -47,13 +46,12 @@ Namespace OOCKernel
             pConfigData = ConfigData
             pExtents = Extents
             pThemes = New TORTERIOArray
-            pIsInitialized = True
         End Sub
 
-        ''' <summary>True once the kernel has been constructed.</summary>
+        ''' <summary>True when the kernel could be set up for the configuration and the extents.</summary>
         Public ReadOnly Property IsInitialized As Boolean
             Get
-                Return pIsInitialized
+                Throw New NotImplementedException()
             End Get
         End Property
 
@@ -115,7 +113,6 @@ Namespace OOCKernel
             GeomDeleteHandlerAdress = Nothing
             DebugDrawPlineHandlerAdress = Nothing
             DebugDrawPointsHandlerAdress = Nothing
-            pIsInitialized = False
         End Sub
 
 #End Region

@@ -1,7 +1,7 @@
 Namespace OOCAcad
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class F_OOCAttributesFilter
-    Inherits System.Windows.Forms.Form
+    Inherits Global.TORTERIO.OOC.OOCHostDialog
 
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _

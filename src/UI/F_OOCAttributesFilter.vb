@@ -21,12 +21,6 @@ Public Class F_OOCAttributesFilter
         End Get
     End Property
 
-    ''' <summary>Places the dialog in the middle of the host's window.</summary>
-    Public Sub setLocation(ByVal AcadWindow As Bricscad.Windows.Window)
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
-        Me.Location = New System.Drawing.Point(AcadWindow.Location.X + (AcadWindow.Size.Width - Me.Width) \ 2, AcadWindow.Location.Y + (AcadWindow.Size.Height - Me.Height) \ 2)
-    End Sub
-
     ''' <summary>True when the attributes (of one object) meet the conditions entered.</summary>
     Public Function compareAsFilter(ByVal OOCAttributes As Microsoft.VisualBasic.Collection) As Boolean
         Throw New NotImplementedException()

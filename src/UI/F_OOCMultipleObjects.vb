@@ -18,12 +18,6 @@ Public Class F_OOCMultipleObjects
         End Get
     End Property
 
-    ''' <summary>Places the dialog in the middle of the host's window.</summary>
-    Public Sub setLocation(ByVal AcadWindow As Bricscad.Windows.Window)
-        Me.StartPosition = System.Windows.Forms.FormStartPosition.Manual
-        Me.Location = New System.Drawing.Point(AcadWindow.Location.X + (AcadWindow.Size.Width - Me.Width) \ 2, AcadWindow.Location.Y + (AcadWindow.Size.Height - Me.Height) \ 2)
-    End Sub
-
     ''' <summary>Shows the sub-objects of OOCObject and waits for the user (modal, owned by Owner).</summary>
     Public Sub myShowAsDialog(ByVal Owner As System.Windows.Forms.IWin32Window)
         Throw New NotImplementedException()

@@ -1,6 +1,6 @@
 <Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
 Partial Class F_OOCObjectsList
-    Inherits System.Windows.Forms.Form
+    Inherits Global.TORTERIO.OOC.OOCHostDialog
 
     'Form overrides dispose to clean up the component list.
     <System.Diagnostics.DebuggerNonUserCode()> _

@@ -83,13 +83,13 @@ Public Class UC_OOCProperties
     End Sub
 
     ''' <summary>
-    ''' A connection to the database file DBFileName: OLE DB (Jet) for an Access file (.mdb) in a
-    ''' 32-bit process, SQLite otherwise (a 64-bit process uses SQLite in any case, as the choice of
-    ''' the configuration by profile does). Without a file name there is no connection (Nothing).
+    ''' A connection to the database file DBFileName: OLE DB for an .mdb file in a 32-bit process,
+    ''' SQLite otherwise (a 64-bit process uses SQLite in any case, as the choice of the configuration
+    ''' by profile does). Without a file name there is no connection (Nothing).
     ''' </summary>
     Private Shared Function DBConn_Create(ByVal DBFileName As String) As System.Data.Common.DbConnection
         If DBFileName.Length = 0 Then Return Nothing
-        If DBFileName.ToUpper.EndsWith(".MDB") AndAlso Not Environment.Is64BitProcess Then
+        If DBFileName.ToUpper.EndsWith(".MDB") AndAlso TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.running32BIT(False) Then
             Return New System.Data.OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & DBFileName)
         End If
         Return New Mono.Data.Sqlite.SqliteConnection("Data Source=" & DBFileName)

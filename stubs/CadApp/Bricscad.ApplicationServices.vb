@@ -12,9 +12,8 @@ Namespace Bricscad.ApplicationServices
 
         Private Shared s_documentManager As New DocumentCollection()
         Private Shared s_acadApplication As BricscadApp.AcadApplication
-        Private Shared s_mainForm As System.Windows.Forms.Form
         Private Shared s_mainWindow As Bricscad.Windows.Window
-        Private Shared ReadOnly s_systemVariables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Private Shared s_systemVariables As Dictionary(Of String, Object) = CadHost.HostInfo.ApplicationVariables()
 
         ''' <summary>Raised by the host whenever it has no more queued work and waits for input.</summary>
         Public Shared Event Idle As EventHandler
@@ -45,8 +44,7 @@ Namespace Bricscad.ApplicationServices
         Public Shared ReadOnly Property MainWindow As Bricscad.Windows.Window
             Get
                 If s_mainWindow Is Nothing Then
-                    s_mainForm = New System.Windows.Forms.Form() With {.Text = CadHost.HostInfo.ProductName}
-                    s_mainWindow = New Bricscad.Windows.Window(s_mainForm)
+                    s_mainWindow = New Bricscad.Windows.Window(New System.Windows.Forms.Form() With {.Text = CadHost.HostInfo.ProductName})
                 End If
                 Return s_mainWindow
             End Get
@@ -87,11 +85,11 @@ Namespace Bricscad.ApplicationServices
 
         Friend Shared Sub SetApplicationVariable(name As String, value As Object)
             Dim old = GetApplicationVariable(name)
-            s_systemVariables(name) = ConvertVariable(name, old, value)
+            s_systemVariables(name) = ConvertVariable(old, value)
         End Sub
 
         ''' <summary>Converts a new value to the type of the variable's current value, as the host does.</summary>
-        Friend Shared Function ConvertVariable(name As String, old As Object, value As Object) As Object
+        Friend Shared Function ConvertVariable(old As Object, value As Object) As Object
             If old Is Nothing OrElse value Is Nothing Then Return value
             Try
                 Return Convert.ChangeType(value, old.GetType(), System.Globalization.CultureInfo.InvariantCulture)
@@ -104,45 +102,27 @@ Namespace Bricscad.ApplicationServices
         ''' variables, no Idle handlers, no main window.</summary>
         Friend Shared Sub Reset()
             IdleEvent = Nothing
-            If s_mainForm IsNot Nothing AndAlso Not s_mainForm.IsDisposed Then s_mainForm.Dispose()
-            s_mainForm = Nothing
+            If s_mainWindow IsNot Nothing AndAlso Not s_mainWindow.Form.IsDisposed Then s_mainWindow.Form.Dispose()
             s_mainWindow = Nothing
             s_acadApplication = Nothing
             s_documentManager = New DocumentCollection()
-            s_systemVariables.Clear()
-            For Each kv In CadHost.HostInfo.ApplicationVariables()
-                s_systemVariables(kv.Key) = kv.Value
-            Next
+            s_systemVariables = CadHost.HostInfo.ApplicationVariables()
             Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = Nothing
         End Sub
 
         Friend Shared Sub RaiseIdle()
             RaiseEvent Idle(Nothing, EventArgs.Empty)
         End Sub
-
-        Shared Sub New()
-            For Each kv In CadHost.HostInfo.ApplicationVariables()
-                s_systemVariables(kv.Key) = kv.Value
-            Next
-        End Sub
     End Class
-
-    Public Delegate Sub DocumentCollectionEventHandler(sender As Object, e As DocumentCollectionEventArgs)
 
     Public Class DocumentCollectionEventArgs
         Inherits EventArgs
 
-        Private ReadOnly _document As Document
-
         Friend Sub New(document As Document)
-            _document = document
+            Me.Document = document
         End Sub
 
         Public ReadOnly Property Document As Document
-            Get
-                Return _document
-            End Get
-        End Property
     End Class
 
     ''' <summary>The documents open in the host, and the active one.</summary>
@@ -153,10 +133,10 @@ Namespace Bricscad.ApplicationServices
         Private _active As Document
         Private _untitledCount As Integer
 
-        Public Event DocumentCreated As DocumentCollectionEventHandler
-        Public Event DocumentToBeDestroyed As DocumentCollectionEventHandler
-        Public Event DocumentBecameCurrent As DocumentCollectionEventHandler
-        Public Event DocumentActivated As DocumentCollectionEventHandler
+        Public Event DocumentCreated As EventHandler(Of DocumentCollectionEventArgs)
+        Public Event DocumentToBeDestroyed As EventHandler(Of DocumentCollectionEventArgs)
+        Public Event DocumentBecameCurrent As EventHandler(Of DocumentCollectionEventArgs)
+        Public Event DocumentActivated As EventHandler(Of DocumentCollectionEventArgs)
 
         Friend Sub New()
         End Sub
@@ -188,12 +168,12 @@ Namespace Bricscad.ApplicationServices
         End Function
 
         ''' <summary>Opens the drawing file as a new document and makes it the active document.</summary>
-        Public Function Open(fileName As String, forReadOnly As Boolean, Optional password As String = Nothing) As Document
+        Public Function Open(fileName As String, forReadOnly As Boolean) As Document
             If String.IsNullOrEmpty(fileName) Then Throw New ArgumentNullException(NameOf(fileName))
             Dim fullName = IO.Path.GetFullPath(fileName)
             If Not IO.File.Exists(fullName) Then Throw New IO.FileNotFoundException("Drawing file not found", fullName)
             Dim db As New Teigha.DatabaseServices.Database(False, False)
-            db.ReadDwgFile(fullName, If(forReadOnly, IO.FileShare.ReadWrite, IO.FileShare.Read), True, password)
+            db.ReadDwgFile(fullName, If(forReadOnly, IO.FileShare.ReadWrite, IO.FileShare.Read), True, Nothing)
             Return AddDocument(New Document(db, fullName))
         End Function
 
@@ -228,40 +208,26 @@ Namespace Bricscad.ApplicationServices
         End Sub
     End Class
 
-    Public Delegate Sub CommandEventHandler(sender As Object, e As CommandEventArgs)
-
     Public Class CommandEventArgs
         Inherits EventArgs
 
-        Private ReadOnly _globalCommandName As String
-
         Friend Sub New(globalCommandName As String)
-            _globalCommandName = globalCommandName
+            Me.GlobalCommandName = globalCommandName
         End Sub
 
         ''' <summary>The global (upper-case) name of the command.</summary>
         Public ReadOnly Property GlobalCommandName As String
-            Get
-                Return _globalCommandName
-            End Get
-        End Property
     End Class
 
-    ''' <summary>A lock on a document; Dispose releases it.</summary>
+    ''' <summary>A lock on a document; Dispose releases it. The host stand-in runs one command at a
+    ''' time and nothing waits for a lock, so a lock holds no state.</summary>
     Public NotInheritable Class DocumentLock
         Implements IDisposable
 
-        Private _document As Document
-
-        Friend Sub New(document As Document)
-            _document = document
-            _document.LockCount += 1
+        Friend Sub New()
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
-            If _document Is Nothing Then Return
-            _document.LockCount -= 1
-            _document = Nothing
         End Sub
     End Class
 
@@ -274,21 +240,17 @@ Namespace Bricscad.ApplicationServices
         Private _editor As Bricscad.EditorInput.Editor
         Private _acadDocument As Object
         Private _window As Bricscad.Windows.Window
-        Private _windowForm As System.Windows.Forms.Form
         Private _isDisposed As Boolean
-        Private ReadOnly _variables As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+        Private ReadOnly _variables As Dictionary(Of String, Object) = CadHost.HostInfo.DocumentVariables()
 
-        Public Event CommandWillStart As CommandEventHandler
-        Public Event CommandEnded As CommandEventHandler
-        Public Event CommandCancelled As CommandEventHandler
-        Public Event CommandFailed As CommandEventHandler
+        Public Event CommandWillStart As EventHandler(Of CommandEventArgs)
+        Public Event CommandEnded As EventHandler(Of CommandEventArgs)
+        Public Event CommandCancelled As EventHandler(Of CommandEventArgs)
+        Public Event CommandFailed As EventHandler(Of CommandEventArgs)
 
         Friend Sub New(database As Teigha.DatabaseServices.Database, name As String)
             _database = database
             _name = name
-            For Each kv In CadHost.HostInfo.DocumentVariables()
-                _variables(kv.Key) = kv.Value
-            Next
         End Sub
 
         Public ReadOnly Property Database As Teigha.DatabaseServices.Database
@@ -336,8 +298,7 @@ Namespace Bricscad.ApplicationServices
         Public ReadOnly Property Window As Bricscad.Windows.Window
             Get
                 If _window Is Nothing Then
-                    _windowForm = New System.Windows.Forms.Form() With {.Text = IO.Path.GetFileName(_name), .ShowInTaskbar = False}
-                    _window = New Bricscad.Windows.Window(_windowForm)
+                    _window = New Bricscad.Windows.Window(New System.Windows.Forms.Form() With {.Text = IO.Path.GetFileName(_name), .ShowInTaskbar = False})
                 End If
                 Return _window
             End Get
@@ -361,7 +322,7 @@ Namespace Bricscad.ApplicationServices
         End Property
 
         Public Function LockDocument() As DocumentLock
-            Return New DocumentLock(Me)
+            Return New DocumentLock()
         End Function
 
         ''' <summary>Queues the text as typed input; the host runs it once the running command has
@@ -390,15 +351,12 @@ Namespace Bricscad.ApplicationServices
         ''' <summary>The names of the running commands, the outermost first.</summary>
         Friend ReadOnly RunningCommands As New List(Of String)
 
-        ''' <summary>The number of open DocumentLocks.</summary>
-        Friend Property LockCount As Integer
-
         ''' <summary>The instances of the command classes with instance command methods, one per class.</summary>
         Friend ReadOnly CommandClassInstances As New Dictionary(Of Type, Object)
 
         Friend Sub Closed()
             _isDisposed = True
-            If _windowForm IsNot Nothing AndAlso Not _windowForm.IsDisposed Then _windowForm.Dispose()
+            If _window IsNot Nothing AndAlso Not _window.Form.IsDisposed Then _window.Form.Dispose()
         End Sub
 
         Friend Sub OnCommandWillStart(globalName As String)
@@ -422,7 +380,6 @@ Namespace Bricscad.ApplicationServices
         Friend Function GetVariable(name As String) As Object
             If name IsNot Nothing Then
                 If String.Equals(name, "CLAYER", StringComparison.OrdinalIgnoreCase) Then Return CurrentLayerName()
-                If String.Equals(name, "DWGNAME", StringComparison.OrdinalIgnoreCase) Then Return IO.Path.GetFileName(_name)
                 Dim value As Object = Nothing
                 If _variables.TryGetValue(name, value) Then Return value
             End If
@@ -435,12 +392,9 @@ Namespace Bricscad.ApplicationServices
                     SetCurrentLayer(CStr(value))
                     Return
                 End If
-                If String.Equals(name, "DWGNAME", StringComparison.OrdinalIgnoreCase) Then
-                    Throw New Teigha.Runtime.Exception(Teigha.Runtime.ErrorStatus.InvalidInput)
-                End If
                 Dim old As Object = Nothing
                 If _variables.TryGetValue(name, old) Then
-                    _variables(name) = Application.ConvertVariable(name, old, value)
+                    _variables(name) = Application.ConvertVariable(old, value)
                     Return
                 End If
             End If

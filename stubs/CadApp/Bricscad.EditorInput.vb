@@ -1,6 +1,6 @@
 ' Stand-in for the CAD host's Bricscad.EditorInput namespace: the editor of a document (messages
 ' on the command line, prompts, the implied selection, editor events), the prompt options and
-' results, selection sets and filters. Every prompt is answered from the host's typed input, one
+' results, selection sets. Every prompt is answered from the host's typed input, one
 ' line per answer, as the host does with FILEDIA=0: the ESC character, "^C" or "ESC" cancels, an
 ' empty line is Enter, a keyword of the prompt (or an unambiguous start of it) answers with that
 ' keyword. Points are typed "x,y" or "x,y,z" (in the current UCS).
@@ -8,8 +8,6 @@ Namespace Bricscad.EditorInput
 
     Public Enum PromptStatus
         None = 5000
-        Modeless = 5027
-        Other = 5028
         OK = 5100
         Keyword = -5005
         Cancel = -5002
@@ -18,96 +16,58 @@ Namespace Bricscad.EditorInput
 
     ' ---------------- keywords and options ----------------
 
-    Public Class Keyword
-        Private ReadOnly _globalName As String
-
-        Friend Sub New(globalName As String)
-            _globalName = globalName
-        End Sub
-
-        Public ReadOnly Property GlobalName As String
-            Get
-                Return _globalName
-            End Get
-        End Property
-    End Class
-
     ''' <summary>The keywords a prompt accepts.</summary>
     Public Class KeywordCollection
-        Implements IEnumerable
-
-        Private ReadOnly _items As New List(Of Keyword)
+        Private ReadOnly _names As New List(Of String)
 
         Friend Sub New()
         End Sub
 
         Public Sub Add(globalAndLocalName As String)
             If String.IsNullOrEmpty(globalAndLocalName) Then Throw New ArgumentException("Empty keyword", NameOf(globalAndLocalName))
-            _items.Add(New Keyword(globalAndLocalName))
+            _names.Add(globalAndLocalName)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
 
         ''' <summary>The keyword typed (the whole name, or an unambiguous start of it, in any case);
         ''' Nothing when the text names none.</summary>
         Friend Function Match(text As String) As String
             If String.IsNullOrEmpty(text) Then Return Nothing
-            For Each k In _items
-                If String.Equals(k.GlobalName, text, StringComparison.OrdinalIgnoreCase) Then Return k.GlobalName
+            For Each name In _names
+                If String.Equals(name, text, StringComparison.OrdinalIgnoreCase) Then Return name
             Next
             Dim found As String = Nothing
-            For Each k In _items
-                If k.GlobalName.StartsWith(text, StringComparison.OrdinalIgnoreCase) Then
+            For Each name In _names
+                If name.StartsWith(text, StringComparison.OrdinalIgnoreCase) Then
                     If found IsNot Nothing Then Return Nothing
-                    found = k.GlobalName
+                    found = name
                 End If
             Next
             Return found
         End Function
 
-        Friend Function Names() As String()
-            Return _items.Select(Function(k) k.GlobalName).ToArray()
+        ''' <summary>The keywords as the prompt shows them: "[A/B/C]"; "" when there are none.</summary>
+        Friend Function PromptText() As String
+            If _names.Count = 0 Then Return ""
+            Return "[" & String.Join("/", _names) & "]"
         End Function
     End Class
 
     Public MustInherit Class PromptOptions
-        Private _message As String
-        Private ReadOnly _keywords As New KeywordCollection()
-
         Protected Sub New(message As String)
-            _message = message
+            Me.Message = message
         End Sub
 
         Public Property Message As String
-            Get
-                Return _message
-            End Get
-            Set(value As String)
-                _message = value
-            End Set
-        End Property
-
-        Public ReadOnly Property Keywords As KeywordCollection
-            Get
-                Return _keywords
-            End Get
-        End Property
+        Public ReadOnly Property Keywords As New KeywordCollection()
 
         ''' <summary>The prompt as the command line shows it: the message, the keywords in brackets,
         ''' the default in angle brackets.</summary>
         Friend Function PromptText(defaultText As String) As String
-            Dim text = If(_message, "")
-            If _keywords.Count = 0 AndAlso defaultText Is Nothing Then Return text
+            Dim text = If(Message, "")
+            Dim keywordText = Keywords.PromptText()
+            If keywordText.Length = 0 AndAlso defaultText Is Nothing Then Return text
             text = text.TrimEnd(" "c, ":"c)
-            If _keywords.Count > 0 Then text &= " [" & String.Join("/", _keywords.Names()) & "]"
+            If keywordText.Length > 0 Then text &= " " & keywordText
             If defaultText IsNot Nothing Then text &= " <" & defaultText & ">"
             Return text & ": "
         End Function
@@ -157,115 +117,67 @@ Namespace Bricscad.EditorInput
     ' ---------------- results ----------------
 
     Public Class PromptResult
-        Private ReadOnly _status As PromptStatus
-        Private ReadOnly _stringResult As String
-
         Friend Sub New(status As PromptStatus, stringResult As String)
-            _status = status
-            _stringResult = stringResult
+            Me.Status = status
+            Me.StringResult = stringResult
         End Sub
 
         Public ReadOnly Property Status As PromptStatus
-            Get
-                Return _status
-            End Get
-        End Property
-
         Public ReadOnly Property StringResult As String
-            Get
-                Return _stringResult
-            End Get
-        End Property
     End Class
 
     Public Class PromptDoubleResult
         Inherits PromptResult
 
-        Private ReadOnly _value As Double
-
         Friend Sub New(status As PromptStatus, stringResult As String, value As Double)
             MyBase.New(status, stringResult)
-            _value = value
+            Me.Value = value
         End Sub
 
         Public ReadOnly Property Value As Double
-            Get
-                Return _value
-            End Get
-        End Property
     End Class
 
     Public Class PromptIntegerResult
         Inherits PromptResult
 
-        Private ReadOnly _value As Integer
-
         Friend Sub New(status As PromptStatus, stringResult As String, value As Integer)
             MyBase.New(status, stringResult)
-            _value = value
+            Me.Value = value
         End Sub
 
         Public ReadOnly Property Value As Integer
-            Get
-                Return _value
-            End Get
-        End Property
     End Class
 
     Public Class PromptEntityResult
         Inherits PromptResult
 
-        Private ReadOnly _objectId As Teigha.DatabaseServices.ObjectId
-
         Friend Sub New(status As PromptStatus, stringResult As String, objectId As Teigha.DatabaseServices.ObjectId)
             MyBase.New(status, stringResult)
-            _objectId = objectId
+            Me.ObjectId = objectId
         End Sub
 
         Public ReadOnly Property ObjectId As Teigha.DatabaseServices.ObjectId
-            Get
-                Return _objectId
-            End Get
-        End Property
     End Class
 
     Public Class PromptSelectionResult
-        Private ReadOnly _status As PromptStatus
-        Private ReadOnly _value As SelectionSet
-
         Friend Sub New(status As PromptStatus, value As SelectionSet)
-            _status = status
-            _value = value
+            Me.Status = status
+            Me.Value = value
         End Sub
 
         Public ReadOnly Property Status As PromptStatus
-            Get
-                Return _status
-            End Get
-        End Property
-
         ''' <summary>The selected objects; Nothing unless Status is OK.</summary>
         Public ReadOnly Property Value As SelectionSet
-            Get
-                Return _value
-            End Get
-        End Property
     End Class
 
     ' ---------------- selection ----------------
 
     Public Class SelectedObject
-        Private ReadOnly _objectId As Teigha.DatabaseServices.ObjectId
-
         Friend Sub New(objectId As Teigha.DatabaseServices.ObjectId)
-            _objectId = objectId
+            Me.ObjectId = objectId
         End Sub
 
         Public ReadOnly Property ObjectId As Teigha.DatabaseServices.ObjectId
-            Get
-                Return _objectId
-            End Get
-        End Property
     End Class
 
     ''' <summary>A set of selected objects, in the order of their selection.</summary>
@@ -297,41 +209,14 @@ Namespace Bricscad.EditorInput
 
     ' ---------------- events ----------------
 
-    Public Delegate Sub SelectionAddedEventHandler(sender As Object, e As SelectionAddedEventArgs)
-    Public Delegate Sub SelectionRemovedEventHandler(sender As Object, e As SelectionRemovedEventArgs)
-
+    ''' <summary>The arguments of the editor's SelectionAdded event, which the host stand-in does not raise yet.</summary>
     Public Class SelectionAddedEventArgs
         Inherits EventArgs
-
-        Private ReadOnly _addedObjects As SelectionSet
-
-        Friend Sub New(addedObjects As SelectionSet)
-            _addedObjects = addedObjects
-        End Sub
-
-        ''' <summary>The objects just added to the selection.</summary>
-        Public ReadOnly Property AddedObjects As SelectionSet
-            Get
-                Return _addedObjects
-            End Get
-        End Property
     End Class
 
+    ''' <summary>The arguments of the editor's SelectionRemoved event, which the host stand-in does not raise yet.</summary>
     Public Class SelectionRemovedEventArgs
         Inherits EventArgs
-
-        Private ReadOnly _removedObjects As SelectionSet
-
-        Friend Sub New(removedObjects As SelectionSet)
-            _removedObjects = removedObjects
-        End Sub
-
-        ''' <summary>The objects just taken out of the selection.</summary>
-        Public ReadOnly Property RemovedObjects As SelectionSet
-            Get
-                Return _removedObjects
-            End Get
-        End Property
     End Class
 
     ' ---------------- the editor ----------------
@@ -340,40 +225,27 @@ Namespace Bricscad.EditorInput
     ''' (pick-first) selection.</summary>
     Public NotInheritable Class Editor
 
-        Private ReadOnly _document As Bricscad.ApplicationServices.Document
         Private _implied As Teigha.DatabaseServices.ObjectId() = New Teigha.DatabaseServices.ObjectId() {}
-        Private _ucs As Teigha.Geometry.Matrix3d
 
-        Public Event SelectionAdded As SelectionAddedEventHandler
-        Public Event SelectionRemoved As SelectionRemovedEventHandler
+        Public Event SelectionAdded As EventHandler(Of SelectionAddedEventArgs)
+        Public Event SelectionRemoved As EventHandler(Of SelectionRemovedEventArgs)
         Public Event EnteringQuiescentState As EventHandler
 
         Friend Sub New(document As Bricscad.ApplicationServices.Document)
-            _document = document
+            Me.Document = document
         End Sub
 
         Public ReadOnly Property Document As Bricscad.ApplicationServices.Document
-            Get
-                Return _document
-            End Get
-        End Property
 
         ''' <summary>True while no command runs in the document.</summary>
         Public ReadOnly Property IsQuiescent As Boolean
             Get
-                Return _document.RunningCommands.Count = 0
+                Return Document.RunningCommands.Count = 0
             End Get
         End Property
 
-        ''' <summary>The current user coordinate system (the identity: the world system).</summary>
+        ''' <summary>The current user coordinate system (at the start the identity: the world system).</summary>
         Public Property CurrentUserCoordinateSystem As Teigha.Geometry.Matrix3d
-            Get
-                Return _ucs
-            End Get
-            Set(value As Teigha.Geometry.Matrix3d)
-                _ucs = value
-            End Set
-        End Property
 
         ''' <summary>Writes the text on the command line; with parameters, as a .NET format string.</summary>
         Public Sub WriteMessage(message As String, ParamArray parameter As Object())
@@ -536,7 +408,7 @@ Namespace Bricscad.EditorInput
             Dim line = CadHost.Host.CommandLine.ReadLine(prompt)
             If line Is Nothing OrElse IsCancel(line) Then
                 CancelledInCommand = True
-                CadHost.Host.CommandLine.Write("*Cancel*" & vbLf)
+                Say("*Cancel*")
                 Return Nothing
             End If
             If allowSpaces Then Return line.Trim()
@@ -570,7 +442,7 @@ Namespace Bricscad.EditorInput
             For i = 0 To parts.Length - 1
                 If Not TryParseDouble(parts(i).Trim(), xyz(i)) Then Return False
             Next
-            point = New Teigha.Geometry.Point3d(xyz(0), xyz(1), xyz(2)).TransformBy(_ucs)
+            point = New Teigha.Geometry.Point3d(xyz(0), xyz(1), xyz(2)).TransformBy(CurrentUserCoordinateSystem)
             Return True
         End Function
     End Class

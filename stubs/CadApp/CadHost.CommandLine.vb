@@ -18,10 +18,7 @@ Namespace CadHost
         Friend Function ApplicationVariables() As Dictionary(Of String, Object)
             Return New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
                 {"CPROFILE", "Default"},
-                {"FILEDIA", CShort(0)},
-                {"CMDECHO", CShort(1)},
                 {"OSMODE", CShort(0)},
-                {"PICKFIRST", CShort(1)},
                 {"BACKGROUNDPLOT", CShort(0)},
                 {"OFFSETGAPTYPE", CShort(0)}}
         End Function
@@ -51,7 +48,7 @@ Namespace CadHost
 
         ''' <summary>Whether an answer read from Input is printed after its prompt (not when a person
         ''' types it at the console, whose terminal shows it already).</summary>
-        Friend ReadOnly Property EchoInput As Boolean
+        Private ReadOnly Property EchoInput As Boolean
             Get
                 Return Not (Input Is Console.In AndAlso Not Console.IsInputRedirected)
             End Get
@@ -91,7 +88,7 @@ Namespace CadHost
                 line = Input.ReadLine()
                 echo = EchoInput
                 If line Is Nothing Then
-                    If Not _atLineStart Then Write(vbLf)
+                    EndLine()
                     Return Nothing
                 End If
             End If
@@ -110,14 +107,13 @@ Namespace CadHost
 
         ''' <summary>Writes text at the start of a line.</summary>
         Friend Sub WriteLineStart(text As String)
-            If Not _atLineStart Then Write(vbLf)
+            EndLine()
             Write(text)
         End Sub
 
         ''' <summary>Writes the prompt at the start of a line (leading line ends of the prompt start it).</summary>
         Friend Sub WritePrompt(prompt As String)
-            If Not _atLineStart Then Write(vbLf)
-            Write(If(prompt, "").TrimStart(ChrW(13), ChrW(10)))
+            WriteLineStart(If(prompt, "").TrimStart(ChrW(13), ChrW(10)))
         End Sub
 
         ''' <summary>Puts text in front of the typed-ahead input (the rest of a line that a space ended).</summary>

@@ -12,7 +12,6 @@
 '                                              ' classes that implement it; an exception of Initialize is
 '                                              ' reported on the command line and the load goes on.
 '                                              ' Answers what the command line printed meanwhile.
-'   host.LoadPlugin(assembly, initialize:=False)   ' the same for a loaded assembly; registers only
 '   Dim text = host.RunCommand("OOCLoad", "answer 1", "answer 2")
 '                                              ' runs one command line; its prompts read the given lines
 '                                              ' (after any text typed ahead); then the lines queued with
@@ -22,9 +21,8 @@
 '                                              ' from the reader until QUIT or the end of the input
 '   host.Quit()                                ' closes the documents and calls Terminate of the
 '                                              ' initialized extension applications
-'   host.Document, host.CommandNames, host.LastException   ' the active document, the registered
-'                                              ' global command names, the last exception that a command
-'                                              ' or Initialize threw (Nothing when none)
+'   host.CommandNames, host.LastException      ' the registered global command names, the last exception
+'                                              ' that a command or Initialize threw (Nothing when none)
 '
 ' A command line is a command name, optionally with leading "_" and/or "." (as "_.LINE"); the text
 ' after a space stays typed ahead for the prompts. Prompt answers: see Bricscad.EditorInput (ESC
@@ -38,6 +36,14 @@ Namespace CadHost
         Friend Method As Reflection.MethodInfo
     End Class
 
+    ''' <summary>A line queued by SendStringToExecute while a command runs in its document.</summary>
+    Friend NotInheritable Class QueuedLine
+        Friend Document As Bricscad.ApplicationServices.Document
+        Friend Text As String
+        Friend Activate As Boolean
+        Friend Echo As Boolean
+    End Class
+
     ''' <summary>The host program's core. See the top of this file.</summary>
     Public NotInheritable Class Host
 
@@ -46,7 +52,7 @@ Namespace CadHost
 
         Private ReadOnly _commands As New Dictionary(Of String, CommandInfo)(StringComparer.OrdinalIgnoreCase)
         Private ReadOnly _extensionApps As New List(Of Teigha.Runtime.IExtensionApplication)
-        Private ReadOnly _queued As New List(Of Tuple(Of Bricscad.ApplicationServices.Document, String, Boolean, Boolean))
+        Private ReadOnly _queued As New List(Of QueuedLine)
 
         Private Const MaxIdleRounds As Integer = 100
 
@@ -94,13 +100,6 @@ Namespace CadHost
             End Set
         End Property
 
-        ''' <summary>The active document.</summary>
-        Public ReadOnly Property Document As Bricscad.ApplicationServices.Document
-            Get
-                Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-            End Get
-        End Property
-
         ''' <summary>The global names of the registered commands.</summary>
         Public ReadOnly Property CommandNames As IList(Of String)
             Get
@@ -113,42 +112,29 @@ Namespace CadHost
 
         ' ---------------- NETLOAD ----------------
 
-        ''' <summary>Loads the plug-in assembly file and registers it (see LoadPlugin(Assembly, Boolean)).
-        ''' A file that can't be loaded is reported. Answers what the command line printed.</summary>
-        Public Function LoadPlugin(assemblyFileName As String, Optional initialize As Boolean = True) As String
+        ''' <summary>Loads the plug-in assembly file and registers it (see LoadAssembly). A file that
+        ''' can't be loaded is reported. Answers what the command line printed.</summary>
+        Public Function LoadPlugin(assemblyFileName As String) As String
             Dim capture = s_commandLine.BeginCapture()
             Try
-                Dim asm As Reflection.Assembly
+                Dim asm As Reflection.Assembly = Nothing
                 Try
                     asm = Reflection.Assembly.LoadFrom(IO.Path.GetFullPath(assemblyFileName))
                 Catch ex As System.Exception
                     LastException = ex
                     s_commandLine.Write("Unable to load " & assemblyFileName & ": " & ex.Message & vbLf)
-                    Return s_commandLine.EndCapture(capture)
                 End Try
-                LoadAssembly(asm, initialize)
+                If asm IsNot Nothing Then LoadAssembly(asm)
             Finally
                 s_commandLine.EndCapture(capture)
             End Try
             Return capture.ToString()
         End Function
 
-        ''' <summary>Registers every CommandMethod of the assembly's types and, with initialize,
-        ''' creates each class implementing IExtensionApplication and calls its Initialize; an
-        ''' exception there is reported on the command line and the load goes on. Answers what
-        ''' the command line printed.</summary>
-        Public Function LoadPlugin(assembly As Reflection.Assembly, Optional initialize As Boolean = True) As String
-            Dim capture = s_commandLine.BeginCapture()
-            Try
-                LoadAssembly(assembly, initialize)
-            Finally
-                s_commandLine.EndCapture(capture)
-            End Try
-            Return capture.ToString()
-        End Function
-
-        Private Sub LoadAssembly(asm As Reflection.Assembly, initialize As Boolean)
-            If asm Is Nothing Then Throw New ArgumentNullException(NameOf(asm))
+        ''' <summary>Registers every CommandMethod of the assembly's types, then creates each class
+        ''' implementing IExtensionApplication and calls its Initialize; an exception there is
+        ''' reported on the command line and the load goes on.</summary>
+        Private Sub LoadAssembly(asm As Reflection.Assembly)
             Dim types As Type()
             Try
                 types = asm.GetTypes()
@@ -163,7 +149,6 @@ Namespace CadHost
                 RegisterCommands(t)
             Next
 
-            If Not initialize Then Return
             For Each t In types
                 If t.IsAbstract OrElse t.IsInterface OrElse t.ContainsGenericParameters Then Continue For
                 If Not GetType(Teigha.Runtime.IExtensionApplication).IsAssignableFrom(t) Then Continue For
@@ -351,10 +336,7 @@ Namespace CadHost
                 Dim queued = _queued.ToList()
                 _queued.Clear()
                 For Each q In queued
-                    If q.Item3 AndAlso Not q.Item1.IsDisposed AndAlso Not q.Item1.IsActive Then
-                        Bricscad.ApplicationServices.Application.DocumentManager.Activate(q.Item1)
-                    End If
-                    s_commandLine.TypeAtEnd(q.Item2, q.Item4)
+                    TypeQueued(q)
                 Next
                 Try
                     ed.OnEnteringQuiescentState()
@@ -367,14 +349,20 @@ Namespace CadHost
         ''' <summary>SendStringToExecute: while a command runs in the document, the text waits until
         ''' it has ended; else it is typed ahead at once.</summary>
         Friend Sub Queue(doc As Bricscad.ApplicationServices.Document, text As String, activate As Boolean, echo As Boolean)
+            Dim q As New QueuedLine With {.Document = doc, .Text = text, .Activate = activate, .Echo = echo}
             If doc.RunningCommands.Count > 0 Then
-                _queued.Add(Tuple.Create(doc, text, activate, echo))
+                _queued.Add(q)
             Else
-                If activate AndAlso Not doc.IsActive AndAlso Not doc.IsDisposed Then
-                    Bricscad.ApplicationServices.Application.DocumentManager.Activate(doc)
-                End If
-                s_commandLine.TypeAtEnd(text, echo)
+                TypeQueued(q)
             End If
+        End Sub
+
+        ''' <summary>Types the queued text ahead, after activating its document when asked to.</summary>
+        Private Sub TypeQueued(q As QueuedLine)
+            If q.Activate AndAlso Not q.Document.IsActive AndAlso Not q.Document.IsDisposed Then
+                Bricscad.ApplicationServices.Application.DocumentManager.Activate(q.Document)
+            End If
+            s_commandLine.TypeAtEnd(q.Text, q.Echo)
         End Sub
 
         Private Sub RaiseIdle()

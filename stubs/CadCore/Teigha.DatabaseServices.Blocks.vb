@@ -53,16 +53,6 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property Normal As Teigha.Geometry.Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Teigha.Geometry.Vector3d)
-                AssertWriteEnabled()
-                _normal = value.Normalized()
-            End Set
-        End Property
-
         ''' <summary>The block definition that is inserted.</summary>
         Public ReadOnly Property BlockTableRecord As ObjectId
             Get
@@ -149,7 +139,7 @@ Namespace Teigha.DatabaseServices
         ''' <summary>The box around the block's entities as inserted, and the attributes.</summary>
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
-                Dim pts As New List(Of Teigha.Geometry.Point3d)
+                Dim boxes As New List(Of Extents3d)
                 Dim m = BlockTransform
                 If Not _blockId.IsNull Then
                     For Each id As ObjectId In DirectCast(_blockId.Target, BlockTableRecord)
@@ -157,19 +147,15 @@ Namespace Teigha.DatabaseServices
                         If ent Is Nothing OrElse TypeOf ent Is AttributeDefinition Then Continue For
                         Dim copy = DirectCast(ent.Clone(), Entity)
                         copy.TransformBy(m)
-                        Dim e = copy.GeometricExtents
-                        pts.Add(e.MinPoint)
-                        pts.Add(e.MaxPoint)
+                        boxes.Add(copy.GeometricExtents)
                     Next
                 End If
                 For Each id In _attributes
                     Dim a = TryCast(id.Target, Entity)
                     If a Is Nothing OrElse a._erased Then Continue For
-                    Dim e = a.GeometricExtents
-                    pts.Add(e.MinPoint)
-                    pts.Add(e.MaxPoint)
+                    boxes.Add(a.GeometricExtents)
                 Next
-                Return Extents3d.Around(pts)
+                Return Extents3d.Around(boxes)
             End Get
         End Property
     End Class
@@ -293,12 +279,6 @@ Namespace Teigha.DatabaseServices
             c._items.AddRange(_items)
             Return c
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _items.Count
-            End Get
-        End Property
 
         Public Sub Add(value As HyperLink)
             _items.Add(value)

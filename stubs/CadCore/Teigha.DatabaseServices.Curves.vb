@@ -9,21 +9,16 @@ Namespace Teigha.DatabaseServices
         Protected Sub New()
         End Sub
 
+        ''' <summary>The point at parameter 0 (every curve here starts at parameter 0).</summary>
         Public Overridable ReadOnly Property StartPoint As Teigha.Geometry.Point3d
             Get
-                Return GetPointAtParameter(StartParam)
+                Return GetPointAtParameter(0.0)
             End Get
         End Property
 
         Public Overridable ReadOnly Property EndPoint As Teigha.Geometry.Point3d
             Get
                 Return GetPointAtParameter(EndParam)
-            End Get
-        End Property
-
-        Friend Overridable ReadOnly Property StartParam As Double
-            Get
-                Return 0.0
             End Get
         End Property
 
@@ -46,8 +41,6 @@ Namespace Teigha.DatabaseServices
 
         Public MustOverride Function GetPointAtParameter(value As Double) As Teigha.Geometry.Point3d
 
-        Public MustOverride Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
-
         Public MustOverride Function GetDistanceAtParameter(value As Double) As Double
 
         Public Function GetClosestPointTo(givenPoint As Teigha.Geometry.Point3d, extend As Boolean) As Teigha.Geometry.Point3d
@@ -60,7 +53,7 @@ Namespace Teigha.DatabaseServices
 
         Friend Sub CheckParameter(value As Double)
             Dim tol = 0.000000001 * Math.Max(1.0, Math.Abs(EndParam))
-            If value < StartParam - tol OrElse value > EndParam + tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "parameter " & value.ToString(Globalization.CultureInfo.InvariantCulture) & " not on the curve")
+            If value < -tol OrElse value > EndParam + tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "parameter " & value.ToString(Globalization.CultureInfo.InvariantCulture) & " not on the curve")
         End Sub
     End Class
 
@@ -90,6 +83,11 @@ Namespace Teigha.DatabaseServices
 
         Friend Function World(p As Teigha.Geometry.Point2d) As Teigha.Geometry.Point3d
             Return Plane.ToWorld(p.X, p.Y, Elevation)
+        End Function
+
+        ''' <summary>The vertices in world coordinates.</summary>
+        Friend Function WorldVertices() As List(Of Teigha.Geometry.Point3d)
+            Return Pts.Select(Function(p) World(p)).ToList()
         End Function
 
         Private Sub Segment(i As Integer, ByRef a As Teigha.Geometry.Point2d, ByRef b As Teigha.Geometry.Point2d, ByRef bulge As Double)
@@ -172,12 +170,6 @@ Namespace Teigha.DatabaseServices
             Return d + SegmentLength(a, b, bulge) * t
         End Function
 
-        Friend ReadOnly Property Length As Double
-            Get
-                Return DistanceAt(EndParam)
-            End Get
-        End Property
-
         ''' <summary>The parameter of a point that lies on the path; throws for a point off it.</summary>
         Friend Function ParamAt(point As Teigha.Geometry.Point3d) As Double
             Dim q = Plane.ToPlane(point)
@@ -245,10 +237,7 @@ Namespace Teigha.DatabaseServices
 
         ''' <summary>The box around the path (arcs included exactly).</summary>
         Friend Function Extents() As Extents3d
-            Dim pts3 As New List(Of Teigha.Geometry.Point3d)
-            For Each p In Pts
-                pts3.Add(World(p))
-            Next
+            Dim pts3 = WorldVertices()
             For i = 0 To SegmentCount - 1
                 Dim a, b As Teigha.Geometry.Point2d, bulge As Double
                 Segment(i, a, b, bulge)
@@ -419,12 +408,6 @@ Namespace Teigha.DatabaseServices
             Return _vertices(index).Bulge
         End Function
 
-        Public ReadOnly Property Length As Double
-            Get
-                Return Path().Length
-            End Get
-        End Property
-
         Friend Overrides ReadOnly Property ClosedCore As Boolean
             Get
                 Return _closed
@@ -448,7 +431,7 @@ Namespace Teigha.DatabaseServices
             Return Path().PointAt(value)
         End Function
 
-        Public Overrides Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
+        Public Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
             Return Path().ParamAt(point)
         End Function
 
@@ -459,14 +442,13 @@ Namespace Teigha.DatabaseServices
 
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
-                If _vertices.Count = 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidExtents)
                 Return Path().Extents()
             End Get
         End Property
 
         Public Overrides Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
-            For i = 0 To _vertices.Count - 1
-                stretchPoints.Add(GetPoint3dAt(i))
+            For Each p In Path().WorldVertices()
+                stretchPoints.Add(p)
             Next
         End Sub
 
@@ -511,7 +493,6 @@ Namespace Teigha.DatabaseServices
 
         Private _start As Teigha.Geometry.Point3d
         Private _end As Teigha.Geometry.Point3d
-        Private _normal As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.ZAxis
 
         Public Sub New()
         End Sub
@@ -566,21 +547,6 @@ Namespace Teigha.DatabaseServices
             Return _start + (_end - _start).MultiplyBy(value / l)
         End Function
 
-        Public Overrides Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
-            Dim l = Length
-            Dim tol = Math.Max(0.00000001, 0.000000000001 * Math.Max(Math.Abs(_start.X), Math.Max(Math.Abs(_start.Y), Math.Abs(_start.Z))))
-            If l = 0 Then
-                If point.DistanceTo(_start) <= tol Then Return 0.0
-                Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "point not on the curve")
-            End If
-            Dim u = (_end - _start).DivideBy(l)
-            Dim v = point - _start
-            Dim s = v.Dot(u)
-            Dim off = New Teigha.Geometry.Vector3d(v.X - u.X * s, v.Y - u.Y * s, v.Z - u.Z * s)
-            If off.Length > tol OrElse s < -tol OrElse s > l + tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "point not on the curve")
-            Return Math.Min(l, Math.Max(0.0, s))
-        End Function
-
         Public Overrides Function GetDistanceAtParameter(value As Double) As Double
             CheckParameter(value)
             Return value
@@ -601,8 +567,6 @@ Namespace Teigha.DatabaseServices
             AssertWriteEnabled()
             _start = _start.TransformBy(transform)
             _end = _end.TransformBy(transform)
-            Dim n = _normal.TransformBy(transform)
-            If n.Length > 0 Then _normal = n.Normalized()
         End Sub
     End Class
 
@@ -613,34 +577,11 @@ Namespace Teigha.DatabaseServices
         Private _radius As Double
         Private _normal As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.ZAxis
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(center As Teigha.Geometry.Point3d, normal As Teigha.Geometry.Vector3d, radius As Double)
             _center = center
             _normal = normal.Normalized()
             _radius = radius
         End Sub
-
-        Public Property Center As Teigha.Geometry.Point3d
-            Get
-                Return _center
-            End Get
-            Set(value As Teigha.Geometry.Point3d)
-                AssertWriteEnabled()
-                _center = value
-            End Set
-        End Property
-
-        Public Property Normal As Teigha.Geometry.Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Teigha.Geometry.Vector3d)
-                AssertWriteEnabled()
-                _normal = value.Normalized()
-            End Set
-        End Property
 
         Friend Overrides ReadOnly Property ClosedCore As Boolean
             Get
@@ -664,17 +605,6 @@ Namespace Teigha.DatabaseServices
             CheckParameter(value)
             Dim o As New Ocs(_normal)
             Return _center + o.VectorToWorld(_radius * Math.Cos(value), _radius * Math.Sin(value))
-        End Function
-
-        Public Overrides Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
-            Dim o As New Ocs(_normal)
-            Dim v = point - _center
-            Dim x = v.Dot(o.XAxis), y = v.Dot(o.YAxis), z = v.Dot(o.ZAxis)
-            Dim tol = Math.Max(0.00000001, 0.000000000001 * Math.Max(_radius, Math.Max(Math.Abs(_center.X), Math.Abs(_center.Y))))
-            If Math.Abs(z) > tol OrElse Math.Abs(Math.Sqrt(x * x + y * y) - _radius) > tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "point not on the curve")
-            Dim a = Math.Atan2(y, x)
-            If a < 0 Then a += 2 * Math.PI
-            Return a
         End Function
 
         Public Overrides Function GetDistanceAtParameter(value As Double) As Double
@@ -725,20 +655,17 @@ Namespace Teigha.DatabaseServices
         Private _closed As Boolean
         Private _elevation As Double
         Private _normal As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.ZAxis
-        Private _startWidth As Double
-        Private _endWidth As Double
 
         Public Sub New()
         End Sub
 
-        ''' <summary>Vertices from the points (their X and Y; the elevation is given), one bulge per vertex.</summary>
+        ''' <summary>Vertices from the points (their X and Y; the elevation is given), one bulge per vertex
+        ''' (the segment widths are not kept).</summary>
         Public Sub New(type As Poly2dType, vertices As Teigha.Geometry.Point3dCollection, elevation As Double, closed As Boolean,
                        startWidth As Double, endWidth As Double, bulges As Teigha.Geometry.DoubleCollection)
             _type = type
             _elevation = elevation
             _closed = closed
-            _startWidth = startWidth
-            _endWidth = endWidth
             For i = 0 To vertices.Count - 1
                 _points.Add(New Teigha.Geometry.Point2d(vertices(i).X, vertices(i).Y))
                 _bulges.Add(If(bulges IsNot Nothing AndAlso i < bulges.Count, bulges(i), 0.0))
@@ -806,10 +733,6 @@ Namespace Teigha.DatabaseServices
             Return Path().PointAt(value)
         End Function
 
-        Public Overrides Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
-            Return Path().ParamAt(point)
-        End Function
-
         Public Overrides Function GetDistanceAtParameter(value As Double) As Double
             CheckParameter(value)
             Return Path().DistanceAt(value)
@@ -817,15 +740,13 @@ Namespace Teigha.DatabaseServices
 
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
-                If _points.Count = 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidExtents)
                 Return Path().Extents()
             End Get
         End Property
 
         Public Overrides Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
-            Dim p = Path()
-            For Each v In _points
-                stretchPoints.Add(p.World(v))
+            For Each p In Path().WorldVertices()
+                stretchPoints.Add(p)
             Next
         End Sub
     End Class

@@ -21,7 +21,13 @@ Namespace Teigha.DatabaseServices
             Friend Modified As Boolean
             Friend Resident As Boolean
             Friend Disposed As Boolean
-            Friend Highlighted As Boolean
+
+            ''' <summary>Closes the object: not open for write, no changes noted, in no transaction.</summary>
+            Friend Sub Close()
+                WriteEnabled = False
+                Modified = False
+                Resident = False
+            End Sub
         End Class
 
         ' Work the host does on owned sub-objects (attributes of a block reference, ...) skips the open check.
@@ -305,9 +311,7 @@ Namespace Teigha.DatabaseServices
             Select Case t.Name
                 Case "Polyline" : Return {"AcDbPolyline", "LWPOLYLINE"}
                 Case "Polyline2d" : Return {"AcDb2dPolyline", "POLYLINE"}
-                Case "Polyline3d" : Return {"AcDb3dPolyline", "POLYLINE"}
                 Case "Line" : Return {"AcDbLine", "LINE"}
-                Case "Arc" : Return {"AcDbArc", "ARC"}
                 Case "Circle" : Return {"AcDbCircle", "CIRCLE"}
                 Case "DBPoint" : Return {"AcDbPoint", "POINT"}
                 Case "DBText" : Return {"AcDbText", "TEXT"}

@@ -39,8 +39,6 @@ Namespace Teigha.DatabaseServices
         Private _layerTableId As ObjectId
         Private _regAppTableId As ObjectId
         Private _textStyleTableId As ObjectId
-        Private _linetypeTableId As ObjectId
-        Private _namedObjectsDictionaryId As ObjectId
         Private _layoutDictionaryId As ObjectId
         Private _clayer As ObjectId
 
@@ -52,7 +50,7 @@ Namespace Teigha.DatabaseServices
         ''' layouts and the named objects dictionary of a new drawing; otherwise the database is empty
         ''' (to be filled by reading a drawing file).</summary>
         Public Sub New(buildDefaultDrawing As Boolean, noDocument As Boolean)
-            _tm = New TransactionManager(Me)
+            _tm = New TransactionManager()
             If buildDefaultDrawing Then BuildDefault()
         End Sub
 
@@ -70,7 +68,6 @@ Namespace Teigha.DatabaseServices
                     _textStyleTableId = st.ObjectId
                     Dim ltt As New LinetypeTable()
                     AddObject(ltt, ObjectId.Null)
-                    _linetypeTableId = ltt.ObjectId
                     Dim rt As New RegAppTable()
                     AddObject(rt, ObjectId.Null)
                     _regAppTableId = rt.ObjectId
@@ -86,7 +83,6 @@ Namespace Teigha.DatabaseServices
 
                     Dim nod As New DBDictionary()
                     AddObject(nod, ObjectId.Null)
-                    _namedObjectsDictionaryId = nod.ObjectId
                     Dim layouts As New DBDictionary()
                     nod.SetAt("ACAD_LAYOUT", layouts)
                     _layoutDictionaryId = layouts.ObjectId
@@ -95,20 +91,18 @@ Namespace Teigha.DatabaseServices
                     bt.Add(ms)
                     Dim ps As New BlockTableRecord() With {.Name = BlockTableRecord.PaperSpace}
                     bt.Add(ps)
-                    Dim lm As New Layout() With {.LayoutName = "Model", .TabOrder = 0}
+                    Dim lm As New Layout() With {.LayoutName = "Model"}
                     layouts.SetAt("Model", lm)
                     lm.BlockTableRecordId = ms.ObjectId
                     ms._layoutId = lm.ObjectId
-                    Dim l1 As New Layout() With {.LayoutName = "Layout1", .TabOrder = 1}
+                    Dim l1 As New Layout() With {.LayoutName = "Layout1"}
                     layouts.SetAt("Layout1", l1)
                     l1.BlockTableRecordId = ps.ObjectId
                     ps._layoutId = l1.ObjectId
                 End Sub)
             ' the objects of a new drawing are closed
             For Each o In _objects.Values
-                o._state.WriteEnabled = False
-                o._state.Modified = False
-                o._state.Resident = False
+                o._state.Close()
             Next
         End Sub
 
@@ -246,18 +240,10 @@ Namespace Teigha.DatabaseServices
 
     ''' <summary>The transactions of one database (a stack; the last started is the top transaction).</summary>
     Public Class TransactionManager
-        Private ReadOnly _db As Database
         Private ReadOnly _stack As New List(Of Transaction)
 
-        Friend Sub New(db As Database)
-            _db = db
+        Friend Sub New()
         End Sub
-
-        Friend ReadOnly Property Database As Database
-            Get
-                Return _db
-            End Get
-        End Property
 
         Public Function StartTransaction() As Transaction
             Dim t As New Transaction(Me)
@@ -303,9 +289,7 @@ Namespace Teigha.DatabaseServices
                 Dim modified As New List(Of DBObject)
                 For Each o In t.Opened
                     If o._state.Modified AndAlso Not o._erased AndAlso Not t.Added.Contains(o) AndAlso o._db IsNot Nothing Then modified.Add(o)
-                    o._state.WriteEnabled = False
-                    o._state.Modified = False
-                    o._state.Resident = False
+                    o._state.Close()
                 Next
                 For Each o In modified
                     o._db.OnObjectModified(o)
@@ -314,9 +298,7 @@ Namespace Teigha.DatabaseServices
                 t.Undo()
                 For Each o In t.Opened
                     If parent IsNot Nothing AndAlso parent.HasOpened(o) Then Continue For
-                    o._state.WriteEnabled = False
-                    o._state.Modified = False
-                    o._state.Resident = False
+                    o._state.Close()
                 Next
             End If
         End Sub
@@ -367,10 +349,7 @@ Namespace Teigha.DatabaseServices
             If _IsDisposed OrElse _ended Then Throw New ObjectDisposedException("Transaction")
             If obj Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
             If add Then
-                If Not _openedSet.Contains(obj) Then
-                    _openedSet.Add(obj)
-                    Opened.Add(obj)
-                End If
+                If _openedSet.Add(obj) Then Opened.Add(obj)
                 obj._state.Resident = True
             Else
                 If _openedSet.Remove(obj) Then Opened.Remove(obj)
@@ -408,10 +387,7 @@ Namespace Teigha.DatabaseServices
         ' ---------------- internals ----------------
 
         Friend Sub NoteOpened(o As DBObject, mode As OpenMode)
-            If Not _openedSet.Contains(o) Then
-                _openedSet.Add(o)
-                Opened.Add(o)
-            End If
+            If _openedSet.Add(o) Then Opened.Add(o)
             o._state.Resident = True
             If mode = OpenMode.ForWrite Then
                 If Not _snapshots.ContainsKey(o) AndAlso Not Added.Contains(o) Then
@@ -424,10 +400,7 @@ Namespace Teigha.DatabaseServices
         Friend Sub NoteAdded(o As DBObject)
             Added.Add(o)
             _addedOrder.Add(o)
-            If Not _openedSet.Contains(o) Then
-                _openedSet.Add(o)
-                Opened.Add(o)
-            End If
+            If _openedSet.Add(o) Then Opened.Add(o)
             o._state.Resident = True
         End Sub
 
@@ -437,10 +410,7 @@ Namespace Teigha.DatabaseServices
 
         Friend Sub MergeInto(parent As Transaction)
             For Each o In Opened
-                If Not parent._openedSet.Contains(o) Then
-                    parent._openedSet.Add(o)
-                    parent.Opened.Add(o)
-                End If
+                If parent._openedSet.Add(o) Then parent.Opened.Add(o)
             Next
             For Each o In _addedOrder
                 parent.Added.Add(o)

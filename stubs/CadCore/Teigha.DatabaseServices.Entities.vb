@@ -5,37 +5,21 @@ Namespace Teigha.DatabaseServices
     Public Class Hatch
         Inherits Entity
 
-        ''' <summary>One boundary loop: its kind, the boundary objects and a copy of their geometry.</summary>
-        Friend NotInheritable Class LoopData
-            Friend LoopType As HatchLoopTypes
-            Friend Ids As New List(Of ObjectId)
-            Friend Curves As New List(Of Entity)
-        End Class
-
-        Private _patternType As HatchPatternType = HatchPatternType.PreDefined
         Private _patternName As String = ""
         Private _patternScale As Double = 1.0
         Private _patternAngle As Double
         Private _associative As Boolean
         Private _hatchStyle As HatchStyle = HatchStyle.Normal
         Private _hatchObjectType As HatchObjectType = HatchObjectType.HatchObject
-        Private _loops As New List(Of LoopData)
+        ' the boundary loops, each as copies of the curves it was made of
+        Private _loops As New List(Of List(Of Entity))
 
         Public Sub New()
         End Sub
 
         Friend Overrides Sub CopyOwnedData(forClone As Boolean)
             MyBase.CopyOwnedData(forClone)
-            Dim copies As New List(Of LoopData)
-            For Each l In _loops
-                Dim c As New LoopData With {.LoopType = l.LoopType}
-                c.Ids.AddRange(l.Ids)
-                For Each e In l.Curves
-                    c.Curves.Add(DirectCast(e.Clone(), Entity))
-                Next
-                copies.Add(c)
-            Next
-            _loops = copies
+            _loops = _loops.Select(Function(l) l.Select(Function(e) DirectCast(e.Clone(), Entity)).ToList()).ToList()
         End Sub
 
         Public ReadOnly Property PatternName As String
@@ -44,9 +28,9 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>Sets the pattern by name (the pattern type is not kept).</summary>
         Public Sub SetHatchPattern(patType As HatchPatternType, patName As String)
             AssertWriteEnabled()
-            _patternType = patType
             _patternName = If(patName, "")
         End Sub
 
@@ -104,13 +88,12 @@ Namespace Teigha.DatabaseServices
         Public Sub AppendLoop(loopType As HatchLoopTypes, dbObjIds As ObjectIdCollection)
             AssertWriteEnabled()
             If dbObjIds Is Nothing OrElse dbObjIds.Count = 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "empty loop")
-            Dim l As New LoopData With {.LoopType = loopType}
+            Dim l As New List(Of Entity)
             For Each id As ObjectId In dbObjIds
                 If id.IsNull OrElse Not id.IsValid OrElse id.IsErased Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "boundary object")
                 Dim ent = TryCast(id.Target, Entity)
                 If ent Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "boundary object")
-                l.Ids.Add(id)
-                l.Curves.Add(DirectCast(ent.Clone(), Entity))
+                l.Add(DirectCast(ent.Clone(), Entity))
             Next
             _loops.Add(l)
         End Sub
@@ -129,22 +112,14 @@ Namespace Teigha.DatabaseServices
         ''' <summary>The box around the boundary loops.</summary>
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
-                Dim pts As New List(Of Teigha.Geometry.Point3d)
-                For Each l In _loops
-                    For Each e In l.Curves
-                        Dim x = e.GeometricExtents
-                        pts.Add(x.MinPoint)
-                        pts.Add(x.MaxPoint)
-                    Next
-                Next
-                Return Extents3d.Around(pts)
+                Return Extents3d.Around(_loops.SelectMany(Function(l) l).Select(Function(e) e.GeometricExtents))
             End Get
         End Property
 
         Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
             AssertWriteEnabled()
             For Each l In _loops
-                For Each e In l.Curves
+                For Each e In l
                     e.TransformBy(transform)
                 Next
             Next
@@ -246,22 +221,16 @@ Namespace Teigha.DatabaseServices
             _v(3) = vertexIndex4
         End Sub
 
-        Friend Overrides Sub CopyOwnedData(forClone As Boolean)
-            MyBase.CopyOwnedData(forClone)
-        End Sub
-
         Friend Function GetVertexAt(faceIndex As Integer) As Short
             If faceIndex < 0 OrElse faceIndex > 3 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidIndex, faceIndex.ToString())
             Return _v(faceIndex)
         End Function
     End Class
 
-    ''' <summary>A placed raster image: origin and the vectors along its width and height.</summary>
+    ''' <summary>A placed raster image; of its placement only the vector along its height is kept.</summary>
     Public Class RasterImage
         Inherits Entity
 
-        Private _origin As Teigha.Geometry.Point3d
-        Private _u As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.XAxis
         Private _v As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.YAxis
 
         Public Sub New()
@@ -276,8 +245,6 @@ Namespace Teigha.DatabaseServices
 
         Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
             AssertWriteEnabled()
-            _origin = _origin.TransformBy(transform)
-            _u = _u.TransformBy(transform)
             _v = _v.TransformBy(transform)
         End Sub
     End Class

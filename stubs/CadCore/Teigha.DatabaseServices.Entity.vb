@@ -22,10 +22,6 @@ Namespace Teigha.DatabaseServices
             _hyperlinks = _hyperlinks.Copy()
         End Sub
 
-        ''' <summary>Called when the entity has been added to a block of a database.</summary>
-        Friend Overridable Sub OnAppended()
-        End Sub
-
         ''' <summary>The database the entity's names are looked up in: its own, else the working database.</summary>
         Friend ReadOnly Property LookupDatabase As Database
             Get
@@ -84,11 +80,8 @@ Namespace Teigha.DatabaseServices
             End Get
             Set(value As Integer)
                 AssertWriteEnabled()
-                Select Case value
-                    Case 256 : _color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByLayer, 256)
-                    Case 0 : _color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByBlock, 0)
-                    Case Else : _color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, CShort(value))
-                End Select
+                ' an index colour of 256 or 0 comes back as by layer or by block
+                _color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, CShort(value))
             End Set
         End Property
 
@@ -189,13 +182,11 @@ Namespace Teigha.DatabaseServices
             Throw New NotImplementedException()
         End Sub
 
-        ''' <summary>Shows the entity highlighted. The stand-in host has no display; it keeps the state.</summary>
+        ''' <summary>Shows the entity highlighted. The stand-in host has no display, so there is nothing to show.</summary>
         Public Sub Highlight()
-            _state.Highlighted = True
         End Sub
 
         Public Sub Unhighlight()
-            _state.Highlighted = False
         End Sub
     End Class
 
@@ -251,6 +242,11 @@ Namespace Teigha.DatabaseServices
             If first Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidExtents)
             Return e
         End Function
+
+        ''' <summary>The box around the boxes (at least one).</summary>
+        Friend Shared Function Around(boxes As IEnumerable(Of Extents3d)) As Extents3d
+            Return Around(boxes.SelectMany(Function(b) {b.MinPoint, b.MaxPoint}))
+        End Function
     End Structure
 
     ''' <summary>The object coordinate system of a planar entity (the host's arbitrary axis rule).</summary>
@@ -280,7 +276,7 @@ Namespace Teigha.DatabaseServices
 
         ''' <summary>Plane coordinates (x, y, elevation) of a world point.</summary>
         Friend Function ToPlane(p As Teigha.Geometry.Point3d) As Teigha.Geometry.Point3d
-            Dim v = New Teigha.Geometry.Vector3d(p.X, p.Y, p.Z)
+            Dim v = p.AsVector()
             Return New Teigha.Geometry.Point3d(v.Dot(XAxis), v.Dot(YAxis), v.Dot(ZAxis))
         End Function
 

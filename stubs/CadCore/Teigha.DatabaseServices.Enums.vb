@@ -129,40 +129,4 @@ Namespace Teigha.DatabaseServices
         BoolSubtract = 2
     End Enum
 
-    ''' <summary>Group codes of the host's DXF and extended data.</summary>
-    Public Enum DxfCode
-        Invalid = -9999
-        Start = 0
-        Text = 1
-        BlockName = 2
-        Handle = 5
-        LinetypeName = 6
-        TextStyleName = 7
-        LayerName = 8
-        XCoordinate = 10
-        YCoordinate = 20
-        ZCoordinate = 30
-        Real = 40
-        Color = 62
-        Int16 = 70
-        Int32 = 90
-        SoftPointerId = 330
-        HardPointerId = 340
-        ExtendedDataAsciiString = 1000
-        ExtendedDataRegAppName = 1001
-        ExtendedDataControlString = 1002
-        ExtendedDataLayerName = 1003
-        ExtendedDataBinaryChunk = 1004
-        ExtendedDataHandle = 1005
-        ExtendedDataXCoordinate = 1010
-        ExtendedDataWorldXCoordinate = 1011
-        ExtendedDataWorldXDisp = 1012
-        ExtendedDataWorldXDir = 1013
-        ExtendedDataReal = 1040
-        ExtendedDataDist = 1041
-        ExtendedDataScale = 1042
-        ExtendedDataInteger16 = 1070
-        ExtendedDataInteger32 = 1071
-    End Enum
-
 End Namespace

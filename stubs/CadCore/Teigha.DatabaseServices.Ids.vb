@@ -29,14 +29,6 @@ Namespace Teigha.DatabaseServices
             Return _value.GetHashCode()
         End Function
 
-        Public Shared Operator =(a As Handle, b As Handle) As Boolean
-            Return a._value = b._value
-        End Operator
-
-        Public Shared Operator <>(a As Handle, b As Handle) As Boolean
-            Return a._value <> b._value
-        End Operator
-
         ''' <summary>Reads a handle written as hex (with or without the "&amp;h" prefix).</summary>
         Friend Shared Function Parse(text As String) As Handle
             Dim s = text.Trim()
@@ -162,20 +154,8 @@ Namespace Teigha.DatabaseServices
             Return _items.Count - 1
         End Function
 
-        Public Sub Remove(value As ObjectId)
-            _items.Remove(value)
-        End Sub
-
-        Public Sub RemoveAt(index As Integer)
-            _items.RemoveAt(index)
-        End Sub
-
         Public Function Contains(value As ObjectId) As Boolean
             Return _items.Contains(value)
-        End Function
-
-        Public Function IndexOf(value As ObjectId) As Integer
-            Return _items.IndexOf(value)
         End Function
 
         Public Sub Clear()
@@ -190,10 +170,8 @@ Namespace Teigha.DatabaseServices
             Return _items.GetEnumerator()
         End Function
 
-        Public ReadOnly Property IsDisposed As Boolean
-
+        ''' <summary>Ends the collection; it holds nothing but managed ids, so there is nothing to release.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 
@@ -241,11 +219,8 @@ Namespace Teigha.DatabaseServices
             Return _items.GetEnumerator()
         End Function
 
-        Public ReadOnly Property IsDisposed As Boolean
-
-        ''' <summary>Ends the collection (the objects in it stay as they are).</summary>
+        ''' <summary>Ends the collection (the objects in it stay as they are; there is nothing to release).</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 
@@ -256,10 +231,8 @@ Namespace Teigha.DatabaseServices
         Public Sub New()
         End Sub
 
-        Public ReadOnly Property IsDisposed As Boolean
-
+        ''' <summary>Ends the mapping; there is nothing to release.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
     End Class
 

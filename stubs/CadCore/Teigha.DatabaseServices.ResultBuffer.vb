@@ -36,23 +36,12 @@ Namespace Teigha.DatabaseServices
         Public Overrides Function GetHashCode() As Integer
             Return _typeCode.GetHashCode() Xor If(_value Is Nothing, 0, _value.GetHashCode())
         End Function
-
-        Public Shared Operator =(a As TypedValue, b As TypedValue) As Boolean
-            Return a.Equals(b)
-        End Operator
-
-        Public Shared Operator <>(a As TypedValue, b As TypedValue) As Boolean
-            Return Not a.Equals(b)
-        End Operator
     End Structure
 
     Public NotInheritable Class ResultBuffer
-        Implements IEnumerable, IDisposable
+        Implements IDisposable
 
         Private ReadOnly _items As New List(Of TypedValue)
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(ParamArray values As TypedValue())
             If values IsNot Nothing Then _items.AddRange(values)
@@ -66,14 +55,8 @@ Namespace Teigha.DatabaseServices
             Return _items.ToArray()
         End Function
 
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
-        End Function
-
-        Public ReadOnly Property IsDisposed As Boolean
-
+        ''' <summary>Ends the buffer; it holds only managed values, so there is nothing to release.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            _IsDisposed = True
         End Sub
 
         Public Overrides Function ToString() As String

@@ -27,10 +27,6 @@ Namespace Teigha.DatabaseServices
             Return FindRecord(name) IsNot Nothing
         End Function
 
-        Public Function Has(id As ObjectId) As Boolean
-            Return _records.Contains(id) AndAlso Not id.IsErased
-        End Function
-
         Default Public ReadOnly Property Item(name As String) As ObjectId
             Get
                 Dim r = FindRecord(name)
@@ -189,7 +185,6 @@ Namespace Teigha.DatabaseServices
             If entity Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
             _db.AddObject(entity, ObjectId)
             _entities.Add(entity.ObjectId)
-            entity.OnAppended()
             Return entity.ObjectId
         End Function
 
@@ -332,12 +327,6 @@ Namespace Teigha.DatabaseServices
             Return _entries.FindIndex(Function(kv) String.Equals(kv.Key, key, StringComparison.OrdinalIgnoreCase) AndAlso Not kv.Value.IsErased)
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return _entries.Where(Function(kv) Not kv.Value.IsErased).Count()
-            End Get
-        End Property
-
         Public Function Contains(entryName As String) As Boolean
             Return IndexOfKey(entryName) >= 0
         End Function
@@ -373,15 +362,6 @@ Namespace Teigha.DatabaseServices
                 _entries.Add(entry)
             End If
             Return newValue.ObjectId
-        End Function
-
-        Public Function Remove(key As String) As ObjectId
-            AssertWriteEnabled()
-            Dim i = IndexOfKey(key)
-            If i < 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.KeyNotFound, key)
-            Dim id = _entries(i).Value
-            _entries.RemoveAt(i)
-            Return id
         End Function
 
         ''' <summary>The entries (key and id) of the objects that are not erased.</summary>
@@ -432,7 +412,6 @@ Namespace Teigha.DatabaseServices
         Inherits PlotSettings
 
         Private _layoutName As String = ""
-        Private _tabOrder As Integer
         Private _blockTableRecordId As ObjectId
 
         Public Sub New()
@@ -445,16 +424,6 @@ Namespace Teigha.DatabaseServices
             Set(value As String)
                 AssertWriteEnabled()
                 _layoutName = value
-            End Set
-        End Property
-
-        Friend Property TabOrder As Integer
-            Get
-                Return _tabOrder
-            End Get
-            Set(value As Integer)
-                AssertWriteEnabled()
-                _tabOrder = value
             End Set
         End Property
 

@@ -7,9 +7,6 @@ Namespace Teigha.DatabaseServices
 
         Private _position As Teigha.Geometry.Point3d
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(position As Teigha.Geometry.Point3d)
             _position = position
         End Sub
@@ -154,16 +151,6 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
-        Public Property Normal As Teigha.Geometry.Vector3d
-            Get
-                Return _normal
-            End Get
-            Set(value As Teigha.Geometry.Vector3d)
-                AssertWriteEnabled()
-                _normal = value.Normalized()
-            End Set
-        End Property
-
         ''' <summary>True for the left/base alignment, where only Position counts.</summary>
         Friend ReadOnly Property IsDefaultAlignment As Boolean
             Get
@@ -214,31 +201,8 @@ Namespace Teigha.DatabaseServices
     Public Class AttributeDefinition
         Inherits DBText
 
-        Private _tag As String = ""
-        Private _prompt As String = ""
-
         Public Sub New()
         End Sub
-
-        Public Property Tag As String
-            Get
-                Return _tag
-            End Get
-            Set(value As String)
-                AssertWriteEnabled()
-                _tag = If(value, "")
-            End Set
-        End Property
-
-        Public Property Prompt As String
-            Get
-                Return _prompt
-            End Get
-            Set(value As String)
-                AssertWriteEnabled()
-                _prompt = If(value, "")
-            End Set
-        End Property
     End Class
 
     ''' <summary>A multi-line text with formatting codes.</summary>

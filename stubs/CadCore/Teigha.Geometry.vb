@@ -303,11 +303,6 @@ Namespace Teigha.Geometry
             Return New Double() {1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1, 0, 0, 0, 0, 1}
         End Function
 
-        ''' <summary>The element in row, column (0 .. 3).</summary>
-        Friend Function Element(row As Integer, column As Integer) As Double
-            Return M(row * 4 + column)
-        End Function
-
         Public Shared Function Displacement(vector As Vector3d) As Matrix3d
             Return New Matrix3d(New Double() {1, 0, 0, vector.X, 0, 1, 0, vector.Y, 0, 0, 1, vector.Z, 0, 0, 0, 1})
         End Function

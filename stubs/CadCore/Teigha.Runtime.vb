@@ -79,7 +79,6 @@ Namespace Teigha.Runtime
         NullObjectId
         InvalidInput
         KeyNotFound
-        DuplicateKey
         WasErased
         NotOpenForWrite
         UnknownHandle
@@ -94,9 +93,7 @@ Namespace Teigha.Runtime
         DuplicateRecordName
         NotApplicable
         CannotScaleNonUniformly
-        NotOpenForRead
         InvalidExtents
-        DegenerateGeometry
     End Enum
 
     ''' <summary>The exception the host throws for a failed database or geometry operation.</summary>

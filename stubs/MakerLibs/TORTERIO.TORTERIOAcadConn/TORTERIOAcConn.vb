@@ -5,17 +5,14 @@ Namespace TORTERIO.TORTERIOAcadConn
 
     Public Module TORTERIOAcConn
 
-        Private pAcadAppCOM As BricscadApp.AcadApplication
-
-        ''' <summary>Connects to the host: takes hold of its COM application object. True if the host answered.</summary>
+        ''' <summary>Connects to the host. True if the host answered with its COM application object.</summary>
         Public Function AcConnect() As Boolean
-            pAcadAppCOM = TryCast(Bricscad.ApplicationServices.Application.AcadApplication, BricscadApp.AcadApplication)
-            Return pAcadAppCOM IsNot Nothing
+            Return AcadAppCOM IsNot Nothing
         End Function
 
-        ''' <summary>Releases the connection made by AcConnect.</summary>
+        ''' <summary>Releases the connection made by AcConnect. The host's objects are read anew on each
+        ''' use and none is held, so there is nothing to release.</summary>
         Public Sub AcDisConnect()
-            pAcadAppCOM = Nothing
         End Sub
 
         ''' <summary>The name of the host's current profile (system variable CPROFILE).</summary>
@@ -40,8 +37,7 @@ Namespace TORTERIO.TORTERIOAcadConn
         ''' <summary>The host's COM application object.</summary>
         Public ReadOnly Property AcadAppCOM As BricscadApp.AcadApplication
             Get
-                If pAcadAppCOM Is Nothing Then AcConnect()
-                Return pAcadAppCOM
+                Return TryCast(Bricscad.ApplicationServices.Application.AcadApplication, BricscadApp.AcadApplication)
             End Get
         End Property
 
@@ -78,14 +74,21 @@ Namespace TORTERIO.TORTERIOAcadConn
         End Property
 
         ''' <summary>
-        ''' Writes Text to the host's command line. With NewLine (the default) the text starts on a line of
-        ''' its own; without it the text continues the current line (progress texts end in vbCr).
+        ''' Writes Text to the host's command line (through the editor of the active document; without an
+        ''' open document to standard output). With NewLine (the default) the text starts on a line of its
+        ''' own; without it the text continues the current line (progress texts end in vbCr).
         ''' The meaning of the last two flags is not known; they have no effect here.
         ''' </summary>
         Public Sub AcSendMessage(Text As String, Optional NewLine As Boolean = True, Optional b2 As Boolean = False, Optional b3 As Boolean = False)
             Dim s As String = If(Text, "")
             If NewLine Then s = vbLf & s
-            HostCommandLine.WriteText(s)
+            Dim doc As Bricscad.ApplicationServices.Document = AcadDocument_Current
+            If doc IsNot Nothing Then
+                doc.Editor.WriteMessage("{0}", s)
+            Else
+                Console.Out.Write(s)
+                Console.Out.Flush()
+            End If
         End Sub
 
         ''' <summary>Sends a command string (ending in vbCr) to the active document; the host runs it once the running command has ended.</summary>

@@ -19,14 +19,11 @@ Namespace TORTERIO
 
         Private ReadOnly pTable As DataTable
         Private ReadOnly pGeoms As New Dictionary(Of DataRow, TORTERIOGisGeom.GisGeomBase)
-        Private ReadOnly pType As GisType
-        Private ReadOnly pSubType As GisSubType
 
-        ''' <summary>An empty dataset named Name (the table name of its records).</summary>
+        ''' <summary>An empty dataset named Name (the table name of its records). Nothing reads the
+        ''' geometry type and sub-type yet, so they are not kept.</summary>
         Public Sub New(Name As String, Type As GisType, SubType As GisSubType)
             pTable = New DataTable(Name)
-            pType = Type
-            pSubType = SubType
         End Sub
 
         ''' <summary>Reads the shapefile (SHP with its DBF) into a dataset named after the file.</summary>

@@ -16,19 +16,17 @@ Namespace TORTERIO.TORTERIOGisGeom
     Public Class GisPoint
         Inherits GisGeomBase
 
-        Private ReadOnly pMoveVector As Double()
-
         Public Sub New(X As Double, Y As Double, Z As Double)
             Me.X = X
             Me.Y = Y
             Me.Z = Z
         End Sub
 
-        ''' <summary>A point at Center with the rotation (radians) and the offset of its annotation {dx, dy}.</summary>
+        ''' <summary>A point at Center with the rotation (radians) and the offset of its annotation {dx, dy}
+        ''' (nothing reads the offset yet, so it is not kept).</summary>
         Public Sub New(Center As Teigha.Geometry.Point3d, RotRad As Double, MoveVector As Double())
             Me.New(Center.X, Center.Y, Center.Z)
             Me.RotRad = RotRad
-            pMoveVector = MoveVector
         End Sub
 
         Public Property X As Double

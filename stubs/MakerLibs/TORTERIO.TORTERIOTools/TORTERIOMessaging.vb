@@ -62,7 +62,6 @@ Namespace TORTERIO.TORTERIOTools
             Public Source As String
             Public ErrText As String
             Public MsgType As MsgTypes
-            Public Time As DateTime
         End Class
 
         Private ReadOnly pMessages As New List(Of MessageItem)
@@ -113,7 +112,7 @@ Namespace TORTERIO.TORTERIOTools
                 Next
             End SyncLock
             If lines.Count = 0 Then Return
-            TORTERIO.TORTERIOAcadConn.HostCommandLine.WriteText(vbLf & String.Join(vbLf, lines) & vbLf)
+            TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(String.Join(vbLf, lines) & vbLf)
         End Sub
 
         ''' <summary>
@@ -134,7 +133,7 @@ Namespace TORTERIO.TORTERIOTools
             If Typ = MsgTypes.Undefined Then Typ = MsgTypes.All
             SyncLock pLock
                 pLastID += 1
-                pMessages.Add(New MessageItem With {.ID = pLastID, .Text = If(Msg, ""), .Source = Source, .ErrText = ErrText, .MsgType = Typ, .Time = DateTime.Now})
+                pMessages.Add(New MessageItem With {.ID = pLastID, .Text = If(Msg, ""), .Source = Source, .ErrText = ErrText, .MsgType = Typ})
             End SyncLock
         End Sub
 

@@ -10,7 +10,7 @@ Namespace TORTERIO.TORTERIOTools.TORTERIOTypeDescriptor
         ''' The value stored under Name (the key's case does not matter); Nothing if there is none.
         ''' Setting a value adds or replaces it.
         ''' </summary>
-        Default Public Overridable Property Item(Name As String) As Object
+        Default Public Property Item(Name As String) As Object
             Get
                 Dim value As Object = Nothing
                 If Name IsNot Nothing AndAlso pItems.TryGetValue(Name, value) Then Return value
