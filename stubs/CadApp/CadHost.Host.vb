@@ -19,6 +19,8 @@
 '                                              ' Answers what the command line printed meanwhile.
 '   host.Run(Console.In)                       ' the command loop: reads command lines (and prompt answers)
 '                                              ' from the reader until QUIT or the end of the input
+'   host.RegisterPlugInCommands(asm)          ' registers the assembly's commands only, without Initialize
+'                                              ' (tests and tries start the plug-in behind its licence check)
 '   host.Quit()                                ' closes the documents and calls Terminate of the
 '                                              ' initialized extension applications
 '   host.CommandNames, host.LastException      ' the registered global command names, the last exception
@@ -162,6 +164,14 @@ Namespace CadHost
                     LastException = inner
                     s_commandLine.WriteLineStart("Exception in " & t.FullName.Replace("+"c, "."c) & ".Initialize: " & inner.Message & vbLf)
                 End Try
+            Next
+        End Sub
+
+        ''' <summary>Registers every CommandMethod of the assembly's types, without calling any
+        ''' Initialize.</summary>
+        Public Sub RegisterPlugInCommands(asm As Reflection.Assembly)
+            For Each t In asm.GetTypes()
+                RegisterCommands(t)
             Next
         End Sub
 

@@ -1,0 +1,76 @@
+''' <summary>
+''' Starts the plug-in for a test as the host joins it, behind its licence check: the licence
+''' stand-in always refuses, so the test creates the host's application and document, registers the
+''' plug-in's commands as NETLOAD does, and runs the steps that OOCInitialize.Initialize runs once the
+''' check has passed, then OOCLoad. The apps folder is the one Initialize derives from the plug-in's
+''' location (three folders up), written with this system's path separator.
+''' Message boxes and modal forms are answered by the test: AnswerModal decides (default: close the
+''' window with its first button), and ModalTexts records the texts each window showed.
+''' </summary>
+Public Module PlugInStart
+
+    ''' <summary>Answers an open modal window (fill it, click a button); Nothing closes it with its first button.</summary>
+    Public AnswerModal As Action(Of Form)
+
+    ''' <summary>The title and texts of each modal window answered since the start.</summary>
+    Public ReadOnly ModalTexts As New List(Of String)
+
+    Private WithEvents ModalWatch As Timer
+
+    ''' <summary>The host with the plug-in started on a new drawing, or on the drawing file named.
+    ''' Command-line output goes to host.Output (a StringWriter).</summary>
+    Public Function StartPlugIn(Optional drawingFileName As String = Nothing) As CadHost.Host
+        AnswerModal = Nothing
+        ModalTexts.Clear()
+        If ModalWatch Is Nothing Then ModalWatch = New Timer With {.Interval = 100, .Enabled = True}
+        Dim host = CadHost.Host.Create(drawingFileName)
+        host.Output = New IO.StringWriter()
+        Dim asm = GetType(OOC_UiMain).Assembly
+        host.RegisterPlugInCommands(asm)
+        Dim msgID = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
+        Dim errOccured = Function() TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesErrOccured(msgID)
+        If TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcConnect() Then
+            GetType(OOC_UiMain).GetField("pAcadProfileName", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadProfileName)
+            Dim appsPath = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(asm.Location)))
+            Dim settings As Object = asm.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+            settings.TORTERIOAcadAppsPath = appsPath & IO.Path.DirectorySeparatorChar
+            OOC_UiMain.OOCInitialize.InitializeValues_SupportPath(appsPath)
+            If Not errOccured() Then OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
+            If Not errOccured() Then OOC_UiMain.OOCInitialize.InitializeValues_UserInterface()
+            Dim configError = False
+            If Not errOccured() Then
+                OOC_UiMain.OOCInitialize.InitializeValues_ConfigData(False)
+                configError = errOccured()
+            End If
+            If Not errOccured() Then OOC_UiMain.OOCInitialize.InitializeValues_KernelConn()
+            If Not errOccured() OrElse configError Then OOC_UiMain.OOCCommands.OOCLoad()
+        End If
+        Return host
+    End Function
+
+    Private Sub ModalWatch_Tick(sender As Object, e As EventArgs) Handles ModalWatch.Tick
+        Dim modal = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal)
+        If modal Is Nothing Then Return
+        ModalTexts.Add(modal.Text & ": " & String.Join(" | ", Texts(modal)))
+        If AnswerModal IsNot Nothing Then
+            AnswerModal(modal)
+        Else
+            Dim firstButton = Controls(modal).OfType(Of Button)().OrderBy(Function(b) b.TabIndex).FirstOrDefault()
+            If firstButton IsNot Nothing Then firstButton.PerformClick()
+            If modal.Visible Then modal.Close()
+        End If
+    End Sub
+
+    ''' <summary>The control and all controls inside it.</summary>
+    Public Function Controls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(Controls(x)))
+    End Function
+
+    Private Function Texts(f As Form) As IEnumerable(Of String)
+        ' Mono's message box draws its text itself and keeps it in a field
+        Dim msgboxText = f.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)
+        If msgboxText IsNot Nothing Then Return {CStr(msgboxText.GetValue(f))}
+        Return Controls(f).Where(Function(c) c.Text <> "" AndAlso (TypeOf c Is Label OrElse TypeOf c Is TextBox)).Select(Function(c) c.Text)
+    End Function
+
+End Module
