@@ -80,8 +80,20 @@ Namespace OOCConfig
             ''' </summary>
             Public ReadOnly Property OOCAttributeColl(Optional ByVal IncludeSubObjects As Boolean = False) As Microsoft.VisualBasic.Collection
                 Get
-                    If IncludeSubObjects Then Throw New NotImplementedException()
-                    Return pOOCAttributeColl
+                    If Not IncludeSubObjects OrElse OOCSubObjects Is Nothing Then Return pOOCAttributeColl
+                    ' The sub-objects' attributes are keyed as the geometry's attributes name them:
+                    ' "TORTERIOKey_" & SubObjPrefix & SubObjSep & sub-object ID & SubObjSep & name.
+                    Dim AttColl As New Microsoft.VisualBasic.Collection
+                    For Each Att As OOCObjectAttribute In pOOCAttributeColl
+                        AttColl.Add(Att, "TORTERIOKey_" & CStr(Att("Name")))
+                    Next
+                    For Each SubObj As OOCObject In OOCSubObjects
+                        For Each Att As OOCObjectAttribute In SubObj.OOCAttributeColl(False)
+                            Dim Key As String = "TORTERIOKey_" & OOCAcad.OOCGeomInfo.SubObjPrefix & OOCAcad.OOCGeomInfo.SubObjSep & SubObj.ID.ToString & OOCAcad.OOCGeomInfo.SubObjSep & CStr(Att("Name"))
+                            If Not AttColl.Contains(Key) Then AttColl.Add(Att, Key)
+                        Next
+                    Next
+                    Return AttColl
                 End Get
             End Property
 
@@ -91,19 +103,34 @@ Namespace OOCConfig
             ''' </summary>
             Public ReadOnly Property OOCDrawFuncColl(Optional ByVal IncludeSubObjects As Boolean = False) As Microsoft.VisualBasic.Collection
                 Get
-                    If IncludeSubObjects Then Throw New NotImplementedException()
-                    Return pOOCDrawFuncColl
+                    If Not IncludeSubObjects OrElse OOCSubObjects Is Nothing Then Return pOOCDrawFuncColl
+                    Dim DrawFuncColl As New Microsoft.VisualBasic.Collection
+                    For Each DrawFunc As OOCObjectDrawFunc In pOOCDrawFuncColl
+                        DrawFuncColl.Add(DrawFunc, DrawFunc.ID.ToString)
+                    Next
+                    For Each SubObj As OOCObject In OOCSubObjects
+                        For Each DrawFunc As OOCObjectDrawFunc In SubObj.OOCDrawFuncColl(False)
+                            If Not DrawFuncColl.Contains(DrawFunc.ID.ToString) Then DrawFuncColl.Add(DrawFunc, DrawFunc.ID.ToString)
+                        Next
+                    Next
+                    Return DrawFuncColl
                 End Get
             End Property
 
             ''' <summary>Number of the object's attributes that all objects of the theme share.</summary>
             Public Function OOCAttributesGlobalCount(Optional ByVal IncludeSubObjects As Boolean = False) As Integer
-                Throw New NotImplementedException()
+                Dim GlobalCount As Integer = 0
+                For Each Att As OOCObjectAttribute In OOCAttributeColl(IncludeSubObjects)
+                    If CBool(Att("IsGlobal")) Then GlobalCount += 1
+                Next
+                Return GlobalCount
             End Function
 
             ''' <summary>Sets the attribute values back to the configured defaults.</summary>
             Public Sub resetAttValues()
-                Throw New NotImplementedException()
+                For Each Att As OOCObjectAttribute In pOOCAttributeColl
+                    Att("ValDefault") = Att.ValDefaultConfig
+                Next
             End Sub
 
             ''' <summary>
@@ -136,10 +163,14 @@ Namespace OOCConfig
                 End Set
             End Property
 
+            ''' <summary>The value "ValDefault" as the configuration gives it (resetAttValues restores it).</summary>
+            Public Property ValDefaultConfig As Object
+
             ''' <summary>A copy with its own field values.</summary>
             Public Function Clone() As OOCObjectAttribute
                 Dim tClone As New OOCObjectAttribute
                 tClone.pValues = CType(pValues.Clone(), System.Collections.Hashtable)
+                tClone.ValDefaultConfig = ValDefaultConfig
                 Return tClone
             End Function
         End Class
@@ -147,6 +178,13 @@ Namespace OOCConfig
         ''' <summary>A display representation (a set of draw functions drawn together).</summary>
         Public Class OOCDispRep
             Inherits OOCBaseClass
+
+            ''' <summary>The display scale (OOCDispScaleColl key) a drawing starts with.</summary>
+            Public Property DispScaleVID As Integer
+            ''' <summary>1 when a drawing starts with the representation drawn, else 0.</summary>
+            Public Property Active As Integer
+            ''' <summary>True when the representation serves the exchange only.</summary>
+            Public Property IsForExchange As Boolean
         End Class
 
         ''' <summary>The display representation as an object's draw function refers to it.</summary>

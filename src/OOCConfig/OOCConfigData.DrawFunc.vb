@@ -43,9 +43,41 @@ Namespace OOCConfig
 
             Public Sub New(ByVal ConfigData As Global.TORTERIO.OOC.OOCConfig.OOCConfigData, ByVal ConfigRow As Object)
                 pOOCConfigData = ConfigData
-                ' Reading the settings from a configuration row comes with the configuration
-                ' schema.
-                If ConfigRow IsNot Nothing Then Throw New NotImplementedException()
+                ' ConfigRow: the settings' rows (ObjectDrawFuncVID, Name, Value) of one draw function;
+                ' each row sets the property of its name. Unknown names and unreadable values are
+                ' logged and leave the defaults.
+                If ConfigRow IsNot Nothing Then
+                    For Each PropRow As DataRow In CType(ConfigRow, IEnumerable)
+                        Dim PropName As String = CStr(PropRow("Name")).Trim
+                        Dim PropValue As String = If(IsDBNull(PropRow("Value")), "", CStr(PropRow("Value")))
+                        Try
+                            If PropName.ToUpper = "OOCOBJIDSNEIGHBOURSNODISPREP" Then
+                                ' "ID;ID@n;...": every ID keys the first table, those with "@n" the second too
+                                For Each Entry As String In PropValue.Split(";"c)
+                                    Dim EntryID As String = Entry.Split("@"c)(0).Trim
+                                    If EntryID.Length = 0 Then Continue For
+                                    OOCObjIDsNeighboursNoDispRep_AsHashtable(EntryID) = EntryID
+                                    If Entry.Contains("@") Then OOCObjIDsNeighboursNoDispRep_AsHashtable2(EntryID) = Entry.Trim
+                                Next
+                                Continue For
+                            End If
+                            Dim Prop As System.Reflection.PropertyInfo = Me.GetType.GetProperty(PropName, System.Reflection.BindingFlags.Public Or System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.IgnoreCase)
+                            If Prop Is Nothing OrElse Not Prop.CanWrite OrElse Not (Prop.PropertyType.IsPrimitive OrElse Prop.PropertyType.IsEnum OrElse Prop.PropertyType Is GetType(String)) Then
+                                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Zeichenfunktion " & CStr(PropRow("ObjectDrawFuncVID")) & ": Eigenschaft '" & PropName & "' unbekannt", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Warning)
+                            ElseIf Prop.PropertyType Is GetType(String) Then
+                                Prop.SetValue(Me, PropValue, Nothing)
+                            ElseIf Prop.PropertyType Is GetType(Boolean) Then
+                                Prop.SetValue(Me, PropValue.Trim = "1" OrElse PropValue.Trim = "-1" OrElse PropValue.Trim.ToUpper = "TRUE", Nothing)
+                            ElseIf Prop.PropertyType.IsEnum Then
+                                Prop.SetValue(Me, [Enum].ToObject(Prop.PropertyType, Integer.Parse(PropValue.Trim, System.Globalization.CultureInfo.InvariantCulture)), Nothing)
+                            Else
+                                Prop.SetValue(Me, Convert.ChangeType(PropValue.Trim, Prop.PropertyType, System.Globalization.CultureInfo.InvariantCulture), Nothing)
+                            End If
+                        Catch ex As System.Exception
+                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Zeichenfunktion " & CStr(PropRow("ObjectDrawFuncVID")) & ": Wert '" & PropValue & "' der Eigenschaft '" & PropName & "' ungültig", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Warning)
+                        End Try
+                    Next
+                End If
             End Sub
 
             ''' <summary>The draw function these settings belong to.</summary>

@@ -6,6 +6,9 @@ Namespace OOCAcad
 ''' </summary>
 Public Class UCOracle
 
+    ''' <summary>The configuration the tab works with (AcadProcArchSpecific.setConfigData hands it over).</summary>
+    Public Property OOCConfigData As Global.TORTERIO.OOC.OOCConfig.OOCConfigData
+
 End Class
 
 End Namespace

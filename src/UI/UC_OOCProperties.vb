@@ -6,14 +6,15 @@ Namespace OOCAcad
 ''' </summary>
 Public Class UC_OOCProperties
 
-    ' Placeholder for the folder of the maker's applications in the stored database names.
-    Private Const pAppsPathPlaceholder As String = "<TORTERIOAcadAppsPath>"
 
     ' The palette set the tab is shown in; handed over by setOwnCombos.
     Private pOwnPaletteSet As Bricscad.Windows.PaletteSet = Nothing
 
     Private pDBConn_Config As System.Data.Common.DbConnection = Nothing
     Private pDBConn_Meta As System.Data.Common.DbConnection = Nothing
+    ' The database files of the two connections ("" when not set).
+    Private pConfigDBName As String = ""
+    Private pMetaDBName As String = ""
 
     ''' <summary>
     ''' Reads the names of the configuration and meta databases from the settings (the profile has
@@ -47,9 +48,26 @@ Public Class UC_OOCProperties
     ''' </summary>
     Public ReadOnly Property DBConn_IsOK As Boolean
         Get
-            Throw New NotImplementedException()
+            Return DBConn_Check(pDBConn_Config, pConfigDBName) AndAlso DBConn_Check(pDBConn_Meta, pMetaDBName)
         End Get
     End Property
+
+    ''' <summary>
+    ''' True when the database file exists and its connection opens (it is closed again). The file is
+    ''' checked first: opening a missing SQLite file would create an empty one.
+    ''' </summary>
+    Private Shared Function DBConn_Check(ByVal DBConn As System.Data.Common.DbConnection, ByVal DBFileName As String) As Boolean
+        If DBConn Is Nothing OrElse Not IO.File.Exists(DBFileName) Then Return False
+        Try
+            If DBConn.State = ConnectionState.Closed Then
+                DBConn.Open()
+                DBConn.Close()
+            End If
+            Return True
+        Catch ex As System.Exception
+            Return False
+        End Try
+    End Function
 
     ''' <summary>
     ''' Hands over the palette set the tab is shown in, for the combo boxes of the tab.
@@ -62,7 +80,16 @@ Public Class UC_OOCProperties
     ''' Opens the configuration editor on the configuration database.
     ''' </summary>
     Public Sub OOCConfigStartUI()
-        Throw New NotImplementedException()
+        ' The editor is the program that the system associates with the database file.
+        If Not IO.File.Exists(pConfigDBName) Then
+            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Konfigurationsdatenbank '" & pConfigDBName & "' existiert nicht", Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Err)
+            Return
+        End If
+        Try
+            System.Diagnostics.Process.Start(New System.Diagnostics.ProcessStartInfo(pConfigDBName) With {.UseShellExecute = True})
+        Catch ex As System.Exception
+            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Kein Programm zum Bearbeiten der Konfigurationsdatenbank '" & pConfigDBName & "' gefunden", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Err)
+        End Try
     End Sub
 
     Private Sub CMD_OOCConfigStartUI_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CMD_OOCConfigStartUI.Click
@@ -74,12 +101,12 @@ Public Class UC_OOCProperties
     ''' replaced; shown on the tab and turned into the two connections.
     ''' </summary>
     Private Sub DBConn_Read()
-        Dim ConfigDBName As String = If(My.Settings.OOCConfigDatabaseName, "").Replace(pAppsPathPlaceholder, My.Settings.TORTERIOAcadAppsPath).Trim
-        Dim MetaDBName As String = If(My.Settings.OOCConfigMetaDatabaseName, "").Replace(pAppsPathPlaceholder, My.Settings.TORTERIOAcadAppsPath).Trim
-        Me.TXT_ConfigDatabaseName.Text = ConfigDBName
-        Me.TXT_ConfigMetaDatabaseName.Text = MetaDBName
-        pDBConn_Config = DBConn_Create(ConfigDBName)
-        pDBConn_Meta = DBConn_Create(MetaDBName)
+        pConfigDBName = OOCConfig_ResolvePath(My.Settings.OOCConfigDatabaseName)
+        pMetaDBName = OOCConfig_ResolvePath(My.Settings.OOCConfigMetaDatabaseName)
+        Me.TXT_ConfigDatabaseName.Text = pConfigDBName
+        Me.TXT_ConfigMetaDatabaseName.Text = pMetaDBName
+        pDBConn_Config = DBConn_Create(pConfigDBName)
+        pDBConn_Meta = DBConn_Create(pMetaDBName)
     End Sub
 
     ''' <summary>

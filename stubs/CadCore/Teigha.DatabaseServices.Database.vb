@@ -40,6 +40,7 @@ Namespace Teigha.DatabaseServices
         Private _regAppTableId As ObjectId
         Private _textStyleTableId As ObjectId
         Private _layoutDictionaryId As ObjectId
+        Private _namedObjectsDictionaryId As ObjectId
         Private _clayer As ObjectId
 
         Public Event ObjectAppended As ObjectEventHandler
@@ -83,6 +84,7 @@ Namespace Teigha.DatabaseServices
 
                     Dim nod As New DBDictionary()
                     AddObject(nod, ObjectId.Null)
+                    _namedObjectsDictionaryId = nod.ObjectId
                     Dim layouts As New DBDictionary()
                     nod.SetAt("ACAD_LAYOUT", layouts)
                     _layoutDictionaryId = layouts.ObjectId
@@ -133,6 +135,13 @@ Namespace Teigha.DatabaseServices
         Public ReadOnly Property TextStyleTableId As ObjectId
             Get
                 Return _textStyleTableId
+            End Get
+        End Property
+
+        ''' <summary>The dictionary of the drawing's named objects (DBDictionary).</summary>
+        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
+            Get
+                Return _namedObjectsDictionaryId
             End Get
         End Property
 
