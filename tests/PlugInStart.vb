@@ -43,10 +43,26 @@ Public Module PlugInStart
                 configError = errOccured()
             End If
             If Not errOccured() Then OOC_UiMain.OOCInitialize.InitializeValues_KernelConn()
+            ' As Initialize leaves them for OOCLoad: its first call shows the messages, and after a
+            ' configuration error it cuts the palette down to the settings tab.
+            GetType(OOC_UiMain).GetField("firstLoadActive", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, True)
+            GetType(OOC_UiMain).GetField("pConfigDataLoadError", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, configError)
             If Not errOccured() OrElse configError Then OOC_UiMain.OOCCommands.OOCLoad()
+            If errOccured() Then TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesShow(msgID, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
         End If
         Return host
     End Function
+
+    ''' <summary>Unloads the plug-in (its command OOCUnLoad) and ends the host. The controls that the
+    ''' unload disposes but keeps are dropped as a new process would have them, so that the next
+    ''' StartPlugIn builds the palette anew.</summary>
+    Public Sub StopPlugIn(host As CadHost.Host)
+        host.RunCommand("OOCUnLoad")
+        host.Quit()
+        For Each name In {"pOOCPalette", "pOOCMainUI", "pOOCDrawingProperties", "pOOCProperties", "pOOCDevEnv"}
+            GetType(OOC_UiMain).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+        Next
+    End Sub
 
     Private Sub ModalWatch_Tick(sender As Object, e As EventArgs) Handles ModalWatch.Tick
         Dim modal = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal)

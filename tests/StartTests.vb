@@ -23,6 +23,9 @@ Public Class StartTests
         Assert.Contains("Fehler bei Registrierung der OoC-Lizenz", answer)
         Assert.Null(OOC_UiMain.OOCMainUI)
         host.Quit()
+        ' The refused start is remembered for the process; the other tests start behind the check
+        ' as in a process where no start was tried.
+        GetType(OOC_UiMain).GetField("isRegistered", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, True)
     End Sub
 
 End Class
