@@ -140,24 +140,61 @@ Namespace Teigha.DatabaseServices
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
             Get
                 Dim boxes As New List(Of Extents3d)
-                Dim m = BlockTransform
-                If Not _blockId.IsNull Then
-                    For Each id As ObjectId In DirectCast(_blockId.Target, BlockTableRecord)
-                        Dim ent = TryCast(id.Target, Entity)
-                        If ent Is Nothing OrElse TypeOf ent Is AttributeDefinition Then Continue For
-                        Dim copy = DirectCast(ent.Clone(), Entity)
-                        copy.TransformBy(m)
-                        boxes.Add(copy.GeometricExtents)
-                    Next
-                End If
-                For Each id In _attributes
-                    Dim a = TryCast(id.Target, Entity)
-                    If a Is Nothing OrElse a._erased Then Continue For
-                    boxes.Add(a.GeometricExtents)
+                For Each part In Parts(False)
+                    Try
+                        boxes.Add(part.GeometricExtents)
+                    Catch ex As Teigha.Runtime.Exception When ex.ErrorStatus = Teigha.Runtime.ErrorStatus.InvalidExtents
+                    End Try
                 Next
                 Return Extents3d.Around(boxes)
             End Get
         End Property
+
+        ''' <summary>The block's entities as inserted here (copies, not in a database) and the attributes;
+        ''' withDefinitions: the attribute definitions too (as Explode gives them).</summary>
+        Friend Function Parts(withDefinitions As Boolean) As List(Of Entity)
+            Dim r As New List(Of Entity)
+            Dim m = BlockTransform
+            If Not _blockId.IsNull Then
+                For Each id As ObjectId In DirectCast(_blockId.Target, BlockTableRecord)
+                    Dim ent = TryCast(id.Target, Entity)
+                    If ent Is Nothing OrElse (TypeOf ent Is AttributeDefinition AndAlso Not withDefinitions) Then Continue For
+                    Dim copy = DirectCast(ent.Clone(), Entity)
+                    copy.TransformBy(m)
+                    r.Add(copy)
+                Next
+            End If
+            If Not withDefinitions Then
+                For Each id In _attributes
+                    Dim a = TryCast(id.Target, Entity)
+                    If a Is Nothing OrElse a._erased Then Continue For
+                    r.Add(a)
+                Next
+            End If
+            Return r
+        End Function
+
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Return Parts(False).SelectMany(Function(e) e.Outline()).ToList()
+        End Function
+
+        Friend Overrides Function Areas() As List(Of List(Of Teigha.Geometry.Point2d))
+            Return Parts(False).SelectMany(Function(e) e.Areas()).ToList()
+        End Function
+
+        Friend Overrides Function PickPoints() As List(Of Teigha.Geometry.Point3d)
+            Return Parts(False).SelectMany(Function(e) e.PickPoints()).ToList()
+        End Function
+
+        ''' <summary>The block's entities as inserted (attribute definitions among them, as the host gives
+        ''' them; the attributes of the reference are not part of it). Entities on layer "0" take the
+        ''' reference's layer.</summary>
+        Public Overrides Sub Explode(entitySet As DBObjectCollection)
+            For Each part In Parts(True)
+                If part.LayerNameInternal = "0" Then part.LayerNameInternal = LayerNameInternal
+                entitySet.Add(part)
+            Next
+        End Sub
     End Class
 
     ''' <summary>The attributes of one block reference (ids of AttributeReference objects).</summary>

@@ -1,6 +1,6 @@
-' Stand-in for the CAD host's curves: Curve (start/end, parameters, distances, area) and the lines,
-' arcs, circles and polylines of a drawing. Short exact geometry is computed; closest points, offsets,
-' splits and joins are not there yet.
+' Stand-in for the CAD host's curves: Curve (start/end, parameters, distances, closest points, offsets,
+' area) and the lines, arcs, circles and polylines of a drawing, with their explode and join. The geometry
+' is exact; the pieces it works on are in Teigha.DatabaseServices.CurveGeometry.vb.
 Namespace Teigha.DatabaseServices
 
     Public MustInherit Class Curve
@@ -43,12 +43,97 @@ Namespace Teigha.DatabaseServices
 
         Public MustOverride Function GetDistanceAtParameter(value As Double) As Double
 
-        Public Function GetClosestPointTo(givenPoint As Teigha.Geometry.Point3d, extend As Boolean) As Teigha.Geometry.Point3d
-            Throw New NotImplementedException()
+        ''' <summary>The straight and circular pieces of the curve, in order, with their parameters.</summary>
+        Friend MustOverride Function Segments() As List(Of WSeg)
+
+        ''' <summary>Per piece: may it be extended before its start and after its end (the ends of an open
+        ''' curve; a line both ways, an arc to its full circle)?</summary>
+        Friend Overridable Function ExtendFlags(count As Integer) As List(Of Boolean())
+            Dim r As New List(Of Boolean())
+            For i = 0 To count - 1
+                r.Add({Not ClosedCore AndAlso i = 0, Not ClosedCore AndAlso i = count - 1})
+            Next
+            Return r
         End Function
 
+        ''' <summary>The point of the curve nearest to the given point; with extend, the curve's open ends
+        ''' are taken as extended.</summary>
+        Public Function GetClosestPointTo(givenPoint As Teigha.Geometry.Point3d, extend As Boolean) As Teigha.Geometry.Point3d
+            Dim segs = Segments()
+            If segs.Count = 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "empty curve")
+            Dim flags = ExtendFlags(segs.Count)
+            Dim best = segs(0).P0
+            Dim bestD = Double.MaxValue
+            For i = 0 To segs.Count - 1
+                Dim p = segs(i).PointAt(segs(i).ClosestU(givenPoint, extend AndAlso flags(i)(0), extend AndAlso flags(i)(1)))
+                Dim d = p.DistanceTo(givenPoint)
+                If d < bestD Then
+                    bestD = d
+                    best = p
+                End If
+            Next
+            Return best
+        End Function
+
+        ''' <summary>The parameter of a point on the curve; throws for a point off it.</summary>
+        Public Overridable Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
+            Dim segs = Segments()
+            Dim tol = TolAt(Math.Max(Math.Abs(point.X), Math.Max(Math.Abs(point.Y), Math.Abs(point.Z)))) * 100
+            Dim bestD = Double.MaxValue, bestT = 0.0
+            For Each s In segs
+                Dim u = s.ClosestU(point, False, False)
+                Dim d = s.PointAt(u).DistanceTo(point)
+                If d < bestD - tol Then
+                    bestD = d
+                    bestT = s.ParamAt(u)
+                End If
+            Next
+            If bestD > tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "point not on the curve")
+            Return bestT
+        End Function
+
+        Public Function GetDistAtPoint(point As Teigha.Geometry.Point3d) As Double
+            Return GetDistanceAtParameter(GetParameterAtPoint(point))
+        End Function
+
+        ''' <summary>The parameter at the distance from the start, measured along the curve.</summary>
+        Public Function GetParameterAtDistance(dist As Double) As Double
+            Dim segs = Segments()
+            Dim total = segs.Sum(Function(s) s.Length)
+            Dim tol = 0.000000001 * Math.Max(1.0, total)
+            If dist < -tol OrElse dist > total + tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "distance not on the curve")
+            Dim run = 0.0
+            For Each s In segs
+                Dim l = s.Length
+                If dist <= run + l OrElse s Is segs(segs.Count - 1) Then
+                    Dim u = If(l = 0, 0, Math.Min(1.0, Math.Max(0.0, (dist - run) / l)))
+                    Return s.ParamAt(u)
+                End If
+                run += l
+            Next
+            Return 0
+        End Function
+
+        Public Function GetPointAtDist(value As Double) As Teigha.Geometry.Point3d
+            Return GetPointAtParameter(GetParameterAtDistance(value))
+        End Function
+
+        ''' <summary>The curves offset by the distance: positive to the right of the direction of travel
+        ''' (outward for a counter-clockwise closed curve, a larger circle or arc), negative to the left.
+        ''' Empty when nothing is left (a circle offset inward past its centre).</summary>
         Public Function GetOffsetCurves(offsetDist As Double) As DBObjectCollection
-            Throw New NotImplementedException()
+            Dim r As New DBObjectCollection()
+            For Each c In OffsetCore(offsetDist)
+                c.CopyPropertiesFrom(Me)
+                r.Add(c)
+            Next
+            Return r
+        End Function
+
+        Friend MustOverride Function OffsetCore(dist As Double) As List(Of Curve)
+
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Return Segments()
         End Function
 
         Friend Sub CheckParameter(value As Double)
@@ -83,6 +168,16 @@ Namespace Teigha.DatabaseServices
 
         Friend Function World(p As Teigha.Geometry.Point2d) As Teigha.Geometry.Point3d
             Return Plane.ToWorld(p.X, p.Y, Elevation)
+        End Function
+
+        ''' <summary>The segments as pieces in world coordinates; segment i runs from parameter i to i + 1.</summary>
+        Friend Function Pieces() As List(Of WSeg)
+            Dim ps = PathPieces(Pts, Bulges, IsClosed)
+            Dim r As New List(Of WSeg)
+            For i = 0 To ps.Count - 1
+                r.Add(ToWSeg(ps(i), Plane, Elevation, i, i + 1))
+            Next
+            Return r
         End Function
 
         ''' <summary>The vertices in world coordinates.</summary>
@@ -302,6 +397,13 @@ Namespace Teigha.DatabaseServices
             Return New BulgePath(_vertices.Select(Function(v) v.Pt).ToList(), _vertices.Select(Function(v) v.Bulge).ToList(), _closed, _elevation, _normal)
         End Function
 
+        Friend Sub SetGeometry(pts As List(Of Teigha.Geometry.Point2d), bulges As List(Of Double), closed As Boolean, elevation As Double, normal As Teigha.Geometry.Vector3d)
+            _vertices = pts.Select(Function(p, i) New Vertex With {.Pt = p, .Bulge = bulges(i)}).ToList()
+            _closed = closed
+            _elevation = elevation
+            _normal = normal
+        End Sub
+
         Private Sub CheckIndex(index As Integer)
             If index < 0 OrElse index >= _vertices.Count Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidIndex, index.ToString())
         End Sub
@@ -431,9 +533,48 @@ Namespace Teigha.DatabaseServices
             Return Path().PointAt(value)
         End Function
 
-        Public Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
+        Public Overrides Function GetParameterAtPoint(point As Teigha.Geometry.Point3d) As Double
             Return Path().ParamAt(point)
         End Function
+
+        Friend Overrides Function Segments() As List(Of WSeg)
+            Return Path().Pieces()
+        End Function
+
+        Friend Overrides Function OffsetCore(dist As Double) As List(Of Curve)
+            Dim bp = Path()
+            Dim pieces = OffsetPieces(PathPieces(bp.Pts, bp.Bulges, _closed), _closed, dist)
+            Dim r As New List(Of Curve)
+            If pieces.Count = 0 Then Return r
+            Dim pts As New List(Of Teigha.Geometry.Point2d), bulges As New List(Of Double)
+            PiecesToVertices(pieces, _closed, pts, bulges)
+            Dim pl As New Polyline() With {._closed = _closed, ._elevation = _elevation, ._normal = _normal}
+            For i = 0 To pts.Count - 1
+                pl._vertices.Add(New Vertex With {.Pt = pts(i), .Bulge = bulges(i)})
+            Next
+            r.Add(pl)
+            Return r
+        End Function
+
+        ''' <summary>The lines and arcs of the segments.</summary>
+        Public Overrides Sub Explode(entitySet As DBObjectCollection)
+            For Each c In ExplodeSegments(Segments())
+                c.CopyPropertiesFrom(Me)
+                entitySet.Add(c)
+            Next
+        End Sub
+
+        Friend Overrides Sub JoinCore(others As Entity())
+            Dim plane = New Ocs(_normal)
+            Dim bp = Path()
+            Dim pieces = PathPieces(bp.Pts, bp.Bulges, _closed)
+            Dim closed = _closed
+            JoinPieces(pieces, closed, others.Select(Function(e) PiecesInPlane(DirectCast(e, Curve), plane)).ToList())
+            Dim pts As New List(Of Teigha.Geometry.Point2d), bulges As New List(Of Double)
+            PiecesToVertices(pieces, closed, pts, bulges)
+            _vertices = pts.Select(Function(p, i) New Vertex With {.Pt = p, .Bulge = bulges(i)}).ToList()
+            _closed = closed
+        End Sub
 
         Public Overrides Function GetDistanceAtParameter(value As Double) As Double
             CheckParameter(value)
@@ -568,6 +709,191 @@ Namespace Teigha.DatabaseServices
             _start = _start.TransformBy(transform)
             _end = _end.TransformBy(transform)
         End Sub
+
+        Friend Overrides Function Segments() As List(Of WSeg)
+            Return New List(Of WSeg) From {WSeg.Straight(_start, _end, 0, Length)}
+        End Function
+
+        ''' <summary>A line moved to the right of its direction (seen from above the XY plane).</summary>
+        Friend Overrides Function OffsetCore(dist As Double) As List(Of Curve)
+            Dim d = (_end - _start)
+            Dim side = d.Cross(Teigha.Geometry.Vector3d.ZAxis).Normalized()
+            If side.Length = 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "line without direction in the XY plane")
+            Dim m = side.MultiplyBy(dist)
+            Return New List(Of Curve) From {New Line(_start + m, _end + m)}
+        End Function
+    End Class
+
+    ''' <summary>A circular arc, counter-clockwise about its normal from the start angle to the end angle
+    ''' (angles in the plane of the normal, radians). Parameters are the angles.</summary>
+    Public Class Arc
+        Inherits Curve
+
+        Friend _center As Teigha.Geometry.Point3d
+        Friend _radius As Double
+        Friend _startAngle As Double
+        Friend _endAngle As Double
+        Friend _normal As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.ZAxis
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(center As Teigha.Geometry.Point3d, radius As Double, startAngle As Double, endAngle As Double)
+            Me.New(center, Teigha.Geometry.Vector3d.ZAxis, radius, startAngle, endAngle)
+        End Sub
+
+        Public Sub New(center As Teigha.Geometry.Point3d, normal As Teigha.Geometry.Vector3d, radius As Double, startAngle As Double, endAngle As Double)
+            _center = center
+            _normal = normal.Normalized()
+            _radius = radius
+            _startAngle = NormAngle(startAngle)
+            _endAngle = NormAngle(endAngle)
+        End Sub
+
+        Friend Shared Function NormAngle(a As Double) As Double
+            a -= 2 * Math.PI * Math.Floor(a / (2 * Math.PI))
+            Return a
+        End Function
+
+        Public ReadOnly Property Center As Teigha.Geometry.Point3d
+            Get
+                Return _center
+            End Get
+        End Property
+
+        Public ReadOnly Property Radius As Double
+            Get
+                Return _radius
+            End Get
+        End Property
+
+        Public ReadOnly Property StartAngle As Double
+            Get
+                Return _startAngle
+            End Get
+        End Property
+
+        Public ReadOnly Property EndAngle As Double
+            Get
+                Return _endAngle
+            End Get
+        End Property
+
+        Public ReadOnly Property Normal As Teigha.Geometry.Vector3d
+            Get
+                Return _normal
+            End Get
+        End Property
+
+        ''' <summary>The angle the arc sweeps (0 .. 2π).</summary>
+        Friend ReadOnly Property Sweep As Double
+            Get
+                Dim s = _endAngle - _startAngle
+                If s <= 0 Then s += 2 * Math.PI
+                Return s
+            End Get
+        End Property
+
+        Private Function Piece() As WSeg
+            Dim o As New Ocs(_normal)
+            Dim c = o.ToPlane(_center)
+            Return WSeg.Circular(o, c.Z, c.X, c.Y, _radius, _startAngle, Sweep, _startAngle, _startAngle + Sweep)
+        End Function
+
+        Friend Overrides Function Segments() As List(Of WSeg)
+            Return New List(Of WSeg) From {Piece()}
+        End Function
+
+        Public Overrides ReadOnly Property StartPoint As Teigha.Geometry.Point3d
+            Get
+                Return Piece().PointAt(0)
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property EndPoint As Teigha.Geometry.Point3d
+            Get
+                Return Piece().PointAt(1)
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property EndParam As Double
+            Get
+                Return _startAngle + Sweep
+            End Get
+        End Property
+
+        ''' <summary>The area between the arc and its chord.</summary>
+        Public Overrides ReadOnly Property Area As Double
+            Get
+                Return _radius * _radius / 2 * (Sweep - Math.Sin(Sweep))
+            End Get
+        End Property
+
+        Public Overrides Function GetPointAtParameter(value As Double) As Teigha.Geometry.Point3d
+            CheckAngle(value)
+            Return Piece().PointAt((value - _startAngle) / Sweep)
+        End Function
+
+        Public Overrides Function GetDistanceAtParameter(value As Double) As Double
+            CheckAngle(value)
+            Return _radius * (value - _startAngle)
+        End Function
+
+        Private Sub CheckAngle(value As Double)
+            Dim tol = 0.000000001
+            If value < _startAngle - tol OrElse value > _startAngle + Sweep + tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "parameter not on the arc")
+        End Sub
+
+        Friend Overrides Function ExtendFlags(count As Integer) As List(Of Boolean())
+            Return New List(Of Boolean()) From {New Boolean() {True, True}}
+        End Function
+
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Dim s = Piece()
+                Return New BulgePath(New List(Of Teigha.Geometry.Point2d) From {ToPlane2d(s.P0), ToPlane2d(s.P1)},
+                                     New List(Of Double) From {Math.Tan(Sweep / 4), 0}, False, s.Elev, _normal).Extents()
+            End Get
+        End Property
+
+        Private Function ToPlane2d(p As Teigha.Geometry.Point3d) As Teigha.Geometry.Point2d
+            Dim q = New Ocs(_normal).ToPlane(p)
+            Return New Teigha.Geometry.Point2d(q.X, q.Y)
+        End Function
+
+        Public Overrides Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
+            Dim s = Piece()
+            stretchPoints.Add(s.P0)
+            stretchPoints.Add(s.PointAt(0.5))
+            stretchPoints.Add(s.P1)
+        End Sub
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            Dim s = Piece()
+            Dim k = UniformScaleInPlane(transform, New Ocs(_normal))
+            Dim p0 = s.P0.TransformBy(transform), p1 = s.P1.TransformBy(transform)
+            Dim n = s.Plane.XAxis.TransformBy(transform).Cross(s.Plane.YAxis.TransformBy(transform)).Normalized()
+            If IsMirroring(transform) Then
+                ' a mirrored arc turns the other way: it runs from the old end to the old start
+                n = -n
+                Dim t = p0 : p0 = p1 : p1 = t
+            End If
+            _center = _center.TransformBy(transform)
+            _radius *= k
+            _normal = n
+            Dim o As New Ocs(n)
+            Dim c = o.ToPlane(_center), a = o.ToPlane(p0), b = o.ToPlane(p1)
+            _startAngle = NormAngle(Math.Atan2(a.Y - c.Y, a.X - c.X))
+            _endAngle = NormAngle(Math.Atan2(b.Y - c.Y, b.X - c.X))
+        End Sub
+
+        Friend Overrides Function OffsetCore(dist As Double) As List(Of Curve)
+            Dim r As New List(Of Curve)
+            If _radius + dist <= 0 Then Return r
+            r.Add(New Arc(_center, _normal, _radius + dist, _startAngle, _endAngle))
+            Return r
+        End Function
     End Class
 
     Public Class Circle
@@ -643,6 +969,37 @@ Namespace Teigha.DatabaseServices
             Dim n = _normal.TransformBy(transform)
             If n.Length > 0 Then _normal = n.Normalized()
         End Sub
+
+        Public ReadOnly Property Center As Teigha.Geometry.Point3d
+            Get
+                Return _center
+            End Get
+        End Property
+
+        Public ReadOnly Property Radius As Double
+            Get
+                Return _radius
+            End Get
+        End Property
+
+        Friend ReadOnly Property NormalInternal As Teigha.Geometry.Vector3d
+            Get
+                Return _normal
+            End Get
+        End Property
+
+        Friend Overrides Function Segments() As List(Of WSeg)
+            Dim o As New Ocs(_normal)
+            Dim c = o.ToPlane(_center)
+            Return New List(Of WSeg) From {WSeg.Circular(o, c.Z, c.X, c.Y, _radius, 0, 2 * Math.PI, 0, 2 * Math.PI)}
+        End Function
+
+        Friend Overrides Function OffsetCore(dist As Double) As List(Of Curve)
+            Dim r As New List(Of Curve)
+            If _radius + dist <= 0 Then Return r
+            r.Add(New Circle(_center, _normal, _radius + dist))
+            Return r
+        End Function
     End Class
 
     ''' <summary>A 2D polyline whose vertices are kept with it (simple polylines: straight and arc segments).</summary>
@@ -748,6 +1105,73 @@ Namespace Teigha.DatabaseServices
             For Each p In Path().WorldVertices()
                 stretchPoints.Add(p)
             Next
+        End Sub
+
+        Friend Overrides Function Segments() As List(Of WSeg)
+            Return Path().Pieces()
+        End Function
+
+        Friend ReadOnly Property Elevation As Double
+            Get
+                Return _elevation
+            End Get
+        End Property
+
+        Friend ReadOnly Property NormalInternal As Teigha.Geometry.Vector3d
+            Get
+                Return _normal
+            End Get
+        End Property
+
+        Friend Sub SetGeometry(pts As List(Of Teigha.Geometry.Point2d), bulges As List(Of Double), closed As Boolean, elevation As Double, normal As Teigha.Geometry.Vector3d)
+            _points = pts
+            _bulges = bulges
+            _closed = closed
+            _elevation = elevation
+            _normal = normal
+        End Sub
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            ' the same rules as for the lightweight polyline
+            Dim pl As New Polyline()
+            pl.SetGeometry(_points, _bulges, _closed, _elevation, _normal)
+            pl.TransformBy(transform)
+            _points = pl._vertices.Select(Function(v) v.Pt).ToList()
+            _bulges = pl._vertices.Select(Function(v) v.Bulge).ToList()
+            _elevation = pl.Elevation
+            _normal = pl.Normal
+        End Sub
+
+        Friend Overrides Function OffsetCore(dist As Double) As List(Of Curve)
+            Dim pieces = OffsetPieces(PathPieces(_points, _bulges, _closed), _closed, dist)
+            Dim r As New List(Of Curve)
+            If pieces.Count = 0 Then Return r
+            Dim pts As New List(Of Teigha.Geometry.Point2d), bulges As New List(Of Double)
+            PiecesToVertices(pieces, _closed, pts, bulges)
+            Dim p As New Polyline2d()
+            p.SetGeometry(pts, bulges, _closed, _elevation, _normal)
+            r.Add(p)
+            Return r
+        End Function
+
+        Public Overrides Sub Explode(entitySet As DBObjectCollection)
+            For Each c In ExplodeSegments(Segments())
+                c.CopyPropertiesFrom(Me)
+                entitySet.Add(c)
+            Next
+        End Sub
+
+        Friend Overrides Sub JoinCore(others As Entity())
+            Dim plane = New Ocs(_normal)
+            Dim pieces = PathPieces(_points, _bulges, _closed)
+            Dim closed = _closed
+            JoinPieces(pieces, closed, others.Select(Function(e) PiecesInPlane(DirectCast(e, Curve), plane)).ToList())
+            Dim pts As New List(Of Teigha.Geometry.Point2d), bulges As New List(Of Double)
+            PiecesToVertices(pieces, closed, pts, bulges)
+            _points = pts
+            _bulges = bulges
+            _closed = closed
         End Sub
     End Class
 

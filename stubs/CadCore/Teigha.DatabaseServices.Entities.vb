@@ -1,5 +1,6 @@
-' Stand-in for the CAD host's other entities the plug-in uses: Hatch (pattern and boundary loops),
-' Region, PolyFaceMesh with its vertices and faces, RasterImage and the paper space Viewport.
+' Stand-in for the CAD host's other entities the plug-in uses: Hatch (pattern, boundary loops, area),
+' Region (polygon work by NetTopologySuite), PolyFaceMesh with its vertices and faces, RasterImage and the
+' paper space Viewport.
 Namespace Teigha.DatabaseServices
 
     Public Class Hatch
@@ -98,16 +99,79 @@ Namespace Teigha.DatabaseServices
             _loops.Add(l)
         End Sub
 
-        ''' <summary>Computes the pattern lines from the loops.</summary>
-        Public Sub EvaluateHatch(underEstimateNumLines As Boolean)
-            Throw New NotImplementedException()
-        End Sub
-
-        Public ReadOnly Property Area As Double
+        ''' <summary>The boundary loops (copies of their curves), for the drawing file.</summary>
+        Friend ReadOnly Property Loops As List(Of List(Of Entity))
             Get
-                Throw New NotImplementedException()
+                Return _loops
             End Get
         End Property
+
+        Friend Property PatternNameInternal As String
+            Get
+                Return _patternName
+            End Get
+            Set(value As String)
+                _patternName = value
+            End Set
+        End Property
+
+        ''' <summary>Computes the pattern from the loops. The stand-in draws no pattern; what it checks is
+        ''' what the host needs for it: at least one loop, and every loop closed.</summary>
+        Public Sub EvaluateHatch(underEstimateNumLines As Boolean)
+            If _loops.Count = 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "hatch without boundary")
+            For Each l In _loops
+                Dim closed As Boolean
+                LoopSegments(l, closed)
+                If Not closed Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "hatch boundary not closed")
+            Next
+        End Sub
+
+        ''' <summary>The XY pieces and ring of each loop, with how deep it lies inside the other loops.</summary>
+        Private Function LoopRings() As List(Of Tuple(Of List(Of WSeg), List(Of Teigha.Geometry.Point2d)))
+            Dim r As New List(Of Tuple(Of List(Of WSeg), List(Of Teigha.Geometry.Point2d)))
+            For Each l In _loops
+                Dim closed As Boolean
+                Dim segs = LoopSegments(l, closed)
+                If segs.Count > 0 Then r.Add(Tuple.Create(segs, RingXY(segs)))
+            Next
+            Return r
+        End Function
+
+        ''' <summary>The hatched area: the outer loops less the islands inside them, as the style says
+        ''' (Normal: every other nesting level is hatched; Outer: only the outermost level less the first
+        ''' islands; Ignore: the outermost loops whole).</summary>
+        Public ReadOnly Property Area As Double
+            Get
+                Dim rings = LoopRings()
+                Dim sum = 0.0
+                For i = 0 To rings.Count - 1
+                    Dim p = rings(i).Item2(0)
+                    Dim depth = 0
+                    For j = 0 To rings.Count - 1
+                        If j <> i AndAlso InsideXY({rings(j).Item2}, p.X, p.Y) Then depth += 1
+                    Next
+                    Dim a = PiecesArea(rings(i).Item1)
+                    Select Case _hatchStyle
+                        Case HatchStyle.Ignore
+                            If depth = 0 Then sum += a
+                        Case HatchStyle.Outer
+                            If depth = 0 Then sum += a
+                            If depth = 1 Then sum -= a
+                        Case Else
+                            sum += If(depth Mod 2 = 0, a, -a)
+                    End Select
+                Next
+                Return sum
+            End Get
+        End Property
+
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Return LoopRings().SelectMany(Function(t) t.Item1).ToList()
+        End Function
+
+        Friend Overrides Function Areas() As List(Of List(Of Teigha.Geometry.Point2d))
+            Return LoopRings().Select(Function(t) t.Item2).ToList()
+        End Function
 
         ''' <summary>The box around the boundary loops.</summary>
         Public Overrides ReadOnly Property GeometricExtents As Extents3d
@@ -126,19 +190,187 @@ Namespace Teigha.DatabaseServices
         End Sub
     End Class
 
+    ''' <summary>A flat area bounded by closed loops, parallel to the XY plane. The stand-in keeps it as a
+    ''' polygon (NetTopologySuite; arcs divided into short chords) at an elevation.</summary>
     Public Class Region
         Inherits Entity
+
+        Friend _shape As NetTopologySuite.Geometries.Geometry = NetTopologySuite.Geometries.Polygon.Empty
+        Friend _elevation As Double
 
         Public Sub New()
         End Sub
 
-        ''' <summary>Regions from the closed loops that the curves form.</summary>
+        ''' <summary>Regions from the closed loops that the curves form: each closed curve, and each chain of
+        ''' open curves that meet end to end and come back to their start, gives one region.</summary>
         Public Shared Function CreateFromCurves(curveSegments As DBObjectCollection) As DBObjectCollection
-            Throw New NotImplementedException()
+            If curveSegments Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
+            Dim result As New DBObjectCollection()
+            Dim open As New List(Of Entity)
+            For Each o As DBObject In curveSegments
+                Dim c = TryCast(o, Curve)
+                If c Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "no curve")
+                If c.ClosedCore OrElse (c.StartPoint.DistanceTo(c.EndPoint) = 0 AndAlso c.Segments().Count > 0) Then
+                    result.Add(FromLoop(New List(Of Entity) From {c}, c))
+                Else
+                    open.Add(c)
+                End If
+            Next
+            Do While open.Count > 0
+                ' the longest chain that starts with the first curve left
+                Dim chainCurves As New List(Of Entity) From {open(0)}
+                open.RemoveAt(0)
+                Dim closed As Boolean
+                Dim grew = True
+                Do While grew
+                    grew = False
+                    LoopSegments(chainCurves, closed)
+                    If closed Then Exit Do
+                    For k = 0 To open.Count - 1
+                        Dim trial = chainCurves.Concat({open(k)}).ToList()
+                        Dim c2 As Boolean
+                        If LoopSegments(trial, c2).Count = trial.Sum(Function(e) DirectCast(e, Curve).Segments().Count) Then
+                            chainCurves = trial
+                            open.RemoveAt(k)
+                            grew = True
+                            Exit For
+                        End If
+                    Next
+                Loop
+                If Not closed Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "the curves do not form a closed loop")
+                result.Add(FromLoop(chainCurves, DirectCast(chainCurves(0), Curve)))
+            Loop
+            Return result
         End Function
 
+        Private Shared Function FromLoop(curves As List(Of Entity), template As Entity) As Region
+            Dim closed As Boolean
+            Dim segs = LoopSegments(curves, closed)
+            Dim ring = RingXY(segs)
+            Dim r As New Region()
+            r.CopyPropertiesFrom(template)
+            r._elevation = segs(0).P0.Z
+            r._shape = PolygonOf(ring)
+            Return r
+        End Function
+
+        Friend Shared ReadOnly Factory As New NetTopologySuite.Geometries.GeometryFactory()
+
+        Friend Shared Function PolygonOf(ring As List(Of Teigha.Geometry.Point2d)) As NetTopologySuite.Geometries.Geometry
+            Dim coords = ring.Select(Function(p) New NetTopologySuite.Geometries.Coordinate(p.X, p.Y)).ToList()
+            coords.Add(coords(0))
+            Dim poly = Factory.CreatePolygon(coords.ToArray())
+            If Not poly.IsValid Then Return poly.Buffer(0)
+            Return poly
+        End Function
+
+        ''' <summary>The enclosed area (holes taken out).</summary>
+        Public ReadOnly Property Area As Double
+            Get
+                Return _shape.Area
+            End Get
+        End Property
+
+        ''' <summary>Unites, intersects or subtracts the other region into this one; the other is left empty.</summary>
         Public Sub BooleanOperation(operation As BooleanOperationType, otherRegion As Region)
-            Throw New NotImplementedException()
+            AssertWriteEnabled()
+            If otherRegion Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
+            Select Case operation
+                Case BooleanOperationType.BoolUnite
+                    _shape = _shape.Union(otherRegion._shape)
+                Case BooleanOperationType.BoolIntersect
+                    _shape = _shape.Intersection(otherRegion._shape)
+                Case BooleanOperationType.BoolSubtract
+                    _shape = _shape.Difference(otherRegion._shape)
+            End Select
+            DBObject.RunInternal(Sub() otherRegion.AssertWriteEnabled())
+            otherRegion._shape = NetTopologySuite.Geometries.Polygon.Empty
+        End Sub
+
+        ''' <summary>The rings of the region (outer and holes) as XY point lists.</summary>
+        Friend Function Rings() As List(Of List(Of Teigha.Geometry.Point2d))
+            Dim r As New List(Of List(Of Teigha.Geometry.Point2d))
+            For i = 0 To _shape.NumGeometries - 1
+                Dim poly = TryCast(_shape.GetGeometryN(i), NetTopologySuite.Geometries.Polygon)
+                If poly Is Nothing OrElse poly.IsEmpty Then Continue For
+                For Each ring In {poly.ExteriorRing}.Concat(poly.InteriorRings)
+                    Dim pts = ring.Coordinates.Select(Function(c) New Teigha.Geometry.Point2d(c.X, c.Y)).ToList()
+                    pts.RemoveAt(pts.Count - 1)
+                    r.Add(pts)
+                Next
+            Next
+            Return r
+        End Function
+
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Dim r As New List(Of WSeg)
+            For Each ring In Rings()
+                For i = 0 To ring.Count - 1
+                    Dim a = ring(i), b = ring((i + 1) Mod ring.Count)
+                    r.Add(WSeg.Straight(New Teigha.Geometry.Point3d(a.X, a.Y, _elevation), New Teigha.Geometry.Point3d(b.X, b.Y, _elevation), i, i + 1))
+                Next
+            Next
+            Return r
+        End Function
+
+        Friend Overrides Function Areas() As List(Of List(Of Teigha.Geometry.Point2d))
+            Return Rings()
+        End Function
+
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                If _shape.IsEmpty Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidExtents)
+                Dim env = _shape.EnvelopeInternal
+                Return New Extents3d(New Teigha.Geometry.Point3d(env.MinX, env.MinY, _elevation), New Teigha.Geometry.Point3d(env.MaxX, env.MaxY, _elevation))
+            End Get
+        End Property
+
+        ''' <summary>Moves, turns or scales the region; it must stay parallel to the XY plane.</summary>
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            Dim n = Teigha.Geometry.Vector3d.XAxis.TransformBy(transform).Cross(Teigha.Geometry.Vector3d.YAxis.TransformBy(transform))
+            If Math.Abs(n.X) > 0.000000001 * n.Length OrElse Math.Abs(n.Y) > 0.000000001 * n.Length Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotApplicable, "region tilted out of the XY plane")
+            Dim elev = _elevation
+            Dim shape = _shape.Copy()
+            shape.Apply(New CoordinateTransform(transform, elev))
+            shape.GeometryChanged()
+            _shape = shape
+            _elevation = New Teigha.Geometry.Point3d(0, 0, elev).TransformBy(transform).Z
+        End Sub
+
+        Private NotInheritable Class CoordinateTransform
+            Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter
+
+            Private ReadOnly _m As Teigha.Geometry.Matrix3d
+            Private ReadOnly _z As Double
+
+            Friend Sub New(m As Teigha.Geometry.Matrix3d, z As Double)
+                _m = m
+                _z = z
+            End Sub
+
+            Public Sub Filter(seq As NetTopologySuite.Geometries.CoordinateSequence, i As Integer) Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter.Filter
+                Dim p = New Teigha.Geometry.Point3d(seq.GetX(i), seq.GetY(i), _z).TransformBy(_m)
+                seq.SetX(i, p.X)
+                seq.SetY(i, p.Y)
+            End Sub
+
+            Public ReadOnly Property Done As Boolean Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter.Done
+                Get
+                    Return False
+                End Get
+            End Property
+
+            Public ReadOnly Property GeometryChanged As Boolean Implements NetTopologySuite.Geometries.ICoordinateSequenceFilter.GeometryChanged
+                Get
+                    Return True
+                End Get
+            End Property
+        End Class
+
+        Friend Overrides Sub CopyOwnedData(forClone As Boolean)
+            MyBase.CopyOwnedData(forClone)
+            _shape = _shape.Copy()
         End Sub
     End Class
 
@@ -179,6 +411,45 @@ Namespace Teigha.DatabaseServices
             Return faceRecord.ObjectId
         End Function
 
+        Private Function VertexPositions() As List(Of Teigha.Geometry.Point3d)
+            Return _vertices.Select(Function(id) DirectCast(id.Target, PolyFaceMeshVertex).Position).ToList()
+        End Function
+
+        ''' <summary>The visible edges of the faces.</summary>
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Dim pos = VertexPositions()
+            Dim r As New List(Of WSeg)
+            For Each fid In _faces
+                Dim f = DirectCast(fid.Target, FaceRecord)
+                Dim idx = Enumerable.Range(0, 4).Select(Function(k) CInt(f.GetVertexAt(k))).Where(Function(v) v <> 0).ToList()
+                For k = 0 To idx.Count - 1
+                    If idx(k) < 0 Then Continue For
+                    r.Add(WSeg.Straight(pos(Math.Abs(idx(k)) - 1), pos(Math.Abs(idx((k + 1) Mod idx.Count)) - 1), k, k + 1))
+                Next
+            Next
+            Return r
+        End Function
+
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return Extents3d.Around(VertexPositions())
+            End Get
+        End Property
+
+        Public Overrides Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
+            For Each p In VertexPositions()
+                stretchPoints.Add(p)
+            Next
+        End Sub
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            For Each id In _vertices
+                Dim v = DirectCast(id.Target, PolyFaceMeshVertex)
+                DBObject.RunInternal(Sub() v.TransformBy(transform))
+            Next
+        End Sub
+
         Public Overrides Sub [Erase](erasing As Boolean)
             MyBase.Erase(erasing)
             For Each id In _vertices.Concat(_faces)
@@ -206,6 +477,11 @@ Namespace Teigha.DatabaseServices
                 _position = value
             End Set
         End Property
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            _position = _position.TransformBy(transform)
+        End Sub
     End Class
 
     ''' <summary>One face of a polyface mesh: up to four vertex numbers (0 = unused).</summary>
@@ -377,6 +653,18 @@ Namespace Teigha.DatabaseServices
             Get
                 Return New Extents3d(New Teigha.Geometry.Point3d(_centerPoint.X - _width / 2, _centerPoint.Y - _height / 2, _centerPoint.Z),
                                      New Teigha.Geometry.Point3d(_centerPoint.X + _width / 2, _centerPoint.Y + _height / 2, _centerPoint.Z))
+            End Get
+        End Property
+
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Dim e = GeometricExtents
+            Return BoxOutline(New List(Of Teigha.Geometry.Point3d) From {e.MinPoint, New Teigha.Geometry.Point3d(e.MaxPoint.X, e.MinPoint.Y, e.MinPoint.Z),
+                                                                         e.MaxPoint, New Teigha.Geometry.Point3d(e.MinPoint.X, e.MaxPoint.Y, e.MinPoint.Z)})
+        End Function
+
+        Friend ReadOnly Property FrozenLayers As List(Of ObjectId)
+            Get
+                Return _frozenLayers
             End Get
         End Property
     End Class

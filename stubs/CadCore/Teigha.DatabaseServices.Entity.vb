@@ -48,6 +48,16 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
+        ''' <summary>The layer name as stored (no look-up).</summary>
+        Friend Property LayerNameInternal As String
+            Get
+                Return _layer
+            End Get
+            Set(value As String)
+                _layer = value
+            End Set
+        End Property
+
         Public Property LayerId As ObjectId
             Get
                 Dim db = LookupDatabase
@@ -154,32 +164,131 @@ Namespace Teigha.DatabaseServices
         Public Sub Draw()
         End Sub
 
+        ''' <summary>The box around the entity. An entity without geometry of its own has no extents.</summary>
         Public Overridable ReadOnly Property GeometricExtents As Extents3d
             Get
-                Throw New NotImplementedException()
+                Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidExtents)
             End Get
         End Property
 
+        ''' <summary>Moves, turns, scales or mirrors the entity. The base is for entities without geometry of
+        ''' their own (a face record of a mesh): nothing to move.</summary>
         Public Overridable Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
-            Throw New NotImplementedException()
+            AssertWriteEnabled()
         End Sub
 
+        ''' <summary>Adds the entity's grip points; the base has none.</summary>
         Public Overridable Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
-            Throw New NotImplementedException()
         End Sub
 
+        ''' <summary>Adds the simpler entities the entity is made of (not in a database); the host can't
+        ''' explode every kind of entity.</summary>
         Public Overridable Sub Explode(entitySet As DBObjectCollection)
-            Throw New NotImplementedException()
+            Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotApplicable, "explode " & Me.GetType().Name)
         End Sub
 
+        ''' <summary>Joins the curves onto this one where their ends meet (polylines).</summary>
         Public Sub JoinEntities(otherEntities As Entity())
-            Throw New NotImplementedException()
+            AssertWriteEnabled()
+            If otherEntities Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
+            For Each e In otherEntities
+                If Not TypeOf e Is Curve Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "only curves can be joined")
+            Next
+            JoinCore(otherEntities)
         End Sub
 
-        ''' <summary>Adds the points where this entity meets the other one to points.</summary>
+        Friend Overridable Sub JoinCore(others As Entity())
+            Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotApplicable, "join onto " & Me.GetType().Name)
+        End Sub
+
+        ''' <summary>Adds the points where this entity meets the other one to points. The stand-in meets
+        ''' them in the XY projection; each point lies on this entity (its height too). Extend: the open ends
+        ''' of lines, arcs and polylines continue.</summary>
         Public Sub IntersectWith(entityPointer As Entity, intersectType As Intersect, points As Teigha.Geometry.Point3dCollection,
                                  thisGraphicSystemMarker As IntPtr, otherGraphicSystemMarker As IntPtr)
-            Throw New NotImplementedException()
+            If entityPointer Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
+            Dim a = Outline(), b = entityPointer.Outline()
+            Dim ea = If(intersectType = Intersect.ExtendThis OrElse intersectType = Intersect.ExtendBoth, ExtendFlagsOf(Me, a.Count), Nothing)
+            Dim eb = If(intersectType = Intersect.ExtendArgument OrElse intersectType = Intersect.ExtendBoth, ExtendFlagsOf(entityPointer, b.Count), Nothing)
+            For Each p In IntersectXY(a, b, ea, eb)
+                points.Add(p)
+            Next
+        End Sub
+
+        Private Shared Function ExtendFlagsOf(e As Entity, count As Integer) As List(Of Boolean())
+            Dim c = TryCast(e, Curve)
+            If c Is Nothing Then Return Nothing
+            Return c.ExtendFlags(count)
+        End Function
+
+        ' ---------------- what picking and selecting test against (host side) ----------------
+
+        ''' <summary>The lines and arcs that outline the entity (a text by its box, a block reference by its contents).</summary>
+        Friend Overridable Function Outline() As List(Of WSeg)
+            Return New List(Of WSeg)
+        End Function
+
+        ''' <summary>Closed XY outlines whose inside belongs to the entity (even-odd: inner ones are holes).</summary>
+        Friend Overridable Function Areas() As List(Of List(Of Teigha.Geometry.Point2d))
+            Return New List(Of List(Of Teigha.Geometry.Point2d))
+        End Function
+
+        ''' <summary>Single points of the entity (a point entity's position).</summary>
+        Friend Overridable Function PickPoints() As List(Of Teigha.Geometry.Point3d)
+            Return New List(Of Teigha.Geometry.Point3d)
+        End Function
+
+        ''' <summary>The distance in XY from p to the entity (0 inside its areas).</summary>
+        Friend Function PickDistanceXY(p As Teigha.Geometry.Point3d) As Double
+            Dim best = Double.MaxValue
+            Dim segs = Outline()
+            If segs.Count > 0 Then best = DistanceXY(segs, p)
+            For Each q In PickPoints()
+                best = Math.Min(best, Hyp(q.X - p.X, q.Y - p.Y))
+            Next
+            Dim ar = Areas()
+            If ar.Count > 0 AndAlso InsideXY(ar, p.X, p.Y) Then best = 0
+            Return best
+        End Function
+
+        ''' <summary>True when the entity lies wholly inside the XY box.</summary>
+        Friend Function InsideWindowXY(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Boolean
+            Dim e As Extents3d
+            Try
+                e = GeometricExtents
+            Catch ex As Teigha.Runtime.Exception
+                Return False
+            End Try
+            Return e.MinPoint.X >= x0 AndAlso e.MaxPoint.X <= x1 AndAlso e.MinPoint.Y >= y0 AndAlso e.MaxPoint.Y <= y1
+        End Function
+
+        ''' <summary>True when some part of the entity lies inside the XY box.</summary>
+        Friend Function CrossesWindowXY(x0 As Double, y0 As Double, x1 As Double, y1 As Double) As Boolean
+            If InsideWindowXY(x0, y0, x1, y1) Then Return True
+            Dim inBox = Function(p As Teigha.Geometry.Point3d) p.X >= x0 AndAlso p.X <= x1 AndAlso p.Y >= y0 AndAlso p.Y <= y1
+            If PickPoints().Any(inBox) Then Return True
+            Dim box As New List(Of WSeg) From {
+                WSeg.Straight(New Teigha.Geometry.Point3d(x0, y0, 0), New Teigha.Geometry.Point3d(x1, y0, 0), 0, 1),
+                WSeg.Straight(New Teigha.Geometry.Point3d(x1, y0, 0), New Teigha.Geometry.Point3d(x1, y1, 0), 0, 1),
+                WSeg.Straight(New Teigha.Geometry.Point3d(x1, y1, 0), New Teigha.Geometry.Point3d(x0, y1, 0), 0, 1),
+                WSeg.Straight(New Teigha.Geometry.Point3d(x0, y1, 0), New Teigha.Geometry.Point3d(x0, y0, 0), 0, 1)}
+            For Each s In Outline()
+                If inBox(s.P0) OrElse inBox(s.P1) Then Return True
+                If IntersectXY(New List(Of WSeg) From {s}, box, Nothing, Nothing).Count > 0 Then Return True
+            Next
+            Dim ar = Areas()
+            Return ar.Count > 0 AndAlso InsideXY(ar, x0, y0)
+        End Function
+
+        ''' <summary>Takes over the layer, colour, linetype, linetype scale, line weight and visibility
+        ''' (for the entities that offsets and explode make).</summary>
+        Friend Sub CopyPropertiesFrom(e As Entity)
+            _layer = e._layer
+            _color = e._color
+            _linetype = e._linetype
+            _linetypeScale = e._linetypeScale
+            _lineWeight = e._lineWeight
+            _visible = e._visible
         End Sub
 
         ''' <summary>Shows the entity highlighted. The stand-in host has no display, so there is nothing to show.</summary>

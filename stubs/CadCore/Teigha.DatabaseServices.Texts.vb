@@ -35,7 +35,41 @@ Namespace Teigha.DatabaseServices
             AssertWriteEnabled()
             _position = _position.TransformBy(transform)
         End Sub
+
+        Friend Overrides Function PickPoints() As List(Of Teigha.Geometry.Point3d)
+            Return New List(Of Teigha.Geometry.Point3d) From {_position}
+        End Function
     End Class
+
+    ''' <summary>The box a text takes: its width is estimated from the height and the count of characters
+    ''' (the stand-in has no fonts).</summary>
+    Friend Module TextBoxes
+        ''' <summary>Width of one character in text heights.</summary>
+        Friend Const CharWidth As Double = 0.7
+
+        ''' <summary>The four corners (world) of a box of width w and height h whose corner (x0, y0) (in the
+        ''' text's frame: along the base line, up) lies at the reference point.</summary>
+        Friend Function Corners(reference As Teigha.Geometry.Point3d, normal As Teigha.Geometry.Vector3d, rotation As Double,
+                                x0 As Double, y0 As Double, w As Double, h As Double) As List(Of Teigha.Geometry.Point3d)
+            Dim o As New Ocs(normal)
+            Dim dx = o.VectorToWorld(Math.Cos(rotation), Math.Sin(rotation))
+            Dim dy = o.VectorToWorld(-Math.Sin(rotation), Math.Cos(rotation))
+            Dim at = Function(x As Double, y As Double) reference + dx.MultiplyBy(x) + dy.MultiplyBy(y)
+            Return New List(Of Teigha.Geometry.Point3d) From {at(x0, y0), at(x0 + w, y0), at(x0 + w, y0 + h), at(x0, y0 + h)}
+        End Function
+
+        Friend Function BoxOutline(c As List(Of Teigha.Geometry.Point3d)) As List(Of WSeg)
+            Dim r As New List(Of WSeg)
+            For i = 0 To 3
+                r.Add(WSeg.Straight(c(i), c((i + 1) Mod 4), i, i + 1))
+            Next
+            Return r
+        End Function
+
+        Friend Function BoxArea(c As List(Of Teigha.Geometry.Point3d)) As List(Of List(Of Teigha.Geometry.Point2d))
+            Return New List(Of List(Of Teigha.Geometry.Point2d)) From {c.Select(Function(p) New Teigha.Geometry.Point2d(p.X, p.Y)).ToList()}
+        End Function
+    End Module
 
     ''' <summary>A single-line text.</summary>
     Public Class DBText
@@ -162,9 +196,59 @@ Namespace Teigha.DatabaseServices
             stretchPoints.Add(If(IsDefaultAlignment, _position, _alignmentPoint))
         End Sub
 
+        Friend ReadOnly Property NormalInternal As Teigha.Geometry.Vector3d
+            Get
+                Return _normal
+            End Get
+        End Property
+
+        ''' <summary>The corners of the text's box (world).</summary>
+        Friend Function BoxCorners() As List(Of Teigha.Geometry.Point3d)
+            Dim n = If(_textString, "").Length
+            Dim w = _height * CharWidth * n
+            Dim reference = If(IsDefaultAlignment, _position, _alignmentPoint)
+            Dim x0 = 0.0, y0 = 0.0
+            Select Case _horizontalMode
+                Case TextHorizontalMode.TextCenter
+                    x0 = -w / 2
+                Case TextHorizontalMode.TextRight
+                    x0 = -w
+                Case TextHorizontalMode.TextMid
+                    x0 = -w / 2
+                    y0 = -_height / 2
+                Case TextHorizontalMode.TextAlign, TextHorizontalMode.TextFit
+                    ' the text fills the base line from the position to the alignment point
+                    reference = _position
+                    w = _position.DistanceTo(_alignmentPoint)
+            End Select
+            If _horizontalMode <> TextHorizontalMode.TextMid Then
+                Select Case _verticalMode
+                    Case TextVerticalMode.TextVerticalMid
+                        y0 = -_height / 2
+                    Case TextVerticalMode.TextTop
+                        y0 = -_height
+                End Select
+            End If
+            Return Corners(reference, _normal, _rotation, x0, y0, w, _height)
+        End Function
+
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return Extents3d.Around(BoxCorners())
+            End Get
+        End Property
+
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Return BoxOutline(BoxCorners())
+        End Function
+
+        Friend Overrides Function Areas() As List(Of List(Of Teigha.Geometry.Point2d))
+            Return BoxArea(BoxCorners())
+        End Function
+
+        ''' <summary>Moves, turns and scales the text; a mirror turns its plane over, so that it reads mirrored.</summary>
         Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
             AssertWriteEnabled()
-            If IsMirroring(transform) Then Throw New NotImplementedException()
             Dim oldOcs As New Ocs(_normal)
             Dim s = UniformScaleInPlane(transform, oldOcs)
             Dim dir = oldOcs.VectorToWorld(Math.Cos(_rotation), Math.Sin(_rotation)).TransformBy(transform)
@@ -211,6 +295,55 @@ Namespace Teigha.DatabaseServices
 
         Private _location As Teigha.Geometry.Point3d
         Private _contents As String = ""
+        ' kept for drawing files and the text's box
+        Friend _textHeight As Double = 2.5
+        Friend _width As Double
+        Friend _attachment As Integer = 1
+        Friend _rotation As Double
+        Friend _normal As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.ZAxis
+
+        ''' <summary>The corners of the text's box (world): lines 5/3 of the height apart; attachment 1 .. 9 =
+        ''' top/middle/bottom × left/centre/right.</summary>
+        Friend Function BoxCorners() As List(Of Teigha.Geometry.Point3d)
+            Dim lines = Text.Replace(vbCrLf, vbLf).Split(ChrW(10))
+            Dim w = Math.Max(_width, _textHeight * CharWidth * lines.Max(Function(l) l.Length))
+            Dim h = _textHeight * (1 + (lines.Length - 1) * 5.0 / 3.0)
+            Dim col = (_attachment - 1) Mod 3, row = (_attachment - 1) \ 3
+            Return Corners(_location, _normal, _rotation, -w * col / 2, -h * (2 - row) / 2, w, h)
+        End Function
+
+        Public Overrides ReadOnly Property GeometricExtents As Extents3d
+            Get
+                Return Extents3d.Around(BoxCorners())
+            End Get
+        End Property
+
+        Friend Overrides Function Outline() As List(Of WSeg)
+            Return BoxOutline(BoxCorners())
+        End Function
+
+        Friend Overrides Function Areas() As List(Of List(Of Teigha.Geometry.Point2d))
+            Return BoxArea(BoxCorners())
+        End Function
+
+        Public Overrides Sub GetStretchPoints(stretchPoints As Teigha.Geometry.Point3dCollection)
+            stretchPoints.Add(_location)
+        End Sub
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            Dim oldOcs As New Ocs(_normal)
+            Dim s = UniformScaleInPlane(transform, oldOcs)
+            Dim dir = oldOcs.VectorToWorld(Math.Cos(_rotation), Math.Sin(_rotation)).TransformBy(transform)
+            Dim n = oldOcs.XAxis.TransformBy(transform).Cross(oldOcs.YAxis.TransformBy(transform)).Normalized()
+            Dim newOcs As New Ocs(n)
+            _location = _location.TransformBy(transform)
+            _textHeight *= s
+            _width *= s
+            _normal = n
+            _rotation = Math.Atan2(dir.Dot(newOcs.YAxis), dir.Dot(newOcs.XAxis))
+            If _rotation < 0 Then _rotation += 2 * Math.PI
+        End Sub
 
         Public Sub New()
         End Sub
