@@ -56,6 +56,31 @@ Namespace Bricscad.ApplicationServices
             Return formToShow.ShowDialog()
         End Function
 
+        ''' <summary>
+        ''' Drags data onto the drawing: the host asks for the drop position as a point typed in drawing
+        ''' coordinates ("Drop point: "; ESC cancels the drop), pans the view to it when it lies outside,
+        ''' and calls the target's OnDrop with the data and the screen coordinates of that point
+        ''' (Editor.PointToScreen; Editor.PointToWorld turns them back). Answers the effect of the drop
+        ''' (None when cancelled).
+        ''' </summary>
+        Public Shared Function DoDragDrop(dragSource As Object, data As Object, allowedEffects As System.Windows.Forms.DragDropEffects,
+                                          target As Bricscad.Windows.DropTarget) As System.Windows.Forms.DragDropEffects
+            Dim doc = s_documentManager.MdiActiveDocument
+            If doc Is Nothing OrElse target Is Nothing OrElse data Is Nothing Then Return System.Windows.Forms.DragDropEffects.None
+            Dim ed = doc.Editor
+            Dim r = ed.GetPoint(New Bricscad.EditorInput.PromptPointOptions("Drop point: "))
+            If r.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return System.Windows.Forms.DragDropEffects.None
+            Dim world = r.Value.TransformBy(ed.CurrentUserCoordinateSystem)
+            ed.ShowPoint(world)
+            Dim screen = ed.PointToScreen(world, 0)
+            Dim dataObject = TryCast(data, System.Windows.Forms.IDataObject)
+            If dataObject Is Nothing Then dataObject = New System.Windows.Forms.DataObject(data)
+            Dim effect = If((allowedEffects And System.Windows.Forms.DragDropEffects.Copy) <> 0, System.Windows.Forms.DragDropEffects.Copy, allowedEffects)
+            Dim e As New System.Windows.Forms.DragEventArgs(dataObject, 0, screen.X, screen.Y, allowedEffects, effect)
+            target.OnDrop(e)
+            Return e.Effect
+        End Function
+
         ''' <summary>The value of a system variable; the active document's variables first.</summary>
         Public Shared Function GetSystemVariable(name As String) As Object
             Dim doc = s_documentManager.MdiActiveDocument
@@ -243,6 +268,9 @@ Namespace Bricscad.ApplicationServices
         Private _isDisposed As Boolean
         Private ReadOnly _variables As Dictionary(Of String, Object) = CadHost.HostInfo.DocumentVariables()
 
+        ''' <summary>Raised when the pick-first selection changes.</summary>
+        Public Event ImpliedSelectionChanged As EventHandler
+
         Public Event CommandWillStart As EventHandler(Of CommandEventArgs)
         Public Event CommandEnded As EventHandler(Of CommandEventArgs)
         Public Event CommandCancelled As EventHandler(Of CommandEventArgs)
@@ -357,6 +385,16 @@ Namespace Bricscad.ApplicationServices
         Friend Sub Closed()
             _isDisposed = True
             If _window IsNot Nothing AndAlso Not _window.Form.IsDisposed Then _window.Form.Dispose()
+        End Sub
+
+        Friend Sub OnImpliedSelectionChanged()
+            RaiseEvent ImpliedSelectionChanged(Me, EventArgs.Empty)
+        End Sub
+
+        ''' <summary>Sets the current view: its centre and height in drawing units (VIEWCTR, VIEWSIZE).</summary>
+        Friend Sub SetViewInternal(center As Teigha.Geometry.Point3d, height As Double)
+            _variables("VIEWCTR") = center
+            _variables("VIEWSIZE") = height
         End Sub
 
         Friend Sub OnCommandWillStart(globalName As String)

@@ -112,6 +112,85 @@ Namespace Bricscad.EditorInput
         End Sub
 
         Public Property MessageForAdding As String = ""
+        Public Property MessageForRemoval As String = ""
+        ''' <summary>The selection ends after the first pick or option that selects something.</summary>
+        Public Property SingleOnly As Boolean
+    End Class
+
+    Public Class PromptPointOptions
+        Inherits PromptOptions
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Property AllowNone As Boolean
+        Public Property UseBasePoint As Boolean
+        Public Property BasePoint As Teigha.Geometry.Point3d
+    End Class
+
+    Public Class PromptCornerOptions
+        Inherits PromptOptions
+
+        Public Sub New(message As String, basePoint As Teigha.Geometry.Point3d)
+            MyBase.New(message)
+            Me.BasePoint = basePoint
+        End Sub
+
+        Public Property BasePoint As Teigha.Geometry.Point3d
+        Public Property AllowNone As Boolean
+    End Class
+
+    Public Class PromptAngleOptions
+        Inherits PromptOptions
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Property AllowNone As Boolean
+        Public Property UseBasePoint As Boolean
+        Public Property BasePoint As Teigha.Geometry.Point3d
+    End Class
+
+    Public Class PromptEntityOptions
+        Inherits PromptOptions
+
+        Friend ReadOnly AllowedClasses As New List(Of Tuple(Of Type, Boolean))
+        Friend RejectMessage As String = "Invalid object selected."
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Property AllowNone As Boolean
+
+        Public Sub SetRejectMessage(message As String)
+            RejectMessage = If(message, "")
+        End Sub
+
+        ''' <summary>Only entities of the class are accepted (exactMatch False: derived classes too).</summary>
+        Public Sub AddAllowedClass(type As Type, exactMatch As Boolean)
+            AllowedClasses.Add(Tuple.Create(type, exactMatch))
+        End Sub
+
+        Friend Function Accepts(ent As Teigha.DatabaseServices.DBObject) As Boolean
+            If AllowedClasses.Count = 0 Then Return True
+            Return AllowedClasses.Any(Function(a) If(a.Item2, ent.GetType() Is a.Item1, a.Item1.IsAssignableFrom(ent.GetType())))
+        End Function
+    End Class
+
+    Public Class PromptNestedEntityOptions
+        Inherits PromptOptions
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+
+        Public Property AllowNone As Boolean
+        ''' <summary>Pick at NonInteractivePickPoint without asking.</summary>
+        Public Property UseNonInteractivePickPoint As Boolean
+        Public Property NonInteractivePickPoint As Teigha.Geometry.Point3d
     End Class
 
     ' ---------------- results ----------------
@@ -156,7 +235,47 @@ Namespace Bricscad.EditorInput
             Me.ObjectId = objectId
         End Sub
 
+        Friend Sub New(status As PromptStatus, stringResult As String, objectId As Teigha.DatabaseServices.ObjectId, pickedPoint As Teigha.Geometry.Point3d)
+            Me.New(status, stringResult, objectId)
+            Me.PickedPoint = pickedPoint
+        End Sub
+
         Public ReadOnly Property ObjectId As Teigha.DatabaseServices.ObjectId
+        ''' <summary>The point that picked the entity (UCS).</summary>
+        Public ReadOnly Property PickedPoint As Teigha.Geometry.Point3d
+    End Class
+
+    ''' <summary>An entity picked inside block references: the entity of the block definition, the
+    ''' transform from the definition to the drawing, the references it lies in (innermost first).</summary>
+    Public Class PromptNestedEntityResult
+        Inherits PromptEntityResult
+
+        Private ReadOnly _containers As Teigha.DatabaseServices.ObjectId()
+
+        Friend Sub New(status As PromptStatus, stringResult As String, objectId As Teigha.DatabaseServices.ObjectId, pickedPoint As Teigha.Geometry.Point3d,
+                       transform As Teigha.Geometry.Matrix3d, containers As Teigha.DatabaseServices.ObjectId())
+            MyBase.New(status, stringResult, objectId, pickedPoint)
+            Me.Transform = transform
+            _containers = If(containers, New Teigha.DatabaseServices.ObjectId() {})
+        End Sub
+
+        Public ReadOnly Property Transform As Teigha.Geometry.Matrix3d
+
+        Public Function GetContainers() As Teigha.DatabaseServices.ObjectId()
+            Return CType(_containers.Clone(), Teigha.DatabaseServices.ObjectId())
+        End Function
+    End Class
+
+    Public Class PromptPointResult
+        Inherits PromptResult
+
+        Friend Sub New(status As PromptStatus, stringResult As String, value As Teigha.Geometry.Point3d)
+            MyBase.New(status, stringResult)
+            Me.Value = value
+        End Sub
+
+        ''' <summary>The point (UCS).</summary>
+        Public ReadOnly Property Value As Teigha.Geometry.Point3d
     End Class
 
     Public Class PromptSelectionResult
@@ -209,21 +328,37 @@ Namespace Bricscad.EditorInput
 
     ' ---------------- events ----------------
 
-    ''' <summary>The arguments of the editor's SelectionAdded event, which the host stand-in does not raise yet.</summary>
+    ''' <summary>The arguments of the editor's SelectionAdded event: the objects just added and the whole selection.</summary>
     Public Class SelectionAddedEventArgs
         Inherits EventArgs
+
+        Friend Sub New(added As SelectionSet, selection As SelectionSet)
+            AddedObjects = added
+            Me.Selection = selection
+        End Sub
+
+        Public ReadOnly Property AddedObjects As SelectionSet
+        Public ReadOnly Property Selection As SelectionSet
     End Class
 
-    ''' <summary>The arguments of the editor's SelectionRemoved event, which the host stand-in does not raise yet.</summary>
+    ''' <summary>The arguments of the editor's SelectionRemoved event: the objects just removed and the selection left.</summary>
     Public Class SelectionRemovedEventArgs
         Inherits EventArgs
+
+        Friend Sub New(removed As SelectionSet, selection As SelectionSet)
+            RemovedObjects = removed
+            Me.Selection = selection
+        End Sub
+
+        Public ReadOnly Property RemovedObjects As SelectionSet
+        Public ReadOnly Property Selection As SelectionSet
     End Class
 
     ' ---------------- the editor ----------------
 
     ''' <summary>The editor of a document: the command line's messages and prompts, the implied
     ''' (pick-first) selection.</summary>
-    Public NotInheritable Class Editor
+    Partial Public NotInheritable Class Editor
 
         Private _implied As Teigha.DatabaseServices.ObjectId() = New Teigha.DatabaseServices.ObjectId() {}
 
@@ -262,17 +397,6 @@ Namespace Bricscad.EditorInput
 
         ''' <summary>Brings the drawing's display up to date. The host stand-in has no display to refresh.</summary>
         Public Sub UpdateScreen()
-        End Sub
-
-        ' ---- implied selection ----
-
-        Public Function SelectImplied() As PromptSelectionResult
-            If _implied.Length = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
-            Return New PromptSelectionResult(PromptStatus.OK, New SelectionSet(_implied))
-        End Function
-
-        Public Sub SetImpliedSelection(selectedObjects As Teigha.DatabaseServices.ObjectId())
-            _implied = If(selectedObjects, New Teigha.DatabaseServices.ObjectId() {}).Distinct().ToArray()
         End Sub
 
         ' ---- prompts ----
@@ -372,26 +496,6 @@ Namespace Bricscad.EditorInput
             Loop
         End Function
 
-        ''' <summary>Picks one entity. Typing a point that picks the entity under it is not there yet.</summary>
-        Public Function GetEntity(message As String) As PromptEntityResult
-            Do
-                Dim line = Ask(If(message, ""), False)
-                If line Is Nothing Then Return New PromptEntityResult(PromptStatus.Cancel, "", Teigha.DatabaseServices.ObjectId.Null)
-                Dim pnt As Teigha.Geometry.Point3d
-                If TryParsePoint(line, pnt) Then Throw New NotImplementedException()
-                Say("Requires a point.")
-            Loop
-        End Function
-
-        ''' <summary>Selects objects. Enter with nothing selected answers Error; selecting by typed
-        ''' points or options is not there yet.</summary>
-        Public Function GetSelection(options As PromptSelectionOptions) As PromptSelectionResult
-            Dim line = Ask(If(String.IsNullOrEmpty(options.MessageForAdding), "Select entities: ", options.MessageForAdding), False)
-            If line Is Nothing Then Return New PromptSelectionResult(PromptStatus.Cancel, Nothing)
-            If line.Length = 0 Then Return New PromptSelectionResult(PromptStatus.Error, Nothing)
-            Throw New NotImplementedException()
-        End Function
-
         ' ---------------- host side ----------------
 
         ''' <summary>Set when a prompt of the running command was cancelled.</summary>
@@ -421,7 +525,7 @@ Namespace Bricscad.EditorInput
             Return line
         End Function
 
-        Private Shared Function IsCancel(line As String) As Boolean
+        Friend Shared Function IsCancel(line As String) As Boolean
             Dim t = line.Trim()
             Return line.IndexOf(ChrW(27)) >= 0 OrElse t = "^C" OrElse String.Equals(t, "ESC", StringComparison.OrdinalIgnoreCase)
         End Function
@@ -436,13 +540,21 @@ Namespace Bricscad.EditorInput
 
         ''' <summary>"x,y" or "x,y,z" in the current UCS, answered in world coordinates.</summary>
         Private Function TryParsePoint(text As String, ByRef point As Teigha.Geometry.Point3d) As Boolean
+            If Not TryParseUcsPoint(text, point) Then Return False
+            point = point.TransformBy(CurrentUserCoordinateSystem)
+            Return True
+        End Function
+
+        ''' <summary>"x,y" or "x,y,z" as typed (UCS).</summary>
+        Friend Shared Function TryParseUcsPoint(text As String, ByRef point As Teigha.Geometry.Point3d) As Boolean
+            If text Is Nothing Then Return False
             Dim parts = text.Split(","c)
             If parts.Length < 2 OrElse parts.Length > 3 Then Return False
             Dim xyz(2) As Double
             For i = 0 To parts.Length - 1
                 If Not TryParseDouble(parts(i).Trim(), xyz(i)) Then Return False
             Next
-            point = New Teigha.Geometry.Point3d(xyz(0), xyz(1), xyz(2)).TransformBy(CurrentUserCoordinateSystem)
+            point = New Teigha.Geometry.Point3d(xyz(0), xyz(1), xyz(2))
             Return True
         End Function
     End Class

@@ -20,13 +20,18 @@ Namespace CadHost
                 {"CPROFILE", "Default"},
                 {"OSMODE", CShort(0)},
                 {"BACKGROUNDPLOT", CShort(0)},
-                {"OFFSETGAPTYPE", CShort(0)}}
+                {"OFFSETGAPTYPE", CShort(0)},
+                {"PICKBOX", CShort(3)},
+                {"SCREENSIZE", New Teigha.Geometry.Point2d(1000, 800)}}
         End Function
 
-        ''' <summary>The system variables kept per drawing with their start values (CLAYER comes from the database).</summary>
+        ''' <summary>The system variables kept per drawing with their start values (CLAYER comes from the
+    ''' database). The view of a new drawing shows 0,0 .. 100,80.</summary>
         Friend Function DocumentVariables() As Dictionary(Of String, Object)
             Return New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase) From {
-                {"CTAB", "Model"}}
+                {"CTAB", "Model"},
+                {"VIEWCTR", New Teigha.Geometry.Point3d(50, 40, 0)},
+                {"VIEWSIZE", 80.0}}
         End Function
     End Module
 

@@ -21,14 +21,18 @@
 '                                              ' from the reader until QUIT or the end of the input
 '   host.RegisterPlugInCommands(asm)          ' registers the assembly's commands only, without Initialize
 '                                              ' (tests and tries start the plug-in behind its licence check)
+'   host.TypeAhead("12,5")                     ' types answers for prompts that come outside a command
+'                                              ' (the drop point of Application.DoDragDrop)
 '   host.Quit()                                ' closes the documents and calls Terminate of the
 '                                              ' initialized extension applications
 '   host.CommandNames, host.LastException      ' the registered global command names, the last exception
 '                                              ' that a command or Initialize threw (Nothing when none)
 '
 ' A command line is a command name, optionally with leading "_" and/or "." (as "_.LINE"); the text
-' after a space stays typed ahead for the prompts. Prompt answers: see Bricscad.EditorInput (ESC
-' character, "^C" or "ESC" cancels; an empty line is Enter).
+' after a space stays typed ahead for the prompts. A point "x,y" typed instead of a command selects the
+' entity under it into the pick-first selection (as a click at the command prompt), ESC clears that
+' selection. Prompt answers: see Bricscad.EditorInput (ESC character, "^C" or "ESC" cancels; an empty
+' line is Enter).
 Namespace CadHost
 
     ''' <summary>A registered command: its global name, flags and method.</summary>
@@ -245,6 +249,14 @@ Namespace CadHost
             End Try
         End Sub
 
+        ''' <summary>Types the lines ahead, as answers for prompts that come outside a command (the drop
+        ''' point of a drag from a palette, a prompt of a palette button); they are read before the input.</summary>
+        Public Sub TypeAhead(ParamArray lines As String())
+            For Each l In If(lines, New String() {})
+                s_commandLine.TypeAtEnd(l, True)
+            Next
+        End Sub
+
         ''' <summary>Closes every document (DocumentToBeDestroyed each) and calls Terminate of the
         ''' extension applications whose Initialize succeeded; exceptions are reported.</summary>
         Public Sub Quit()
@@ -276,10 +288,28 @@ Namespace CadHost
             Return name.TrimStart("_"c, "."c).ToUpperInvariant()
         End Function
 
-        ''' <summary>Runs a command line: the first word names the command, the rest stays typed ahead.</summary>
+        ''' <summary>Runs a command line: the first word names the command, the rest stays typed ahead. A
+        ''' point picks into the pick-first selection (see Editor), ESC clears it.</summary>
         Private Sub ExecuteLine(line As String)
             Dim text = If(line, "").Trim()
             If text.Length = 0 Then Return
+            Dim pnt As Teigha.Geometry.Point3d
+            Dim cancel = Bricscad.EditorInput.Editor.IsCancel(text)
+            If cancel OrElse Bricscad.EditorInput.Editor.TryParseUcsPoint(text, pnt) Then
+                Dim activeDoc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+                If activeDoc Is Nothing Then Return
+                Try
+                    If cancel Then
+                        activeDoc.Editor.ClearPickFirst()
+                    Else
+                        activeDoc.Editor.PickAtCommandPrompt(text)
+                    End If
+                    activeDoc.Editor.OnEnteringQuiescentState()
+                Catch ex As System.Exception
+                    ReportException("selecting at the command prompt", ex)
+                End Try
+                Return
+            End If
             Dim sp = text.IndexOf(" "c)
             If sp > 0 Then
                 s_commandLine.TypeAhead(text.Substring(sp + 1).Trim())
@@ -302,6 +332,14 @@ Namespace CadHost
             Dim ed = doc.Editor
             Dim outerCancelled = ed.CancelledInCommand
             ed.CancelledInCommand = False
+            ' a command without UsePickSet ends the pick-first selection; one with it may take it
+            Dim outerPickFirst = ed.PickFirstUsable
+            If (info.Flags And Teigha.Runtime.CommandFlags.UsePickSet) = 0 Then
+                ed.DropPickFirst()
+                ed.PickFirstUsable = False
+            Else
+                ed.PickFirstUsable = True
+            End If
             doc.RunningCommands.Add(info.GlobalName)
             Dim failed As System.Exception = Nothing
             Try
@@ -325,6 +363,7 @@ Namespace CadHost
                 failed = Unwrap(ex)
             End Try
             doc.RunningCommands.RemoveAt(doc.RunningCommands.Count - 1)
+            ed.PickFirstUsable = outerPickFirst
             Dim cancelled = ed.CancelledInCommand
             ed.CancelledInCommand = outerCancelled
             Try

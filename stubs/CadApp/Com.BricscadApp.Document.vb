@@ -24,7 +24,8 @@ Namespace BricscadApp
         Private ReadOnly _getVariable As Func(Of String, Object)
         Private ReadOnly _setVariable As Action(Of String, Object)
         Private ReadOnly _layers As BricscadDb.AcadLayers
-        Private ReadOnly _plot As New AcadPlot()
+        Private ReadOnly _plot As AcadPlot
+        Private ReadOnly _database As Teigha.DatabaseServices.Database
         Private ReadOnly _plotConfigurations As New BricscadDb.AcadPlotConfigurations()
         Private ReadOnly _modelSpace As New BricscadDb.AcadModelSpace()
         Private _activeViewport As New BricscadDb.AcadViewport()
@@ -43,7 +44,22 @@ Namespace BricscadApp
             _getVariable = getVariable
             _setVariable = setVariable
             _layers = New BricscadDb.AcadLayers(database)
+            _database = database
+            _plot = New AcadPlot(Me)
         End Sub
+
+        Friend ReadOnly Property Database As Teigha.DatabaseServices.Database
+            Get
+                Return _database
+            End Get
+        End Property
+
+        ''' <summary>The plot device (PC3 name) of the layout of that name.</summary>
+        Friend Function LayoutPlotConfigurationName(layoutName As String) As String
+            Dim layouts = DirectCast(_database.LayoutDictionaryId.Target, Teigha.DatabaseServices.DBDictionary)
+            If Not layouts.Contains(layoutName) Then Throw New ArgumentException("Das Layout '" & layoutName & "' gibt es nicht.", NameOf(layoutName))
+            Return DirectCast(layouts.GetAt(layoutName).Target, Teigha.DatabaseServices.Layout).PlotConfigurationName
+        End Function
 
         Public ReadOnly Property Application As AcadApplication Implements IAcadDocument.Application
             Get

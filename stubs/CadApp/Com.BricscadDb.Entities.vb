@@ -47,14 +47,15 @@ Namespace BricscadDb
 
         ''' <summary>
         ''' The COM object of a database object (the host's DBObject.AcadObject): a 2D polyline gives an
-        ''' IAcadPolyline, a circle an AcadCircle, any other entity an AcadEntity.
+        ''' IAcadPolyline, a circle an AcadCircle, any other entity an AcadEntity; other objects have none here.
         ''' </summary>
         Public Shared Function FromDBObject(obj As Teigha.DatabaseServices.DBObject) As Object
             If obj Is Nothing Then Throw New ArgumentNullException(NameOf(obj))
             If TypeOf obj Is Teigha.DatabaseServices.Polyline2d Then Return New AcadPolyline(DirectCast(obj, Teigha.DatabaseServices.Polyline2d))
             If TypeOf obj Is Teigha.DatabaseServices.Circle Then Return New AcadCircle(DirectCast(obj, Teigha.DatabaseServices.Circle))
             If TypeOf obj Is Teigha.DatabaseServices.Entity Then Return New AcadEntity(DirectCast(obj, Teigha.DatabaseServices.Entity))
-            Throw New NotImplementedException()
+            ' the stand-in has COM objects for entities only
+            Throw New ArgumentException("Kein COM-Objekt für " & obj.GetType().Name & ".", NameOf(obj))
         End Function
 
         Public ReadOnly Property Layer As String Implements IAcadEntity.Layer

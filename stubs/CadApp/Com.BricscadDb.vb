@@ -78,20 +78,55 @@ Namespace BricscadDb
             _windowUpperRight = CType(ur.Clone(), Double())
         End Sub
 
+        ''' <summary>The window set by SetWindowToPlot as {x0, y0, x1, y1}; Nothing while none is set.</summary>
+        Friend ReadOnly Property Window As Double()
+            Get
+                If _windowLowerLeft Is Nothing Then Return Nothing
+                Return {_windowLowerLeft(0), _windowLowerLeft(1), _windowUpperRight(0), _windowUpperRight(1)}
+            End Get
+        End Property
+
+        ''' <summary>The paper sizes of the stand-in's plot device: ISO A0 .. A4, upright and across
+        ''' (canonical name, local name, width and height in millimetres).</summary>
+        Private Shared ReadOnly s_papers As Tuple(Of String, String, Double, Double)() = MakePapers()
+
+        Private Shared Function MakePapers() As Tuple(Of String, String, Double, Double)()
+            Dim sizes = {Tuple.Create("A0", 841.0, 1189.0), Tuple.Create("A1", 594.0, 841.0), Tuple.Create("A2", 420.0, 594.0),
+                         Tuple.Create("A3", 297.0, 420.0), Tuple.Create("A4", 210.0, 297.0)}
+            Dim r As New List(Of Tuple(Of String, String, Double, Double))
+            Dim inv = Globalization.CultureInfo.InvariantCulture
+            For Each sz In sizes
+                For Each wh In {Tuple.Create(sz.Item2, sz.Item3), Tuple.Create(sz.Item3, sz.Item2)}
+                    Dim dims = wh.Item1.ToString("0.00", inv) & "_x_" & wh.Item2.ToString("0.00", inv)
+                    r.Add(Tuple.Create("ISO_" & sz.Item1 & "_(" & dims & "_MM)", "ISO " & sz.Item1 & " (" & dims.Replace("_", " ") & " MM)", wh.Item1, wh.Item2))
+                Next
+            Next
+            Return r.ToArray()
+        End Function
+
+        ''' <summary>The canonical names of the paper sizes the plot device offers (a String array).</summary>
         Public Function GetCanonicalMediaNames() As Object
-            Throw New NotImplementedException()
+            Return s_papers.Select(Function(p) p.Item1).ToArray()
         End Function
 
+        ''' <summary>The local name of a paper size given by its canonical name.</summary>
         Public Function GetLocaleMediaName(name As String) As String
-            Throw New NotImplementedException()
+            Dim p = s_papers.FirstOrDefault(Function(x) x.Item1 = name)
+            If p Is Nothing Then Throw New ArgumentException("Das Papierformat '" & name & "' gibt es nicht.", NameOf(name))
+            Return p.Item2
         End Function
 
+        ''' <summary>Reads the plot device's description again. The stand-in's device description is fixed,
+        ''' so there is nothing new to read.</summary>
         Public Sub RefreshPlotDeviceInfo()
-            Throw New NotImplementedException()
         End Sub
 
+        ''' <summary>The width and height (mm) of the paper set in CanonicalMediaName.</summary>
         Public Sub GetPaperSize(ByRef width As Double, ByRef height As Double)
-            Throw New NotImplementedException()
+            Dim p = s_papers.FirstOrDefault(Function(x) x.Item1 = CanonicalMediaName)
+            If p Is Nothing Then Throw New InvalidOperationException("Kein Papierformat eingestellt ('" & CanonicalMediaName & "').")
+            width = p.Item3
+            height = p.Item4
         End Sub
 
         ''' <summary>Takes over the plot settings of another configuration.</summary>

@@ -1053,7 +1053,8 @@ Namespace Teigha.DatabaseServices
         End Function
 
         Private Function Path() As BulgePath
-            If _type <> Poly2dType.SimplePoly Then Throw New NotImplementedException()
+            ' the stand-in computes no fit or spline curves (drawing files bring their generated vertices as a simple polyline)
+            If _type <> Poly2dType.SimplePoly Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotApplicable, "curve-fit and spline polylines")
             Return New BulgePath(_points, _bulges, _closed, _elevation, _normal)
         End Function
 

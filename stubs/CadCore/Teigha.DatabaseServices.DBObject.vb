@@ -312,6 +312,7 @@ Namespace Teigha.DatabaseServices
                 Case "Polyline" : Return {"AcDbPolyline", "LWPOLYLINE"}
                 Case "Polyline2d" : Return {"AcDb2dPolyline", "POLYLINE"}
                 Case "Line" : Return {"AcDbLine", "LINE"}
+                Case "Arc" : Return {"AcDbArc", "ARC"}
                 Case "Circle" : Return {"AcDbCircle", "CIRCLE"}
                 Case "DBPoint" : Return {"AcDbPoint", "POINT"}
                 Case "DBText" : Return {"AcDbText", "TEXT"}

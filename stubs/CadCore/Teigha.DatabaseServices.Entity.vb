@@ -48,6 +48,11 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
+        ''' <summary>The DXF name of the entity's class (as ObjectId.ObjectClass.DxfName).</summary>
+        Friend Function ObjectClassDxfName() As String
+            Return ClassOf(Me.GetType()).DxfName
+        End Function
+
         ''' <summary>The layer name as stored (no look-up).</summary>
         Friend Property LayerNameInternal As String
             Get
