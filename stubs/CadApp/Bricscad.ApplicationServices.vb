@@ -199,6 +199,7 @@ Namespace Bricscad.ApplicationServices
             If Not IO.File.Exists(fullName) Then Throw New IO.FileNotFoundException("Drawing file not found", fullName)
             Dim db As New Teigha.DatabaseServices.Database(False, False)
             db.ReadDwgFile(fullName, If(forReadOnly, IO.FileShare.ReadWrite, IO.FileShare.Read), True, Nothing)
+            If db.SkippedOnRead.Length > 0 Then CadHost.Host.CommandLine.Write("Not read from " & IO.Path.GetFileName(fullName) & ": " & db.SkippedOnRead & vbLf)
             Return AddDocument(New Document(db, fullName))
         End Function
 

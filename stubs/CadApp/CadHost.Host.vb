@@ -86,6 +86,8 @@ Namespace CadHost
             s_commandLine.Output = Console.Out
             s_commandLine.Input = IO.TextReader.Null
             Teigha.DatabaseServices.DBObject.AcadObjectFactory = AddressOf BricscadDb.AcadEntity.FromDBObject
+            Teigha.DatabaseServices.HostApplicationServices.SupportPathProvider =
+                Function() DirectCast(Bricscad.ApplicationServices.Application.AcadApplication, BricscadApp.AcadApplication).Preferences.Files.SupportPath
             Dim host As New Host()
             s_current = host
             If String.IsNullOrEmpty(drawingFileName) Then

@@ -9,6 +9,31 @@ Namespace Teigha.Colors
         ByAci = 195
     End Enum
 
+    ''' <summary>The transparency of an entity or layer: by layer (the default), by block, or an alpha
+    ''' value (255 opaque, 0 clear).</summary>
+    Public Structure Transparency
+        Private ReadOnly _alpha As Byte
+        Private ReadOnly _set As Boolean
+
+        Public Sub New(alpha As Byte)
+            _alpha = alpha
+            _set = True
+        End Sub
+
+        Public ReadOnly Property Alpha As Byte
+            Get
+                Return If(_set, _alpha, CByte(255))
+            End Get
+        End Property
+
+        ''' <summary>True when an alpha value is set (not by layer).</summary>
+        Public ReadOnly Property IsByAlpha As Boolean
+            Get
+                Return _set
+            End Get
+        End Property
+    End Structure
+
     Public NotInheritable Class Color
         Private ReadOnly _method As ColorMethod
         Private ReadOnly _index As Short
@@ -51,6 +76,19 @@ Namespace Teigha.Colors
         Public Shared Function FromRgb(red As Byte, green As Byte, blue As Byte) As Color
             Return New Color(ColorMethod.ByColor, -1, red, green, blue)
         End Function
+
+        Friend ReadOnly Property Method As ColorMethod
+            Get
+                Return _method
+            End Get
+        End Property
+
+        ''' <summary>The true colour as 0xRRGGBB.</summary>
+        Friend ReadOnly Property Rgb As Integer
+            Get
+                Return (CInt(_red) << 16) Or (CInt(_green) << 8) Or _blue
+            End Get
+        End Property
 
         Public Shared Operator =(a As Color, b As Color) As Boolean
             If a Is Nothing OrElse b Is Nothing Then Return a Is b

@@ -53,6 +53,24 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
+        Friend Property NormalInternal As Teigha.Geometry.Vector3d
+            Get
+                Return _normal
+            End Get
+            Set(value As Teigha.Geometry.Vector3d)
+                _normal = value
+            End Set
+        End Property
+
+        Friend Property BlockIdInternal As ObjectId
+            Get
+                Return _blockId
+            End Get
+            Set(value As ObjectId)
+                _blockId = value
+            End Set
+        End Property
+
         ''' <summary>The block definition that is inserted.</summary>
         Public ReadOnly Property BlockTableRecord As ObjectId
             Get

@@ -32,15 +32,17 @@ Namespace Teigha.DatabaseServices
         Implements IDisposable
 
         Private ReadOnly _objects As New Dictionary(Of Long, DBObject)
-        Private _nextHandle As Long = 1
+        Friend _nextHandle As Long = 1
         Private ReadOnly _tm As TransactionManager
 
-        Private _blockTableId As ObjectId
-        Private _layerTableId As ObjectId
-        Private _regAppTableId As ObjectId
-        Private _textStyleTableId As ObjectId
-        Private _layoutDictionaryId As ObjectId
-        Private _clayer As ObjectId
+        Friend _blockTableId As ObjectId
+        Friend _layerTableId As ObjectId
+        Friend _regAppTableId As ObjectId
+        Friend _textStyleTableId As ObjectId
+        Friend _layoutDictionaryId As ObjectId
+        Friend _clayer As ObjectId
+        Friend _linetypeTableId As ObjectId
+        Friend _namedObjectsDictionaryId As ObjectId
 
         Public Event ObjectAppended As ObjectEventHandler
         Public Event ObjectModified As ObjectEventHandler
@@ -68,6 +70,7 @@ Namespace Teigha.DatabaseServices
                     _textStyleTableId = st.ObjectId
                     Dim ltt As New LinetypeTable()
                     AddObject(ltt, ObjectId.Null)
+                    _linetypeTableId = ltt.ObjectId
                     Dim rt As New RegAppTable()
                     AddObject(rt, ObjectId.Null)
                     _regAppTableId = rt.ObjectId
@@ -83,6 +86,7 @@ Namespace Teigha.DatabaseServices
 
                     Dim nod As New DBDictionary()
                     AddObject(nod, ObjectId.Null)
+                    _namedObjectsDictionaryId = nod.ObjectId
                     Dim layouts As New DBDictionary()
                     nod.SetAt("ACAD_LAYOUT", layouts)
                     _layoutDictionaryId = layouts.ObjectId
@@ -136,6 +140,19 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
+        Public ReadOnly Property LinetypeTableId As ObjectId
+            Get
+                Return _linetypeTableId
+            End Get
+        End Property
+
+        ''' <summary>The root dictionary of the drawing's named objects.</summary>
+        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
+            Get
+                Return _namedObjectsDictionaryId
+            End Get
+        End Property
+
         Public ReadOnly Property LayoutDictionaryId As ObjectId
             Get
                 Return _layoutDictionaryId
@@ -158,34 +175,91 @@ Namespace Teigha.DatabaseServices
 
         Public ReadOnly Property IsDisposed As Boolean
 
-        ''' <summary>The id of the object with the given handle (erased objects too).</summary>
+        ''' <summary>What the last ReadDwgFile left out ("2 SPLINE, 1 DIMENSION"; "" when nothing).</summary>
+        Friend Property SkippedOnRead As String = ""
+
+        ''' <summary>The id of the object with the given handle (erased objects too). The stand-in makes no
+        ''' ids without objects, so an unknown handle is an error also with createIfNotFound.</summary>
         Public Function GetObjectId(createIfNotFound As Boolean, objHandle As Handle, identifier As Integer) As ObjectId
             Dim o As DBObject = Nothing
             If _objects.TryGetValue(objHandle.Value, o) Then Return New ObjectId(o)
-            If createIfNotFound Then Throw New NotImplementedException()
             Throw DbError.Make(Teigha.Runtime.ErrorStatus.UnknownHandle, objHandle.ToString())
         End Function
 
-        ' ---------------- files (not yet) ----------------
+        ' ---------------- files (drawings are stored as ASCII DXF, see DrawingFiles) ----------------
 
+        ''' <summary>Reads the drawing file (ASCII DXF, whatever its extension) into this database, which
+        ''' gets the file's objects with their handles, tables, blocks, dictionaries and XData.</summary>
         Public Sub ReadDwgFile(fileName As String, fileSharing As IO.FileShare, allowCPConversion As Boolean, password As String)
-            Throw New NotImplementedException()
+            If String.IsNullOrEmpty(fileName) Then Throw New ArgumentNullException(NameOf(fileName))
+            Dim full = IO.Path.GetFullPath(fileName)
+            If Not IO.File.Exists(full) Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.FileNotFound, full)
+            Dim text As String
+            Using st As New IO.FileStream(full, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
+                Using rd As New IO.StreamReader(st, System.Text.Encoding.UTF8, True)
+                    text = rd.ReadToEnd()
+                End Using
+            End Using
+            ClearAll()
+            DxfReader.Read(Me, text)
+            _Filename = full
         End Sub
 
+        ''' <summary>Writes the drawing to the file as ASCII DXF (whatever the extension and version asked for).</summary>
         Public Sub SaveAs(fileName As String, version As DwgVersion)
-            Throw New NotImplementedException()
+            If String.IsNullOrEmpty(fileName) Then Throw New ArgumentNullException(NameOf(fileName))
+            Dim full = IO.Path.GetFullPath(fileName)
+            IO.File.WriteAllText(full, DxfWriter.Write(Me), New System.Text.UTF8Encoding(False))
+            _Filename = full
         End Sub
 
+        ''' <summary>Copies the objects into the model space of the output database (moved so that basePoint
+        ''' comes to the origin), with the layers, linetypes, styles, blocks and applications they use;
+        ''' records that the output has already are kept or replaced as cloning says.</summary>
         Public Sub Wblock(outputDatabase As Database, outObjIds As ObjectIdCollection, basePoint As Teigha.Geometry.Point3d, cloning As DuplicateRecordCloning)
-            Throw New NotImplementedException()
+            If outputDatabase Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
+            Dim target = outputDatabase.ModelSpaceRecord()
+            Dim move = Teigha.Geometry.Matrix3d.Displacement(Teigha.Geometry.Point3d.Origin - basePoint)
+            DbCloner.CloneEntities(Me, outObjIds.Cast(Of ObjectId)(), outputDatabase, target, cloning, Nothing, move)
         End Sub
 
+        ''' <summary>Copies the objects into the block (of this or another database) with the records they
+        ''' use; mapping gets the pairs of source and copy.</summary>
         Public Sub WblockCloneObjects(identifiers As ObjectIdCollection, id As ObjectId, mapping As IdMapping, cloning As DuplicateRecordCloning, deferTranslation As Boolean)
-            Throw New NotImplementedException()
+            If id.IsNull OrElse Not TypeOf id.Target Is BlockTableRecord Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "owner must be a block")
+            DbCloner.CloneEntities(Me, identifiers.Cast(Of ObjectId)(), id.Database, DirectCast(id.Target, BlockTableRecord), cloning, mapping, Nothing)
         End Sub
 
+        ''' <summary>Defines (or redefines) the block of that name from the model space of the other database,
+        ''' with the records its entities use. A drawing whose model space is empty but that defines a block
+        ''' of that name gives that block's entities.</summary>
+        Public Function Insert(blockName As String, dataBase As Database, preserveSourceDatabase As Boolean) As ObjectId
+            If String.IsNullOrEmpty(blockName) OrElse dataBase Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput)
+            Return DbCloner.InsertBlock(Me, blockName, dataBase)
+        End Function
+
+        ''' <summary>Loads the linetypes of the .lin file whose names match linetypeName (wildcards "*" and
+        ''' "?"); the file is looked for as given, in the drawing's folder and in the host's support paths
+        ''' (the host's own ACAD.lin is built in). A linetype that is loaded already, or none matching, is an error.</summary>
         Public Sub LoadLineTypeFile(linetypeName As String, filename As String)
-            Throw New NotImplementedException()
+            Dim text = LinFiles.ReadLinFile(filename, Me)
+            Dim defs = LinFiles.Parse(text)
+            Dim pattern = "^" & System.Text.RegularExpressions.Regex.Escape(If(linetypeName, "")).Replace("\*", ".*").Replace("\?", ".") & "$"
+            Dim matching = defs.Where(Function(d) System.Text.RegularExpressions.Regex.IsMatch(d.Item1, pattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase)).ToList()
+            If matching.Count = 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.KeyNotFound, "linetype " & linetypeName & " in " & filename)
+            Dim table = DirectCast(_linetypeTableId.Target, LinetypeTable)
+            For Each d In matching
+                If table.Has(d.Item1) Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.DuplicateRecordName, d.Item1)
+            Next
+            DBObject.RunInternal(Sub()
+                                     For Each d In matching
+                                         table.Add(New LinetypeTableRecord() With {.Name = d.Item1, ._comments = d.Item2, ._pattern = d.Item3})
+                                     Next
+                                 End Sub)
+            For Each d In matching
+                Dim r = table.FindRecord(d.Item1)
+                If _tm.TopTransaction Is Nothing Then r._state.Close()
+            Next
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -209,6 +283,51 @@ Namespace Teigha.DatabaseServices
             If top IsNot Nothing Then top.NoteAdded(obj)
             RaiseEvent ObjectAppended(Me, New ObjectEventArgs(obj))
         End Sub
+
+        ''' <summary>Adds an object read from a drawing file: with its handle when that is free (else the
+        ''' next one), closed, without owner (set later) and without events.</summary>
+        Friend Sub AddObjectAt(obj As DBObject, handle As Long)
+            If handle <= 0 OrElse _objects.ContainsKey(handle) Then
+                handle = _nextHandle
+            End If
+            obj._db = Me
+            obj._handle = handle
+            If handle >= _nextHandle Then _nextHandle = handle + 1
+            obj._erased = False
+            _objects(handle) = obj
+        End Sub
+
+        ''' <summary>Empties the database (before a drawing file is read into it).</summary>
+        Friend Sub ClearAll()
+            For Each o In _objects.Values
+                o._db = Nothing
+            Next
+            _objects.Clear()
+            _nextHandle = 1
+            _blockTableId = ObjectId.Null
+            _layerTableId = ObjectId.Null
+            _regAppTableId = ObjectId.Null
+            _textStyleTableId = ObjectId.Null
+            _linetypeTableId = ObjectId.Null
+            _layoutDictionaryId = ObjectId.Null
+            _namedObjectsDictionaryId = ObjectId.Null
+            _clayer = ObjectId.Null
+        End Sub
+
+        ''' <summary>The objects in the order of their handles.</summary>
+        Friend Function AllObjects() As List(Of DBObject)
+            Return _objects.OrderBy(Function(kv) kv.Key).Select(Function(kv) kv.Value).ToList()
+        End Function
+
+        Friend Function ObjectByHandle(handle As Long) As DBObject
+            Dim o As DBObject = Nothing
+            _objects.TryGetValue(handle, o)
+            Return o
+        End Function
+
+        Friend Function ModelSpaceRecord() As BlockTableRecord
+            Return DirectCast(DirectCast(_blockTableId.Target, BlockTable).FindRecord(BlockTableRecord.ModelSpace), BlockTableRecord)
+        End Function
 
         ''' <summary>Takes an object out again (abort of the transaction that added it).</summary>
         Friend Sub RemoveObject(obj As DBObject)
@@ -456,6 +575,28 @@ Namespace Teigha.DatabaseServices
 
         ''' <summary>The database the host works on (the active document's); set by the host.</summary>
         Public Shared Property WorkingDatabase As Database
+
+        ''' <summary>The host's support paths (";"-separated); set by the host's application part.</summary>
+        Friend Shared Property SupportPathProvider As Func(Of String)
+
+        ''' <summary>The full name of a file: as given (absolute, or from the current folder), else in the
+        ''' drawing's folder, else in the host's support paths. A file found nowhere is an error.</summary>
+        Public Function FindFile(fileName As String, database As Database, hint As FindFileHint) As String
+            If String.IsNullOrEmpty(fileName) Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.FileNotFound, "")
+            If IO.File.Exists(fileName) Then Return IO.Path.GetFullPath(fileName)
+            Dim folders As New List(Of String)
+            If database IsNot Nothing AndAlso Not String.IsNullOrEmpty(database.Filename) Then folders.Add(IO.Path.GetDirectoryName(database.Filename))
+            If SupportPathProvider IsNot Nothing Then folders.AddRange(If(SupportPathProvider(), "").Split(";"c).Select(Function(f) f.Trim()).Where(Function(f) f.Length > 0))
+            For Each f In folders
+                Dim full = IO.Path.Combine(f, IO.Path.GetFileName(fileName))
+                If IO.File.Exists(full) Then Return IO.Path.GetFullPath(full)
+            Next
+            Throw DbError.Make(Teigha.Runtime.ErrorStatus.FileNotFound, fileName)
+        End Function
     End Class
+
+    Public Enum FindFileHint
+        [Default] = 0
+    End Enum
 
 End Namespace

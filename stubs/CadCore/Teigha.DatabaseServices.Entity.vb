@@ -12,6 +12,7 @@ Namespace Teigha.DatabaseServices
         Private _linetypeScale As Double = 1.0
         Private _lineWeight As LineWeight = LineWeight.ByLayer
         Private _visible As Boolean = True
+        Private _transparency As Teigha.Colors.Transparency
         Friend _hyperlinks As New HyperLinkCollection()
 
         Protected Sub New()
@@ -100,13 +101,37 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
+        ''' <summary>The linetype name; the linetype must be loaded in the entity's (or the working) database.</summary>
         Public Property Linetype As String
             Get
                 Return _linetype
             End Get
             Set(value As String)
                 AssertWriteEnabled()
+                Dim db = LookupDatabase
+                If db IsNot Nothing AndAlso Not db.LinetypeTableId.IsNull AndAlso Not DirectCast(db.LinetypeTableId.Target, LinetypeTable).Has(value) Then
+                    Throw DbError.Make(Teigha.Runtime.ErrorStatus.KeyNotFound, "linetype " & value)
+                End If
                 _linetype = value
+            End Set
+        End Property
+
+        Friend Property LinetypeInternal As String
+            Get
+                Return _linetype
+            End Get
+            Set(value As String)
+                _linetype = value
+            End Set
+        End Property
+
+        Public Property Transparency As Teigha.Colors.Transparency
+            Get
+                Return _transparency
+            End Get
+            Set(value As Teigha.Colors.Transparency)
+                AssertWriteEnabled()
+                _transparency = value
             End Set
         End Property
 
@@ -294,6 +319,7 @@ Namespace Teigha.DatabaseServices
             _linetypeScale = e._linetypeScale
             _lineWeight = e._lineWeight
             _visible = e._visible
+            _transparency = e._transparency
         End Sub
 
         ''' <summary>Shows the entity highlighted. The stand-in host has no display, so there is nothing to show.</summary>

@@ -228,7 +228,14 @@ Namespace Teigha.DatabaseServices
     Public Class IdMapping
         Implements IDisposable
 
+        ''' <summary>The pairs of source and copy, in the order they were made.</summary>
+        Friend ReadOnly Pairs As New List(Of KeyValuePair(Of ObjectId, ObjectId))
+
         Public Sub New()
+        End Sub
+
+        Friend Sub Add(source As ObjectId, copy As ObjectId)
+            Pairs.Add(New KeyValuePair(Of ObjectId, ObjectId)(source, copy))
         End Sub
 
         ''' <summary>Ends the mapping; there is nothing to release.</summary>

@@ -94,6 +94,52 @@ Namespace Teigha.DatabaseServices
         Private _isFrozen As Boolean
         Private _isOff As Boolean
         Private _isPlottable As Boolean = True
+        Private _color As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, 7)
+        Private _linetypeId As ObjectId
+        Private _lineWeight As LineWeight = LineWeight.ByLineWeightDefault
+        Private _transparency As Teigha.Colors.Transparency
+
+        Public Property Color As Teigha.Colors.Color
+            Get
+                Return _color
+            End Get
+            Set(value As Teigha.Colors.Color)
+                AssertWriteEnabled()
+                _color = value
+            End Set
+        End Property
+
+        ''' <summary>The layer's linetype (Null: Continuous).</summary>
+        Public Property LinetypeObjectId As ObjectId
+            Get
+                Return _linetypeId
+            End Get
+            Set(value As ObjectId)
+                AssertWriteEnabled()
+                If Not value.IsNull AndAlso Not TypeOf value.Target Is LinetypeTableRecord Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "no linetype")
+                _linetypeId = value
+            End Set
+        End Property
+
+        Public Property LineWeight As LineWeight
+            Get
+                Return _lineWeight
+            End Get
+            Set(value As LineWeight)
+                AssertWriteEnabled()
+                _lineWeight = value
+            End Set
+        End Property
+
+        Public Property Transparency As Teigha.Colors.Transparency
+            Get
+                Return _transparency
+            End Get
+            Set(value As Teigha.Colors.Transparency)
+                AssertWriteEnabled()
+                _transparency = value
+            End Set
+        End Property
 
         Public Sub New()
         End Sub
@@ -139,8 +185,18 @@ Namespace Teigha.DatabaseServices
     Public Class LinetypeTableRecord
         Inherits SymbolTableRecord
 
+        ''' <summary>The description and the pattern line (as in a .lin file), for drawing files.</summary>
+        Friend _comments As String = ""
+        Friend _pattern As String = ""
+
         Public Sub New()
         End Sub
+
+        Public ReadOnly Property Comments As String
+            Get
+                Return _comments
+            End Get
+        End Property
     End Class
 
     Public Class RegAppTableRecord
@@ -255,6 +311,12 @@ Namespace Teigha.DatabaseServices
         Friend Sub New(blockId As ObjectId)
             _blockId = blockId
         End Sub
+
+        Friend ReadOnly Property BlockIdInternal As ObjectId
+            Get
+                Return _blockId
+            End Get
+        End Property
 
         Friend Overrides Sub CopyOwnedData(forClone As Boolean)
             MyBase.CopyOwnedData(forClone)
@@ -383,6 +445,12 @@ Namespace Teigha.DatabaseServices
             If _data IsNot Nothing Then _data = New List(Of TypedValue)(_data)
         End Sub
 
+        Friend WriteOnly Property DataInternal As List(Of TypedValue)
+            Set(value As List(Of TypedValue))
+                _data = value
+            End Set
+        End Property
+
         Public Property Data As ResultBuffer
             Get
                 If _data Is Nothing OrElse _data.Count = 0 Then Return Nothing
@@ -398,7 +466,7 @@ Namespace Teigha.DatabaseServices
     Public MustInherit Class PlotSettings
         Inherits DBObject
 
-        Private _plotConfigurationName As String = "None"
+        Friend _plotConfigurationName As String = "None"
 
         Public ReadOnly Property PlotConfigurationName As String
             Get

@@ -185,6 +185,37 @@ Namespace Teigha.DatabaseServices
             End Set
         End Property
 
+        ''' <summary>Takes over the text, placement, height, rotation, alignment, style and plane of another text.</summary>
+        Friend Sub CopyTextFrom(t As DBText)
+            _position = t._position
+            _alignmentPoint = t._alignmentPoint
+            _height = t._height
+            _rotation = t._rotation
+            _textString = t._textString
+            _horizontalMode = t._horizontalMode
+            _verticalMode = t._verticalMode
+            _normal = t._normal
+            _textStyleId = t._textStyleId
+        End Sub
+
+        Friend Property NormalSet As Teigha.Geometry.Vector3d
+            Get
+                Return _normal
+            End Get
+            Set(value As Teigha.Geometry.Vector3d)
+                _normal = value
+            End Set
+        End Property
+
+        Friend Property TextStyleIdInternal As ObjectId
+            Get
+                Return _textStyleId
+            End Get
+            Set(value As ObjectId)
+                _textStyleId = value
+            End Set
+        End Property
+
         ''' <summary>True for the left/base alignment, where only Position counts.</summary>
         Friend ReadOnly Property IsDefaultAlignment As Boolean
             Get
@@ -267,8 +298,31 @@ Namespace Teigha.DatabaseServices
         Inherits DBText
 
         Private _tag As String = ""
+        Private _invisible As Boolean
 
         Public Sub New()
+        End Sub
+
+        Public Property Invisible As Boolean
+            Get
+                Return _invisible
+            End Get
+            Set(value As Boolean)
+                AssertWriteEnabled()
+                _invisible = value
+            End Set
+        End Property
+
+        ''' <summary>Takes over the definition's tag, text, height, alignment, style and the other text
+        ''' properties, placed by the transform of the block reference.</summary>
+        Public Sub SetAttributeFromBlock(attDef As AttributeDefinition, blockTransform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            If attDef Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NullObjectPointer)
+            CopyTextFrom(attDef)
+            CopyPropertiesFrom(attDef)
+            _tag = attDef.Tag
+            _invisible = attDef.Invisible
+            DBObject.RunInternal(Sub() TransformBy(blockTransform))
         End Sub
 
         Public Property Tag As String
@@ -285,8 +339,54 @@ Namespace Teigha.DatabaseServices
     Public Class AttributeDefinition
         Inherits DBText
 
+        Private _tag As String = ""
+        Private _prompt As String = ""
+        Private _constant As Boolean
+        Private _invisible As Boolean
+
         Public Sub New()
         End Sub
+
+        Public Property Tag As String
+            Get
+                Return _tag
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _tag = If(value, "")
+            End Set
+        End Property
+
+        Public Property Prompt As String
+            Get
+                Return _prompt
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _prompt = If(value, "")
+            End Set
+        End Property
+
+        ''' <summary>A constant attribute: its text is part of the block, references get no attribute for it.</summary>
+        Public Property Constant As Boolean
+            Get
+                Return _constant
+            End Get
+            Set(value As Boolean)
+                AssertWriteEnabled()
+                _constant = value
+            End Set
+        End Property
+
+        Public Property Invisible As Boolean
+            Get
+                Return _invisible
+            End Get
+            Set(value As Boolean)
+                AssertWriteEnabled()
+                _invisible = value
+            End Set
+        End Property
     End Class
 
     ''' <summary>A multi-line text with formatting codes.</summary>

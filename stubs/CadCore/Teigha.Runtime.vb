@@ -94,6 +94,7 @@ Namespace Teigha.Runtime
         NotApplicable
         CannotScaleNonUniformly
         InvalidExtents
+        FileNotFound
     End Enum
 
     ''' <summary>The exception the host throws for a failed database or geometry operation.</summary>
