@@ -2,7 +2,7 @@ Namespace OOCKernel.OOCGeom
 
     ''' <summary>
     ''' A geometry object of the kernel, linked to one drawing entity through ExternalID (the
-    ''' entity's handle value).
+    ''' entity's handle value; negative while the drawing has no entity for it yet).
     ''' </summary>
     Public Class OOCGeomBase
 
@@ -23,26 +23,38 @@ Namespace OOCKernel.OOCGeom
         ''' </summary>
         Public Property Attributes As New Microsoft.VisualBasic.Collection
 
-        ''' <summary>The vertices (OOCGeomBaseXYZR) of the object.</summary>
+        ''' <summary>
+        ''' The vertices (OOCGeomBaseXYZR) of the object. The bulge of a vertex belongs to the
+        ''' segment that starts at it; a closed outline ends with its first point again.
+        ''' </summary>
         Public Property Vertizes As New TORTERIOArray
 
-        ''' <summary>The island polygons (OOCGeomPoly) lying inside the object.</summary>
+        ''' <summary>The island polygons (OOCGeomPoly) lying directly inside the object.</summary>
         Public Property ChildObjects As New TORTERIOArray
+
+        ''' <summary>
+        ''' For an island, the polygon it lies in; for an annotation, the object it labels;
+        ''' Nothing when there is none (or while the kernel has not looked for it yet).
+        ''' </summary>
+        Public Property ParentObject As OOCGeomBase
+
+        ''' <summary>The annotations (OOCGeomAnnotation) that label the object.</summary>
+        Public Property LabelObjects As New TORTERIOArray
 
         ''' <summary>A free mark that callers set and read (for example "isNeighbour").</summary>
         Public Property TempStr As String
 
-        ''' <summary>The area of the object without its islands.</summary>
+        ''' <summary>The area of the object without its islands (0 for points and lines).</summary>
         Public Overridable ReadOnly Property AreaNetto As Double
             Get
-                Throw New NotImplementedException()
+                Return 0.0
             End Get
         End Property
 
         ''' <summary>The 2D length of the object's outline (arcs included).</summary>
         Public Overridable ReadOnly Property Length2D As Double
             Get
-                Throw New NotImplementedException()
+                Return OOCGeomCalc.Length2D(Vertizes)
             End Get
         End Property
 
@@ -87,8 +99,16 @@ Namespace OOCKernel.OOCGeom
     Public Class OOCGeomPoly
         Inherits OOCGeomBase
 
-        ''' <summary>The annotations (OOCGeomAnnotation) that label the polygon.</summary>
-        Public Property LabelObjects As New TORTERIOArray
+        ''' <summary>The area inside the outline less the areas of the islands (ChildObjects).</summary>
+        Public Overrides ReadOnly Property AreaNetto As Double
+            Get
+                Dim Area As Double = Math.Abs(OOCGeomCalc.SignedArea(Vertizes))
+                For Each Child As OOCGeomBase In ChildObjects
+                    Area -= Math.Abs(OOCGeomCalc.SignedArea(Child.Vertizes))
+                Next
+                Return Area
+            End Get
+        End Property
 
     End Class
 
@@ -111,7 +131,7 @@ Namespace OOCKernel.OOCGeom
 
     ''' <summary>
     ''' An annotation (label) of the kernel: one vertex with rotation, linked to a label block of
-    ''' the drawing through ExternalID.
+    ''' the drawing through ExternalID, and to the object it labels through ParentObject.
     ''' </summary>
     Public Class OOCGeomAnnotation
         Inherits OOCGeomBase
@@ -123,10 +143,11 @@ Namespace OOCKernel.OOCGeom
 
         Public Property OffsetZ As Double
 
-        ''' <summary>The display scales at which the label is shown.</summary>
-        Public Property DisplayScaleFilter As String
+        ''' <summary>The display scales at which the label is shown ("notDefined": the default scales).</summary>
+        Public Property DisplayScaleFilter As String = "notDefined"
 
-        Public Property ScaleFactor As Double
+        ''' <summary>The label's scale factor (0 or less: the configured scale).</summary>
+        Public Property ScaleFactor As Double = -1
 
     End Class
 

@@ -23,22 +23,38 @@ Namespace OOCExChange
             ''' Shuts the formula evaluation engine down.
             ''' </summary>
             Public Shared Sub FormulaEvalFinalize()
-                Throw New NotImplementedException()
+                If pFormulaEngine IsNot Nothing Then pFormulaEngine.Dispose()
+                pFormulaEngine = Nothing
             End Sub
 
+            ''' <summary>The JavaScript engine of FormulaEval, made on first use.</summary>
+            Private Shared pFormulaEngine As Jint.Engine
+
             ''' <summary>
-            ''' Evaluates an expression with the evaluator that EvalMode selects. On failure the
-            ''' result text contains "SYNTAXERROR" or "EXCEPTION".
+            ''' Evaluates an expression with the evaluator that EvalMode selects; JavaScript (the
+            ''' kernel's formula engine) is the one evaluator there is, whatever the mode. The result
+            ''' is a Boolean, a Double or a String. On failure the result text contains
+            ''' "SYNTAXERROR" (the expression can't be read) or "EXCEPTION" (it failed when run).
             ''' </summary>
             Public Shared Function FormulaEval(ByVal Expr As String, ByVal EvalMode As Integer) As Object
-                Throw New NotImplementedException()
+                If pFormulaEngine Is Nothing Then pFormulaEngine = OOCKernel.OOCFormula.NewEngine(Nothing)
+                Try
+                    Return OOCKernel.OOCFormula.ToValue(pFormulaEngine.Evaluate(If(Expr, "")))
+                Catch ex As Jint.Runtime.JavaScriptException When ex.Error IsNot Nothing AndAlso ex.Error.ToString().StartsWith("SyntaxError")
+                    Return "SYNTAXERROR: " & ex.Message
+                Catch ex As Exception
+                    Return "EXCEPTION: " & ex.Message
+                End Try
             End Function
 
             ''' <summary>
-            ''' Replaces the field placeholders of a formula with the values of the record's columns.
+            ''' Replaces the field placeholders of a formula, &lt;&lt;COLUMN&gt;&gt;, with the values of the
+            ''' record's columns (numbers with a decimal point, DBNull as ""); a placeholder that
+            ''' names no column stays.
             ''' </summary>
             Public Shared Function FormulaReplaceVariables(ByVal Row As System.Data.DataRow, ByVal Formula As String) As String
-                Throw New NotImplementedException()
+                If Formula Is Nothing OrElse Row Is Nothing Then Return Formula
+                Return OOCKernel.OOCFormula.ReplacePlaceholders(Formula, Function(Name) Row(Name), Function(Name) Row.Table.Columns.Contains(Name))
             End Function
 
             ''' <summary>
