@@ -44,14 +44,127 @@ Public Class F_OOCAttributes
         Me.Size = FormSize
     End Sub
 
-    ''' <summary>Shows the attributes of OOCObject (or ManualAttributes) for input.</summary>
+    ''' <summary>The values entered, by attribute name (taken over on OK only).</summary>
+    Private ReadOnly pValues As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+    Private ReadOnly pNames As New List(Of String)
+
+    ''' <summary>
+    ''' Shows the attributes of OOCObject (their current values, ValDefault) or of
+    ''' ManualAttributes for input; OOCObjectID is shown to read only.
+    ''' </summary>
     Private Sub F_OOCAttributes_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Load
-        Throw New NotImplementedException()
+        pValues.Clear()
+        pNames.Clear()
+        If OOCObject IsNot Nothing Then
+            Me.Text = "OOC-Attribute: " & OOCObject.Name
+            For Each tAtt As Global.TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute In OOCObject.OOCAttributeColl(False)
+                Dim tName As String = CStr(tAtt("Name"))
+                If pValues.ContainsKey(tName) Then Continue For
+                pNames.Add(tName)
+                pValues(tName) = If(tAtt("ValDefault") Is Nothing, "", tAtt("ValDefault").ToString)
+            Next
+        ElseIf ManualAttributes IsNot Nothing Then
+            For Each tName As String In ManualAttributes.Keys
+                pNames.Add(tName)
+                pValues(tName) = If(ManualAttributes(tName) Is Nothing, "", ManualAttributes(tName).ToString)
+            Next
+        End If
+        Me.UC_OOCAttributes.PROPGRID_Attributes.SelectedObject = New OOCAttributeValueSet(pNames, Function(Name) pValues(Name), Sub(Name, Value) pValues(Name) = Value)
     End Sub
 
     ''' <summary>Takes the values entered into the object and closes the dialog.</summary>
     Private Sub CMD_OK_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CMD_OK.Click
-        Throw New NotImplementedException()
+        If OOCObject IsNot Nothing Then
+            For Each tAtt As Global.TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute In OOCObject.OOCAttributeColl(False)
+                If pValues.ContainsKey(CStr(tAtt("Name"))) Then tAtt("ValDefault") = pValues(CStr(tAtt("Name")))
+            Next
+        ElseIf ManualAttributes IsNot Nothing Then
+            For Each tName As String In pNames
+                ManualAttributes(tName) = pValues(tName)
+            Next
+        End If
+        pButtonPressed_OK = True
+        Me.DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.Close()
     End Sub
+
+End Class
+
+''' <summary>
+''' The attributes of an object as text properties of a property grid: values read and written
+''' through the given functions; OOCObjectID only to read.
+''' </summary>
+Friend Class OOCAttributeValueSet
+    Inherits System.ComponentModel.CustomTypeDescriptor
+
+    Private ReadOnly pProps As New System.ComponentModel.PropertyDescriptorCollection(Nothing)
+
+    Public Sub New(ByVal Names As IEnumerable(Of String), ByVal Getter As Func(Of String, String), ByVal Setter As Action(Of String, String))
+        For Each tName As String In Names
+            pProps.Add(New ValueProperty(tName, Getter, Setter))
+        Next
+    End Sub
+
+    Public Overrides Function GetProperties() As System.ComponentModel.PropertyDescriptorCollection
+        Return pProps
+    End Function
+
+    Public Overrides Function GetProperties(ByVal attributes() As System.Attribute) As System.ComponentModel.PropertyDescriptorCollection
+        Return pProps
+    End Function
+
+    Public Overrides Function GetPropertyOwner(ByVal pd As System.ComponentModel.PropertyDescriptor) As Object
+        Return Me
+    End Function
+
+    Private Class ValueProperty
+        Inherits System.ComponentModel.PropertyDescriptor
+
+        Private ReadOnly pGetter As Func(Of String, String)
+        Private ReadOnly pSetter As Action(Of String, String)
+
+        Public Sub New(ByVal Name As String, ByVal Getter As Func(Of String, String), ByVal Setter As Action(Of String, String))
+            MyBase.New(Name, New System.Attribute() {New System.ComponentModel.CategoryAttribute("OOC-Attribute")})
+            pGetter = Getter
+            pSetter = Setter
+        End Sub
+
+        Public Overrides ReadOnly Property ComponentType As System.Type
+            Get
+                Return GetType(OOCAttributeValueSet)
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property PropertyType As System.Type
+            Get
+                Return GetType(String)
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property IsReadOnly As Boolean
+            Get
+                Return Me.Name = "OOCObjectID"
+            End Get
+        End Property
+
+        Public Overrides Function GetValue(ByVal component As Object) As Object
+            Return pGetter(Me.Name)
+        End Function
+
+        Public Overrides Sub SetValue(ByVal component As Object, ByVal value As Object)
+            pSetter(Me.Name, If(value Is Nothing, "", value.ToString))
+        End Sub
+
+        Public Overrides Function CanResetValue(ByVal component As Object) As Boolean
+            Return False
+        End Function
+
+        Public Overrides Sub ResetValue(ByVal component As Object)
+        End Sub
+
+        Public Overrides Function ShouldSerializeValue(ByVal component As Object) As Boolean
+            Return False
+        End Function
+    End Class
 
 End Class

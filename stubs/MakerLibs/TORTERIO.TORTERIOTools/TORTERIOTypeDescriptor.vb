@@ -21,6 +21,13 @@ Namespace TORTERIO.TORTERIOTools.TORTERIOTypeDescriptor
             End Set
         End Property
 
+        ''' <summary>The names of the stored values, in the order they were first set.</summary>
+        Public ReadOnly Property Keys As ICollection(Of String)
+            Get
+                Return pItems.Keys
+            End Get
+        End Property
+
     End Class
 
 End Namespace
