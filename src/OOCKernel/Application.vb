@@ -68,7 +68,9 @@ Namespace OOCKernel
         ''' </summary>
         Friend Sub RaiseChanges(ByVal MsgID As OOCKernelMessage, ByVal Changes As OOCKernelChanges)
             If Changes.Delete.Count > 0 AndAlso GeomDeleteHandlerAdress IsNot Nothing Then
-                GeomDeleteHandlerAdress.Invoke(MsgID, CType(Changes.Delete.Clone(), TORTERIOArray))
+                Dim DeleteArr As New TORTERIOArray
+                DeleteArr.AddRange(Changes.Delete)
+                GeomDeleteHandlerAdress.Invoke(MsgID, DeleteArr)
             End If
             Dim DrawArr As New TORTERIOArray
             For Each Obj As OOCGeom.OOCGeomBase In Changes.Draw
@@ -1039,8 +1041,9 @@ Namespace OOCKernel
         ''' <summary>The annotations (OOCGeom.OOCGeomAnnotation) linked to the object (empty when it has none).</summary>
         Public Function GetAnnotations(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long) As TORTERIOArray
             Dim Obj As OOCGeom.OOCGeomBase = FindObject(ThemeID, ExternalID)
-            If Obj Is Nothing Then Return New TORTERIOArray
-            Return CType(Obj.LabelObjects.Clone(), TORTERIOArray)
+            Dim Result As New TORTERIOArray
+            If Obj IsNot Nothing Then Result.AddRange(Obj.LabelObjects)
+            Return Result
         End Function
 
         ''' <summary>The annotations (OOCGeom.OOCGeomAnnotation) of the theme lying inside the polygon's outline.</summary>
