@@ -29,9 +29,10 @@ Namespace TORTERIO.TORTERIOAcadConn
             End If
         End Sub
 
-        ''' <summary>Sets the entity's transparency (in percent).</summary>
+        ''' <summary>Sets the entity's transparency (in percent: 0 opaque, 100 invisible; the host keeps it as an alpha value).</summary>
         Public Shared Sub setEntTransparency(Ent As Teigha.DatabaseServices.Entity, TransparencyPercent As Short)
-            Throw New NotImplementedException()
+            Dim pct As Integer = Math.Max(0, Math.Min(100, CInt(TransparencyPercent)))
+            Ent.Transparency = New Teigha.Colors.Transparency(CByte(Math.Round(255.0 * (100 - pct) / 100.0)))
         End Sub
 
     End Class

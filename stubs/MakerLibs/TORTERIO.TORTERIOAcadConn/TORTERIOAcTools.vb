@@ -75,31 +75,126 @@ Namespace TORTERIO.TORTERIOAcadConn
             Return coll
         End Function
 
-        ''' <summary>The extents of the whole drawing as {minX, minY, maxX, maxY}.</summary>
+        ''' <summary>
+        ''' The extents of the drawing's model space as {minX, minY, maxX, maxY}: the box around the
+        ''' extents of its entities (entities without extents are left out; a drawing without any gives
+        ''' the origin). The flag's meaning is not known; it has no effect here.
+        ''' </summary>
         Public Function getExtents(Db As Teigha.DatabaseServices.Database, b2 As Boolean) As Double()
-            Throw New NotImplementedException()
+            Dim ext As Double() = Nothing
+            Using tr As Teigha.DatabaseServices.Transaction = Db.TransactionManager.StartTransaction()
+                For Each id As Teigha.DatabaseServices.ObjectId In getModelSpace(tr, Db)
+                    Dim ent = TryCast(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity)
+                    If ent Is Nothing Then Continue For
+                    Dim e As Teigha.DatabaseServices.Extents3d
+                    Try
+                        e = ent.GeometricExtents
+                    Catch ex As System.Exception
+                        Continue For
+                    End Try
+                    If ext Is Nothing Then
+                        ext = {e.MinPoint.X, e.MinPoint.Y, e.MaxPoint.X, e.MaxPoint.Y}
+                    Else
+                        ext = {Math.Min(ext(0), e.MinPoint.X), Math.Min(ext(1), e.MinPoint.Y), Math.Max(ext(2), e.MaxPoint.X), Math.Max(ext(3), e.MaxPoint.Y)}
+                    End If
+                Next
+            End Using
+            Return If(ext, New Double() {0, 0, 0, 0})
         End Function
 
-        ''' <summary>Carries out the draw-order changes queued so far.</summary>
+        ' draw-order changes waiting for DrawOrder_DoNow: the object and True for the bottom
+        Private ReadOnly s_drawOrderQueue As New List(Of KeyValuePair(Of Teigha.DatabaseServices.ObjectId, Boolean))
+
+        ''' <summary>
+        ''' Carries out the draw-order changes queued so far by setObjectDrawOrder, in their order, each
+        ''' in the draw order table of the object's block; erased objects are skipped. The arguments'
+        ''' meaning is not known (they are always Nothing); they have no effect here.
+        ''' </summary>
         Public Sub DrawOrder_DoNow(o1 As Object, o2 As Object)
-            Throw New NotImplementedException()
+            Dim queued = s_drawOrderQueue.ToList()
+            s_drawOrderQueue.Clear()
+            For Each dbGroup In queued.Where(Function(q) q.Key.IsValid AndAlso Not q.Key.IsErased).GroupBy(Function(q) q.Key.Database)
+                Using tr As Teigha.DatabaseServices.Transaction = dbGroup.Key.TransactionManager.StartTransaction()
+                    For Each q In dbGroup
+                        Dim ent = DirectCast(tr.GetObject(q.Key, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity)
+                        Dim space = DirectCast(tr.GetObject(ent.BlockId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord)
+                        Dim table = DirectCast(tr.GetObject(space.DrawOrderTableId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.DrawOrderTable)
+                        Dim ids As New Teigha.DatabaseServices.ObjectIdCollection({q.Key})
+                        If q.Value Then table.MoveToBottom(ids) Else table.MoveToTop(ids)
+                    Next
+                    tr.Commit()
+                End Using
+            Next
         End Sub
 
-        ''' <summary>Moves the object to the bottom or the top of the draw order of its space.</summary>
+        ''' <summary>
+        ''' Moves the object to the bottom (ToBottom) or the top of the draw order of its block. With the
+        ''' last flag the change waits for DrawOrder_DoNow (the object may not be committed yet);
+        ''' otherwise it is made at once. The meaning of the other flag is not known; it has no effect here.
+        ''' </summary>
         Public Sub setObjectDrawOrder(AcadDoc As Bricscad.ApplicationServices.Document, Id As Teigha.DatabaseServices.ObjectId, ToBottom As Boolean, b4 As Boolean, b5 As Boolean)
-            Throw New NotImplementedException()
+            s_drawOrderQueue.Add(New KeyValuePair(Of Teigha.DatabaseServices.ObjectId, Boolean)(Id, ToBottom))
+            If Not b5 Then DrawOrder_DoNow(Nothing, Nothing)
         End Sub
 
         ' ---------------- layers and styles ----------------
 
-        ''' <summary>The id of the layer; the layer is created with these properties when it is missing.</summary>
+        ''' <summary>
+        ''' The id of the layer; the layer is created with these properties when it is missing: the
+        ''' colour index, or the true colour when TrueColor is not -1 (&amp;HRRGGBB), the line weight in
+        ''' millimetres (0: the default), the linetype (when the drawing has it), plotting and the
+        ''' transparency in percent. An existing layer keeps its properties. The meaning of b9 is not
+        ''' known; it has no effect here.
+        ''' </summary>
         Public Function createLayer(TrAct As Teigha.DatabaseServices.Transaction, Db As Teigha.DatabaseServices.Database, LayerName As String, Optional ColorIndex As Short = 7, Optional TrueColor As Integer = -1, Optional LineWeight As Double = 0.0, Optional LineType As String = "", Optional Plotable As Boolean = True, Optional b9 As Boolean = True, Optional Transparency As Integer = 0) As Teigha.DatabaseServices.ObjectId
-            Throw New NotImplementedException()
+            Dim lt = DirectCast(TrAct.GetObject(Db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
+            If lt.Has(LayerName) Then Return lt(LayerName)
+            Dim rec As New Teigha.DatabaseServices.LayerTableRecord()
+            rec.Name = LayerName
+            If TrueColor >= 0 Then
+                rec.Color = Teigha.Colors.Color.FromRgb(CByte((TrueColor >> 16) And 255), CByte((TrueColor >> 8) And 255), CByte(TrueColor And 255))
+            ElseIf ColorIndex >= 1 AndAlso ColorIndex <= 255 Then
+                rec.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, ColorIndex)
+            End If
+            rec.LineWeight = LineWeightFromMillimetres(LineWeight)
+            If Not String.IsNullOrEmpty(LineType) Then
+                Dim ltt = DirectCast(TrAct.GetObject(Db.LinetypeTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LinetypeTable)
+                If ltt.Has(LineType) Then rec.LinetypeObjectId = ltt(LineType)
+            End If
+            rec.IsPlottable = Plotable
+            rec.Transparency = TransparencyFromPercent(Transparency)
+            lt.UpgradeOpen()
+            Dim id As Teigha.DatabaseServices.ObjectId = lt.Add(rec)
+            TrAct.AddNewlyCreatedDBObject(rec, True)
+            Return id
         End Function
 
-        ''' <summary>Puts the entity on the layer, which is created with these properties when it is missing.</summary>
+        ''' <summary>The host's line weight nearest to the width in millimetres; 0 or less: the default.</summary>
+        Private Function LineWeightFromMillimetres(mm As Double) As Teigha.DatabaseServices.LineWeight
+            If mm <= 0 Then Return Teigha.DatabaseServices.LineWeight.ByLineWeightDefault
+            Dim hundredths As Double = mm * 100
+            Return [Enum].GetValues(GetType(Teigha.DatabaseServices.LineWeight)).Cast(Of Teigha.DatabaseServices.LineWeight)().Where(Function(w) w >= 0).OrderBy(Function(w) Math.Abs(CInt(w) - hundredths)).First()
+        End Function
+
+        Private Function TransparencyFromPercent(Percent As Integer) As Teigha.Colors.Transparency
+            Dim pct As Integer = Math.Max(0, Math.Min(100, Percent))
+            Return New Teigha.Colors.Transparency(CByte(Math.Round(255.0 * (100 - pct) / 100.0)))
+        End Function
+
+        ''' <summary>
+        ''' Puts the entity on the layer, which is created with these properties when it is missing (as
+        ''' createLayer; the line weight is given as the host's value here).
+        ''' </summary>
         Public Sub setEntLayer(TrAct As Teigha.DatabaseServices.Transaction, Db As Teigha.DatabaseServices.Database, Ent As Teigha.DatabaseServices.Entity, LayerName As String, ColorIndex As Short, TrueColor As Integer, LineWeight As Teigha.DatabaseServices.LineWeight, LineType As String, Plotable As Boolean, Transparency As Short)
-            Throw New NotImplementedException()
+            Dim lt = DirectCast(TrAct.GetObject(Db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
+            Dim isNew As Boolean = Not lt.Has(LayerName)
+            Dim id = createLayer(TrAct, Db, LayerName, ColorIndex, TrueColor, 0.0, LineType, Plotable, True, Transparency)
+            If isNew Then
+                Dim rec = DirectCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
+                rec.LineWeight = If(LineWeight < 0, Teigha.DatabaseServices.LineWeight.ByLineWeightDefault, LineWeight)
+            End If
+            If Not Ent.IsWriteEnabled Then Ent.UpgradeOpen()
+            Ent.LayerId = id
         End Sub
 
         ''' <summary>The id of the text style Name; a style of that name is created when it is missing.</summary>
@@ -165,16 +260,69 @@ Namespace TORTERIO.TORTERIOAcadConn
         End Function
 
         ''' <summary>
-        ''' Inserts the block (loading its definition from the drawing file when BlockName is a file path)
-        ''' into Space with its attributes; an invalid id when it fails.
+        ''' Inserts the block into Space with its attributes (their default texts): a block the drawing
+        ''' defines, or a drawing file (a full path, or a name found as "name.dwg"), whose model space
+        ''' becomes the block of the file's name. An invalid id when it fails; the failure is logged with
+        ''' MsgType. The meaning of b8 is not known; it has no effect here.
         ''' </summary>
         Public Function BlockRefInsert(TrAct As Teigha.DatabaseServices.Transaction, Space As Teigha.DatabaseServices.BlockTableRecord, BlockName As String, InsPnt As Teigha.Geometry.Point3d, LayerId As Teigha.DatabaseServices.ObjectId, Scale As Teigha.Geometry.Scale3d, Rotation As Double, Optional b8 As Boolean = False, Optional MsgType As TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes = TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All) As Teigha.DatabaseServices.ObjectId
-            Throw New NotImplementedException()
+            Try
+                Dim btrId As Teigha.DatabaseServices.ObjectId = DefineBlock(TrAct, Space.Database, BlockName)
+                If btrId.IsNull Then
+                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Block '" & BlockName & "' nicht gefunden", Nothing, MsgType)
+                    Return Teigha.DatabaseServices.ObjectId.Null
+                End If
+                Dim br As New Teigha.DatabaseServices.BlockReference(InsPnt, btrId)
+                br.ScaleFactors = Scale
+                br.Rotation = Rotation
+                If LayerId.IsValid Then br.LayerId = LayerId
+                If Not Space.IsWriteEnabled Then Space.UpgradeOpen()
+                Dim id As Teigha.DatabaseServices.ObjectId = Space.AppendEntity(br)
+                TrAct.AddNewlyCreatedDBObject(br, True)
+                Dim btr = DirectCast(TrAct.GetObject(btrId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord)
+                For Each entId As Teigha.DatabaseServices.ObjectId In btr
+                    Dim def = TryCast(TrAct.GetObject(entId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeDefinition)
+                    If def Is Nothing OrElse def.Constant Then Continue For
+                    Dim att As New Teigha.DatabaseServices.AttributeReference()
+                    att.SetAttributeFromBlock(def, br.BlockTransform)
+                    If LayerId.IsValid Then att.LayerId = LayerId
+                    br.AttributeCollection.AppendAttribute(att)
+                    TrAct.AddNewlyCreatedDBObject(att, True)
+                Next
+                Return id
+            Catch ex As System.Exception
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Einfügen des Blocks '" & BlockName & "'", ex, MsgType)
+                Return Teigha.DatabaseServices.ObjectId.Null
+            End Try
         End Function
 
-        ''' <summary>The same for a document; Space Nothing means its model space, TrAct Nothing a transaction of its own.</summary>
+        ''' <summary>The block definition of the name or drawing file (read in when the drawing lacks it); Null when there is none.</summary>
+        Private Function DefineBlock(TrAct As Teigha.DatabaseServices.Transaction, Db As Teigha.DatabaseServices.Database, BlockName As String) As Teigha.DatabaseServices.ObjectId
+            If String.IsNullOrEmpty(BlockName) Then Return Teigha.DatabaseServices.ObjectId.Null
+            Dim def = getBlockDef(TrAct, Db, BlockName, Teigha.DatabaseServices.OpenMode.ForRead)
+            If def IsNot Nothing Then Return def.ObjectId
+            Dim fileName As String = If(IO.File.Exists(BlockName), BlockName, BlockName & ".dwg")
+            If Not IO.File.Exists(fileName) Then Return Teigha.DatabaseServices.ObjectId.Null
+            Dim name As String = IO.Path.GetFileNameWithoutExtension(fileName)
+            def = getBlockDef(TrAct, Db, name, Teigha.DatabaseServices.OpenMode.ForRead)
+            If def IsNot Nothing Then Return def.ObjectId
+            Using src As New Teigha.DatabaseServices.Database(False, True)
+                src.ReadDwgFile(fileName, IO.FileShare.Read, True, "")
+                Return Db.Insert(name, src, True)
+            End Using
+        End Function
+
+        ''' <summary>The same for a document; Space Nothing means its model space, TrAct Nothing a transaction of its own (committed).</summary>
         Public Function BlockRefInsert(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Space As Teigha.DatabaseServices.BlockTableRecord, BlockName As String, InsPnt As Teigha.Geometry.Point3d, LayerId As Teigha.DatabaseServices.ObjectId, Scale As Teigha.Geometry.Scale3d, Rotation As Double, Optional b9 As Boolean = False, Optional MsgType As TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes = TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All) As Teigha.DatabaseServices.ObjectId
-            Throw New NotImplementedException()
+            If TrAct Is Nothing Then
+                Using tr As Teigha.DatabaseServices.Transaction = AcadDoc.Database.TransactionManager.StartTransaction()
+                    Dim id = BlockRefInsert(tr, AcadDoc, Space, BlockName, InsPnt, LayerId, Scale, Rotation, b9, MsgType)
+                    tr.Commit()
+                    Return id
+                End Using
+            End If
+            If Space Is Nothing Then Space = getModelSpace(TrAct, AcadDoc.Database, Teigha.DatabaseServices.OpenMode.ForWrite)
+            Return BlockRefInsert(TrAct, Space, BlockName, InsPnt, LayerId, Scale, Rotation, b9, MsgType)
         End Function
 
         ''' <summary>The block name of the reference; with Effective the name of the dynamic block it shows.</summary>
@@ -220,44 +368,171 @@ Namespace TORTERIO.TORTERIOAcadConn
             BlkRef.TransformBy(Teigha.Geometry.Matrix3d.Displacement(BlkRef.Position.GetVectorTo(NewPos)))
         End Sub
 
-        ''' <summary>Gives the block reference the uniform scale.</summary>
+        ''' <summary>Gives the block reference the uniform scale (attributes scale with it about the insertion point).</summary>
         Public Sub BlockRefScale(TrAct As Teigha.DatabaseServices.Transaction, BlkRef As Teigha.DatabaseServices.BlockReference, NewScale As Double)
-            Throw New NotImplementedException()
+            If Not BlkRef.IsWriteEnabled Then BlkRef.UpgradeOpen()
+            Dim current As Double = BlkRef.ScaleFactors.X
+            If current = 0 Then Throw New ArgumentException("Der Block hat den Maßstab 0.", NameOf(BlkRef))
+            BlkRef.TransformBy(Teigha.Geometry.Matrix3d.Scaling(Math.Abs(NewScale / current), BlkRef.Position))
+            BlkRef.ScaleFactors = New Teigha.Geometry.Scale3d(NewScale, NewScale, NewScale)
         End Sub
 
-        ''' <summary>Explodes the block reference; the parts are appended to the reference's space.</summary>
+        ''' <summary>
+        ''' Explodes the block reference: its parts as the host explodes it, with the attributes as texts
+        ''' that show their values (instead of the block's attribute definitions), appended to the
+        ''' reference's space. The reference stays; the caller erases it.
+        ''' </summary>
         Public Function BlockRefExplode(TrAct As Teigha.DatabaseServices.Transaction, Db As Teigha.DatabaseServices.Database, BlkRef As Teigha.DatabaseServices.BlockReference) As Teigha.DatabaseServices.DBObjectCollection
-            Throw New NotImplementedException()
+            Dim parts As New Teigha.DatabaseServices.DBObjectCollection()
+            Dim exploded As New Teigha.DatabaseServices.DBObjectCollection()
+            BlkRef.Explode(exploded)
+            For Each o As Teigha.DatabaseServices.DBObject In exploded
+                If TypeOf o Is Teigha.DatabaseServices.AttributeDefinition Then Continue For
+                parts.Add(o)
+            Next
+            For Each attId As Teigha.DatabaseServices.ObjectId In BlkRef.AttributeCollection
+                Dim att = DirectCast(TrAct.GetObject(attId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeReference)
+                If Not att.Visible Then Continue For
+                parts.Add(TextOf(att))
+            Next
+            Dim space = DirectCast(TrAct.GetObject(BlkRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTableRecord)
+            For Each o As Teigha.DatabaseServices.DBObject In parts
+                space.AppendEntity(DirectCast(o, Teigha.DatabaseServices.Entity))
+                TrAct.AddNewlyCreatedDBObject(o, True)
+            Next
+            Return parts
         End Function
 
-        ''' <summary>Explodes the block reference (second variant).</summary>
+        ''' <summary>A text like the attribute (place, size, text, style, layer, colour).</summary>
+        Private Function TextOf(Att As Teigha.DatabaseServices.AttributeReference) As Teigha.DatabaseServices.DBText
+            Dim txt As New Teigha.DatabaseServices.DBText()
+            txt.TextStyleId = Att.TextStyleId
+            txt.Height = Att.Height
+            txt.Rotation = Att.Rotation
+            txt.TextString = Att.TextString
+            txt.HorizontalMode = Att.HorizontalMode
+            txt.VerticalMode = Att.VerticalMode
+            txt.Position = Att.Position
+            txt.AlignmentPoint = Att.AlignmentPoint
+            txt.Layer = Att.Layer
+            txt.Color = Att.Color
+            txt.Linetype = Att.Linetype
+            txt.LineWeight = Att.LineWeight
+            Return txt
+        End Function
+
+        ''' <summary>
+        ''' Explodes the block reference as the host's EXPLODE command does: the parts as BlockRefExplode
+        ''' gives them, appended to the reference's space, and the reference erased.
+        ''' </summary>
         Public Function BlockRefExplode2(TrAct As Teigha.DatabaseServices.Transaction, Db As Teigha.DatabaseServices.Database, BlkRef As Teigha.DatabaseServices.BlockReference) As Teigha.DatabaseServices.DBObjectCollection
-            Throw New NotImplementedException()
+            Dim parts = BlockRefExplode(TrAct, Db, BlkRef)
+            If Not BlkRef.IsWriteEnabled Then BlkRef.UpgradeOpen()
+            BlkRef.Erase()
+            Return parts
         End Function
 
-        ''' <summary>Explodes the hatch; the parts are appended to the hatch's space.</summary>
+        ''' <summary>Explodes the hatch as the host does; the parts are appended to the hatch's space (the hatch stays).</summary>
         Public Function HatchExplode(TrAct As Teigha.DatabaseServices.Transaction, Db As Teigha.DatabaseServices.Database, HatchEnt As Teigha.DatabaseServices.Hatch) As Teigha.DatabaseServices.DBObjectCollection
-            Throw New NotImplementedException()
+            Dim parts As New Teigha.DatabaseServices.DBObjectCollection()
+            HatchEnt.Explode(parts)
+            Dim space = DirectCast(TrAct.GetObject(HatchEnt.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTableRecord)
+            For Each o As Teigha.DatabaseServices.DBObject In parts
+                space.AppendEntity(DirectCast(o, Teigha.DatabaseServices.Entity))
+                TrAct.AddNewlyCreatedDBObject(o, True)
+            Next
+            Return parts
         End Function
 
-        ''' <summary>Fills MinPnt/MaxPnt with the extents of the block reference.</summary>
-        Public Sub getBlockRefExtents(TrAct As Teigha.DatabaseServices.Transaction, BlkRef As Teigha.DatabaseServices.BlockReference, b3 As Boolean, ByRef MinPnt As Teigha.Geometry.Point3d, ByRef MaxPnt As Teigha.Geometry.Point3d, b6 As Boolean)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' Fills MinPnt/MaxPnt with the extents of the block reference: with WithAttributes the box
+        ''' around its parts and its attributes, otherwise around its parts only. The meaning of the
+        ''' third argument is not known; it has no effect here.
+        ''' </summary>
+        Public Sub getBlockRefExtents(TrAct As Teigha.DatabaseServices.Transaction, BlkRef As Teigha.DatabaseServices.BlockReference, b3 As Boolean, ByRef MinPnt As Teigha.Geometry.Point3d, ByRef MaxPnt As Teigha.Geometry.Point3d, WithAttributes As Boolean)
+            Dim ext As Teigha.DatabaseServices.Extents3d
+            If WithAttributes Then
+                ext = BlkRef.GeometricExtents
+            Else
+                Dim boxes = EntityExtents(TrAct, BlkRef.BlockTableRecord, BlkRef.BlockTransform)
+                If boxes.Count = 0 Then
+                    MinPnt = BlkRef.Position
+                    MaxPnt = BlkRef.Position
+                    Return
+                End If
+                ext = Around(boxes)
+            End If
+            MinPnt = ext.MinPoint
+            MaxPnt = ext.MaxPoint
         End Sub
 
-        ''' <summary>{min, max} of the block definition.</summary>
+        ''' <summary>The extents of the block definition's entities (attribute definitions left out), transformed.</summary>
+        Private Function EntityExtents(TrAct As Teigha.DatabaseServices.Transaction, BlockDefId As Teigha.DatabaseServices.ObjectId, Transform As Teigha.Geometry.Matrix3d) As List(Of Teigha.DatabaseServices.Extents3d)
+            Dim boxes As New List(Of Teigha.DatabaseServices.Extents3d)
+            Dim btr = DirectCast(TrAct.GetObject(BlockDefId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord)
+            For Each id As Teigha.DatabaseServices.ObjectId In btr
+                Dim ent = TryCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity)
+                If ent Is Nothing OrElse TypeOf ent Is Teigha.DatabaseServices.AttributeDefinition Then Continue For
+                Dim copy = DirectCast(ent.Clone(), Teigha.DatabaseServices.Entity)
+                copy.TransformBy(Transform)
+                boxes.Add(copy.GeometricExtents)
+            Next
+            Return boxes
+        End Function
+
+        Private Function Around(Boxes As IEnumerable(Of Teigha.DatabaseServices.Extents3d)) As Teigha.DatabaseServices.Extents3d
+            Dim result As Teigha.DatabaseServices.Extents3d = Boxes.First()
+            For Each b In Boxes.Skip(1)
+                result.AddPoint(b.MinPoint)
+                result.AddPoint(b.MaxPoint)
+            Next
+            Return result
+        End Function
+
+        ''' <summary>{min, max} of the block definition's entities (attribute definitions left out); the origin twice when it has none.</summary>
         Public Function BlockDefExtents(Db As Teigha.DatabaseServices.Database, BlockDefId As Teigha.DatabaseServices.ObjectId) As Teigha.Geometry.Point3d()
-            Throw New NotImplementedException()
+            Using tr As Teigha.DatabaseServices.Transaction = Db.TransactionManager.StartTransaction()
+                Return BlockDefExtents(tr, BlockDefId, False)
+            End Using
         End Function
 
-        ''' <summary>{min, max} of the block definition (within a transaction).</summary>
+        ''' <summary>The same within a transaction. The flag's meaning is not known; it has no effect here.</summary>
         Public Function BlockDefExtents(TrAct As Teigha.DatabaseServices.Transaction, BlockDefId As Teigha.DatabaseServices.ObjectId, b3 As Boolean) As Teigha.Geometry.Point3d()
-            Throw New NotImplementedException()
+            Dim boxes = EntityExtents(TrAct, BlockDefId, New Teigha.Geometry.Matrix3d())
+            If boxes.Count = 0 Then Return {Teigha.Geometry.Point3d.Origin, Teigha.Geometry.Point3d.Origin}
+            Dim ext = Around(boxes)
+            Return {ext.MinPoint, ext.MaxPoint}
         End Function
 
-        ''' <summary>Makes a static block definition NewName from the dynamic reference's current state.</summary>
+        ''' <summary>
+        ''' Makes a static block definition NewName from the dynamic reference's current state: a copy of
+        ''' the entities of the definition the reference shows. True on success, and when the drawing
+        ''' has a block of that name already. The flag's meaning is not known; it has no effect here.
+        ''' </summary>
         Public Function BlockDefConvertToStatic(Db As Teigha.DatabaseServices.Database, BlockRefId As Teigha.DatabaseServices.ObjectId, NewName As String, b4 As Boolean) As Boolean
-            Throw New NotImplementedException()
+            Try
+                Using tr As Teigha.DatabaseServices.Transaction = Db.TransactionManager.StartTransaction()
+                    Dim bt = DirectCast(tr.GetObject(Db.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTable)
+                    If bt.Has(NewName) Then Return True
+                    Dim br = DirectCast(tr.GetObject(BlockRefId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
+                    Dim src = DirectCast(tr.GetObject(br.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord)
+                    Dim btr As New Teigha.DatabaseServices.BlockTableRecord()
+                    btr.Name = NewName
+                    bt.UpgradeOpen()
+                    bt.Add(btr)
+                    tr.AddNewlyCreatedDBObject(btr, True)
+                    For Each id As Teigha.DatabaseServices.ObjectId In src
+                        Dim copy = DirectCast(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead).Clone(), Teigha.DatabaseServices.Entity)
+                        btr.AppendEntity(copy)
+                        tr.AddNewlyCreatedDBObject(copy, True)
+                    Next
+                    tr.Commit()
+                    Return True
+                End Using
+            Catch ex As System.Exception
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Erstellen des statischen Blocks '" & NewName & "'", ex)
+                Return False
+            End Try
         End Function
 
         ' ---------------- texts ----------------
@@ -268,9 +543,16 @@ Namespace TORTERIO.TORTERIOAcadConn
             Return Txt.AlignmentPoint
         End Function
 
-        ''' <summary>The placing point of the text (second variant).</summary>
+        ''' <summary>
+        ''' The placing point of the text (second variant): Position for texts on the base line that are
+        ''' left-justified, aligned or fitted (their Position is their first point), else AlignmentPoint.
+        ''' </summary>
         Public Function getTextPositionPoint2(Txt As Teigha.DatabaseServices.DBText) As Teigha.Geometry.Point3d
-            Throw New NotImplementedException()
+            If Txt.VerticalMode = Teigha.DatabaseServices.TextVerticalMode.TextBase AndAlso
+               (Txt.HorizontalMode = Teigha.DatabaseServices.TextHorizontalMode.TextLeft OrElse
+                Txt.HorizontalMode = Teigha.DatabaseServices.TextHorizontalMode.TextAlign OrElse
+                Txt.HorizontalMode = Teigha.DatabaseServices.TextHorizontalMode.TextFit) Then Return Txt.Position
+            Return Txt.AlignmentPoint
         End Function
 
         ''' <summary>Moves the text so that its placing point (see getTextPositionPoint) is Pnt.</summary>
@@ -286,14 +568,56 @@ Namespace TORTERIO.TORTERIOAcadConn
             Return Txt.HorizontalMode = Teigha.DatabaseServices.TextHorizontalMode.TextLeft AndAlso Txt.VerticalMode = Teigha.DatabaseServices.TextVerticalMode.TextBase
         End Function
 
-        ''' <summary>Turns the text so that it reads from left to right / bottom to top.</summary>
-        Public Sub TextLesbarWCS(Txt As Teigha.DatabaseServices.DBText, Mode As Integer, Optional BasePnt As Teigha.Geometry.Point3d = Nothing)
-            Throw New NotImplementedException()
+        ''' <summary>
+        ''' Turns the text so that it reads from left to right, a vertical text from bottom to top: a
+        ''' text whose direction points to the left (more than 90° up to 270°) is turned by 180° about the
+        ''' middle of its box. Every mode above 0 turns alike; how the modes differ is not known.
+        ''' </summary>
+        Public Sub TextLesbarWCS(Txt As Teigha.DatabaseServices.DBText, Mode As Integer)
+            If Mode <= 0 OrElse Not ReadsBackwards(Txt) Then Return
+            Dim corners = TextBoxCorners(Txt)
+            TurnText(Txt, New Teigha.Geometry.Point3d((corners(0).X + corners(2).X) / 2, (corners(0).Y + corners(2).Y) / 2, (corners(0).Z + corners(2).Z) / 2))
         End Sub
 
-        ''' <summary>The box around the text as a closed curve.</summary>
+        ''' <summary>The same, turning the text about BasePnt (the insertion point of its block).</summary>
+        Public Sub TextLesbarWCS(Txt As Teigha.DatabaseServices.DBText, Mode As Integer, BasePnt As Teigha.Geometry.Point3d)
+            If Mode <= 0 OrElse Not ReadsBackwards(Txt) Then Return
+            TurnText(Txt, BasePnt)
+        End Sub
+
+        Private Function ReadsBackwards(Txt As Teigha.DatabaseServices.DBText) As Boolean
+            Const eps As Double = 0.000000001
+            Dim a As Double = Txt.Rotation Mod (2 * Math.PI)
+            If a < 0 Then a += 2 * Math.PI
+            Return a > Math.PI / 2 + eps AndAlso a <= 3 * Math.PI / 2 + eps
+        End Function
+
+        Private Sub TurnText(Txt As Teigha.DatabaseServices.DBText, Pivot As Teigha.Geometry.Point3d)
+            If Not Txt.IsWriteEnabled Then Txt.UpgradeOpen()
+            Txt.TransformBy(Teigha.Geometry.Matrix3d.Rotation(Math.PI, Teigha.Geometry.Vector3d.ZAxis, Pivot))
+        End Sub
+
+        ''' <summary>
+        ''' The corners of the box around the text, turned with it (lower left, lower right, upper
+        ''' right, upper left as the text reads): the host's extents of the text laid flat about its
+        ''' placing point, turned back.
+        ''' </summary>
+        Private Function TextBoxCorners(Txt As Teigha.DatabaseServices.DBText) As Teigha.Geometry.Point3d()
+            Dim pivot As Teigha.Geometry.Point3d = getTextPositionPoint(Txt)
+            Dim flat = DirectCast(Txt.Clone(), Teigha.DatabaseServices.DBText)
+            flat.TransformBy(Teigha.Geometry.Matrix3d.Rotation(-Txt.Rotation, Teigha.Geometry.Vector3d.ZAxis, pivot))
+            Dim ext = flat.GeometricExtents
+            Dim back = Teigha.Geometry.Matrix3d.Rotation(Txt.Rotation, Teigha.Geometry.Vector3d.ZAxis, pivot)
+            Dim mn = ext.MinPoint, mx = ext.MaxPoint
+            Return {New Teigha.Geometry.Point3d(mn.X, mn.Y, mn.Z).TransformBy(back),
+                    New Teigha.Geometry.Point3d(mx.X, mn.Y, mn.Z).TransformBy(back),
+                    New Teigha.Geometry.Point3d(mx.X, mx.Y, mn.Z).TransformBy(back),
+                    New Teigha.Geometry.Point3d(mn.X, mx.Y, mn.Z).TransformBy(back)}
+        End Function
+
+        ''' <summary>The box around the text, turned with it, as a closed polyline (not in the drawing).</summary>
         Public Function getStringBorder(Txt As Teigha.DatabaseServices.DBText) As Teigha.DatabaseServices.Curve
-            Throw New NotImplementedException()
+            Return StandInHelpers.PolylineFromPoints(TextBoxCorners(Txt), True)
         End Function
 
         ' ---------------- entities and geometry ----------------
@@ -303,14 +627,24 @@ Namespace TORTERIO.TORTERIOAcadConn
             Return Ent.GeometricExtents
         End Function
 
-        ''' <summary>The extents of an entity read through the COM interface.</summary>
+        ''' <summary>The extents of an entity read through the COM interface; False when it has none.</summary>
         Public Function getObjectExtents(Ent As BricscadDb.AcadEntity, ByRef MinPnt As Teigha.Geometry.Point3d, ByRef MaxPnt As Teigha.Geometry.Point3d) As Boolean
-            Throw New NotImplementedException()
+            Try
+                Dim mn As Object = Nothing, mx As Object = Nothing
+                Ent.GetBoundingBox(mn, mx)
+                MinPnt = New Teigha.Geometry.Point3d(CType(mn, Double()))
+                MaxPnt = New Teigha.Geometry.Point3d(CType(mx, Double()))
+                Return True
+            Catch ex As System.Exception
+                Return False
+            End Try
         End Function
 
-        ''' <summary>How the curve is closed (0 = open).</summary>
+        ''' <summary>How the curve is closed: 0 open, 1 closed (a closed polyline, a circle), 2 open but ending within Tolerance of its start.</summary>
         Public Function CurveClosedType(C As Teigha.DatabaseServices.Curve, Tolerance As Double) As Integer
-            Throw New NotImplementedException()
+            If C.Closed Then Return 1
+            If C.StartPoint.DistanceTo(C.EndPoint) <= Tolerance Then Return 2
+            Return 0
         End Function
 
         ''' <summary>Highlights the entity (or removes the highlight).</summary>
@@ -334,9 +668,35 @@ Namespace TORTERIO.TORTERIOAcadConn
             Return pts
         End Function
 
-        ''' <summary>The points where the curve meets the box of a text (or of the texts of a block).</summary>
+        ''' <summary>
+        ''' The points where the curve meets the box of a text, or the boxes of the texts and attributes
+        ''' of a block reference (Mode as for IntersectWith, with the curve as the argument).
+        ''' </summary>
         Public Function getIntersectPointsWithText(Ent As Teigha.DatabaseServices.Entity, C As Teigha.DatabaseServices.Curve, Mode As Teigha.DatabaseServices.Intersect) As Teigha.Geometry.Point3dCollection
-            Throw New NotImplementedException()
+            Dim texts As New List(Of Teigha.DatabaseServices.DBText)
+            If TypeOf Ent Is Teigha.DatabaseServices.DBText Then
+                texts.Add(DirectCast(Ent, Teigha.DatabaseServices.DBText))
+            ElseIf TypeOf Ent Is Teigha.DatabaseServices.BlockReference Then
+                Dim br = DirectCast(Ent, Teigha.DatabaseServices.BlockReference)
+                Dim parts As New Teigha.DatabaseServices.DBObjectCollection()
+                br.Explode(parts)
+                For Each o As Object In parts
+                    If TypeOf o Is Teigha.DatabaseServices.DBText AndAlso Not TypeOf o Is Teigha.DatabaseServices.AttributeDefinition Then texts.Add(DirectCast(o, Teigha.DatabaseServices.DBText))
+                Next
+                Using tr As Teigha.DatabaseServices.Transaction = br.Database.TransactionManager.StartTransaction()
+                    For Each attId As Teigha.DatabaseServices.ObjectId In br.AttributeCollection
+                        texts.Add(DirectCast(tr.GetObject(attId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.DBText))
+                    Next
+                End Using
+            End If
+            Dim pts As New Teigha.Geometry.Point3dCollection()
+            For Each txt In texts
+                If String.IsNullOrEmpty(txt.TextString) Then Continue For
+                Dim border = getStringBorder(txt)
+                border.IntersectWith(C, Mode, pts, IntPtr.Zero, IntPtr.Zero)
+                border.Dispose()
+            Next
+            Return pts
         End Function
 
         ''' <summary>The point of the collection nearest to Pnt.</summary>

@@ -1,0 +1,324 @@
+' Stand-in for the CAD host's members that only the stand-ins of the maker's libraries call (layer
+' properties, entity transparency, bringing entities to the front): kept apart from the host's other
+' files as parts of the same classes.
+Namespace Teigha.Colors
+
+    ''' <summary>A transparency as the host keeps it: an alpha value, 255 opaque, 0 fully transparent.</summary>
+    Public Structure Transparency
+        Private ReadOnly _alpha As Byte
+
+        Public Sub New(alpha As Byte)
+            _alpha = alpha
+        End Sub
+
+        Public ReadOnly Property Alpha As Byte
+            Get
+                Return _alpha
+            End Get
+        End Property
+    End Structure
+
+End Namespace
+
+Namespace Teigha.DatabaseServices
+
+    Partial Public Class Entity
+        Private _transparency As New Teigha.Colors.Transparency(255)
+
+        Public Property Transparency As Teigha.Colors.Transparency
+            Get
+                Return _transparency
+            End Get
+            Set(value As Teigha.Colors.Transparency)
+                AssertWriteEnabled()
+                _transparency = value
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class LayerTableRecord
+        Private _color As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, 7)
+        Private _lineWeight As LineWeight = LineWeight.ByLineWeightDefault
+        Private _linetypeObjectId As ObjectId
+        Private _transparency As New Teigha.Colors.Transparency(255)
+
+        Public Property Color As Teigha.Colors.Color
+            Get
+                Return _color
+            End Get
+            Set(value As Teigha.Colors.Color)
+                AssertWriteEnabled()
+                _color = value
+            End Set
+        End Property
+
+        Public Property LineWeight As LineWeight
+            Get
+                Return _lineWeight
+            End Get
+            Set(value As LineWeight)
+                AssertWriteEnabled()
+                _lineWeight = value
+            End Set
+        End Property
+
+        ''' <summary>The layer's linetype (Null: the drawing's "Continuous").</summary>
+        Public Property LinetypeObjectId As ObjectId
+            Get
+                Return _linetypeObjectId
+            End Get
+            Set(value As ObjectId)
+                AssertWriteEnabled()
+                _linetypeObjectId = value
+            End Set
+        End Property
+
+        Public Property Transparency As Teigha.Colors.Transparency
+            Get
+                Return _transparency
+            End Get
+            Set(value As Teigha.Colors.Transparency)
+                AssertWriteEnabled()
+                _transparency = value
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class DrawOrderTable
+        Public Sub MoveToTop(objectIds As ObjectIdCollection)
+            AssertWriteEnabled()
+            Dim full = FullOrder()
+            Dim moved As New List(Of ObjectId)
+            For Each id As ObjectId In objectIds
+                If Not full.Contains(id) Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "object not in the block")
+                If Not moved.Contains(id) Then moved.Add(id)
+            Next
+            full.RemoveAll(Function(id) moved.Contains(id))
+            full.AddRange(moved)
+            _order = full
+        End Sub
+    End Class
+
+End Namespace
+
+Namespace Teigha.Geometry
+
+    Partial Public Structure CoordinateSystem3d
+        ''' <summary>The system with the origin and the X and Y axes (Z is their cross product).</summary>
+        Public Sub New(origin As Point3d, xAxis As Vector3d, yAxis As Vector3d)
+            Me.New(origin, xAxis, yAxis, xAxis.Cross(yAxis))
+        End Sub
+    End Structure
+
+End Namespace
+
+Namespace Teigha.DatabaseServices
+
+    Partial Public NotInheritable Class Database
+        ''' <summary>The named objects dictionary (the owner of the layout dictionary).</summary>
+        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
+            Get
+                If _layoutDictionaryId.IsNull Then Return ObjectId.Null
+                Return _layoutDictionaryId.Target.OwnerId
+            End Get
+        End Property
+
+        Public ReadOnly Property LinetypeTableId As ObjectId
+            Get
+                Dim t = _objects.Values.OfType(Of LinetypeTable)().FirstOrDefault()
+                If t Is Nothing Then Return ObjectId.Null
+                Return t.ObjectId
+            End Get
+        End Property
+
+        ''' <summary>The dictionary of the drawing's materials ("ACAD_MATERIAL" in the named objects
+        ''' dictionary; made when first asked for).</summary>
+        Public ReadOnly Property MaterialDictionaryId As ObjectId
+            Get
+                Dim nodId = NamedObjectsDictionaryId
+                If nodId.IsNull Then Return ObjectId.Null
+                Dim nod = DirectCast(nodId.Target, DBDictionary)
+                If Not nod.Contains("ACAD_MATERIAL") Then
+                    DBObject.RunInternal(Sub() nod.SetAt("ACAD_MATERIAL", New DBDictionary()))
+                End If
+                Return nod.GetAt("ACAD_MATERIAL")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>A material of the drawing (its name, description and diffuse colour).</summary>
+    Public Class Material
+        Inherits DBObject
+
+        Private _name As String = ""
+        Private _description As String = ""
+        Private _diffuseColor As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByLayer, 256)
+
+        Public Sub New()
+        End Sub
+
+        Public Property Name As String
+            Get
+                Return _name
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _name = value
+            End Set
+        End Property
+
+        Public Property Description As String
+            Get
+                Return _description
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _description = value
+            End Set
+        End Property
+
+        ''' <summary>The colour of the lit surface (by layer: the entity's colour).</summary>
+        Public Property DiffuseColor As Teigha.Colors.Color
+            Get
+                Return _diffuseColor
+            End Get
+            Set(value As Teigha.Colors.Color)
+                AssertWriteEnabled()
+                _diffuseColor = value
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class Entity
+        Private _materialId As ObjectId
+
+        ''' <summary>The entity's material (Null: by layer).</summary>
+        Public Property MaterialId As ObjectId
+            Get
+                Return _materialId
+            End Get
+            Set(value As ObjectId)
+                AssertWriteEnabled()
+                If Not value.IsNull AndAlso Not TypeOf value.Target Is Material Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "no material")
+                _materialId = value
+            End Set
+        End Property
+    End Class
+
+    ''' <summary>The definition of a raster image: the image file, shared by its placed references.</summary>
+    Public Class RasterImageDef
+        Inherits DBObject
+
+        Private _sourceFileName As String = ""
+
+        Public Sub New()
+        End Sub
+
+        Public Property SourceFileName As String
+            Get
+                Return _sourceFileName
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _sourceFileName = value
+            End Set
+        End Property
+
+        ''' <summary>The drawing's image dictionary ("ACAD_IMAGE_DICT"); Null when it has none yet.</summary>
+        Public Shared Function GetImageDictionary(database As Database) As ObjectId
+            Dim nod = DirectCast(database.NamedObjectsDictionaryId.Target, DBDictionary)
+            If Not nod.Contains("ACAD_IMAGE_DICT") Then Return ObjectId.Null
+            Return nod.GetAt("ACAD_IMAGE_DICT")
+        End Function
+
+        Public Shared Function CreateImageDictionary(database As Database) As ObjectId
+            Dim id = GetImageDictionary(database)
+            If Not id.IsNull Then Return id
+            Dim nod = DirectCast(database.NamedObjectsDictionaryId.Target, DBDictionary)
+            DBObject.RunInternal(Sub() nod.SetAt("ACAD_IMAGE_DICT", New DBDictionary()))
+            Return nod.GetAt("ACAD_IMAGE_DICT")
+        End Function
+    End Class
+
+    Partial Public Class RasterImage
+        Private _imageDefId As ObjectId
+
+        Public Property ImageDefId As ObjectId
+            Get
+                Return _imageDefId
+            End Get
+            Set(value As ObjectId)
+                AssertWriteEnabled()
+                _imageDefId = value
+            End Set
+        End Property
+
+        ''' <summary>Places the image: the lower left corner, the vector along its bottom edge (its width)
+        ''' and the one along its left edge (its height). Of these the stand-in keeps the height vector.</summary>
+        Public WriteOnly Property Orientation As Teigha.Geometry.CoordinateSystem3d
+            Set(value As Teigha.Geometry.CoordinateSystem3d)
+                AssertWriteEnabled()
+                _v = value.Yaxis
+            End Set
+        End Property
+    End Class
+
+End Namespace
+
+Namespace Teigha.DatabaseServices
+
+    Partial Public Class AttributeDefinition
+        Private _tag As String = ""
+        Private _constant As Boolean
+
+        Public Property Tag As String
+            Get
+                Return _tag
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _tag = If(value, "")
+            End Set
+        End Property
+
+        ''' <summary>A constant attribute shows its text in every insertion and gets no attribute reference.</summary>
+        Public Property Constant As Boolean
+            Get
+                Return _constant
+            End Get
+            Set(value As Boolean)
+                AssertWriteEnabled()
+                _constant = value
+            End Set
+        End Property
+    End Class
+
+    Partial Public Class AttributeReference
+        ''' <summary>Takes tag, text and text properties from the block's attribute definition, placed by
+        ''' the block reference's transform.</summary>
+        Public Sub SetAttributeFromBlock(attDef As AttributeDefinition, blockTransform As Teigha.Geometry.Matrix3d)
+            Tag = attDef.Tag
+            TextStyleId = attDef.TextStyleId
+            Height = attDef.Height
+            Rotation = attDef.Rotation
+            TextString = attDef.TextString
+            HorizontalMode = attDef.HorizontalMode
+            VerticalMode = attDef.VerticalMode
+            Position = attDef.Position
+            AlignmentPoint = attDef.AlignmentPoint
+            Color = attDef.Color
+            Linetype = attDef.Linetype
+            LineWeight = attDef.LineWeight
+            Visible = attDef.Visible
+            TransformBy(blockTransform)
+        End Sub
+    End Class
+
+    Partial Public NotInheritable Class Database
+        ''' <summary>Defines the block blockName from the model space of the source drawing; its id.</summary>
+        Public Function Insert(blockName As String, dataBase As Database, preserveSourceDatabase As Boolean) As ObjectId
+            Throw New NotImplementedException()
+        End Function
+    End Class
+
+End Namespace
