@@ -181,6 +181,25 @@ Partial Public Class OOCDocCommands
 
 #End Region
 
+#Region "OOC-Geometry: Grip"
+
+    ''' <summary>
+    ''' Selects the GIS objects of OOCGeom_Grip_OOCThemeID / OOCGeom_Grip_OOCObjectID (-1: all),
+    ''' offering the attribute filter dialog.
+    ''' </summary>
+    Public Shared Sub OOCGeom_Grip()
+        Try
+            Dim KernelConnDoc As OOCKernelConnDoc = OOC_UiMain.KernelConnApp.KernelConnDocActive
+
+            KernelConnDoc.OOCGeom_Grip(OOCGeom_Grip_OOCThemeID, OOCGeom_Grip_OOCObjectID, True)
+
+        Catch ex As System.Exception
+            MessageAdd2("Fehler bei Select/Grip der OOC-Basiselemente", ex, MsgTypes.All, False, Nothing)
+        End Try
+    End Sub
+
+#End Region
+
 #Region "Interior: OOC-Geometry: Dissolve"
 
     Public Shared Sub OOCGeom_Dissolve()

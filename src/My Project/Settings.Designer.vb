@@ -200,6 +200,18 @@ Namespace My
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("40")>  _
+        Public Property OOCAttPropGrid_ColWidthPercent() As Integer
+            Get
+                Return CType(Me("OOCAttPropGrid_ColWidthPercent"),Integer)
+            End Get
+            Set
+                Me("OOCAttPropGrid_ColWidthPercent") = value
+            End Set
+        End Property
+
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
          Global.System.Configuration.DefaultSettingValueAttribute("True")>  _
         Public Property GeomAdd_AutoSetAnno() As Boolean
             Get

@@ -9,7 +9,7 @@ Namespace OOCAcad
         ''' Hands the loaded configuration (OOC_UiMain.OOCConfigData) to the spatial database tab.
         ''' </summary>
         Public Shared Sub setConfigData()
-            Throw New NotImplementedException()
+            OOC_UiMain.pOOCOracle.OOCConfigData = OOC_UiMain.OOCConfigData
         End Sub
 
     End Class

@@ -6,6 +6,11 @@ Namespace OOCAcad
 ''' </summary>
 Public Class UCOracle
 
+    ''' <summary>
+    ''' The loaded configuration; AcadProcArchSpecific.setConfigData hands it over at every OOCLoad.
+    ''' </summary>
+    Public Property OOCConfigData As Global.TORTERIO.OOC.OOCConfig.OOCConfigData
+
 End Class
 
 End Namespace
