@@ -23,6 +23,8 @@ Public Class StartTests
         Assert.Contains("Fehler bei Registrierung der OoC-Lizenz", answer)
         Assert.Null(OOC_UiMain.OOCMainUI)
         host.Quit()
+        ' the refusal stays recorded in the plug-in; the other tests start behind the check
+        GetType(OOC_UiMain).GetField("isRegistered", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, True)
     End Sub
 
 End Class

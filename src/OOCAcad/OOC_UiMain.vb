@@ -397,7 +397,8 @@ Public Class OOC_UiMain
                 pOOCConfigData = Nothing
             End If
 
-            ' The palette set is closed and disposed before the controls it hosted are finalized.
+            ' The palette set is closed and disposed before the controls it hosted are finalized
+            ' (those it disposed are only dropped).
             If pOOCPalette IsNot Nothing AndAlso Not pOOCPalette.IsDisposed Then
                 pOOCPalette.Close()
                 pOOCPalette.Dispose()
@@ -406,18 +407,19 @@ Public Class OOC_UiMain
 
             If pOOCDevEnv IsNot Nothing AndAlso Not pOOCDevEnv.IsDisposed Then
                 pOOCDevEnv.myFinalize()
-                pOOCDevEnv = Nothing
             End If
+            pOOCDevEnv = Nothing
 
             If pOOCProperties IsNot Nothing AndAlso Not pOOCProperties.IsDisposed Then
                 pOOCProperties.myFinalize()
-                pOOCProperties = Nothing
             End If
+            pOOCProperties = Nothing
 
             If pOOCMainUI IsNot Nothing AndAlso Not pOOCMainUI.IsDisposed Then
                 pOOCMainUI.myFinalize()
-                pOOCMainUI = Nothing
             End If
+            pOOCMainUI = Nothing
+            pOOCDrawingProperties = Nothing
 
             'close connection
             TORTERIOAcadConn.TORTERIOAcConn.AcDisConnect()
