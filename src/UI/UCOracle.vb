@@ -6,7 +6,9 @@ Namespace OOCAcad
 ''' </summary>
 Public Class UCOracle
 
-    ''' <summary>The configuration the tab works with (AcadProcArchSpecific.setConfigData hands it over).</summary>
+    ''' <summary>
+    ''' The loaded configuration; AcadProcArchSpecific.setConfigData hands it over at every OOCLoad.
+    ''' </summary>
     Public Property OOCConfigData As Global.TORTERIO.OOC.OOCConfig.OOCConfigData
 
 End Class
