@@ -23,7 +23,7 @@ Partial Public Class OOCDocCommands
   ''' yields True. Draw functions without that formula never match, and if none matches the result
   ''' is Nothing.
   ''' </summary>
-  Private Shared Function getImportDrawFunc(ByRef GeomDataRow As System.Data.DataRow, ByVal ShpName As String, ByVal ImportDispRepName As String, ByVal KernelConnDoc As OOCAcad.OOCKernelConnDoc, ByVal ShpImportEvalMode As Integer) As OOCConfig.OOCConfigData.OOCObjectDrawFunc
+  Friend Shared Function getImportDrawFunc(ByRef GeomDataRow As System.Data.DataRow, ByVal ShpName As String, ByVal ImportDispRepName As String, ByVal KernelConnDoc As OOCAcad.OOCKernelConnDoc, ByVal ShpImportEvalMode As Integer) As OOCConfig.OOCConfigData.OOCObjectDrawFunc
     ' liefert die Import DrawFunc Beschreibung aufgrund der EntityVom Type 'shp_<DispRepName>'
 
     Dim FoundDf0 As OOCConfig.OOCConfigData.OOCObjectDrawFunc = Nothing

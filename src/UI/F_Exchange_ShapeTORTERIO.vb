@@ -6,6 +6,9 @@ Namespace OOCAcad
 ''' </summary>
 Public Class F_Exchange_ShapeTORTERIO
 
+    ''' <summary>The display representations offered (OOCDispRep).</summary>
+    Private pDispRepColl As Microsoft.VisualBasic.Collection
+
     ''' <summary>The folder of the (template) SHP files.</summary>
     Public ReadOnly Property SourceDir As String
         Get
@@ -68,17 +71,64 @@ Public Class F_Exchange_ShapeTORTERIO
 
     ''' <summary>Sets the dialog up for reading SHP files (import) instead of writing them.</summary>
     Public Sub setToOpenDialog()
-        Throw New NotImplementedException()
+        Me.Text = "OOC-Import SHP"
+        For Each exportOnly As Control In New Control() {Me.LBL_DestDir, Me.TXT_DestDir, Me.CHK_OverwriteExistingFiles, Me.CHK_DissolveBeforeExport,
+                                                         Me.CHK_DissolveIslandsBeforeExport, Me.LBL_ExportScaleFilter, Me.NUM_ExportScaleFilter}
+            exportOnly.Visible = False
+        Next
     End Sub
 
     ''' <summary>Offers the display representations of the configuration (OOCDispRep items).</summary>
     Public Sub setOOCConfig(ByVal DispRepColl As Microsoft.VisualBasic.Collection)
-        Throw New NotImplementedException()
+        pDispRepColl = DispRepColl
+        Me.CBO_DispRep.Items.Clear()
+        For Each dispRep As OOCConfig.OOCConfigData.OOCDispRep In DispRepColl
+            Me.CBO_DispRep.Items.Add(dispRep.Name)
+        Next
     End Sub
 
-    ''' <summary>True when the entries are complete and the folders exist; ShowMsg reports what is missing.</summary>
+    ''' <summary>
+    ''' Lists the SHP names of the chosen display representation's draw functions, all checked; a
+    ''' name with wildcards lists the SHP files of the source folder that fit it.
+    ''' </summary>
+    Private Sub fillShpNames() Handles CBO_DispRep.SelectedIndexChanged, TXT_SourceDir.TextChanged
+        Me.LST_ShpNames.Items.Clear()
+        If pDispRepColl Is Nothing OrElse Me.CBO_DispRep.SelectedIndex < 0 Then Return
+        Dim shpFiles As String() = {}
+        If IO.Directory.Exists(Me.SourceDir) Then
+            shpFiles = IO.Directory.GetFiles(Me.SourceDir).Where(Function(f) f.ToUpper.EndsWith(".SHP")).Select(Function(f) IO.Path.GetFileNameWithoutExtension(f)).ToArray()
+        End If
+        For Each obj As OOCConfig.OOCConfigData.OOCObject In OOC_UiMain.OOCConfigData.OOCObjectColl
+            For Each df As OOCConfig.OOCConfigData.OOCObjectDrawFunc In obj.OOCDrawFuncColl(False)
+                If df.OOCDispRep Is Nothing OrElse df.OOCDispRep.Name <> Me.CBO_DispRep.Text Then Continue For
+                Dim shpName As String = df.OOCDrawFuncPropsA.ShpExchange_ShapeFileName
+                If String.IsNullOrEmpty(shpName) Then Continue For
+                If shpName.ToUpper.EndsWith(".SHP") Then shpName = Microsoft.VisualBasic.Left(shpName, shpName.Length - 4)
+                Dim names As IEnumerable(Of String) = {shpName}
+                If shpName.IndexOfAny(New Char() {"?"c, "*"c}) >= 0 Then names = shpFiles.Where(Function(f) f.ToUpper Like shpName.ToUpper)
+                For Each name As String In names
+                    If Not Me.LST_ShpNames.Items.Cast(Of String).Any(Function(n) n.ToUpper = name.ToUpper) Then Me.LST_ShpNames.Items.Add(name, True)
+                Next
+            Next
+        Next
+    End Sub
+
+    ''' <summary>True when the entries are complete (folders, display representation, at least one SHP
+    ''' name); ShowMsg reports what is missing. Whether the folders hold the files is left to the
+    ''' exchange itself.</summary>
     Public Function checkSettings(ByVal ShowMsg As Boolean) As Boolean
-        Throw New NotImplementedException()
+        Dim missing As String = ""
+        If Me.SourceDir.Length = 0 Then
+            missing = "Kein Quellverzeichnis angegeben."
+        ElseIf Me.TXT_DestDir.Visible AndAlso Me.DestDir.Length = 0 Then
+            missing = "Kein Zielverzeichnis angegeben."
+        ElseIf Me.CBO_DispRep.SelectedIndex < 0 Then
+            missing = "Keine Darstellung gewählt."
+        ElseIf Me.ShpNames.Count = 0 Then
+            missing = "Keine SHP-Datei gewählt."
+        End If
+        If missing.Length > 0 AndAlso ShowMsg Then MsgBox(missing, MsgBoxStyle.Exclamation, Me.Text)
+        Return missing.Length = 0
     End Function
 
 End Class
