@@ -145,6 +145,7 @@ Namespace Teigha.DatabaseServices
     ''' <summary>A mesh of faces over shared vertices; vertices and faces are objects of the database.</summary>
     Public Class PolyFaceMesh
         Inherits Entity
+        Implements IEnumerable
 
         Friend _vertices As New List(Of ObjectId)
         Friend _faces As New List(Of ObjectId)
@@ -177,6 +178,11 @@ Namespace Teigha.DatabaseServices
             _db.AddObject(faceRecord, ObjectId)
             _faces.Add(faceRecord.ObjectId)
             Return faceRecord.ObjectId
+        End Function
+
+        ''' <summary>The ids of its vertices, then of its faces.</summary>
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _vertices.Concat(_faces).ToList().GetEnumerator()
         End Function
 
         Public Overrides Sub [Erase](erasing As Boolean)
@@ -221,7 +227,7 @@ Namespace Teigha.DatabaseServices
             _v(3) = vertexIndex4
         End Sub
 
-        Friend Function GetVertexAt(faceIndex As Integer) As Short
+        Public Function GetVertexAt(faceIndex As Integer) As Short
             If faceIndex < 0 OrElse faceIndex > 3 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidIndex, faceIndex.ToString())
             Return _v(faceIndex)
         End Function
