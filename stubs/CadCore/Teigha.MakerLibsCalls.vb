@@ -115,14 +115,6 @@ End Namespace
 Namespace Teigha.DatabaseServices
 
     Partial Public NotInheritable Class Database
-        ''' <summary>The named objects dictionary (the owner of the layout dictionary).</summary>
-        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
-            Get
-                If _layoutDictionaryId.IsNull Then Return ObjectId.Null
-                Return _layoutDictionaryId.Target.OwnerId
-            End Get
-        End Property
-
         Public ReadOnly Property LinetypeTableId As ObjectId
             Get
                 Dim t = _objects.Values.OfType(Of LinetypeTable)().FirstOrDefault()
