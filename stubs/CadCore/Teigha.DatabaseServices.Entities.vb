@@ -377,6 +377,7 @@ Namespace Teigha.DatabaseServices
     ''' <summary>A mesh of faces over shared vertices; vertices and faces are objects of the database.</summary>
     Public Class PolyFaceMesh
         Inherits Entity
+        Implements IEnumerable
 
         Friend _vertices As New List(Of ObjectId)
         Friend _faces As New List(Of ObjectId)
@@ -450,6 +451,11 @@ Namespace Teigha.DatabaseServices
             Next
         End Sub
 
+        ''' <summary>The ids of the mesh's vertices, then of its faces.</summary>
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _vertices.Concat(_faces).ToList().GetEnumerator()
+        End Function
+
         Public Overrides Sub [Erase](erasing As Boolean)
             MyBase.Erase(erasing)
             For Each id In _vertices.Concat(_faces)
@@ -497,7 +503,7 @@ Namespace Teigha.DatabaseServices
             _v(3) = vertexIndex4
         End Sub
 
-        Friend Function GetVertexAt(faceIndex As Integer) As Short
+        Public Function GetVertexAt(faceIndex As Integer) As Short
             If faceIndex < 0 OrElse faceIndex > 3 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidIndex, faceIndex.ToString())
             Return _v(faceIndex)
         End Function
