@@ -36,4 +36,38 @@ Public Class PaletteTests
         host.Quit()
     End Sub
 
+    ''' <summary>Attributes as a GIS object holds them: TORTERIOAttribute keyed by "TORTERIOKey_" and the name.</summary>
+    Private Shared Function Atts(ParamArray nameValues As String()) As Microsoft.VisualBasic.Collection
+        Dim coll As New Microsoft.VisualBasic.Collection
+        For i = 0 To nameValues.Length - 1 Step 2
+            Dim att As New TORTERIO.OOC.OOCKernel.TORTERIOAttribute(nameValues(i), nameValues(i + 1))
+            coll.Add(att, att.Key)
+        Next
+        Return coll
+    End Function
+
+    <Fact>
+    Public Sub AttributeFilter_ComparesNumbersAsNumbers_WieWithWildcards_AndTheObjectType()
+        Dim host = StartPlugIn()
+        AnswerModal = Sub(f)
+                          Dim grid = PlugInStart.Controls(f).OfType(Of DataGridView)().Single()
+                          For Each row As DataGridViewRow In grid.Rows
+                              If CStr(row.Cells(0).Value) = "Durchmesser" Then row.Cells(1).Value = "<" : row.Cells(2).Value = "150"
+                              If CStr(row.Cells(0).Value) = "Material" Then row.Cells(1).Value = "wie" : row.Cells(2).Value = "p*"
+                          Next
+                          PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+                      End Sub
+        Dim filter As New F_OOCAttributesFilter With {.OOCObject = CType(OOC_UiMain.OOCConfigData.OOCObjectColl("201"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)}
+        filter.ShowDialog()
+
+        Assert.True(filter.ButtonPressed_OK)
+        Assert.True(filter.compareAsFilter(Atts("OOCObjectID", "201", "Durchmesser", "90", "Material", "PE")))
+        Assert.False(filter.compareAsFilter(Atts("OOCObjectID", "201", "Durchmesser", "200", "Material", "PE")))
+        Assert.False(filter.compareAsFilter(Atts("OOCObjectID", "201", "Durchmesser", "90", "Material", "Stahl")))
+        Assert.False(filter.compareAsFilter(Atts("OOCObjectID", "201", "Material", "PE")))
+        Assert.False(filter.compareAsFilter(Atts("OOCObjectID", "202", "Durchmesser", "90", "Material", "PE")))
+        filter.Dispose()
+        host.Quit()
+    End Sub
+
 End Class
