@@ -139,7 +139,8 @@ INSERT INTO OOCDispScale (ID, DispScale, Name) VALUES
 
 INSERT INTO OOCDispRep (ID, Name, Description, DispScaleVID, Active, IsForExchange, SortOrder) VALUES
     (1, 'Plan', 'Lageplan', 1, 1, 0, 1),
-    (2, 'Uebersicht', 'Übersichtsplan', 2, 0, 0, 2);
+    (2, 'Uebersicht', 'Übersichtsplan', 2, 0, 0, 2),
+    (3, 'SHP', 'Austausch mit Shapefiles', 1, 0, 1, 3);
 
 INSERT INTO OOCObjectDrawFunc (ID, ObjectVID, DispReprVID, DefDrawFuncVID, GridTxt, IsErased, isNeighbourDepending, SortOrder) VALUES
     (1011, 101, 1, 15, 'Symbol', 0, 0, 1),
@@ -162,7 +163,10 @@ INSERT INTO OOCObjectDrawFunc (ID, ObjectVID, DispReprVID, DefDrawFuncVID, GridT
     (3031, 303, 1, 1, 'Umriss', 0, 0, 1),
     (3032, 303, 1, 5, 'Füllung', 0, 0, 2),
     (3033, 303, 1, 23, 'Beschriftung', 0, 0, 3),
-    (3034, 303, 2, 5, 'Füllung', 0, 0, 4);
+    (3034, 303, 2, 5, 'Füllung', 0, 0, 4),
+    (1014, 101, 3, 24, 'SHP', 0, 0, 4),
+    (2014, 201, 3, 24, 'SHP', 0, 0, 4),
+    (3014, 301, 3, 24, 'SHP', 0, 0, 4);
 
 INSERT INTO OOCObjectDrawFuncProp (ObjectDrawFuncVID, Name, Value) VALUES
     (1011, 'BlockName', 'OOCPoint'),
@@ -237,7 +241,19 @@ INSERT INTO OOCObjectDrawFuncProp (ObjectDrawFuncVID, Name, Value) VALUES
     (3033, 'LayerName', 'DR_PARK_BESCHRIFTUNG'),
     (3034, 'HatchPatternName', 'SOLID'),
     (3034, 'LayerName', 'DR_PARK_UEBERSICHT'),
-    (3034, 'EntColor', '3');
+    (3034, 'EntColor', '3'),
+    (1014, 'ShpExchange_ShapeFileName', 'BAEUME'),
+    (1014, 'ShpIn_ObjectIdEval', '''<<ART>>'' == ''Linde'''),
+    (1014, 'ShpIn_AttributesEval', 'Nummer:=''<<NR>>''|||Hoehe:=<<HOEHE>>'),
+    (1014, 'ShpOut_AttributesEval', 'NR:''<<Nummer>>''|||HOEHE:<<Hoehe>>|||ART:''Linde'''),
+    (2014, 'ShpExchange_ShapeFileName', 'LEITUNGEN'),
+    (2014, 'ShpIn_ObjectIdEval', '''<<MEDIUM>>'' == ''Wasser'''),
+    (2014, 'ShpIn_AttributesEval', 'Durchmesser:=<<DN>>|||Material:=''<<MAT>>'''),
+    (2014, 'ShpOut_AttributesEval', 'DN:<<Durchmesser>>|||MAT:''<<Material>>''|||MEDIUM:''Wasser'''),
+    (3014, 'ShpExchange_ShapeFileName', 'FLAECHEN'),
+    (3014, 'ShpIn_ObjectIdEval', '''<<NUTZUNG>>'' == ''Wiese'''),
+    (3014, 'ShpIn_AttributesEval', 'Bezeichnung:=''<<NAME>>'''),
+    (3014, 'ShpOut_AttributesEval', 'NAME:''<<Bezeichnung>>''|||NUTZUNG:''Wiese''');
 
 INSERT INTO OOCDrawingInfo (Name, Value) VALUES
     ('DocTolerance', 0.001),

@@ -70,7 +70,8 @@ INSERT INTO DefDrawFunc (ID, Name, Description, DrawFuncPropsSubType) VALUES
     (20, 'DgmSplit', 'Geländemodell teilen', ''),
     (21, 'DgmGrading', 'Geländemodellierung', ''),
     (22, 'AnnotationText', 'Beschriftung als Text', 'TextAnno'),
-    (23, 'AnnotationBlock', 'Beschriftung als Block', 'BlockRefAnno');
+    (23, 'AnnotationBlock', 'Beschriftung als Block', 'BlockRefAnno'),
+    (24, 'ShpImportGeom', 'Austausch: Geometrie aus Shapefile', 'ImportGeom');
 
 INSERT INTO DefAttType (ID, Name, Description) VALUES
     (1, 'Text', 'Text'),

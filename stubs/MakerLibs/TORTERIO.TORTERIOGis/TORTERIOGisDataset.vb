@@ -22,9 +22,6 @@ Namespace TORTERIO
         ''' <summary>The longest field name a DBF file holds.</summary>
         Private Const DbfFieldNameMax As Integer = 10
 
-        ''' <summary>Arcs (polyline bulges) are written as this many straight segments per quarter circle.</summary>
-        Private Const ArcSegmentsPerQuarter As Integer = 8
-
         Private ReadOnly pTable As DataTable
         Private ReadOnly pGeoms As New Dictionary(Of DataRow, TORTERIOGisGeom.GisGeomBase)
         Private pType As GisType
@@ -43,9 +40,10 @@ Namespace TORTERIO
         ''' has no effect here.
         ''' </summary>
         Public Shared Function getDatasetFromSHP(FileName As String, b2 As Boolean) As TORTERIOGisDataset
+            FileName = ExistingFile(FileName)
             If Not IO.File.Exists(FileName) Then Return Nothing
             Dim ds As TORTERIOGisDataset = Nothing
-            Using shp As IO.Stream = IO.File.OpenRead(FileName), dbf As IO.Stream = IO.File.OpenRead(SiblingFile(FileName, "DBF", True))
+            Using shp As IO.Stream = IO.File.OpenRead(FileName), dbf As IO.Stream = IO.File.OpenRead(SiblingFile(FileName, "DBF"))
                 Using reader = NetTopologySuite.IO.Esri.Shapefile.OpenRead(shp, dbf)
                     ds = New TORTERIOGisDataset(IO.Path.GetFileNameWithoutExtension(FileName), GisTypeOf(reader.ShapeType), GisSubType.übrig)
                     For Each f As NetTopologySuite.IO.Esri.Dbf.Fields.DbfField In reader.Fields
@@ -61,7 +59,7 @@ Namespace TORTERIO
                     End While
                 End Using
             End Using
-            Dim prj As String = SiblingFile(FileName, "PRJ", False)
+            Dim prj As String = SiblingFile(FileName, "PRJ")
             If IO.File.Exists(prj) Then ds.pProjection = IO.File.ReadAllText(prj)
             Return ds
         End Function
@@ -94,10 +92,11 @@ Namespace TORTERIO
             Next
             Dim options As New NetTopologySuite.IO.Esri.Shapefiles.Writers.ShapefileWriterOptions(shapeType, fields.ToArray())
             options.Projection = pProjection
+            FileName = ExistingFile(FileName)
             Try
-                Using shp As IO.Stream = IO.File.Create(FileName), shx As IO.Stream = IO.File.Create(SiblingFile(FileName, "SHX", True)),
-                      dbf As IO.Stream = IO.File.Create(SiblingFile(FileName, "DBF", True)),
-                      prj As IO.Stream = If(pProjection Is Nothing, Nothing, IO.File.Create(SiblingFile(FileName, "PRJ", True)))
+                Using shp As IO.Stream = IO.File.Create(FileName), shx As IO.Stream = IO.File.Create(SiblingFile(FileName, "SHX")),
+                      dbf As IO.Stream = IO.File.Create(SiblingFile(FileName, "DBF")),
+                      prj As IO.Stream = If(pProjection Is Nothing, Nothing, IO.File.Create(SiblingFile(FileName, "PRJ")))
                     Using writer = NetTopologySuite.IO.Esri.Shapefile.OpenWrite(shp, shx, dbf, prj, options)
                         For Each row As DataRow In pTable.Rows
                             writer.Geometry = NtsGeometryOf(pGeoms(row))
@@ -187,14 +186,20 @@ Namespace TORTERIO
 
 #Region "Files and types"
 
-        ''' <summary>The file beside FileName with the extension Ext: an existing file of any case when
-        ''' one is there, else Ext in the case of FileName's extension.</summary>
-        Private Shared Function SiblingFile(FileName As String, Ext As String, CaseOfFileName As Boolean) As String
+        ''' <summary>The file beside FileName with the extension Ext (in the case of FileName's extension,
+        ''' or of an existing file's).</summary>
+        Private Shared Function SiblingFile(FileName As String, Ext As String) As String
             Dim ownExt As String = IO.Path.GetExtension(FileName)
-            Dim name As String = IO.Path.ChangeExtension(FileName, If(ownExt = ownExt.ToLowerInvariant(), Ext.ToLowerInvariant(), Ext))
-            Dim folder As String = IO.Path.GetDirectoryName(IO.Path.GetFullPath(FileName))
-            Dim found As String = IO.Directory.GetFiles(folder).FirstOrDefault(Function(f) String.Equals(f, IO.Path.GetFullPath(name), StringComparison.OrdinalIgnoreCase))
-            Return If(found, name)
+            Return ExistingFile(IO.Path.ChangeExtension(FileName, If(ownExt = ownExt.ToLowerInvariant(), Ext.ToLowerInvariant(), Ext)))
+        End Function
+
+        ''' <summary>The file of that name in any case of its letters, as Windows finds it; the name
+        ''' itself when there is none.</summary>
+        Private Shared Function ExistingFile(FileName As String) As String
+            Dim full As String = IO.Path.GetFullPath(FileName)
+            Dim folder As String = IO.Path.GetDirectoryName(full)
+            If IO.File.Exists(full) OrElse Not IO.Directory.Exists(folder) Then Return full
+            Return If(IO.Directory.GetFiles(folder).FirstOrDefault(Function(f) String.Equals(f, full, StringComparison.OrdinalIgnoreCase)), full)
         End Function
 
         Private Shared Function GisTypeOf(ShapeType As NetTopologySuite.IO.Esri.ShapeType) As GisType
@@ -336,33 +341,10 @@ Namespace TORTERIO
             Return Nothing
         End Function
 
-        ''' <summary>
-        ''' The coordinates of a line part: its vertices, arcs as straight segments, a ring ending in
-        ''' its start point. The part hands its vertices over as a 2D polyline drawn into a drawing of
-        ''' its own, which is dropped afterwards.
-        ''' </summary>
+        ''' <summary>The coordinates of a line part (its vertices, arcs followed in short steps); a ring
+        ''' ends in its start point.</summary>
         Private Shared Function CoordinatesOf(Item As TORTERIOGisGeom.GisPolylineItem, IsRing As Boolean) As NetTopologySuite.Geometries.Coordinate()
-            Dim coords As New List(Of NetTopologySuite.Geometries.Coordinate)
-            Using db As New Teigha.DatabaseServices.Database(True, True)
-                Using tr As Teigha.DatabaseServices.Transaction = db.TransactionManager.StartTransaction()
-                    Dim bt As Teigha.DatabaseServices.BlockTable = CType(tr.GetObject(db.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTable)
-                    Dim ms As Teigha.DatabaseServices.BlockTableRecord = CType(tr.GetObject(bt(Teigha.DatabaseServices.BlockTableRecord.ModelSpace), Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTableRecord)
-                    Dim pl As Teigha.DatabaseServices.Polyline = Item.getAsPolyline2D(tr, ms)
-                    Dim segments As Integer = If(pl.Closed, pl.NumberOfVertices, pl.NumberOfVertices - 1)
-                    For i As Integer = 0 To pl.NumberOfVertices - 1
-                        Dim p As Teigha.Geometry.Point3d = pl.GetPoint3dAt(i)
-                        coords.Add(New NetTopologySuite.Geometries.Coordinate(p.X, p.Y))
-                        Dim bulge As Double = pl.GetBulgeAt(i)
-                        If i < segments AndAlso bulge <> 0 Then
-                            Dim n As Integer = Math.Max(2, CInt(Math.Ceiling(Math.Abs(4 * Math.Atan(bulge)) / (Math.PI / 2) * ArcSegmentsPerQuarter)))
-                            For k As Integer = 1 To n - 1
-                                Dim q As Teigha.Geometry.Point3d = pl.GetPointAtParameter(i + k / n)
-                                coords.Add(New NetTopologySuite.Geometries.Coordinate(q.X, q.Y))
-                            Next
-                        End If
-                    Next
-                End Using
-            End Using
+            Dim coords As List(Of NetTopologySuite.Geometries.Coordinate) = Item.Vertices.Select(Function(p) New NetTopologySuite.Geometries.Coordinate(p.X, p.Y)).ToList()
             If IsRing AndAlso coords.Count > 0 AndAlso Not coords(0).Equals2D(coords(coords.Count - 1)) Then coords.Add(coords(0).Copy())
             Return coords.ToArray()
         End Function
