@@ -56,7 +56,7 @@ Public Class UC_OOCDrawing
         LST_DispReps.Items.Clear()
         PROPGRID_DrawingInfo.SelectedObject = Nothing
         If pOOCKernelConnDoc IsNot Nothing AndAlso pOOCKernelConnDoc.OOCDrawingInfo IsNot Nothing Then
-            PROPGRID_DrawingInfo.SelectedObject = pOOCKernelConnDoc.OOCDrawingInfo
+            PROPGRID_DrawingInfo.SelectedObject = New DrawingInfoView(pOOCKernelConnDoc.OOCDrawingInfo)
             For Each Item As LstItemDispRep In pOOCKernelConnDoc.OOCDrawingInfo.OOCDispRepColl
                 LST_DispReps.Items.Add(New DispRepEntry(Item), Item.Active = 1)
             Next
@@ -83,7 +83,7 @@ Public Class UC_OOCDrawing
     Private Sub LST_DispReps_SelectedIndexChanged(sender As Object, e As EventArgs) Handles LST_DispReps.SelectedIndexChanged
         If pFilling OrElse pOOCKernelConnDoc Is Nothing Then Exit Sub
         If LST_DispReps.SelectedItem Is Nothing Then
-            PROPGRID_DrawingInfo.SelectedObject = pOOCKernelConnDoc.OOCDrawingInfo
+            PROPGRID_DrawingInfo.SelectedObject = New DrawingInfoView(pOOCKernelConnDoc.OOCDrawingInfo)
             LBL_DrawingInfo.Text = "Zeichnungseinstellungen:"
         Else
             PROPGRID_DrawingInfo.SelectedObject = CType(LST_DispReps.SelectedItem, DispRepEntry).Item
@@ -103,9 +103,11 @@ Public Class UC_OOCDrawing
     End Sub
 
     ''' <summary>
-    ''' Erases the entities of the representation and, when it is active, draws it again.
+    ''' Keeps the representations' flags and scales in the drawing, erases the entities of the
+    ''' representation and, when it is active, draws it again.
     ''' </summary>
     Private Sub DispRepRegen(ByVal Item As LstItemDispRep)
+        pOOCKernelConnDoc.OOCDrawingInfo.Save()
         Dim DispRepIDs() As Integer = {CInt(Item.ID)}
         Dim DocLock As Bricscad.ApplicationServices.DocumentLock = pOOCKernelConnDoc.AcadDoc.LockDocument()
         Try
@@ -126,6 +128,88 @@ Public Class UC_OOCDrawing
         End Sub
         Public Overrides Function ToString() As String
             Return Item.Name & " (1:" & Item.DrawScale.ToString() & ")"
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The drawing's settings as properties for the grid, one a key of the configuration's defaults;
+    ''' a value changed in the grid is kept in the drawing.
+    ''' </summary>
+    Private Class DrawingInfoView
+        Inherits System.ComponentModel.CustomTypeDescriptor
+
+        Private ReadOnly pInfo As OOCDrawingInfo
+
+        Public Sub New(ByVal Info As OOCDrawingInfo)
+            pInfo = Info
+        End Sub
+
+        Public Overrides Function GetProperties() As System.ComponentModel.PropertyDescriptorCollection
+            Dim Props As New System.ComponentModel.PropertyDescriptorCollection(Nothing)
+            For Each Key As String In OOC_UiMain.OOCConfigData.OOCDrawingInfoDefaults.Keys
+                Props.Add(New SettingDescriptor(pInfo, Key))
+            Next
+            Return Props
+        End Function
+
+        Public Overrides Function GetProperties(ByVal attributes() As Attribute) As System.ComponentModel.PropertyDescriptorCollection
+            Return GetProperties()
+        End Function
+
+        Public Overrides Function GetPropertyOwner(ByVal pd As System.ComponentModel.PropertyDescriptor) As Object
+            Return Me
+        End Function
+    End Class
+
+    ''' <summary>One setting of the drawing, typed as its value.</summary>
+    Private Class SettingDescriptor
+        Inherits System.ComponentModel.PropertyDescriptor
+
+        Private ReadOnly pInfo As OOCDrawingInfo
+        Private ReadOnly pType As Type
+
+        Public Sub New(ByVal Info As OOCDrawingInfo, ByVal Key As String)
+            MyBase.New(Key, Nothing)
+            pInfo = Info
+            pType = If(Info(Key) Is Nothing, GetType(String), Info(Key).GetType())
+        End Sub
+
+        Public Overrides ReadOnly Property ComponentType As Type
+            Get
+                Return GetType(DrawingInfoView)
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property IsReadOnly As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+        Public Overrides ReadOnly Property PropertyType As Type
+            Get
+                Return pType
+            End Get
+        End Property
+
+        Public Overrides Function GetValue(ByVal component As Object) As Object
+            Return pInfo(Name)
+        End Function
+
+        Public Overrides Sub SetValue(ByVal component As Object, ByVal value As Object)
+            pInfo(Name) = value
+            OnValueChanged(component, EventArgs.Empty)
+        End Sub
+
+        Public Overrides Function CanResetValue(ByVal component As Object) As Boolean
+            Return False
+        End Function
+
+        Public Overrides Sub ResetValue(ByVal component As Object)
+        End Sub
+
+        Public Overrides Function ShouldSerializeValue(ByVal component As Object) As Boolean
+            Return False
         End Function
     End Class
 
