@@ -116,10 +116,18 @@ INSERT INTO OOCObject (ID, ThemeVID, Name, Description, SortOrder) VALUES
     (202, 200, 'Gasleitung', 'Gasleitung', 2),
     (301, 300, 'Wiese', 'Wiese', 1),
     (302, 300, 'Wald', 'Wald', 2),
-    (303, 300, 'Park', 'Park mit Waldanteil', 3);
+    (303, 300, 'Park', 'Park mit Waldanteil', 3),
+    (203, 200, 'Zaun', 'Zaun', 3),
+    (304, 300, 'Acker', 'Acker (Streifen)', 4),
+    (305, 300, 'Gebuesch', 'Gebüsch', 5),
+    (306, 300, 'Gebaeude', 'Gebäude', 6),
+    (307, 300, 'Baugrube', 'Baugrube', 7),
+    (308, 300, 'Mischflaeche', 'Wiese und Wald', 8);
 
 INSERT INTO OOCSubObject (ObjectVID, SubObjectVID, SortOrder) VALUES
-    (303, 302, 1);
+    (303, 302, 1),
+    (308, 301, 1),
+    (308, 302, 2);
 
 INSERT INTO OOCAttribute (ID, ThemeVID, ObjectVID, Name, Description, AttTypeVID, ValDefault, ValListName, SortOrder) VALUES
     (1, 100, NULL, 'Nummer', 'Baumnummer', 1, '', '', 1),
@@ -139,7 +147,8 @@ INSERT INTO OOCDispScale (ID, DispScale, Name) VALUES
 
 INSERT INTO OOCDispRep (ID, Name, Description, DispScaleVID, Active, IsForExchange, SortOrder) VALUES
     (1, 'Plan', 'Lageplan', 1, 1, 0, 1),
-    (2, 'Uebersicht', 'Übersichtsplan', 2, 0, 0, 2);
+    (2, 'Uebersicht', 'Übersichtsplan', 2, 0, 0, 2),
+    (3, '3D', '3D-Modell', 1, 0, 0, 3);
 
 INSERT INTO OOCObjectDrawFunc (ID, ObjectVID, DispReprVID, DefDrawFuncVID, GridTxt, IsErased, isNeighbourDepending, SortOrder) VALUES
     (1011, 101, 1, 15, 'Symbol', 0, 0, 1),
@@ -162,7 +171,21 @@ INSERT INTO OOCObjectDrawFunc (ID, ObjectVID, DispReprVID, DefDrawFuncVID, GridT
     (3031, 303, 1, 1, 'Umriss', 0, 0, 1),
     (3032, 303, 1, 5, 'Füllung', 0, 0, 2),
     (3033, 303, 1, 23, 'Beschriftung', 0, 0, 3),
-    (3034, 303, 2, 5, 'Füllung', 0, 0, 4);
+    (3034, 303, 2, 5, 'Füllung', 0, 0, 4),
+    (1014, 101, 3, 16, 'Symbol 3D', 0, 0, 4),
+    (2031, 203, 1, 10, 'Pfosten', 0, 0, 1),
+    (2032, 203, 1, 17, 'Eckpfosten', 0, 0, 2),
+    (2033, 203, 1, 13, 'Tor', 0, 0, 3),
+    (2034, 203, 1, 1, 'Linie dünn', 0, 0, 4),
+    (2035, 203, 1, 1, 'Linie dick', 0, 0, 5),
+    (3014, 301, 1, 23, 'Beschriftung', 0, 0, 4),
+    (3024, 302, 1, 23, 'Beschriftung', 0, 0, 4),
+    (3041, 304, 1, 7, 'Streifen', 0, 0, 1),
+    (3051, 305, 1, 8, 'Sträucher', 0, 0, 1),
+    (3061, 306, 1, 3, 'Mauerband', 0, 0, 1),
+    (3062, 306, 3, 19, 'Baukörper', 0, 0, 2),
+    (3071, 307, 3, 20, 'Gelände', 0, 0, 1),
+    (3081, 308, 1, 23, 'Beschriftung', 0, 0, 1);
 
 INSERT INTO OOCObjectDrawFuncProp (ObjectDrawFuncVID, Name, Value) VALUES
     (1011, 'BlockName', 'OOCPoint'),
@@ -237,7 +260,57 @@ INSERT INTO OOCObjectDrawFuncProp (ObjectDrawFuncVID, Name, Value) VALUES
     (3033, 'LayerName', 'DR_PARK_BESCHRIFTUNG'),
     (3034, 'HatchPatternName', 'SOLID'),
     (3034, 'LayerName', 'DR_PARK_UEBERSICHT'),
-    (3034, 'EntColor', '3');
+    (3034, 'EntColor', '3'),
+    (1014, 'BlockName', 'OOCPoint'),
+    (1014, 'BlockScale', '1'),
+    (1014, 'LayerName', 'DR_BAEUME_3D'),
+    (2031, 'BlockName', 'OOCPoint'),
+    (2031, 'BlockScale', '1'),
+    (2031, 'FollowLineDistA', '10'),
+    (2031, 'BlockDistIsAbsolute', '1'),
+    (2031, 'LayerName', 'DR_ZAUN_PFOSTEN'),
+    (2032, 'SymbVertexStart_BlockName', 'OOCPoint'),
+    (2032, 'SymbVertexStart_Scale', '1'),
+    (2032, 'LayerName', 'DR_ZAUN_ECKEN'),
+    (2033, 'BlockName', 'OOCPoint'),
+    (2033, 'BlockScale', '-2'),
+    (2033, 'LayerName', 'DR_ZAUN_TOR'),
+    (2034, 'DrawFilterEval', '<<Durchmesser>> < 150'),
+    (2034, 'LayerName', 'DR_ZAUN_DUENN'),
+    (2035, 'DrawFilterEval', '<<Durchmesser>> >= 150'),
+    (2035, 'Width', '1'),
+    (2035, 'LayerName', 'DR_ZAUN_DICK'),
+    (3014, 'BlockName', 'OOCAnnotation'),
+    (3014, 'BlockScale', '1'),
+    (3014, 'AttFill', 'TEXT:Wiese'),
+    (3014, 'LayerName', 'DR_WIESE_BESCHRIFTUNG'),
+    (3024, 'BlockName', 'OOCAnnotation'),
+    (3024, 'BlockScale', '1'),
+    (3024, 'AttFill', 'TEXT:=<<Bestand>>'),
+    (3024, 'LayerName', 'DR_WALD_BESCHRIFTUNG'),
+    (3041, 'SegHatchDist', '4'),
+    (3041, 'SegHatchDist2', '2'),
+    (3041, 'SegAngle', '0'),
+    (3041, 'HatchPatternName', 'SOLID'),
+    (3041, 'HatchPatternName2', 'SOLID'),
+    (3041, 'SegHatchVisible2', '0'),
+    (3041, 'LayerName', 'DR_ACKER'),
+    (3051, 'BlockName', 'OOCPoint'),
+    (3051, 'BlockScale', '-1'),
+    (3051, 'BlockDistStr', '5'),
+    (3051, 'BlockDistIsAbsolute', '1'),
+    (3051, 'LayerName', 'DR_GEBUESCH'),
+    (3061, 'Width', '2'),
+    (3061, 'HatchPatternName', 'SOLID'),
+    (3061, 'LayerName', 'DR_GEBAEUDE_BAND'),
+    (3062, 'ThreeDBaseHeightType', '0'),
+    (3062, 'ThreeDExtrusionHeightStr', '6'),
+    (3062, 'LayerName', 'DR_GEBAEUDE_3D'),
+    (3071, 'DgmDestName', 'Baugrube'),
+    (3071, 'DgmMoveUpStr', '-2'),
+    (3071, 'LayerName', 'DR_BAUGRUBE_DGM'),
+    (3081, 'BlockName', '<<SubObjectAnnotations>>'),
+    (3081, 'LayerName', 'DR_MISCH_BESCHRIFTUNG');
 
 INSERT INTO OOCDrawingInfo (Name, Value) VALUES
     ('DocTolerance', 0.001),
