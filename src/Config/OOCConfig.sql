@@ -149,7 +149,7 @@ INSERT INTO OOCDispRep (ID, Name, Description, DispScaleVID, Active, IsForExchan
     (1, 'Plan', 'Lageplan', 1, 1, 0, 1),
     (2, 'Uebersicht', 'Übersichtsplan', 2, 0, 0, 2),
     (3, 'SHP', 'Austausch mit Shapefiles', 1, 0, 1, 3),
-    (4, '3D', '3D-Modell', 1, 0, 0, 3);
+    (4, '3D', '3D-Modell', 1, 0, 0, 4);
 
 INSERT INTO OOCObjectDrawFunc (ID, ObjectVID, DispReprVID, DefDrawFuncVID, GridTxt, IsErased, isNeighbourDepending, SortOrder) VALUES
     (1011, 101, 1, 15, 'Symbol', 0, 0, 1),
