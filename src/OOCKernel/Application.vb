@@ -19,7 +19,7 @@ Namespace OOCKernel
     ''' GeomDrawEnable is on) for what must be drawn, with IsNew/IsChanged telling the drawing
     ''' whether to create or update the entity.
     ''' </remarks>
-    Public Class Application
+    Partial Public Class Application
         Implements IDisposable
 
 #Region "Callbacks"
@@ -862,7 +862,7 @@ Namespace OOCKernel
         End Function
 
         Public Function AddVertexToPoly(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal NewPoint As OOCGeom.OOCGeomBaseXYZR) As Integer
-            Throw New NotImplementedException()
+            Return TopoAddVertexToPoly(MsgID, ThemeID, ExternalID, NewPoint)
         End Function
 
         ''' <summary>Sets the attributes of one object and has it drawn; 0 = done, -1 = unknown.</summary>
@@ -904,17 +904,17 @@ Namespace OOCKernel
 
         ''' <summary>Merges neighbouring polygons whose attributes match.</summary>
         Public Sub DissolvePolys(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal MatchAttNames As String(), ByVal AllAttributes As Boolean, ByVal ExcludeObjectsArr As TORTERIOArray)
-            Throw New NotImplementedException()
+            TopoDissolvePolys(MsgID, ThemeID, MatchAttNames, AllAttributes, ExcludeObjectsArr)
         End Sub
 
         ''' <summary>Splits the objects of a temporary polygon theme into the target theme.</summary>
         Public Sub TmpThemeSplit(ByVal TempThemeID As Integer, ByVal AttributesArr As TORTERIOArray, ByVal TargetThemeID As Integer, ByVal Attributes As Microsoft.VisualBasic.Collection)
-            Throw New NotImplementedException()
+            TopoTmpThemeSplit(TempThemeID, AttributesArr, TargetThemeID, Attributes)
         End Sub
 
         ''' <summary>Clips all objects to the boundaries (lists of vertices).</summary>
         Public Sub ClipObjectsAll(ByVal ClipBoundaries As TORTERIOArray, ByVal KeepInside As Boolean, ByVal ClipPolys As Boolean, ByVal ClipArcs As Boolean, ByVal ClipPoints As Boolean)
-            Throw New NotImplementedException()
+            TopoClipObjectsAll(ClipBoundaries, KeepInside, ClipPolys, ClipArcs, ClipPoints)
         End Sub
 
 
@@ -1184,17 +1184,17 @@ Namespace OOCKernel
 
         ''' <summary>The area sum of the theme's objects of the object type that match the filter.</summary>
         Public Function GetAreaBalance(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal OOCObjectID As Integer, ByVal Filter As String) As Double
-            Throw New NotImplementedException()
+            Return TopoAreaBalance(ThemeID, OOCObjectID, Filter)
         End Function
 
         ''' <summary>Two lists of points (OOCGeomBaseXYZR): dangling ends and loop points of the themes.</summary>
         Public Function GetIslandPoints(ByVal MsgID As OOCKernelMessage, ByVal ThemeIDs As TORTERIOArray, ByVal WithoutOutlinePoints As Boolean) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoIslandPoints(ThemeIDs, WithoutOutlinePoints)
         End Function
 
         ''' <summary>Bundles (TORTERIOArray, item 0 an OOCGeomPoly) of polygons lying on each other.</summary>
         Public Function FindDoublePolys(ByVal ThemeID As Integer) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoDoublePolys(ThemeID)
         End Function
 
 
@@ -1205,90 +1205,100 @@ Namespace OOCKernel
 
         ''' <summary>Joins the polygons (external IDs) into one.</summary>
         Public Function GISPolyConnect(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ObjColl As TORTERIOArray) As Integer
-            Throw New NotImplementedException()
+            Return TopoPolyConnect(MsgID, ThemeID, ObjColl)
         End Function
 
         ''' <summary>Cuts the polygons (external IDs) along the cut line (vertices).</summary>
         Public Function GISPolyCut(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ObjColl As TORTERIOArray, ByVal CutLine As TORTERIOArray, ByVal KeepCutLine As Boolean) As Integer
-            Throw New NotImplementedException()
+            ' The cut line is no object of the kernel; what becomes of it (KeepCutLine) is the drawing's part.
+            Return TopoPolyCut(MsgID, ThemeID, ObjColl, CutLine)
         End Function
 
         ''' <summary>Splits the theme's polygons along the given outlines (lists of vertices).</summary>
         Public Sub SplitPolys(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal PolyArr As TORTERIOArray, ByVal AttributesArr As TORTERIOArray, ByVal KeepSplitLines As Boolean)
-            Throw New NotImplementedException()
+            ' The split lines are no objects of the kernel; what becomes of them (KeepSplitLines) is the drawing's part.
+            TopoSplitPolys(MsgID, ThemeID, PolyArr, AttributesArr)
         End Sub
 
         ''' <summary>Cuts the line object between the two points.</summary>
         Public Function GISArcCut(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal Pnt1 As OOCGeom.OOCGeomBaseXYZR, ByVal Pnt2 As OOCGeom.OOCGeomBaseXYZR) As Integer
-            Throw New NotImplementedException()
+            Return TopoArcCut(MsgID, ThemeID, ExternalID, Pnt1, Pnt2)
         End Function
 
         ''' <summary>Splits the theme's line objects at the given lines (lists of vertices).</summary>
         Public Sub SplitArcs(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal PolyArr As TORTERIOArray)
-            Throw New NotImplementedException()
+            TopoSplitArcs(MsgID, ThemeID, PolyArr)
         End Sub
 
         ''' <summary>Joins the line objects (external IDs); a result below 0 means failure.</summary>
         Public Function GISArcConnect(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalIDs As TORTERIOArray, ByVal Tolerance As Double) As Integer
-            Throw New NotImplementedException()
+            Return TopoArcConnect(MsgID, ThemeID, ExternalIDs, Tolerance)
         End Function
 
         Public Function GeomReverseDirection(ByVal MsgID As OOCKernelMessage, ByVal ExternalID As Long) As Integer
-            Throw New NotImplementedException()
+            Return TopoReverseDirection(MsgID, ExternalID)
         End Function
 
         ''' <summary>The points (OOCGeomBaseXYZR) at the distances along the line.</summary>
         Public Function GetArcDividePositions(ByVal MsgID As OOCKernelMessage, ByVal ExternalID As Long, ByVal Distances As TORTERIOArray, ByVal DivideType As Integer) As TORTERIOArray
-            Throw New NotImplementedException()
+            Dim Obj As OOCGeom.OOCGeomBase = FindObject(-1, ExternalID)
+            If Obj Is Nothing Then Return New TORTERIOArray
+            Return TopoDividePositions(Obj.Vertizes, Distances, DivideType)
         End Function
 
         ''' <summary>The points (OOCGeomBaseXYZR) at the distances along the vertices.</summary>
         Public Function GetArcDividePositions(ByVal MsgID As OOCKernelMessage, ByVal Vertizes As TORTERIOArray, ByVal Distances As TORTERIOArray, ByVal DivideType As Integer) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoDividePositions(Vertizes, Distances, DivideType)
         End Function
 
         ''' <summary>The outline(s) of the polygon dissolved with its neighbours of equal attributes.</summary>
         Public Function GetDisolvedOutline(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal Attributes As Microsoft.VisualBasic.Collection, ByVal IncludeIslands As Boolean, ByVal OnlyIslands As Boolean, ByVal ExactChildCheck As Boolean) As TORTERIOArray
-            Throw New NotImplementedException()
+            Dim Obj As OOCGeom.OOCGeomBase = FindObject(ThemeID, ExternalID)
+            If Obj Is Nothing Then Return New TORTERIOArray
+            Return TopoDissolvedOutline(Obj, Function(Other) AttributesMatch(Other.Attributes, Attributes), IncludeIslands, OnlyIslands, ExactChildCheck)
         End Function
 
         Public Function GetDisolvedOutlineAttributeAr(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal OOCObjIDArray As TORTERIOArray, ByVal WithoutIslandOutlines As Boolean, ByVal OnlyIslands As Boolean, ByVal ExactChildCheck As Boolean) As TORTERIOArray
-            Throw New NotImplementedException()
+            Dim Obj As OOCGeom.OOCGeomBase = FindObject(ThemeID, ExternalID)
+            If Obj Is Nothing Then Return New TORTERIOArray
+            ' An object of none of the types is dissolved with nothing.
+            Dim Dissolves As Boolean = AttributesMatchAny(Obj.Attributes, OOCObjIDArray)
+            Return TopoDissolvedOutline(Obj, Function(Other) Dissolves AndAlso AttributesMatchAny(Other.Attributes, OOCObjIDArray), Not WithoutIslandOutlines, OnlyIslands, ExactChildCheck)
         End Function
 
         ''' <summary>The dissolved outlines (lists of vertices) of the polygon's islands.</summary>
         Public Function GetChildDisolvedOutline(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal Attributes As Microsoft.VisualBasic.Collection, ByVal AllChildsDissolved As Boolean) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoChildDissolvedOutline(FindObject(ThemeID, ExternalID), Attributes, AllChildsDissolved)
         End Function
 
         ''' <summary>The dissolved outlines (lists of vertices) of the polygon's islands.</summary>
         Public Function GetChildDisolvedOutline(ByVal MsgID As OOCKernelMessage, ByVal Poly As OOCGeom.OOCGeomPoly, Optional ByVal Attributes As Microsoft.VisualBasic.Collection = Nothing, Optional ByVal AllChildsDissolved As Boolean = False) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoChildDissolvedOutline(Poly, Attributes, AllChildsDissolved)
         End Function
 
         ''' <summary>The centre line (vertices) of the polygon from StartPnt to EndPnt.</summary>
         Public Function getCenterLine(ByVal MsgID As OOCKernelMessage, ByVal PolyVertizes As TORTERIOArray, ByVal StartPnt As OOCGeom.OOCGeomBaseXYZR, ByVal EndPnt As OOCGeom.OOCGeomBaseXYZR) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoCenterLine(PolyVertizes, StartPnt, EndPnt)
         End Function
 
         ''' <summary>The polygon cut into segments along its centre line (two segment distances).</summary>
         Public Function GetSegmentetPoly(ByVal MsgID As OOCKernelMessage, ByVal ThemeID_CenterLine As Integer, ByVal ThemeID_Polygon As Integer, ByVal ExternalID As Long, ByVal Dists As TORTERIOArray) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoSegmentedPoly(ThemeID_CenterLine, ThemeID_Polygon, ExternalID, Dists)
         End Function
 
         ''' <summary>The polygon cut into segments at the distances under the angle.</summary>
         Public Function GetAngleSegmentedPoly(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal Dists As TORTERIOArray, ByVal Angle As Double) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoAngleSegmentedPoly(ThemeID, ExternalID, Dists, Angle)
         End Function
 
         ''' <summary>The vertices along the outline, marked with the neighbours of the theme.</summary>
         Public Function getNeighboursIs2Poly(ByVal Theme As cOOCTheme, ByVal Vertizes As TORTERIOArray, ByVal InSideExternalIDs As String) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoNeighboursAlong(Theme, Vertizes, InSideExternalIDs)
         End Function
 
         ''' <summary>The outline split into polygons (lists of vertices) at its neighbours.</summary>
         Public Function SplitPolyByNeighbourV02(ByVal Vertizes As TORTERIOArray, ByVal IntArr As TORTERIOArray, ByVal AttributesArr As TORTERIOArray, ByVal ExternalID_StrList As String) As TORTERIOArray
-            Throw New NotImplementedException()
+            Return TopoSplitPolyByNeighbour(Vertizes, IntArr, AttributesArr, ExternalID_StrList)
         End Function
 
 #End Region
