@@ -974,10 +974,11 @@ Namespace OOCKernel
                 Others.Add(New KeyValuePair(Of OOCGeom.OOCGeomBase, List(Of Double()))(Obj, OtherPath))
             Next
             Dim Closed As Boolean = Theme.Type = cOOCTheme.OOCThemeType.Polygon
-            Dim Neighbour As Func(Of Double, Double, String) =
-                Function(X, Y)
+            ' The neighbour along the stretch from (X1, Y1) to (X2, Y2): its outline runs along the whole stretch.
+            Dim Neighbour As Func(Of Double, Double, Double, Double, String) =
+                Function(X1, Y1, X2, Y2)
                     For Each Other As KeyValuePair(Of OOCGeom.OOCGeomBase, List(Of Double())) In Others
-                        If OOCGeomCalc.DistanceToPath(X, Y, Other.Value, Closed) <= Tol Then Return Other.Key.ExternalID.ToString
+                        If {0.25, 0.5, 0.75}.All(Function(F) OOCGeomCalc.DistanceToPath(X1 + F * (X2 - X1), Y1 + F * (Y2 - Y1), Other.Value, Closed) <= Tol) Then Return Other.Key.ExternalID.ToString
                     Next
                     Return ""
                 End Function
@@ -987,11 +988,20 @@ Namespace OOCKernel
                 Dim L2 As Double = DX * DX + DY * DY
                 Dim Ts As New SortedSet(Of Double) From {0.0, 1.0}
                 If L2 > 0 Then
+                    ' The stretch is parted where another outline's vertex lies on it or another outline crosses it.
                     For Each Other As KeyValuePair(Of OOCGeom.OOCGeomBase, List(Of Double())) In Others
-                        For Each P As Double() In Other.Value
+                        Dim OP As List(Of Double()) = Other.Value
+                        For j As Integer = 0 To OP.Count - 1
+                            Dim P As Double() = OP(j)
                             Dim T As Double = ((P(0) - AX) * DX + (P(1) - AY) * DY) / L2
-                            If T <= 0 OrElse T >= 1 Then Continue For
-                            If Math.Sqrt((P(0) - AX - T * DX) ^ 2 + (P(1) - AY - T * DY) ^ 2) <= Tol Then Ts.Add(T)
+                            If T > 0 AndAlso T < 1 AndAlso Math.Sqrt((P(0) - AX - T * DX) ^ 2 + (P(1) - AY - T * DY) ^ 2) <= Tol Then Ts.Add(T)
+                            If j = OP.Count - 1 Then Continue For
+                            Dim EX As Double = OP(j + 1)(0) - P(0), EY As Double = OP(j + 1)(1) - P(1)
+                            Dim Den As Double = DX * EY - DY * EX
+                            If Math.Abs(Den) < 0.000000000001 Then Continue For
+                            Dim TA As Double = ((P(0) - AX) * EY - (P(1) - AY) * EX) / Den
+                            Dim TB As Double = ((P(0) - AX) * DY - (P(1) - AY) * DX) / Den
+                            If TA > 0 AndAlso TA < 1 AndAlso TB >= 0 AndAlso TB <= 1 Then Ts.Add(TA)
                         Next
                     Next
                 End If
@@ -999,8 +1009,7 @@ Namespace OOCKernel
                 Dim Last As String = Nothing
                 For k As Integer = 0 To At.Count - 2
                     If (At(k + 1) - At(k)) * Math.Sqrt(L2) <= Tol AndAlso k > 0 Then Continue For
-                    Dim M As Double = (At(k) + At(k + 1)) / 2.0
-                    Dim Marker As String = Neighbour(AX + M * DX, AY + M * DY)
+                    Dim Marker As String = Neighbour(AX + At(k) * DX, AY + At(k) * DY, AX + At(k + 1) * DX, AY + At(k + 1) * DY)
                     If k > 0 AndAlso Marker = Last Then Continue For
                     Result.Add(New OOCGeom.OOCGeomBaseXYZR(AX + At(k) * DX, AY + At(k) * DY, 0) With {.TempStr = Marker})
                     Last = Marker
