@@ -322,3 +322,85 @@ Namespace Teigha.DatabaseServices
     End Class
 
 End Namespace
+
+Namespace Teigha.DatabaseServices
+
+    Partial Public MustInherit Class PlotSettings
+        ''' <summary>Takes the plot settings of the other layout or plot settings.</summary>
+        Public Sub CopyFrom(otherObject As DBObject)
+            AssertWriteEnabled()
+            _plotConfigurationName = DirectCast(otherObject, PlotSettings)._plotConfigurationName
+        End Sub
+    End Class
+
+    ''' <summary>The layouts of the working database: made, cloned and deleted with their paper space blocks.</summary>
+    Public NotInheritable Class LayoutManager
+        Private Shared ReadOnly s_current As New LayoutManager()
+
+        Private Sub New()
+        End Sub
+
+        Public Shared ReadOnly Property Current As LayoutManager
+            Get
+                Return s_current
+            End Get
+        End Property
+
+        Private Shared ReadOnly Property Db As Database
+            Get
+                Dim d = HostApplicationServices.WorkingDatabase
+                If d Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotInDatabase, "no working database")
+                Return d
+            End Get
+        End Property
+
+        ''' <summary>Makes a layout with a paper space block of its own; the layout's id.</summary>
+        Public Function CreateLayout(newLayoutName As String) As ObjectId
+            Dim d = Db
+            Dim layouts = DirectCast(d.LayoutDictionaryId.Target, DBDictionary)
+            If String.IsNullOrEmpty(newLayoutName) OrElse layouts.Contains(newLayoutName) Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.DuplicateRecordName, newLayoutName)
+            Dim bt = DirectCast(d.BlockTableId.Target, BlockTable)
+            Dim n = 0
+            Do While bt.Has(BlockTableRecord.PaperSpace & n.ToString())
+                n += 1
+            Loop
+            Dim btr As New BlockTableRecord() With {.Name = BlockTableRecord.PaperSpace & n.ToString()}
+            Dim layout As New Layout() With {.LayoutName = newLayoutName}
+            DBObject.RunInternal(
+                Sub()
+                    bt.Add(btr)
+                    layouts.SetAt(newLayoutName, layout)
+                End Sub)
+            layout.BlockTableRecordId = btr.ObjectId
+            btr._layoutId = layout.ObjectId
+            Return layout.ObjectId
+        End Function
+
+        ''' <summary>Copies the layout with its entities and plot settings as newName.</summary>
+        Public Sub CloneLayout(layout As Layout, newName As String, tabOrder As Integer)
+            Dim newLayout = DirectCast(CreateLayout(newName).Target, Layout)
+            DBObject.RunInternal(Sub() newLayout.CopyFrom(layout))
+            Dim target = DirectCast(newLayout.BlockTableRecordId.Target, BlockTableRecord)
+            For Each id As ObjectId In DirectCast(layout.BlockTableRecordId.Target, BlockTableRecord)
+                Dim copy = DirectCast(id.Target.Clone(), Entity)
+                DBObject.RunInternal(Sub() target.AppendEntity(copy))
+            Next
+        End Sub
+
+        ''' <summary>Erases the layout and its paper space block with its entities.</summary>
+        Public Sub DeleteLayout(layoutName As String)
+            Dim layouts = DirectCast(Db.LayoutDictionaryId.Target, DBDictionary)
+            Dim layout = DirectCast(layouts.GetAt(layoutName).Target, Layout)
+            Dim btr = DirectCast(layout.BlockTableRecordId.Target, BlockTableRecord)
+            DBObject.RunInternal(
+                Sub()
+                    For Each id As ObjectId In btr
+                        id.Target.Erase()
+                    Next
+                    btr.Erase()
+                    layout.Erase()
+                End Sub)
+        End Sub
+    End Class
+
+End Namespace

@@ -1,5 +1,7 @@
 ' Stand-in for the maker's boundary library (TORTERIO.TORTERIOAcadConn.TORTERIOAcBPoly): finds the closed
-' outline around a picked point from the line work in the current view.
+' outline around a picked point from the line work in the current view. The line work is noded and
+' cut into faces with NetTopologySuite; the outline is the outer ring of the face around the point
+' (islands inside it are not looked for).
 Namespace TORTERIO.TORTERIOAcadConn
 
     Public NotInheritable Class TORTERIOAcBPoly
@@ -7,46 +9,106 @@ Namespace TORTERIO.TORTERIOAcadConn
         Private Sub New()
         End Sub
 
-        ''' <summary>The prepared boundary segments of a base selection.</summary>
+        ''' <summary>The prepared boundary segments of a base selection: the faces they enclose.</summary>
         Public Class BPolyData
+
+            Friend Faces As List(Of NetTopologySuite.Geometries.Polygon)
 
             ''' <summary>True when the segments are prepared for findOutline.</summary>
             Public ReadOnly Property isReady As Boolean
                 Get
-                    Throw New NotImplementedException()
+                    Return Faces IsNot Nothing
                 End Get
             End Property
 
             ''' <summary>Releases the prepared data.</summary>
             Public Sub myFinalize()
-                Throw New NotImplementedException()
+                Faces = Nothing
             End Sub
 
         End Class
 
-        ''' <summary>The corners of the current view; ErrText is logged when they cannot be found.</summary>
+        ''' <summary>
+        ''' The corners of the current view (lower left, lower right, upper right, upper left); ErrText
+        ''' is logged when they cannot be found. The host stand-in keeps no display, so its view is
+        ''' taken to show the whole drawing, as after zooming to its extents.
+        ''' </summary>
         Public Shared Function getActiveViewPortCorners(AcadDoc As Bricscad.ApplicationServices.Document, TrAct As Teigha.DatabaseServices.Transaction, ErrText As String) As Teigha.Geometry.Point3dCollection
-            Throw New NotImplementedException()
+            Try
+                Dim ext As Double() = TORTERIOAcTools.getExtents(AcadDoc.Database, False)
+                Dim corners As New Teigha.Geometry.Point3dCollection()
+                corners.Add(New Teigha.Geometry.Point3d(ext(0), ext(1), 0))
+                corners.Add(New Teigha.Geometry.Point3d(ext(2), ext(1), 0))
+                corners.Add(New Teigha.Geometry.Point3d(ext(2), ext(3), 0))
+                corners.Add(New Teigha.Geometry.Point3d(ext(0), ext(3), 0))
+                Return corners
+            Catch ex As System.Exception
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2(ErrText, ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_Sys)
+                Return Nothing
+            End Try
         End Function
 
-        ''' <summary>The ids of the boundary candidates (types and layers by wildcard) inside the corners.</summary>
+        ''' <summary>
+        ''' The ids of the boundary candidates inside the corners: the model space's curves whose DXF
+        ''' name matches TypeFilter and whose layer matches LayerFilter (the host's wildcards, any case)
+        ''' and whose extents reach into the box of the corners.
+        ''' </summary>
         Public Shared Function getBaseSelection(AcadDoc As Bricscad.ApplicationServices.Document, TrAct As Teigha.DatabaseServices.Transaction, Corners As Teigha.Geometry.Point3dCollection, Optional TypeFilter As String = "*Line*", Optional LayerFilter As String = "*") As Teigha.DatabaseServices.ObjectIdCollection
-            Throw New NotImplementedException()
+            Dim ids As New Teigha.DatabaseServices.ObjectIdCollection()
+            If Corners Is Nothing OrElse Corners.Count = 0 Then Return ids
+            Dim minX = Corners.Min(Function(p) p.X), minY = Corners.Min(Function(p) p.Y)
+            Dim maxX = Corners.Max(Function(p) p.X), maxY = Corners.Max(Function(p) p.Y)
+            For Each id As Teigha.DatabaseServices.ObjectId In TORTERIOAcTools.getModelSpace(TrAct, AcadDoc.Database)
+                If Not StandInHelpers.WcMatch(id.ObjectClass.DxfName, TypeFilter) Then Continue For
+                Dim c = TryCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Curve)
+                If c Is Nothing OrElse Not StandInHelpers.WcMatch(c.Layer, LayerFilter) Then Continue For
+                Dim e = c.GeometricExtents
+                If e.MaxPoint.X >= minX AndAlso e.MinPoint.X <= maxX AndAlso e.MaxPoint.Y >= minY AndAlso e.MinPoint.Y <= maxY Then ids.Add(id)
+            Next
+            Return ids
         End Function
 
-        ''' <summary>Prepares the boundary segments of the selected objects.</summary>
+        ''' <summary>Prepares the boundary segments of the selected curves: noded where they cross, cut into faces.</summary>
         Public Shared Function prepareBaseSelection(AcadDoc As Bricscad.ApplicationServices.Document, TrAct As Teigha.DatabaseServices.Transaction, Ids As Teigha.DatabaseServices.ObjectIdCollection) As BPolyData
-            Throw New NotImplementedException()
+            Dim lines As New List(Of NetTopologySuite.Geometries.Geometry)
+            For Each id As Teigha.DatabaseServices.ObjectId In Ids
+                Dim c = TryCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Curve)
+                If c Is Nothing Then Continue For
+                Dim ls = StandInHelpers.ToLineString(c)
+                If ls IsNot Nothing Then lines.Add(ls)
+            Next
+            Dim data As New BPolyData()
+            If lines.Count = 0 Then Return data
+            Dim noded = NetTopologySuite.Operation.Union.UnaryUnionOp.Union(lines)
+            Dim polygonizer As New NetTopologySuite.Operation.Polygonize.Polygonizer()
+            polygonizer.Add(noded)
+            data.Faces = polygonizer.GetPolygons().OfType(Of NetTopologySuite.Geometries.Polygon)().ToList()
+            Return data
         End Function
 
-        ''' <summary>Asks for the point inside the area; ErrText is logged on a cancel or an invalid point.</summary>
+        ''' <summary>
+        ''' Asks for the point inside the area (typed in the current UCS; the world point is returned).
+        ''' On a cancel or an invalid point ErrText is logged and the point has no coordinates (NaN), for
+        ''' which findOutline finds no outline.
+        ''' </summary>
         Public Shared Function getInnerPoint(AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, ErrText As String) As Teigha.Geometry.Point3d
-            Throw New NotImplementedException()
+            Dim pnt As Teigha.Geometry.Point3d
+            If TORTERIOAcTools.getPoint(AcadDoc.Editor, Prompt, pnt) Then Return TORTERIOAcTools.getWcsPoint(AcadDoc, pnt)
+            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2(ErrText, Nothing, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_Sys)
+            Return New Teigha.Geometry.Point3d(Double.NaN, Double.NaN, Double.NaN)
         End Function
 
-        ''' <summary>The closed outline around the point as a new curve (not appended), or Nothing.</summary>
+        ''' <summary>
+        ''' The closed outline around the point: the outer ring of the face that holds it, as a new
+        ''' closed polyline at the point's elevation (not appended); Nothing when no face holds it.
+        ''' </summary>
         Public Shared Function findOutline(AcadDoc As Bricscad.ApplicationServices.Document, TrAct As Teigha.DatabaseServices.Transaction, InnerPnt As Teigha.Geometry.Point3d, Data As BPolyData) As Teigha.DatabaseServices.Curve
-            Throw New NotImplementedException()
+            If Data Is Nothing OrElse Not Data.isReady OrElse Double.IsNaN(InnerPnt.X) OrElse Double.IsNaN(InnerPnt.Y) Then Return Nothing
+            Dim pnt = StandInHelpers.GeometryFactory.CreatePoint(New NetTopologySuite.Geometries.Coordinate(InnerPnt.X, InnerPnt.Y))
+            Dim face = Data.Faces.Where(Function(f) f.Contains(pnt)).OrderBy(Function(f) f.Area).FirstOrDefault()
+            If face Is Nothing Then Return Nothing
+            Dim z As Double = If(Double.IsNaN(InnerPnt.Z), 0.0, InnerPnt.Z)
+            Return StandInHelpers.PolylineFromPoints(StandInHelpers.ToPoint3dList(face.ExteriorRing.Coordinates, z), True)
         End Function
 
     End Class

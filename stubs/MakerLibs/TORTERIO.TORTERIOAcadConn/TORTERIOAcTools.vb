@@ -749,11 +749,27 @@ Namespace TORTERIO.TORTERIOAcadConn
         End Function
 
         ''' <summary>
-        ''' Asks for a point (in the UCS). PointOK tells whether a point was given; OsMode is the object
-        ''' snap to use while asking (-1: snap off).
+        ''' Asks for a point (in the UCS; the caller converts it with getWcsPoint). PointOK and the result
+        ''' tell whether a point was given. OsMode is the object snap (the host's OSMODE) while asking;
+        ''' -1 leaves the snap as it is. The last flag's meaning is not known; it has no effect here.
         ''' </summary>
         Public Function getPoint(Ed As Bricscad.EditorInput.Editor, Prompt As String, ByRef Pnt As Teigha.Geometry.Point3d, Optional ByRef PointOK As Boolean = False, Optional OsMode As Integer = -1, Optional b6 As Boolean = False) As Boolean
-            Throw New NotImplementedException()
+            Dim res As Bricscad.EditorInput.PromptPointResult = WithOsMode(OsMode, Function() Ed.GetPoint(New Bricscad.EditorInput.PromptPointOptions(Prompt)))
+            PointOK = res.Status = Bricscad.EditorInput.PromptStatus.OK
+            If PointOK Then Pnt = res.Value
+            Return PointOK
+        End Function
+
+        ''' <summary>Runs the prompt with the host's OSMODE set to OsMode (unless it is -1), and sets it back.</summary>
+        Private Function WithOsMode(Of T)(OsMode As Integer, Ask As Func(Of T)) As T
+            If OsMode < 0 Then Return Ask()
+            Dim old As Object = Bricscad.ApplicationServices.Application.GetSystemVariable("OSMODE")
+            Bricscad.ApplicationServices.Application.SetSystemVariable("OSMODE", OsMode)
+            Try
+                Return Ask()
+            Finally
+                Bricscad.ApplicationServices.Application.SetSystemVariable("OSMODE", old)
+            End Try
         End Function
 
         ''' <summary>
@@ -777,79 +793,199 @@ Namespace TORTERIO.TORTERIOAcadConn
             End Select
         End Function
 
-        ''' <summary>Asks for a rotation angle around BasePnt (radians).</summary>
+        ''' <summary>
+        ''' Asks for a rotation angle around BasePnt (radians); Enter or a cancel gives 0. OsMode as for
+        ''' getPoint. The flag's meaning is not known; it has no effect here.
+        ''' </summary>
         Public Function getRotAngle(Ed As Bricscad.EditorInput.Editor, Prompt As String, BasePnt As Teigha.Geometry.Point3d, b4 As Boolean, OsMode As Integer) As Double
-            Throw New NotImplementedException()
+            Dim opts As New Bricscad.EditorInput.PromptAngleOptions(Prompt)
+            opts.BasePoint = BasePnt
+            opts.UseBasePoint = True
+            opts.AllowNone = True
+            opts.DefaultValue = 0.0
+            opts.UseDefaultValue = True
+            Dim res As Bricscad.EditorInput.PromptDoubleResult = WithOsMode(OsMode, Function() Ed.GetAngle(opts))
+            If res.Status = Bricscad.EditorInput.PromptStatus.OK Then Return res.Value
+            Return 0.0
         End Function
 
-        ''' <summary>Asks for a window; Corners gets its corner points.</summary>
+        ''' <summary>Asks for a window by two corners; Corners gets them (world points). False on a cancel.</summary>
         Public Function getWindow(Ed As Bricscad.EditorInput.Editor, Prompt1 As String, Prompt2 As String, ByRef Corners As Teigha.Geometry.Point3dCollection) As Boolean
-            Throw New NotImplementedException()
+            Dim res1 As Bricscad.EditorInput.PromptPointResult = Ed.GetPoint(New Bricscad.EditorInput.PromptPointOptions(Prompt1))
+            If res1.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return False
+            Dim res2 As Bricscad.EditorInput.PromptPointResult = Ed.GetCorner(New Bricscad.EditorInput.PromptCornerOptions(Prompt2, res1.Value))
+            If res2.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return False
+            Corners = New Teigha.Geometry.Point3dCollection()
+            Corners.Add(res1.Value.TransformBy(Ed.CurrentUserCoordinateSystem))
+            Corners.Add(res2.Value.TransformBy(Ed.CurrentUserCoordinateSystem))
+            Return True
         End Function
 
-        ''' <summary>Selects the entities on the layers LayerFilter (wildcards), from the pickfirst set or by asking the user.</summary>
+        ''' <summary>
+        ''' Selects the entities on the layers LayerFilter (the host's wildcards): with UsePickfirst the
+        ''' pickfirst set first (those of it that pass; it is used up), else with AskUser by asking with
+        ''' Prompt, else all of the drawing. Nothing when there are none or the user cancels.
+        ''' </summary>
         Public Function getSelectionSet(Ed As Bricscad.EditorInput.Editor, LayerFilter As String, UsePickfirst As Boolean, AskUser As Boolean, Prompt As String) As Bricscad.EditorInput.SelectionSet
-            Throw New NotImplementedException()
+            Return SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(8, LayerFilter)}, UsePickfirst, AskUser, Prompt)
         End Function
 
-        ''' <summary>Selects entities of the object types (DXF names, wildcards, any case) on the layers LayerFilter; without AskUser all of them.</summary>
+        ''' <summary>The selection by the filter: the pickfirst set (filtered), the user's selection or all; Nothing when empty.</summary>
+        Private Function SelectFiltered(Ed As Bricscad.EditorInput.Editor, Filter As Teigha.DatabaseServices.TypedValue(), UsePickfirst As Boolean, AskUser As Boolean, Prompt As String) As Bricscad.EditorInput.SelectionSet
+            Dim sf As New Bricscad.EditorInput.SelectionFilter(Filter)
+            If UsePickfirst Then
+                Dim implied = Ed.SelectImplied()
+                If implied.Status = Bricscad.EditorInput.PromptStatus.OK AndAlso implied.Value IsNot Nothing AndAlso implied.Value.Count > 0 Then
+                    ' the host's filter decides which of the pickfirst set pass; the set is used up
+                    Ed.SetImpliedSelection(New Teigha.DatabaseServices.ObjectId() {})
+                    Dim all = Ed.SelectAll(sf)
+                    If all.Status <> Bricscad.EditorInput.PromptStatus.OK OrElse all.Value Is Nothing Then Return Nothing
+                    Dim passing = all.Value.GetObjectIds()
+                    Dim ids = implied.Value.GetObjectIds().Where(Function(id) passing.Contains(id)).ToArray()
+                    If ids.Length = 0 Then Return Nothing
+                    Return Bricscad.EditorInput.SelectionSet.FromObjectIds(ids)
+                End If
+            End If
+            Dim res As Bricscad.EditorInput.PromptSelectionResult
+            If AskUser Then
+                Dim opts As New Bricscad.EditorInput.PromptSelectionOptions()
+                opts.MessageForAdding = Prompt
+                res = Ed.GetSelection(opts, sf)
+            Else
+                res = Ed.SelectAll(sf)
+            End If
+            If res.Status <> Bricscad.EditorInput.PromptStatus.OK OrElse res.Value Is Nothing OrElse res.Value.Count = 0 Then Return Nothing
+            Return res.Value
+        End Function
+
+        ''' <summary>
+        ''' Selects entities of the object types (DXF names with the host's wildcards, any case, several
+        ''' separated by commas) on the layers LayerFilter; pickfirst set, asking and all as for
+        ''' getSelectionSet.
+        ''' </summary>
         Public Function getSelectionSet_ByObjectType(Ed As Bricscad.EditorInput.Editor, ObjectTypes As String, LayerFilter As String, UsePickfirst As Boolean, Optional AskUser As Boolean = False, Optional Prompt As String = "") As Bricscad.EditorInput.SelectionSet
-            Throw New NotImplementedException()
+            Return SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(0, ObjectTypes), New Teigha.DatabaseServices.TypedValue(8, LayerFilter)}, UsePickfirst, AskUser, Prompt)
         End Function
 
-        ''' <summary>Selects block references of the block names on the layers LayerFilter.</summary>
+        ''' <summary>Selects block references of the block names (wildcards) on the layers LayerFilter, as getSelectionSet.</summary>
         Public Function getSelectionSet_ByBlockNames(Ed As Bricscad.EditorInput.Editor, BlockNames As String, LayerFilter As String, UsePickfirst As Boolean, AskUser As Boolean, Prompt As String) As Bricscad.EditorInput.SelectionSet
-            Throw New NotImplementedException()
+            Return SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(0, "INSERT"), New Teigha.DatabaseServices.TypedValue(2, BlockNames), New Teigha.DatabaseServices.TypedValue(8, LayerFilter)}, UsePickfirst, AskUser, Prompt)
         End Function
 
-        ''' <summary>The ids of the references of the dynamic block on the layer.</summary>
+        ''' <summary>
+        ''' The ids of the references on the layer whose (dynamic) block is BlockName (wildcards): block
+        ''' references selected as getSelectionSet, kept by the name of the block they show.
+        ''' </summary>
         Public Function getSelectionSet_ByDynamicBlockNames(Ed As Bricscad.EditorInput.Editor, TrAct As Teigha.DatabaseServices.Transaction, BlockName As String, LayerName As String, UsePickfirst As Boolean, AskUser As Boolean, Prompt As String) As Teigha.DatabaseServices.ObjectIdCollection
-            Throw New NotImplementedException()
+            Dim ids As New Teigha.DatabaseServices.ObjectIdCollection()
+            Dim ss = SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(0, "INSERT"), New Teigha.DatabaseServices.TypedValue(8, LayerName)}, UsePickfirst, AskUser, Prompt)
+            If ss Is Nothing Then Return ids
+            For Each id As Teigha.DatabaseServices.ObjectId In ss.GetObjectIds()
+                Dim br = TryCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
+                If br IsNot Nothing AndAlso StandInHelpers.WcMatch(getBlockName(TrAct, br, True), BlockName) Then ids.Add(id)
+            Next
+            Return ids
         End Function
 
-        ''' <summary>Selects the entities that carry XData of the application.</summary>
+        ''' <summary>
+        ''' Selects the entities that carry XData of the application (wildcards): with AskUser by asking
+        ''' with Prompt, else all of them. Nothing when there are none. The last flag's meaning is not
+        ''' known; it has no effect here.
+        ''' </summary>
         Public Function getSelectionSet_ByEEDAppName(Ed As Bricscad.EditorInput.Editor, AppName As String, AskUser As Boolean, Prompt As String, b5 As Boolean) As Bricscad.EditorInput.SelectionSet
-            Throw New NotImplementedException()
+            Return SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(1001, AppName)}, False, AskUser, Prompt)
         End Function
 
-        ''' <summary>The ids of all entities that carry XData of an application matching AppName (wildcards).</summary>
+        ''' <summary>The ids of all entities that carry XData of an application matching AppName (wildcards); empty when none.</summary>
         Public Function getSelectionObjIDs_ByEEDAppName(Ed As Bricscad.EditorInput.Editor, AppName As String) As Teigha.DatabaseServices.ObjectIdCollection
-            Throw New NotImplementedException()
+            Dim ss = SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(1001, AppName)}, False, False, "")
+            If ss Is Nothing Then Return New Teigha.DatabaseServices.ObjectIdCollection()
+            Return New Teigha.DatabaseServices.ObjectIdCollection(ss.GetObjectIds())
         End Function
 
-        ''' <summary>The ids of the objects the user selects.</summary>
+        ''' <summary>
+        ''' The ids of the objects the user selects (empty on a cancel). The meaning of the last two
+        ''' arguments is not known; they have no effect here.
+        ''' </summary>
         Public Function getSelectionSet_byUser_asIDs(Ed As Bricscad.EditorInput.Editor, Prompt As String, b3 As Boolean, s4 As String) As Teigha.DatabaseServices.ObjectIdCollection
-            Throw New NotImplementedException()
+            Dim ss = SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(8, "*")}, False, True, Prompt)
+            If ss Is Nothing Then Return New Teigha.DatabaseServices.ObjectIdCollection()
+            Return New Teigha.DatabaseServices.ObjectIdCollection(ss.GetObjectIds())
         End Function
 
-        ''' <summary>Lets the user pick one entity of the type (DXF name, wildcards); ObjectId.Null on cancel.</summary>
+        ''' <summary>
+        ''' Lets the user pick one entity whose DXF name matches GeomName (the host's wildcards, any
+        ''' case); another one is refused and the user asked again. ObjectId.Null on a cancel.
+        ''' </summary>
         Public Function selectSingle_byGeomName_asID(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, GeomName As String) As Teigha.DatabaseServices.ObjectId
-            Throw New NotImplementedException()
+            Return PickEntity(AcadDoc.Editor, Prompt, Function(id) StandInHelpers.WcMatch(id.ObjectClass.DxfName, GeomName))
         End Function
 
-        ''' <summary>Lets the user pick one entity of one of the types (class names); ObjectId.Null on cancel.</summary>
+        ''' <summary>Asks until an entity that passes is picked; ObjectId.Null on a cancel or Enter.</summary>
+        Private Function PickEntity(Ed As Bricscad.EditorInput.Editor, Prompt As String, Passes As Func(Of Teigha.DatabaseServices.ObjectId, Boolean)) As Teigha.DatabaseServices.ObjectId
+            Do
+                Dim res As Bricscad.EditorInput.PromptEntityResult = Ed.GetEntity(New Bricscad.EditorInput.PromptEntityOptions(Prompt))
+                If res.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return Teigha.DatabaseServices.ObjectId.Null
+                If Passes(res.ObjectId) Then Return res.ObjectId
+                Ed.WriteMessage(vbLf & "Objekt hat nicht den verlangten Typ." & vbLf)
+            Loop
+        End Function
+
+        ''' <summary>Lets the user pick one entity of one of the types (full class names); others are refused. ObjectId.Null on a cancel.</summary>
         Public Function selectSingle_byGeomName_asID(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, GeomNames As String()) As Teigha.DatabaseServices.ObjectId
-            Throw New NotImplementedException()
+            Return PickEntity(AcadDoc.Editor, Prompt, Function(id) GeomNames.Contains(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead).GetType().ToString()))
         End Function
 
-        ''' <summary>Lets the user pick one curve; ObjectId.Null on cancel.</summary>
+        ''' <summary>Lets the user pick one curve (others are refused); ObjectId.Null on a cancel. The flag's meaning is not known; it has no effect here.</summary>
         Public Function selectSingleCurve_asID(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, Optional b4 As Boolean = False) As Teigha.DatabaseServices.ObjectId
-            Throw New NotImplementedException()
+            Return PickEntity(AcadDoc.Editor, Prompt, Function(id) TypeOf TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead) Is Teigha.DatabaseServices.Curve)
         End Function
 
-        ''' <summary>Lets the user pick a nested entity of the type; PickPnt gets the picked point {x, y, z}.</summary>
+        ''' <summary>
+        ''' Lets the user pick an entity, also one inside a block (an attribute of an insertion), of the
+        ''' type TypeName (full class name); others are refused. The entity is opened with Mode;
+        ''' PickPnt gets the picked point {x, y, z}. Nothing on a cancel. The string's meaning is not
+        ''' known; it has no effect here.
+        ''' </summary>
         Public Function selectSingleNested_byGeomName(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, TypeName As String, Mode As Teigha.DatabaseServices.OpenMode, s6 As String, ByRef PickPnt As Double()) As Teigha.DatabaseServices.DBObject
-            Throw New NotImplementedException()
+            Do
+                Dim res As Bricscad.EditorInput.PromptNestedEntityResult = AcadDoc.Editor.GetNestedEntity(New Bricscad.EditorInput.PromptNestedEntityOptions(Prompt))
+                If res.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return Nothing
+                Dim obj = TrAct.GetObject(res.ObjectId, Mode)
+                If obj.GetType().ToString() = TypeName Then
+                    PickPnt = res.PickedPoint.ToArray()
+                    Return obj
+                End If
+                AcadDoc.Editor.WriteMessage(vbLf & "Objekt hat nicht den verlangten Typ." & vbLf)
+            Loop
         End Function
 
-        ''' <summary>The ids of the curves the user selects on the layers LayerFilter.</summary>
+        ''' <summary>
+        ''' The ids of the curves the user selects on the layers LayerFilter (other objects are left
+        ''' out); empty on a cancel. The meaning of the flags and of Mode is not known; they have no
+        ''' effect here.
+        ''' </summary>
         Public Function selectMultipleCurves(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, LayerFilter As String, b5 As Boolean, Mode As Teigha.DatabaseServices.OpenMode, b7 As Boolean, b8 As Boolean, b9 As Boolean, b10 As Boolean) As Teigha.DatabaseServices.ObjectIdCollection
-            Throw New NotImplementedException()
+            Dim ids As New Teigha.DatabaseServices.ObjectIdCollection()
+            Dim ss = SelectFiltered(AcadDoc.Editor, {New Teigha.DatabaseServices.TypedValue(8, LayerFilter)}, False, True, Prompt)
+            If ss Is Nothing Then Return ids
+            For Each id As Teigha.DatabaseServices.ObjectId In ss.GetObjectIds()
+                If TypeOf TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead) Is Teigha.DatabaseServices.Curve Then ids.Add(id)
+            Next
+            Return ids
         End Function
 
-        ''' <summary>All entities on the layer of an object the user picks.</summary>
+        ''' <summary>
+        ''' All entities on the layer of an object the user picks; Nothing on a cancel. The meaning of
+        ''' the last three arguments is not known; they have no effect here.
+        ''' </summary>
         Public Function selectMultiple_byLayerShow(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, b4 As Boolean, b5 As Boolean, o6 As Object) As Bricscad.EditorInput.SelectionSet
-            Throw New NotImplementedException()
+            Dim id = PickEntity(AcadDoc.Editor, Prompt, Function(x) True)
+            If id.IsNull Then Return Nothing
+            Dim layer As String = DirectCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity).Layer
+            ' the layer's name taken literally: wildcard characters in it are escaped
+            Dim literal As String = String.Concat(layer.Select(Function(ch) If("#@.*?~[]-,`".Contains(ch), "`" & ch, ch.ToString())))
+            Return SelectFiltered(AcadDoc.Editor, {New Teigha.DatabaseServices.TypedValue(8, literal)}, False, False, "")
         End Function
 
     End Module
