@@ -1,88 +1,8 @@
-' Stand-in for the CAD host's members that only the stand-ins of the maker's libraries call (layer
-' properties, entity transparency, bringing entities to the front): kept apart from the host's other
-' files as parts of the same classes.
-Namespace Teigha.Colors
-
-    ''' <summary>A transparency as the host keeps it: an alpha value, 255 opaque, 0 fully transparent.</summary>
-    Public Structure Transparency
-        Private ReadOnly _alpha As Byte
-
-        Public Sub New(alpha As Byte)
-            _alpha = alpha
-        End Sub
-
-        Public ReadOnly Property Alpha As Byte
-            Get
-                Return _alpha
-            End Get
-        End Property
-    End Structure
-
-End Namespace
-
+' Stand-in for the CAD host's members that only the stand-ins of the maker's libraries call (bringing
+' entities to the front, materials, raster image definitions, layouts made and cloned): kept apart from
+' the host's other files as parts of the same classes. Layer properties, transparency and attribute
+' definitions are in the host's own files.
 Namespace Teigha.DatabaseServices
-
-    Partial Public Class Entity
-        Private _transparency As New Teigha.Colors.Transparency(255)
-
-        Public Property Transparency As Teigha.Colors.Transparency
-            Get
-                Return _transparency
-            End Get
-            Set(value As Teigha.Colors.Transparency)
-                AssertWriteEnabled()
-                _transparency = value
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class LayerTableRecord
-        Private _color As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByAci, 7)
-        Private _lineWeight As LineWeight = LineWeight.ByLineWeightDefault
-        Private _linetypeObjectId As ObjectId
-        Private _transparency As New Teigha.Colors.Transparency(255)
-
-        Public Property Color As Teigha.Colors.Color
-            Get
-                Return _color
-            End Get
-            Set(value As Teigha.Colors.Color)
-                AssertWriteEnabled()
-                _color = value
-            End Set
-        End Property
-
-        Public Property LineWeight As LineWeight
-            Get
-                Return _lineWeight
-            End Get
-            Set(value As LineWeight)
-                AssertWriteEnabled()
-                _lineWeight = value
-            End Set
-        End Property
-
-        ''' <summary>The layer's linetype (Null: the drawing's "Continuous").</summary>
-        Public Property LinetypeObjectId As ObjectId
-            Get
-                Return _linetypeObjectId
-            End Get
-            Set(value As ObjectId)
-                AssertWriteEnabled()
-                _linetypeObjectId = value
-            End Set
-        End Property
-
-        Public Property Transparency As Teigha.Colors.Transparency
-            Get
-                Return _transparency
-            End Get
-            Set(value As Teigha.Colors.Transparency)
-                AssertWriteEnabled()
-                _transparency = value
-            End Set
-        End Property
-    End Class
 
     Partial Public Class DrawOrderTable
         Public Sub MoveToTop(objectIds As ObjectIdCollection)
@@ -115,22 +35,6 @@ End Namespace
 Namespace Teigha.DatabaseServices
 
     Partial Public NotInheritable Class Database
-        ''' <summary>The named objects dictionary (the owner of the layout dictionary).</summary>
-        Public ReadOnly Property NamedObjectsDictionaryId As ObjectId
-            Get
-                If _layoutDictionaryId.IsNull Then Return ObjectId.Null
-                Return _layoutDictionaryId.Target.OwnerId
-            End Get
-        End Property
-
-        Public ReadOnly Property LinetypeTableId As ObjectId
-            Get
-                Dim t = _objects.Values.OfType(Of LinetypeTable)().FirstOrDefault()
-                If t Is Nothing Then Return ObjectId.Null
-                Return t.ObjectId
-            End Get
-        End Property
-
         ''' <summary>The dictionary of the drawing's materials ("ACAD_MATERIAL" in the named objects
         ''' dictionary; made when first asked for).</summary>
         Public ReadOnly Property MaterialDictionaryId As ObjectId
@@ -264,65 +168,6 @@ Namespace Teigha.DatabaseServices
     End Class
 
 End Namespace
-
-Namespace Teigha.DatabaseServices
-
-    Partial Public Class AttributeDefinition
-        Private _tag As String = ""
-        Private _constant As Boolean
-
-        Public Property Tag As String
-            Get
-                Return _tag
-            End Get
-            Set(value As String)
-                AssertWriteEnabled()
-                _tag = If(value, "")
-            End Set
-        End Property
-
-        ''' <summary>A constant attribute shows its text in every insertion and gets no attribute reference.</summary>
-        Public Property Constant As Boolean
-            Get
-                Return _constant
-            End Get
-            Set(value As Boolean)
-                AssertWriteEnabled()
-                _constant = value
-            End Set
-        End Property
-    End Class
-
-    Partial Public Class AttributeReference
-        ''' <summary>Takes tag, text and text properties from the block's attribute definition, placed by
-        ''' the block reference's transform.</summary>
-        Public Sub SetAttributeFromBlock(attDef As AttributeDefinition, blockTransform As Teigha.Geometry.Matrix3d)
-            Tag = attDef.Tag
-            TextStyleId = attDef.TextStyleId
-            Height = attDef.Height
-            Rotation = attDef.Rotation
-            TextString = attDef.TextString
-            HorizontalMode = attDef.HorizontalMode
-            VerticalMode = attDef.VerticalMode
-            Position = attDef.Position
-            AlignmentPoint = attDef.AlignmentPoint
-            Color = attDef.Color
-            Linetype = attDef.Linetype
-            LineWeight = attDef.LineWeight
-            Visible = attDef.Visible
-            TransformBy(blockTransform)
-        End Sub
-    End Class
-
-    Partial Public NotInheritable Class Database
-        ''' <summary>Defines the block blockName from the model space of the source drawing; its id.</summary>
-        Public Function Insert(blockName As String, dataBase As Database, preserveSourceDatabase As Boolean) As ObjectId
-            Throw New NotImplementedException()
-        End Function
-    End Class
-
-End Namespace
-
 Namespace Teigha.DatabaseServices
 
     Partial Public MustInherit Class PlotSettings

@@ -29,18 +29,18 @@ Namespace TORTERIO.TORTERIOAcadConn
         End Class
 
         ''' <summary>
-        ''' The corners of the current view (lower left, lower right, upper right, upper left); ErrText
-        ''' is logged when they cannot be found. The host stand-in keeps no display, so its view is
-        ''' taken to show the whole drawing, as after zooming to its extents.
+        ''' The corners of the current view (lower left, lower right, upper right, upper left): the
+        ''' world points under the corners of the drawing window (the host's SCREENSIZE). ErrText is
+        ''' logged when they cannot be found.
         ''' </summary>
         Public Shared Function getActiveViewPortCorners(AcadDoc As Bricscad.ApplicationServices.Document, TrAct As Teigha.DatabaseServices.Transaction, ErrText As String) As Teigha.Geometry.Point3dCollection
             Try
-                Dim ext As Double() = TORTERIOAcTools.getExtents(AcadDoc.Database, False)
+                Dim screen = DirectCast(Bricscad.ApplicationServices.Application.GetSystemVariable("SCREENSIZE"), Teigha.Geometry.Point2d)
+                Dim w As Integer = CInt(screen.X), h As Integer = CInt(screen.Y)
                 Dim corners As New Teigha.Geometry.Point3dCollection()
-                corners.Add(New Teigha.Geometry.Point3d(ext(0), ext(1), 0))
-                corners.Add(New Teigha.Geometry.Point3d(ext(2), ext(1), 0))
-                corners.Add(New Teigha.Geometry.Point3d(ext(2), ext(3), 0))
-                corners.Add(New Teigha.Geometry.Point3d(ext(0), ext(3), 0))
+                For Each px In {New System.Drawing.Point(0, h), New System.Drawing.Point(w, h), New System.Drawing.Point(w, 0), New System.Drawing.Point(0, 0)}
+                    corners.Add(AcadDoc.Editor.PointToWorld(px))
+                Next
                 Return corners
             Catch ex As System.Exception
                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2(ErrText, ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_Sys)

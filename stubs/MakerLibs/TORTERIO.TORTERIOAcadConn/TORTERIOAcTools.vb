@@ -802,8 +802,6 @@ Namespace TORTERIO.TORTERIOAcadConn
             opts.BasePoint = BasePnt
             opts.UseBasePoint = True
             opts.AllowNone = True
-            opts.DefaultValue = 0.0
-            opts.UseDefaultValue = True
             Dim res As Bricscad.EditorInput.PromptDoubleResult = WithOsMode(OsMode, Function() Ed.GetAngle(opts))
             If res.Status = Bricscad.EditorInput.PromptStatus.OK Then Return res.Value
             Return 0.0
@@ -822,30 +820,21 @@ Namespace TORTERIO.TORTERIOAcadConn
         End Function
 
         ''' <summary>
-        ''' Selects the entities on the layers LayerFilter (the host's wildcards): with UsePickfirst the
-        ''' pickfirst set first (those of it that pass; it is used up), else with AskUser by asking with
-        ''' Prompt, else all of the drawing. Nothing when there are none or the user cancels.
+        ''' Selects the entities on the layers LayerFilter (the host's wildcards): with AskUser by asking
+        ''' with Prompt (the host takes the pickfirst set instead when UsePickfirst and the command allows
+        ''' it), else all of the drawing. Nothing when there are none or the user cancels.
         ''' </summary>
         Public Function getSelectionSet(Ed As Bricscad.EditorInput.Editor, LayerFilter As String, UsePickfirst As Boolean, AskUser As Boolean, Prompt As String) As Bricscad.EditorInput.SelectionSet
             Return SelectFiltered(Ed, {New Teigha.DatabaseServices.TypedValue(8, LayerFilter)}, UsePickfirst, AskUser, Prompt)
         End Function
 
-        ''' <summary>The selection by the filter: the pickfirst set (filtered), the user's selection or all; Nothing when empty.</summary>
+        ''' <summary>
+        ''' The selection by the filter: asked for with AskUser (in a command that allows it, the host's
+        ''' prompt takes the pickfirst set first when UsePickfirst), else all of the drawing that passes;
+        ''' Nothing when empty or cancelled.
+        ''' </summary>
         Private Function SelectFiltered(Ed As Bricscad.EditorInput.Editor, Filter As Teigha.DatabaseServices.TypedValue(), UsePickfirst As Boolean, AskUser As Boolean, Prompt As String) As Bricscad.EditorInput.SelectionSet
             Dim sf As New Bricscad.EditorInput.SelectionFilter(Filter)
-            If UsePickfirst Then
-                Dim implied = Ed.SelectImplied()
-                If implied.Status = Bricscad.EditorInput.PromptStatus.OK AndAlso implied.Value IsNot Nothing AndAlso implied.Value.Count > 0 Then
-                    ' the host's filter decides which of the pickfirst set pass; the set is used up
-                    Ed.SetImpliedSelection(New Teigha.DatabaseServices.ObjectId() {})
-                    Dim all = Ed.SelectAll(sf)
-                    If all.Status <> Bricscad.EditorInput.PromptStatus.OK OrElse all.Value Is Nothing Then Return Nothing
-                    Dim passing = all.Value.GetObjectIds()
-                    Dim ids = implied.Value.GetObjectIds().Where(Function(id) passing.Contains(id)).ToArray()
-                    If ids.Length = 0 Then Return Nothing
-                    Return Bricscad.EditorInput.SelectionSet.FromObjectIds(ids)
-                End If
-            End If
             Dim res As Bricscad.EditorInput.PromptSelectionResult
             If AskUser Then
                 Dim opts As New Bricscad.EditorInput.PromptSelectionOptions()
