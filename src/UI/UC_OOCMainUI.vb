@@ -227,10 +227,18 @@ Public Class UC_OOCMainUI
     End Sub
 
     ''' <summary>
-    ''' Starts dragging the OOCObject of the dragged tree node onto the drawing.
+    ''' Starts dragging the OOCObject of the dragged tree node onto the drawing: the host's
+    ''' DoDragDrop hands it to an OOCDropTarget, whose OnDrop queues the drop's action.
     ''' </summary>
     Private Sub TREE_OOCObjectStructure_ItemDrag(ByVal sender As Object, ByVal e As System.Windows.Forms.ItemDragEventArgs) Handles TREE_OOCObjectStructure.ItemDrag
-        Throw New NotImplementedException()
+        Dim tConfig As Global.TORTERIO.OOC.OOCConfig.OOCConfigData = OOC_UiMain.OOCConfigData
+        If tConfig Is Nothing Then Exit Sub
+        For Each tObj As Global.TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject In tConfig.OOCObjectColl
+            If tObj.Node IsNot Nothing AndAlso tObj.Node Is e.Item Then
+                Bricscad.ApplicationServices.Application.DoDragDrop(Me, New System.Windows.Forms.DataObject(tObj), System.Windows.Forms.DragDropEffects.All, New OOCDropTarget)
+                Exit Sub
+            End If
+        Next
     End Sub
 
     Public Sub myFinalize()

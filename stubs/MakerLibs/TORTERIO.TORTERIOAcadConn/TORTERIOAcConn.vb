@@ -119,7 +119,9 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>The world point under the screen position (x, y) of the active drawing window.</summary>
         Public Function getWorldCoordsFromScreenCoords(x As Integer, y As Integer) As Teigha.Geometry.Point3d
-            Throw New NotImplementedException()
+            Dim doc As Bricscad.ApplicationServices.Document = AcadDocument_Current
+            If doc Is Nothing Then Return Teigha.Geometry.Point3d.Origin
+            Return doc.Editor.PointToWorld(New System.Drawing.Point(x, y))
         End Function
 
     End Module
