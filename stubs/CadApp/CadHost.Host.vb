@@ -210,7 +210,9 @@ Namespace CadHost
             Dim capture = s_commandLine.BeginCapture()
             Dim oldInput = s_commandLine.Input
             Try
-                s_commandLine.Input = New IO.StringReader(String.Join(vbLf, If(input, New String() {})))
+                ' one line per answer (a last "" is an Enter too)
+                Dim answers = If(input, New String() {})
+                s_commandLine.Input = New IO.StringReader(If(answers.Length = 0, "", String.Join(vbLf, answers) & vbLf))
                 s_commandLine.WritePrompt(CommandPrompt)
                 s_commandLine.Write(If(commandLine, "") & vbLf)
                 ExecuteLine(commandLine)
