@@ -22,11 +22,15 @@ Public Class ConfigTests
             Assert.Contains("OOCConfigData loading", host.Output.ToString())
             Dim tree = ObjectTree()
             Assert.Equal({"Bäume", "Leitungen", "Flächennutzung"}, NodeTexts(tree.Nodes))
-            Assert.Equal({"Laubbaum", "Nadelbaum"}, NodeTexts(tree.Nodes(0).Nodes))
-            Assert.Equal({"Wasserleitung", "Gasleitung"}, NodeTexts(tree.Nodes(1).Nodes))
-            Assert.Equal({"Wiese", "Wald", "Park mit Waldanteil"}, NodeTexts(tree.Nodes(2).Nodes))
+            ' each theme's node holds its object types, as many as the configuration has
+            For Each themeNode As TreeNode In tree.Nodes
+                Dim objects = OOC_UiMain.OOCConfigData.OOCObjectColl.Cast(Of OOCConfig.OOCConfigData.OOCObject)().Where(Function(o) o.OOCTheme Is themeNode.Tag)
+                Assert.Equal(objects.Select(Function(o) o.Description), NodeTexts(themeNode.Nodes))
+            Next
+            Assert.Equal({"Laubbaum", "Nadelbaum"}, NodeTexts(tree.Nodes(0).Nodes).Take(2))
+            Assert.Equal({"Wasserleitung", "Gasleitung"}, NodeTexts(tree.Nodes(1).Nodes).Take(2))
             ' each node links to its configuration object and back, the object to its theme
-            Dim parkNode = tree.Nodes(2).Nodes(2)
+            Dim parkNode = tree.Nodes(2).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Park mit Waldanteil")
             Dim park = CType(parkNode.Tag, OOCConfig.OOCConfigData.OOCObject)
             Assert.Same(parkNode, park.Node)
             Assert.Same(tree.Nodes(2).Tag, park.OOCTheme)

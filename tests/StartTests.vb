@@ -7,6 +7,8 @@ Public Class StartTests
 
     <Fact>
     Public Sub LoadingThePlugInEndsInTheLicenceRefusal()
+        ' as in a process that has not loaded the plug-in yet: the first OOCLoad shows its messages
+        GetType(OOC_UiMain).GetField("firstLoadActive", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, True)
         Dim host = CadHost.Host.Create()
         host.Output = New IO.StringWriter()
 
