@@ -532,7 +532,7 @@ Partial Public Class OOCKernelConnDoc
                 Me.AcadDocDB_TransActionStop(pTransAct, True)
 
                 ' ...und das Objekt einfügen
-                pRet = Me.Kernel_GeomAdd(CType(NewOOCObject.OOCTheme, OOCConfigData.OOCBaseClass).ID, -1, pGeomPoints, pGeomAttributesColl)
+                If Me.Kernel_GeomAdd(CType(NewOOCObject.OOCTheme, OOCConfigData.OOCBaseClass).ID, -1, pGeomPoints, pGeomAttributesColl) = 0 Then pRet = 1
 
                 pGeomInfoData = Nothing
             Else

@@ -930,13 +930,13 @@ Namespace OOCKernel
         Public Function GeomAnnotationAdd(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal Vertizes As TORTERIOArray) As Integer
             Dim ThemeIDs As New TORTERIOArray, IDs As New TORTERIOArray, VertArr As New TORTERIOArray
             ThemeIDs.Add(ThemeID) : IDs.Add(ExternalID) : VertArr.Add(Vertizes)
-            Return GeomAnnotationAdd(MsgID, ThemeIDs, IDs, VertArr, False, Nothing, Nothing, Nothing)
+            Return GeomAnnotationAdd(MsgID, ThemeIDs, IDs, VertArr, True, Nothing, Nothing, Nothing)
         End Function
 
         ''' <summary>
-        ''' Registers many annotations given as parallel lists (vertex lists with one point each).
-        ''' IsNew: the drawing has no label block for them yet, the draw callback makes them.
-        ''' OffsetArr (OOCGeomBaseXYZR), DisplayScaleFilterArr (String) and ScaleFactorArr (Double)
+        ''' Registers many label blocks (already in the drawing) as annotations, given as parallel
+        ''' lists (vertex lists with one point each). IsNew: they were just made, so the objects
+        ''' they label are drawn again; else (loading a drawing) they are only linked. OffsetArr (OOCGeomBaseXYZR), DisplayScaleFilterArr (String) and ScaleFactorArr (Double)
         ''' may be Nothing. Returns the number added.
         ''' </summary>
         Public Function GeomAnnotationAdd(ByVal MsgID As OOCKernelMessage, ByVal ThemeIDArr As TORTERIOArray, ByVal ExternalIDArr As TORTERIOArray, ByVal VertizesArr As TORTERIOArray, ByVal IsNew As Boolean, ByVal OffsetArr As TORTERIOArray, ByVal DisplayScaleFilterArr As TORTERIOArray, ByVal ScaleFactorArr As TORTERIOArray) As Integer
@@ -947,7 +947,7 @@ Namespace OOCKernel
                 Dim Theme As cOOCTheme = ThemeByID(CInt(ThemeIDArr(i)))
                 Dim Vertizes As TORTERIOArray = TryCast(VertizesArr(i), TORTERIOArray)
                 If Theme Is Nothing OrElse Vertizes Is Nothing OrElse Vertizes.Count = 0 Then Continue For
-                Dim Anno As New OOCGeom.OOCGeomAnnotation With {.Theme = Theme, .ExternalID = CLng(ExternalIDArr(i)), .IsNew = IsNew, .IsChanged = True}
+                Dim Anno As New OOCGeom.OOCGeomAnnotation With {.Theme = Theme, .ExternalID = CLng(ExternalIDArr(i)), .IsChanged = IsNew}
                 Anno.Vertizes = CopyVertizes(Vertizes)
                 Dim Offset As OOCGeom.OOCGeomBaseXYZR = Nothing
                 If OffsetArr IsNot Nothing AndAlso i < OffsetArr.Count Then Offset = TryCast(OffsetArr(i), OOCGeom.OOCGeomBaseXYZR)
@@ -963,9 +963,13 @@ Namespace OOCKernel
                 Added.Add(Anno)
             Next
             CalcParentsOrKeep(Added, Changes)
-            For Each Anno As OOCGeom.OOCGeomBase In Added
-                Changes.AddDraw(Anno.ParentObject)
-            Next
+            If IsNew Then
+                For Each Anno As OOCGeom.OOCGeomBase In Added
+                    Changes.AddDraw(Anno.ParentObject)
+                Next
+            Else
+                Changes.Draw.Clear()
+            End If
             RaiseChanges(MsgID, Changes)
             Return Added.Count
         End Function

@@ -57,9 +57,17 @@ Namespace OOCKernel
 
         ''' <summary>
         ''' The formula (a leading "=" dropped) with its placeholders replaced, evaluated as
-        ''' JavaScript; a text that is no JavaScript gives the replaced text itself.
+        ''' JavaScript; a text that is no JavaScript gives the replaced text itself. A value that
+        ''' is a formula itself (a formula attribute, "=...") that the formula names is evaluated
+        ''' first.
         ''' </summary>
-        Friend Function Evaluate(ByVal Formula As String, ByVal Values As IDictionary(Of String, Object)) As String
+        Friend Function Evaluate(ByVal Formula As String, ByVal Values As IDictionary(Of String, Object), Optional ByVal Depth As Integer = 0) As String
+            If Depth < 5 Then
+                For Each Name As String In Values.Keys.ToList()
+                    Dim Value As String = TryCast(Values(Name), String)
+                    If Value IsNot Nothing AndAlso Value.StartsWith("=") AndAlso Formula.IndexOf(Name, StringComparison.OrdinalIgnoreCase) >= 0 Then Values(Name) = Evaluate(Value, Values.Where(Function(V) V.Key <> Name).ToDictionary(Function(V) V.Key, Function(V) V.Value, StringComparer.OrdinalIgnoreCase), Depth + 1)
+                Next
+            End If
             Dim Script As String = Formula.Trim()
             If Script.StartsWith("=") Then Script = Script.Substring(1)
             Script = ReplacePlaceholders(Script, Function(Name) Values(Name), Function(Name) Values.ContainsKey(Name))
