@@ -9,6 +9,8 @@ Public Class StartTests
     Public Sub LoadingThePlugInEndsInTheLicenceRefusal()
         Dim host = CadHost.Host.Create()
         host.Output = New IO.StringWriter()
+        ' a start before this one (another test) used up the plug-in's first load, which shows the messages
+        GetType(OOC_UiMain).GetField("firstLoadActive", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, True)
 
         Dim printed = host.LoadPlugin(GetType(OOC_UiMain).Assembly.Location)
 
