@@ -25,6 +25,15 @@ Public Class KernelTests
         Return CStr(CType(obj.Attributes("TORTERIOKey_" & name), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
     End Function
 
+    ''' <summary>
+    ''' Starts the plug-in (StartPlugIn) on a new drawing or the drawing file; a start before it
+    ''' that was not unloaded is unloaded first, so that the kernel connection is built anew.
+    ''' </summary>
+    Private Shared Function Start(Optional file As String = Nothing) As CadHost.Host
+        If OOC_UiMain.KernelConnApp IsNot Nothing Then OOC_UiMain.OOCInitialize.myFinalize()
+        Return StartPlugIn(file)
+    End Function
+
     ''' <summary>Unloads the plug-in (so that the next start builds its connections anew) and closes the host.</summary>
     Private Shared Sub Finish(host As CadHost.Host)
         host.RunCommand("OOCUnLoad")
@@ -133,12 +142,12 @@ Public Class KernelTests
     <Fact>
     Public Sub ConnectingADrawingWithGisObjects_FillsTheKernelWithTheAreaItsIslandAndTheirLabels()
         Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_connect.dxf")
-        Dim host = StartPlugIn()
+        Dim host = Start()
         AssignAreaWithIsland(host)
         Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
         Finish(host)
 
-        host = StartPlugIn(file)
+        host = Start(file)
 
         Dim areas = KernelObjects(300)
         Assert.Equal(2, areas.Count)
