@@ -165,4 +165,201 @@ Public Class KernelTests
         IO.File.Delete(file)
     End Sub
 
+    <Fact>
+    Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill()
+        Dim host = Start()
+        host.RegisterPlugInCommands(GetType(HostMoveCommand).Assembly)
+        AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        Dim area = KernelObjects(300).Single()
+
+        host.RunCommand("C")
+        host.RunCommand("100,40")
+        host.RunCommand("MOVE", "0,0", "1000,500")
+
+        Assert.Equal(New Double() {1000, 500, 1100, 580}, {area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Min(Function(p) p.X), area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Min(Function(p) p.Y), area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Max(Function(p) p.X), area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Max(Function(p) p.Y)})
+        Dim fill = DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_WIESE_FUELLUNG")
+        Assert.Equal(1000, fill.GeometricExtents.MinPoint.X, 6)
+        Assert.Equal(580, fill.GeometricExtents.MaxPoint.Y, 6)
+        Finish(host)
+    End Sub
+
+    <Fact>
+    Public Sub AssignCAD_PointAtATypedPosition_WithTheValueTypedIntoTheAttributeForm()
+        Dim host = Start()
+        Dim laub = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Laubbaum)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Try
+            AnswerModal = FillForm(True, "Nummer", "B7")
+            Drop(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
+
+            Dim tree = KernelObjects(100).Single()
+            Dim p = CType(tree.Vertizes(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
+            Assert.Equal({60.0, 60.0}, {p.X, p.Y})
+            Assert.Equal("B7", Att(tree, "Nummer"))
+            Dim block = CType(Entity(tree.ExternalID), Teigha.DatabaseServices.BlockReference)
+            Assert.Equal(New Teigha.Geometry.Point3d(60, 60, 0), block.Position)
+            Assert.Contains("1071:101", XData(block))
+            Assert.Contains("1000:Nummer:B7", XData(block))
+            Assert.Contains(DisplayOf(tree.ExternalID), Function(e) e.Layer = "DR_BAEUME_SYMBOL" AndAlso TypeOf e Is Teigha.DatabaseServices.BlockReference)
+        Finally
+            laub.resetAttValues()
+            Finish(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AssignOOC_GivesTheAreaUnderTheDropTheNewObjectTypeAndItsDisplay()
+        Dim host = Start()
+        Dim waldObj = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Wald)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Try
+            AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+            Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+            Dim area = KernelObjects(300).Single()
+            AnswerModal = FillForm(True, "Bestand", "Auwald")
+
+            Drop(host, Wald, "Umwidmen (OOC-Objekt)", "50,50", "")
+
+            Assert.Equal(CStr(Wald), Att(area, "OOCObjectID"))
+            Assert.Equal("Auwald", Att(area, "Bestand"))
+            Assert.Contains("1000:Bestand:Auwald", XData(Entity(area.ExternalID)))
+            Dim layers = DisplayOf(area.ExternalID).Select(Function(e) e.Layer).ToList()
+            Assert.Contains("DR_WALD_FUELLUNG", layers)
+            Assert.DoesNotContain("DR_WIESE_FUELLUNG", layers)
+        Finally
+            waldObj.resetAttValues()
+            Finish(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AssignMultiple_ByLayer_TakesEveryOutlineOfThePickedLayer()
+        Dim host = Start()
+        Dim a = AddPolyline("WIESEN", 0, 0, 100, 0, 100, 80, 0, 80)
+        Dim b = AddPolyline("WIESEN", 200, 0, 260, 0, 260, 50, 200, 50)
+        AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
+
+        Drop(host, Wiese, "Zuweisen mehrfach (nach Layer)", "50,50", "100,40")
+
+        Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
+        Assert.Contains("1001:ISHXOOC_OOCInfo|1071:301", XData(Entity(b)))
+        Assert.Contains(DisplayOf(b), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
+        Finish(host)
+    End Sub
+
+    <Fact>
+    Public Sub AssignMultiple_BySelection_TakesTheSelectedOutlines()
+        Dim host = Start()
+        Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
+        AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
+
+        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
+
+        Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
+        Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
+        Finish(host)
+    End Sub
+
+    <Fact>
+    Public Sub FormulaLabel_ShowsAnAttributeTypedIntoTheSubObjectFormAndTheArea()
+        Dim host = Start()
+        Dim label = CType(CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Park)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).OOCDrawFuncColl()("3033"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
+        Dim attFill = label.AttFill
+        Try
+            ' the label of the example shows the name only; here with the area (the formula attribute Flaeche = <<OOCEntArea>>)
+            label.AttFill = "TEXT:='<<Bezeichnung>> ' + Math.round(<<Flaeche>>) + ' m²'"
+            AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+            AnswerModal = FillForm(True, "Bezeichnung", "Stadtpark")
+
+            Drop(host, Park, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+
+            Dim area = KernelObjects(300).Single()
+            Assert.Equal("Stadtpark", Att(area, "Bezeichnung"))
+            Dim labelBlock = DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_PARK_BESCHRIFTUNG")
+            Assert.Contains("TEXT=Stadtpark 8000 m²", BlockTexts(labelBlock))
+        Finally
+            label.AttFill = attFill
+            Finish(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RuleFile_TwoRulesAssignTheAreasUnderTheirTexts_ALineNoRuleMatchesStaysAsItIs()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_rules.cfg")
+        IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf)
+        Dim host = Start()
+        Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
+        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
+        AddText("TXT_WALD", 50, 40, "Forst")
+        AddText("TXT_WIESE", 230, 20, "Anger")
+        Dim lineHandle As Long
+        Using tr = Db().TransactionManager.StartTransaction()
+            Dim line As New Teigha.DatabaseServices.Line(New Teigha.Geometry.Point3d(210, 10, 0), New Teigha.Geometry.Point3d(250, 10, 0))
+            line.LayerId = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(tr, Db(), "NOTIZ")
+            TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, Db(), Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(line)
+            tr.AddNewlyCreatedDBObject(line, True)
+            tr.Commit()
+            lineHandle = line.Handle.Value
+        End Using
+
+        Drop(host, Wiese, "Zuweisen aus Konfigurationsdatei", "50,50", file)
+
+        Dim areaA = CType(Conn().OOCKernel.GetObjectByExternalID(a), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Dim areaB = CType(Conn().OOCKernel.GetObjectByExternalID(b), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Assert.Equal({CStr(Wald), "Forst"}, {Att(areaA, "OOCObjectID"), Att(areaA, "Bezeichnung")})
+        Assert.Equal({CStr(Wiese), "Anger"}, {Att(areaB, "OOCObjectID"), Att(areaB, "Bezeichnung")})
+        Assert.Contains("1000:Bezeichnung:Forst", XData(Entity(a)))
+        Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WALD_FUELLUNG")
+        Assert.Equal("", XData(Entity(lineHandle)))
+        Finish(host)
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub DroppedObjectType_WhoseAttributeFormIsCancelled_ChangesNothing()
+        Dim host = Start()
+        Dim laub = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Laubbaum)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Dim before = Entities().Count
+        AnswerModal = FillForm(False, "Nummer", "B7")
+
+        Dim printed = Drop(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
+
+        Assert.DoesNotContain("Position zeigen", printed)
+        Assert.Empty(KernelObjects(100))
+        Assert.Equal(before, Entities().Count)
+        Assert.Equal("", CStr(CType(laub.OOCAttributeColl()("TORTERIOKey_Nummer"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute)("ValDefault")))
+        Finish(host)
+    End Sub
+
+End Class
+
+''' <summary>
+''' The host's own MOVE command, which the host stand-in does not have: it moves the pick-first
+''' selection (else a picked entity) from a base point to a second point in one transaction, so that
+''' the host raises CommandWillStart "MOVE", ObjectModified and CommandEnded as the real one does.
+''' </summary>
+Public Class HostMoveCommand
+
+    <Teigha.Runtime.CommandMethod("MOVE", Teigha.Runtime.CommandFlags.UsePickSet)>
+    Public Shared Sub MoveEntities()
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Dim ids As New List(Of Teigha.DatabaseServices.ObjectId)
+        Dim implied = doc.Editor.SelectImplied()
+        If implied.Status = Bricscad.EditorInput.PromptStatus.OK Then
+            ids.AddRange(implied.Value.GetObjectIds())
+        Else
+            ids.Add(doc.Editor.GetEntity("Objekt wählen: ").ObjectId)
+        End If
+        Dim basePoint = doc.Editor.GetPoint("Basispunkt: ")
+        Dim secondPoint = doc.Editor.GetPoint("Zweiter Punkt: ")
+        If secondPoint.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
+        Using tr = doc.Database.TransactionManager.StartTransaction()
+            For Each id In ids
+                CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.Entity).TransformBy(Teigha.Geometry.Matrix3d.Displacement(basePoint.Value.GetVectorTo(secondPoint.Value)))
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
 End Class

@@ -204,8 +204,9 @@ Retry_Handle:
                             ' UPDATE
                             Dim acadObj As Teigha.DatabaseServices.DBObject = getObjectByHandle(TrAct, AcadDocDB, Hex(geomobject.ExternalID), OpenMode.ForRead)
                             Dim currentACADGISLinkInfo As OOCGeomInfo = OOCGeomInfo.getOOCGeomInfo(Me, acadObj.ObjectId, TrAct)
-                            ' Only entities that already carry extended data are updated.
-                            If acadObj.XData IsNot Nothing Then
+                            ' An entity without extended data (a CAD polyline whose handle the kernel
+                            ' took over, as the multiple assignment does) becomes the GIS entity here.
+                            If acadObj IsNot Nothing Then
                                 GeomEnt = OOCDrawObjectSingle_UpdateGISGraphic(TrAct, geomobject)
                                 If GeomEnt IsNot Nothing Then
                                     ' GEOM ATTRIBUTES
