@@ -168,7 +168,7 @@ Public Class KernelTests
     <Fact>
     Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill()
         Dim host = Start()
-        host.RegisterPlugInCommands(GetType(HostMoveCommand).Assembly)
+        host.RegisterPlugInCommands(GetType(HostEditCommands).Assembly)
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim area = KernelObjects(300).Single()
@@ -181,6 +181,24 @@ Public Class KernelTests
         Dim fill = DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_WIESE_FUELLUNG")
         Assert.Equal(1000, fill.GeometricExtents.MinPoint.X, 6)
         Assert.Equal(580, fill.GeometricExtents.MaxPoint.Y, 6)
+        Finish(host)
+    End Sub
+
+    <Fact>
+    Public Sub ErasingAGisAreaWithItsLabel_TakesBothOutOfTheKernelAndItsDisplayOutOfTheDrawing()
+        Dim host = Start()
+        host.RegisterPlugInCommands(GetType(HostEditCommands).Assembly)
+        Dim source = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        Assert.Single(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
+
+        host.RunCommand("C")
+        host.RunCommand("100,40")
+        host.RunCommand("ERASE")
+
+        Assert.Empty(KernelObjects(300))
+        Assert.Empty(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
+        Assert.Equal({source}, Entities().Select(Function(e) e.Handle.Value).ToArray())
         Finish(host)
     End Sub
 
@@ -335,11 +353,12 @@ Public Class KernelTests
 End Class
 
 ''' <summary>
-''' The host's own MOVE command, which the host stand-in does not have: it moves the pick-first
-''' selection (else a picked entity) from a base point to a second point in one transaction, so that
-''' the host raises CommandWillStart "MOVE", ObjectModified and CommandEnded as the real one does.
+''' The host's own MOVE and ERASE commands, which the host stand-in does not have: MOVE moves the
+''' pick-first selection (else a picked entity) from a base point to a second point, ERASE erases the
+''' pick-first selection, each in one transaction, so that the host raises CommandWillStart, the
+''' database events and CommandEnded as the real ones do.
 ''' </summary>
-Public Class HostMoveCommand
+Public Class HostEditCommands
 
     <Teigha.Runtime.CommandMethod("MOVE", Teigha.Runtime.CommandFlags.UsePickSet)>
     Public Shared Sub MoveEntities()
@@ -357,6 +376,19 @@ Public Class HostMoveCommand
         Using tr = doc.Database.TransactionManager.StartTransaction()
             For Each id In ids
                 CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.Entity).TransformBy(Teigha.Geometry.Matrix3d.Displacement(basePoint.Value.GetVectorTo(secondPoint.Value)))
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
+    <Teigha.Runtime.CommandMethod("ERASE", Teigha.Runtime.CommandFlags.UsePickSet)>
+    Public Shared Sub EraseEntities()
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Dim implied = doc.Editor.SelectImplied()
+        If implied.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
+        Using tr = doc.Database.TransactionManager.StartTransaction()
+            For Each id In implied.Value.GetObjectIds()
+                tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite).Erase()
             Next
             tr.Commit()
         End Using

@@ -324,10 +324,11 @@ Namespace OOCKernel
         End Function
 
         ''' <summary>
-        ''' Takes the object out of the kernel. An annotation leaves its object's labels; a
-        ''' geometry object leaves its parent's islands (which is marked to be drawn), its islands
-        ''' move to that parent, and its annotations are removed too (RemoveAnnotations, marked to
-        ''' be erased) or left without object.
+        ''' Takes the object out of the kernel. An annotation leaves its object's labels (the
+        ''' drawing erases its label with it; the object is not drawn again). A geometry object
+        ''' leaves its parent's islands (the parent is marked to be drawn), its islands move to
+        ''' that parent, and its annotations are removed too (RemoveAnnotations, marked to be
+        ''' erased) or left without object.
         ''' </summary>
         Friend Sub ObjRemove(ByVal Obj As OOCGeom.OOCGeomBase, ByVal RemoveAnnotations As Boolean, ByVal Changes As OOCKernelChanges)
             If Not ObjContains(Obj) Then Return
@@ -335,10 +336,7 @@ Namespace OOCKernel
             If TypeOf Obj Is OOCGeom.OOCGeomAnnotation Then
                 pAnnoByID.Remove(Obj.ExternalID)
                 Obj.Theme.AnnotationObjects.Remove(Obj)
-                If Obj.ParentObject IsNot Nothing Then
-                    Obj.ParentObject.LabelObjects.Remove(Obj)
-                    Changes.AddDraw(Obj.ParentObject)
-                End If
+                If Obj.ParentObject IsNot Nothing Then Obj.ParentObject.LabelObjects.Remove(Obj)
                 Obj.ParentObject = Nothing
                 Return
             End If
@@ -936,8 +934,9 @@ Namespace OOCKernel
         ''' <summary>
         ''' Registers many label blocks (already in the drawing) as annotations, given as parallel
         ''' lists (vertex lists with one point each). IsNew: they were just made, so the objects
-        ''' they label are drawn again; else (loading a drawing) they are only linked. OffsetArr (OOCGeomBaseXYZR), DisplayScaleFilterArr (String) and ScaleFactorArr (Double)
-        ''' may be Nothing. Returns the number added.
+        ''' they label are drawn again; else (loading a drawing) they are only linked. OffsetArr
+        ''' (OOCGeomBaseXYZR), DisplayScaleFilterArr (String) and ScaleFactorArr (Double) may be
+        ''' Nothing. Returns the number added.
         ''' </summary>
         Public Function GeomAnnotationAdd(ByVal MsgID As OOCKernelMessage, ByVal ThemeIDArr As TORTERIOArray, ByVal ExternalIDArr As TORTERIOArray, ByVal VertizesArr As TORTERIOArray, ByVal IsNew As Boolean, ByVal OffsetArr As TORTERIOArray, ByVal DisplayScaleFilterArr As TORTERIOArray, ByVal ScaleFactorArr As TORTERIOArray) As Integer
             Dim Changes As New OOCKernelChanges
@@ -1006,7 +1005,7 @@ Namespace OOCKernel
             Return If(ObjSetID(Anno, ExternalID), 0, -1)
         End Function
 
-        ''' <summary>Removes the annotations of the theme at the point; their objects are drawn again. Returns the number removed.</summary>
+        ''' <summary>Removes the annotations of the theme at the point. Returns the number removed.</summary>
         Public Function GeomAnnotationRemoved(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal Pnt As OOCGeom.OOCGeomBaseXYZR) As Integer
             Dim Theme As cOOCTheme = ThemeByID(ThemeID)
             If Theme Is Nothing OrElse Pnt Is Nothing Then Return 0
@@ -1020,14 +1019,14 @@ Namespace OOCKernel
             Return GeomAnnotationRemoved(MsgID, ThemeIDs, IDs)
         End Function
 
-        ''' <summary>Removes the annotation ExternalID; its object is drawn again. Returns the number removed.</summary>
+        ''' <summary>Removes the annotation ExternalID. Returns the number removed.</summary>
         Public Function GeomAnnotationRemoved(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long) As Integer
             Dim ThemeIDs As New TORTERIOArray, IDs As New TORTERIOArray
             ThemeIDs.Add(ThemeID) : IDs.Add(ExternalID)
             Return GeomAnnotationRemoved(MsgID, ThemeIDs, IDs)
         End Function
 
-        ''' <summary>Removes the annotations (parallel lists); their objects are drawn again. Returns the number removed.</summary>
+        ''' <summary>Removes the annotations (parallel lists). Returns the number removed.</summary>
         Public Function GeomAnnotationRemoved(ByVal MsgID As OOCKernelMessage, ByVal ThemeIDArr As TORTERIOArray, ByVal ExternalIDArr As TORTERIOArray) As Integer
             Dim Changes As New OOCKernelChanges
             Dim Count As Integer = 0
