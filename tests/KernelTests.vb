@@ -34,12 +34,6 @@ Public Class KernelTests
         Return StartPlugIn(file)
     End Function
 
-    ''' <summary>Unloads the plug-in (so that the next start builds its connections anew) and closes the host.</summary>
-    Private Shared Sub Finish(host As CadHost.Host)
-        host.RunCommand("OOCUnLoad")
-        host.Quit()
-    End Sub
-
     ''' <summary>Draws a polyline (closed: an outline) on the layer into model space; answers its handle.</summary>
     Private Shared Function AddPolyline(layer As String, ParamArray xy As Double()) As Long
         Using tr = Db().TransactionManager.StartTransaction()
@@ -145,7 +139,7 @@ Public Class KernelTests
         Dim host = Start()
         AssignAreaWithIsland(host)
         Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
-        Finish(host)
+        StopPlugIn(host)
 
         host = Start(file)
 
@@ -161,7 +155,7 @@ Public Class KernelTests
         Assert.Equal(2, Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects.Count)
         Assert.Equal(1, outer.LabelObjects.Count)
         Assert.Equal(1, island.LabelObjects.Count)
-        Finish(host)
+        StopPlugIn(host)
         IO.File.Delete(file)
     End Sub
 
@@ -181,7 +175,7 @@ Public Class KernelTests
         Dim fill = DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_WIESE_FUELLUNG")
         Assert.Equal(1000, fill.GeometricExtents.MinPoint.X, 6)
         Assert.Equal(580, fill.GeometricExtents.MaxPoint.Y, 6)
-        Finish(host)
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -199,7 +193,7 @@ Public Class KernelTests
         Assert.Empty(KernelObjects(300))
         Assert.Empty(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
         Assert.Equal({source}, Entities().Select(Function(e) e.Handle.Value).ToArray())
-        Finish(host)
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -221,7 +215,7 @@ Public Class KernelTests
             Assert.Contains(DisplayOf(tree.ExternalID), Function(e) e.Layer = "DR_BAEUME_SYMBOL" AndAlso TypeOf e Is Teigha.DatabaseServices.BlockReference)
         Finally
             laub.resetAttValues()
-            Finish(host)
+            StopPlugIn(host)
         End Try
     End Sub
 
@@ -245,7 +239,7 @@ Public Class KernelTests
             Assert.DoesNotContain("DR_WIESE_FUELLUNG", layers)
         Finally
             waldObj.resetAttValues()
-            Finish(host)
+            StopPlugIn(host)
         End Try
     End Sub
 
@@ -261,7 +255,7 @@ Public Class KernelTests
         Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
         Assert.Contains("1001:ISHXOOC_OOCInfo|1071:301", XData(Entity(b)))
         Assert.Contains(DisplayOf(b), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
-        Finish(host)
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -275,7 +269,7 @@ Public Class KernelTests
 
         Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
         Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
-        Finish(host)
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -297,7 +291,7 @@ Public Class KernelTests
             Assert.Contains("TEXT=Stadtpark 8000 m²", BlockTexts(labelBlock))
         Finally
             label.AttFill = attFill
-            Finish(host)
+            StopPlugIn(host)
         End Try
     End Sub
 
@@ -330,7 +324,7 @@ Public Class KernelTests
         Assert.Contains("1000:Bezeichnung:Forst", XData(Entity(a)))
         Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WALD_FUELLUNG")
         Assert.Equal("", XData(Entity(lineHandle)))
-        Finish(host)
+        StopPlugIn(host)
         IO.File.Delete(file)
     End Sub
 
@@ -347,7 +341,7 @@ Public Class KernelTests
         Assert.Empty(KernelObjects(100))
         Assert.Equal(before, Entities().Count)
         Assert.Equal("", CStr(CType(laub.OOCAttributeColl()("TORTERIOKey_Nummer"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute)("ValDefault")))
-        Finish(host)
+        StopPlugIn(host)
     End Sub
 
 End Class
