@@ -344,6 +344,23 @@ Public Class KernelTests
         StopPlugIn(host)
     End Sub
 
+    <Fact>
+    Public Sub DevEnvKernelWindow_ListsTheThemesWithTheirObjectCounts()
+        Dim host = Start()
+        AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        Dim tabs = CType(OOC_UiMain.OOCMainUI.Parent.Parent, TabControl)
+        tabs.SelectedTab = tabs.TabPages.Cast(Of TabPage)().Single(Function(t) t.Text = "OOC-DevEnv")
+
+        Controls(tabs.SelectedTab).OfType(Of Button)().Single(Function(b) b.Name = "CMD_Kernel_OpenForm").PerformClick()
+
+        Dim window = Application.OpenForms.Cast(Of Form)().Single(Function(f) f.Text = "OOC-Kernel")
+        Dim rows = CType(window.Controls("LST_Themes"), ListView).Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(x) x.Text))).ToArray()
+        Assert.Equal({"100,Baeume,1,0,0", "200,Leitungen,2,0,0", "300,Flaechen,3,1,1"}, rows)
+        StopPlugIn(host)
+        Assert.True(window.IsDisposed)
+    End Sub
+
 End Class
 
 ''' <summary>
