@@ -33,7 +33,7 @@ Public Class PaletteTests
         Assert.True(form.IsDisposed)
         Assert.Null(OOC_UiMain.OOCMainUI)
         Assert.Null(OOC_UiMain.KernelConnApp)
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     ''' <summary>Attributes as a GIS object holds them: TORTERIOAttribute keyed by "TORTERIOKey_" and the name.</summary>
@@ -67,7 +67,7 @@ Public Class PaletteTests
         Assert.False(filter.compareAsFilter(Atts("OOCObjectID", "201", "Material", "PE")))
         Assert.False(filter.compareAsFilter(Atts("OOCObjectID", "202", "Durchmesser", "90", "Material", "PE")))
         filter.Dispose()
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
 End Class
