@@ -354,6 +354,7 @@ Public Class OOCKernelConnApp
         Call HMap.HMapDGM.myFinalize()
         Call TORTERIO.TORTERIOAcadConn.TORTERIOAcDocED.SharedExit()
         Call FinalizeKernelConnDocColl()
+        If OOCKernelConnApp_Shared Is Me Then OOCKernelConnApp_Shared = Nothing
         On Error GoTo 0
     End Sub
 

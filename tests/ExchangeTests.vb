@@ -1,0 +1,345 @@
+Imports NetTopologySuite.Geometries
+Imports NetTopologySuite.IO.Esri
+
+''' <summary>
+''' Exchange, plot and reports: shapefiles in and out (the example configuration's display
+''' representation "SHP" with the shapes BAEUME, LEITUNGEN and FLAECHEN), DWG and IFC export, plotting
+''' by sheet blocks, the two reports and the formula test program, each started as the program starts it.
+''' </summary>
+Public Class ExchangeTests
+    Implements IDisposable
+
+    ''' <summary>Each test starts the plug-in anew: one that an earlier test left loaded is unloaded first.</summary>
+    Public Sub New()
+        If OOC_UiMain.OOCMainUI IsNot Nothing AndAlso CadHost.Host.Current IsNot Nothing Then CadHost.Host.Current.RunCommand("OOCUnLoad")
+    End Sub
+
+    ''' <summary>Unloads the plug-in and closes the host after each test, so that the next test starts anew.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If OOC_UiMain.OOCMainUI IsNot Nothing Then CadHost.Host.Current.RunCommand("OOCUnLoad")
+        CadHost.Host.Current.Quit()
+    End Sub
+
+    Private Shared ReadOnly Gf As New GeometryFactory()
+
+    ''' <summary>A new empty folder for the test's files.</summary>
+    Private Shared Function NewFolder(name As String) As String
+        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "ooc_exchange_" & name)
+        If IO.Directory.Exists(dir) Then IO.Directory.Delete(dir, True)
+        IO.Directory.CreateDirectory(dir)
+        Return dir
+    End Function
+
+    ''' <summary>Writes a shapefile: one record per geometry, its attributes as name/value pairs.</summary>
+    Private Shared Sub WriteShp(fileName As String, ParamArray records As Tuple(Of Geometry, Object())())
+        Dim features = records.Select(Function(r)
+                                          Dim atts As New NetTopologySuite.Features.AttributesTable()
+                                          For i = 0 To r.Item2.Length - 1 Step 2
+                                              atts.Add(CStr(r.Item2(i)), r.Item2(i + 1))
+                                          Next
+                                          Return CType(New NetTopologySuite.Features.Feature(r.Item1, atts), NetTopologySuite.Features.IFeature)
+                                      End Function)
+        Shapefile.WriteAllFeatures(features, fileName)
+    End Sub
+
+    Private Shared Function Rec(g As Geometry, ParamArray atts As Object()) As Tuple(Of Geometry, Object())
+        Return Tuple.Create(g, atts)
+    End Function
+
+    Private Shared Function Square(x As Double, y As Double, size As Double) As Polygon
+        Return Gf.CreatePolygon({New Coordinate(x, y), New Coordinate(x, y + size), New Coordinate(x + size, y + size), New Coordinate(x + size, y), New Coordinate(x, y)})
+    End Function
+
+    ''' <summary>The example's three shapes in the folder: two trees (a lime, which the configuration
+    ''' takes, and an oak, which it does not), a water pipe and a meadow.</summary>
+    Private Shared Sub WriteExampleShapes(dir As String)
+        WriteShp(IO.Path.Combine(dir, "BAEUME.shp"),
+                 Rec(Gf.CreatePoint(New Coordinate(10, 20)), "NR", "B1", "ART", "Linde", "HOEHE", 12),
+                 Rec(Gf.CreatePoint(New Coordinate(30, 20)), "NR", "B2", "ART", "Eiche", "HOEHE", 8))
+        WriteShp(IO.Path.Combine(dir, "LEITUNGEN.shp"),
+                 Rec(Gf.CreateLineString({New Coordinate(0, 0), New Coordinate(50, 0), New Coordinate(50, 40)}), "MEDIUM", "Wasser", "DN", 150, "MAT", "GG"))
+        WriteShp(IO.Path.Combine(dir, "FLAECHEN.shp"),
+                 Rec(Square(100, 100, 20), "NUTZUNG", "Wiese", "NAME", "Festwiese"))
+    End Sub
+
+    ''' <summary>Answers the shape exchange dialog: the folders, the display representation "SHP".</summary>
+    Private Shared Function FillExchangeDialog(sourceDir As String, Optional destDir As String = "", Optional scaleFilter As Integer = 0) As Action(Of Form)
+        Return Sub(f)
+                   If f.Name <> "F_Exchange_ShapeTORTERIO" Then
+                       Controls(f).OfType(Of Button)().OrderBy(Function(b) b.TabIndex).First().PerformClick()
+                       Return
+                   End If
+                   Dim c = Function(name As String) Controls(f).First(Function(x) x.Name = name)
+                   c("TXT_SourceDir").Text = sourceDir
+                   c("TXT_DestDir").Text = destDir
+                   CType(c("NUM_ExportScaleFilter"), NumericUpDown).Value = scaleFilter
+                   CType(c("CBO_DispRep"), ComboBox).SelectedItem = "SHP"
+                   CType(c("CMD_OK"), Button).PerformClick()
+               End Sub
+    End Function
+
+    ''' <summary>Clicks the palette's menu item of the OOCDocCommands Sub and runs the command it queues.</summary>
+    Private Shared Function RunFromMenu(host As CadHost.Host, subName As String, ParamArray input As String()) As String
+        Dim menu = Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().First()
+        Dim item = menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem)()).First(Function(i) i.Name = "MNU_" & subName)
+        item.PerformClick()
+        Return host.RunCommand("", input)
+    End Function
+
+    ''' <summary>The kernel's objects of the theme.</summary>
+    Private Shared Function KernelObjects(themeID As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Dim theme = TORTERIO.OOC.OOCKernel.TORTERIOArray.Theme_GetByID(OOCKernelConnApp.KernelConnDocActive_shared.OOCKernel.Themes, themeID)
+        Return theme.GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)().ToList()
+    End Function
+
+    Private Shared Function Att(geom As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase, name As String) As String
+        Return CStr(CType(geom.Attributes("TORTERIOKey_" & name.ToUpper), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
+    End Function
+
+    ''' <summary>The layers of the model space's entities.</summary>
+    Private Shared Function ModelSpaceLayers() As List(Of String)
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using tr = doc.TransactionManager.StartTransaction()
+            Dim ms = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, doc.Database)
+            Return ms.Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(id) CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity).Layer).ToList()
+        End Using
+    End Function
+
+
+    ''' <summary>Empty template shapefiles of the example's three shapes (with a PRJ for BAEUME), their
+    ''' extensions in capitals as the export looks for them.</summary>
+    Private Shared Sub WriteTemplates(dir As String)
+        Dim c = Function(name As String) CType(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfCharacterField(name, 30), NetTopologySuite.IO.Esri.Dbf.Fields.DbfField)
+        Dim n = Function(name As String) CType(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfNumericInt32Field(name), NetTopologySuite.IO.Esri.Dbf.Fields.DbfField)
+        Dim templates As New Dictionary(Of String, Tuple(Of ShapeType, NetTopologySuite.IO.Esri.Dbf.Fields.DbfField())) From {
+            {"BAEUME", Tuple.Create(ShapeType.Point, {c("NR"), n("HOEHE"), c("ART")})},
+            {"LEITUNGEN", Tuple.Create(ShapeType.PolyLine, {n("DN"), c("MAT"), c("MEDIUM")})},
+            {"FLAECHEN", Tuple.Create(ShapeType.Polygon, {c("NAME"), c("NUTZUNG")})}}
+        For Each t In templates
+            Dim f = Function(ext As String) IO.File.Create(IO.Path.Combine(dir, t.Key & ext))
+            Using shp = f(".SHP"), shx = f(".SHX"), dbf = f(".DBF"), w = Shapefile.OpenWrite(shp, shx, dbf, Nothing, New NetTopologySuite.IO.Esri.Shapefiles.Writers.ShapefileWriterOptions(t.Value.Item1, t.Value.Item2))
+            End Using
+        Next
+        IO.File.WriteAllText(IO.Path.Combine(dir, "BAEUME.PRJ"), "LOCAL_CS[""Test""]")
+    End Sub
+
+    ''' <summary>The records of an exported shapefile: its attributes by field name.</summary>
+    Private Shared Function ReadShp(fileName As String) As List(Of NetTopologySuite.Features.Feature)
+        Using shp = IO.File.OpenRead(fileName), dbf = IO.File.OpenRead(IO.Path.ChangeExtension(fileName, If(fileName.EndsWith(".SHP"), ".DBF", ".dbf")))
+            Return Shapefile.ReadAllFeatures(shp, dbf).ToList()
+        End Using
+    End Function
+
+    ''' <summary>A new empty drawing file plan.dwg in the folder (the host keeps drawings as DXF).</summary>
+    Private Shared Function NewDrawingFile(dir As String) As String
+        Dim fileName = IO.Path.Combine(dir, "plan.dwg")
+        Using db As New Teigha.DatabaseServices.Database(True, True)
+            db.SaveAs(fileName, Teigha.DatabaseServices.DwgVersion.AC1032)
+        End Using
+        Return fileName
+    End Function
+
+    ''' <summary>Starts the plug-in on a new drawing file in the folder and imports the example shapes written there.</summary>
+    Private Shared Function StartWithImportedShapes(dir As String) As CadHost.Host
+        WriteExampleShapes(dir)
+        Dim host = StartPlugIn(NewDrawingFile(dir))
+        AnswerModal = FillExchangeDialog(dir)
+        RunFromMenu(host, "OOCExchange_ShapeImportFromISHSHP")
+        Return host
+    End Function
+
+
+    ''' <summary>Clicks OK of the modal form (a message box: its first button).</summary>
+    Private Shared Sub ClickOK(f As Form)
+        Dim ok = Controls(f).OfType(Of Button)().FirstOrDefault(Function(b) b.Name = "CMD_OK")
+        If ok Is Nothing Then ok = Controls(f).OfType(Of Button)().OrderBy(Function(b) b.TabIndex).First()
+        ok.PerformClick()
+    End Sub
+
+    ''' <summary>Adds the entity to the model space of the active drawing; its handle.</summary>
+    Private Shared Function AddToModelSpace(ent As Teigha.DatabaseServices.Entity) As String
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using lck = doc.LockDocument(), tr = doc.TransactionManager.StartTransaction()
+            Dim ms = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, doc.Database, Teigha.DatabaseServices.OpenMode.ForWrite)
+            ms.AppendEntity(ent)
+            tr.AddNewlyCreatedDBObject(ent, True)
+            tr.Commit()
+        End Using
+        Return ent.Handle.ToString()
+    End Function
+
+    Private Shared Function Square2d(x As Double, y As Double, size As Double) As Teigha.DatabaseServices.Polyline
+        Dim pl As New Teigha.DatabaseServices.Polyline()
+        For Each p In {New Teigha.Geometry.Point2d(x, y), New Teigha.Geometry.Point2d(x + size, y), New Teigha.Geometry.Point2d(x + size, y + size), New Teigha.Geometry.Point2d(x, y + size)}
+            pl.AddVertexAt(pl.NumberOfVertices, p, 0, 0, 0)
+        Next
+        pl.Closed = True
+        Return pl
+    End Function
+
+    <Fact>
+    Public Sub ShapeImport_TheShapesRecordsBecomeKernelObjectsWithTheirAttributes_ARecordNoRuleTakesGoesToTheErrorLayer()
+        Dim dir = NewFolder("import")
+        WriteExampleShapes(dir)
+        Dim host = StartPlugIn()
+        AnswerModal = FillExchangeDialog(dir)
+
+        RunFromMenu(host, "OOCExchange_ShapeImportFromISHSHP")
+
+        Dim tree = Assert.Single(KernelObjects(100))
+        Assert.Equal("B1", Att(tree, "Nummer"))
+        Assert.Equal("12", Att(tree, "Hoehe"))
+        Dim pipe = Assert.Single(KernelObjects(200))
+        Assert.Equal("150", Att(pipe, "Durchmesser"))
+        Assert.Equal("GG", Att(pipe, "Material"))
+        Dim meadow = Assert.Single(KernelObjects(300))
+        Assert.Equal("Festwiese", Att(meadow, "Bezeichnung"))
+        Assert.Equal(400.0, meadow.AreaNetto, 6)
+        Dim layers = ModelSpaceLayers()
+        Assert.Contains("OOC_FLAECHEN", layers) ' the meadow's outline, on its theme's layer
+        Assert.Contains("DR_WIESE_FUELLUNG", layers) ' and its display
+        Assert.Contains("SHPInErr_BAEUME", layers) ' the oak
+    End Sub
+
+    <Fact>
+    Public Sub ShapeExport_TheLinesAndAreasAreWrittenIntoCopiesOfTheTemplatesWithTheirAttributes_ThePrjIsCopied()
+        Dim dir = NewFolder("export")
+        Dim templates = IO.Path.Combine(dir, "templates")
+        Dim dest = IO.Path.Combine(dir, "out")
+        IO.Directory.CreateDirectory(templates)
+        WriteTemplates(templates)
+        Dim host = StartWithImportedShapes(dir)
+        AnswerModal = FillExchangeDialog(templates, dest)
+
+        RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
+
+        Dim pipe = Assert.Single(ReadShp(IO.Path.Combine(dest, "LEITUNGEN.SHP")))
+        Assert.Equal(150, CInt(pipe.Attributes("DN")))
+        Assert.Equal("Wasser", pipe.Attributes("MEDIUM"))
+        Assert.Equal(90.0, pipe.Geometry.Length, 6)
+        Dim meadow = Assert.Single(ReadShp(IO.Path.Combine(dest, "FLAECHEN.SHP")))
+        Assert.Equal("Festwiese", meadow.Attributes("NAME"))
+        Assert.Equal(400.0, meadow.Geometry.Area, 6)
+        Assert.Equal("LOCAL_CS[""Test""]", IO.File.ReadAllText(IO.Path.Combine(dest, "BAEUME.PRJ")))
+    End Sub
+
+    <Fact>
+    Public Sub ShapeExport_AMissingTemplateFolderEndsInTheCodesMessage()
+        Dim dir = NewFolder("export_notemplates")
+        Dim host = StartWithImportedShapes(dir)
+        AnswerModal = FillExchangeDialog(IO.Path.Combine(dir, "templates"), IO.Path.Combine(dir, "out"))
+
+        Dim answer = RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
+
+        Assert.Contains("Kein Quellverzeichnis angegeben", answer)
+        Assert.Contains("Fehler bei Erstellen der Ziel-SHP's aus den Vorlagen.", answer)
+        Assert.False(IO.Directory.Exists(IO.Path.Combine(dir, "out")))
+    End Sub
+
+    <Fact>
+    Public Sub ShpExportPrimitiv_WritesOneShapefilePerThemeBesideTheDrawing()
+        Dim dir = NewFolder("primitiv")
+        Dim host = StartWithImportedShapes(dir)
+
+        host.RunCommand("OOCShpExportPrimitiv")
+
+        Dim tree = Assert.Single(ReadShp(IO.Path.Combine(dir, "plan_Baeume.SHP")))
+        Assert.Equal("Laubbaum", tree.Attributes("OOCObjName"))
+        Assert.Equal("B1", tree.Attributes("Nummer"))
+        Dim meadow = Assert.Single(ReadShp(IO.Path.Combine(dir, "plan_Flaechen.SHP")))
+        Assert.Equal(400.0, CDbl(meadow.Attributes("OOCEntArea")), 6)
+    End Sub
+
+    <Fact>
+    Public Sub DwgExport_TheObjectsInsideAnOutlineAreWrittenToADrawingNamedAfterTheOutline()
+        Dim dir = NewFolder("dwgexport")
+        Dim host = StartWithImportedShapes(dir)
+        Dim outline = AddToModelSpace(Square2d(-10, -10, 80))
+        AnswerModal = AddressOf ClickOK
+
+        RunFromMenu(host, "OOCExchange_DwgExport", "-10,30", "", "")
+
+        Dim exported = IO.Path.Combine(dir, "plan_" & outline & ".dwg")
+        Assert.True(IO.File.Exists(exported))
+        Using db As New Teigha.DatabaseServices.Database(False, True)
+            db.ReadDwgFile(exported, IO.FileShare.Read, True, "")
+            Using tr = db.TransactionManager.StartTransaction()
+                Dim ents = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, db).Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(id) CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity)).ToList()
+                ' the lime tree and the pipe lie inside the outline, the meadow outside
+                Assert.Single(ents, Function(e) TypeOf e Is Teigha.DatabaseServices.DBPoint)
+                Assert.Single(ents, Function(e) e.Layer = "OOC_LEITUNGEN")
+                Assert.DoesNotContain(ents, Function(e) e.Layer = "OOC_FLAECHEN")
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub IfcExport_EachEntityIsAProxy_AMeshWithItsFaces()
+        Dim dir = NewFolder("ifc")
+        Dim host = StartWithImportedShapes(dir)
+        Dim mesh As New Teigha.DatabaseServices.PolyFaceMesh()
+        AddToModelSpace(mesh)
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using lck = doc.LockDocument(), tr = doc.TransactionManager.StartTransaction()
+            tr.GetObject(mesh.ObjectId, Teigha.DatabaseServices.OpenMode.ForWrite)
+            For Each p In {New Teigha.Geometry.Point3d(0, 0, 0), New Teigha.Geometry.Point3d(1, 0, 0), New Teigha.Geometry.Point3d(0, 1, 0), New Teigha.Geometry.Point3d(0, 0, 1)}
+                Dim v As New Teigha.DatabaseServices.PolyFaceMeshVertex(p)
+                mesh.AppendVertex(v)
+                tr.AddNewlyCreatedDBObject(v, True)
+            Next
+            For Each f In {New Short() {1, 2, 3}, New Short() {1, 2, 4}, New Short() {2, 3, 4}, New Short() {1, 3, 4}}
+                Dim rec As New Teigha.DatabaseServices.FaceRecord(f(0), f(1), f(2), 0)
+                mesh.AppendFaceRecord(rec)
+                tr.AddNewlyCreatedDBObject(rec, True)
+            Next
+            tr.Commit()
+        End Using
+        Dim blockRefs = 0
+        Using tr = doc.TransactionManager.StartTransaction()
+            blockRefs = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, doc.Database).Cast(Of Teigha.DatabaseServices.ObjectId)().Count(Function(id) id.ObjectClass.DxfName = "INSERT")
+        End Using
+
+        host.RunCommand("OOCIFCExport")
+
+        Dim ifc = IO.File.ReadAllLines(IO.Path.Combine(dir, "plan.ifc"))
+        Assert.Equal("ISO-10303-21;", ifc.First())
+        Assert.Equal(blockRefs + 1, ifc.Count(Function(l) l.Contains("=IFCBUILDINGELEMENTPROXY(")))
+        Assert.Equal(4, ifc.Count(Function(l) l.Contains("=IFCFACE(")))
+        Assert.Equal(ifc.Count(Function(l) l.Contains("=IFCPROPERTYSET(")), ifc.Count(Function(l) l.Contains("=IFCRELDEFINESBYPROPERTIES(")))
+    End Sub
+
+    <Fact>
+    Public Sub BilanzBloeckeCreate_OneSumLinePerAreaThemeOfTheTypedFilterAndOneLinePerObject()
+        Dim host = StartPlugIn()
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using lck = doc.LockDocument(), tr = doc.TransactionManager.StartTransaction()
+            Dim bt = CType(tr.GetObject(doc.Database.BlockTableId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTable)
+            For Each name In {"OOCReportSumLine01", "OOCReportSumLine02"}
+                Dim btr As New Teigha.DatabaseServices.BlockTableRecord With {.Name = name}
+                bt.Add(btr)
+                tr.AddNewlyCreatedDBObject(btr, True)
+                For Each tag In {"OOCOBJIDS", "OOCOBJFILTER", "TEXT", "SUMME"}
+                    Dim def As New Teigha.DatabaseServices.AttributeDefinition With {.Tag = tag, .TextString = ""}
+                    btr.AppendEntity(def)
+                    tr.AddNewlyCreatedDBObject(def, True)
+                Next
+            Next
+            tr.Commit()
+        End Using
+
+        host.RunCommand("OOCBilanzBloeckeCreate", "0,0", "Flae*")
+
+        Using tr = doc.TransactionManager.StartTransaction()
+            Dim lines = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, doc.Database).Cast(Of Teigha.DatabaseServices.ObjectId)().
+                Select(Function(id) TryCast(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)).Where(Function(br) br IsNot Nothing).
+                Select(Function(br) br.AttributeCollection.Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(a) CType(tr.GetObject(a, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeReference)).ToDictionary(Function(a) a.Tag, Function(a) a.TextString)).ToList()
+            Dim objs = OOC_UiMain.OOCConfigData.OOCObjectColl.Cast(Of TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)().Where(Function(o) o.ThemeVID = 300).ToList()
+            Assert.Equal(1 + objs.Count, lines.Count)
+            Assert.Equal("Flaechen", lines(0)("TEXT"))
+            Assert.Equal(String.Concat(objs.Select(Function(o) ";" & o.ID.ToString())), lines(0)("OOCOBJIDS"))
+            Assert.Equal(objs.Select(Function(o) o.Name), lines.Skip(1).Select(Function(l) l("TEXT")))
+            Assert.Equal(objs.Select(Function(o) o.ID.ToString()), lines.Skip(1).Select(Function(l) l("OOCOBJIDS")))
+        End Using
+    End Sub
+
+End Class
