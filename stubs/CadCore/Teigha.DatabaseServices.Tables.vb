@@ -333,6 +333,11 @@ Namespace Teigha.DatabaseServices
             Return result
         End Function
 
+        ''' <summary>The block's entities (not erased) in draw order, the first drawn first (the mask is not used).</summary>
+        Public Function GetFullDrawOrder(honorSortentsMask As Byte) As ObjectIdCollection
+            Return New ObjectIdCollection(FullOrder().Where(Function(id) Not id.IsErased).ToArray())
+        End Function
+
         Public Sub MoveToBottom(objectIds As ObjectIdCollection)
             AssertWriteEnabled()
             Dim full = FullOrder()
