@@ -650,10 +650,9 @@ Namespace OOCKernel
 
         ''' <summary>
         ''' The gaps of the themes' polygons, as two lists of points paired by index (dangles,
-        ''' loops): for each gap the point where its outline starts and the outline point farthest
-        ''' from it, a line across the gap. Gaps are the holes of the polygons' union; without
-        ''' WithoutOutlinePoints also the narrow notches in its outline (slits between neighbours
-        ''' up to 200 tolerances wide).
+        ''' loops): for each gap the two points of its outline farthest apart, a line across the
+        ''' gap. Gaps are the holes of the polygons' union; without WithoutOutlinePoints also the
+        ''' narrow notches in its outline (slits between neighbours up to 200 tolerances wide).
         ''' </summary>
         Private Function TopoIslandPoints(ByVal ThemeIDs As TORTERIOArray, ByVal WithoutOutlinePoints As Boolean) As TORTERIOArray
             Dim Dangles As New TORTERIOArray, Loops As New TORTERIOArray
@@ -683,9 +682,14 @@ Namespace OOCKernel
             End If
             For Each Gap As NetTopologySuite.Geometries.Geometry In Gaps
                 Dim Cs As NetTopologySuite.Geometries.Coordinate() = CType(Gap, NetTopologySuite.Geometries.Polygon).Shell.Coordinates
-                Dim Far As NetTopologySuite.Geometries.Coordinate = Cs.OrderByDescending(Function(C) C.Distance(Cs(0))).First()
-                Dangles.Add(New OOCGeom.OOCGeomBaseXYZR(Cs(0).X, Cs(0).Y, 0))
-                Loops.Add(New OOCGeom.OOCGeomBaseXYZR(Far.X, Far.Y, 0))
+                Dim P1 As NetTopologySuite.Geometries.Coordinate = Cs(0), P2 As NetTopologySuite.Geometries.Coordinate = Cs(0)
+                For Each A As NetTopologySuite.Geometries.Coordinate In Cs
+                    For Each B As NetTopologySuite.Geometries.Coordinate In Cs
+                        If A.Distance(B) > P1.Distance(P2) Then P1 = A : P2 = B
+                    Next
+                Next
+                Dangles.Add(New OOCGeom.OOCGeomBaseXYZR(P1.X, P1.Y, 0))
+                Loops.Add(New OOCGeom.OOCGeomBaseXYZR(P2.X, P2.Y, 0))
             Next
             Return Result
         End Function
