@@ -1184,6 +1184,7 @@ Public Class OOC_UiMain
                         If myPLine IsNot Nothing Then
                             acadBlockTableRecord.AppendEntity(myPLine)
                             acadTrans.AddNewlyCreatedDBObject(myPLine, True)
+                            acadTrans.Commit()
                         Else
                             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Grenzpolylinie nicht erstellbar", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_Sys)
                         End If

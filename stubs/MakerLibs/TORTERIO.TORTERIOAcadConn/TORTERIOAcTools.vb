@@ -750,11 +750,13 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>
         ''' Asks for a point (in the UCS; the caller converts it with getWcsPoint). PointOK and the result
-        ''' tell whether a point was given. OsMode is the object snap (the host's OSMODE) while asking;
+        ''' tell whether a point was given (Enter and a cancel give none). OsMode is the object snap (the host's OSMODE) while asking;
         ''' -1 leaves the snap as it is. The last flag's meaning is not known; it has no effect here.
         ''' </summary>
         Public Function getPoint(Ed As Bricscad.EditorInput.Editor, Prompt As String, ByRef Pnt As Teigha.Geometry.Point3d, Optional ByRef PointOK As Boolean = False, Optional OsMode As Integer = -1, Optional b6 As Boolean = False) As Boolean
-            Dim res As Bricscad.EditorInput.PromptPointResult = WithOsMode(OsMode, Function() Ed.GetPoint(New Bricscad.EditorInput.PromptPointOptions(Prompt)))
+            Dim opts As New Bricscad.EditorInput.PromptPointOptions(Prompt)
+            opts.AllowNone = True
+            Dim res As Bricscad.EditorInput.PromptPointResult = WithOsMode(OsMode, Function() Ed.GetPoint(opts))
             PointOK = res.Status = Bricscad.EditorInput.PromptStatus.OK
             If PointOK Then Pnt = res.Value
             Return PointOK
