@@ -71,7 +71,7 @@ Public Class PaletteTests
     End Sub
 
     ''' <summary>
-    ''' A drawing of two squares (0,0)-(10,10) and (20,0)-(30,10), a line (0,20)-(30,20) and the texts
+    ''' A drawing of two squares (0,0)-(10,10) and (20,0)-(30,10), a small one (3,3)-(4,4), a line (0,20)-(30,20) and the texts
     ''' "A1" at (5,5) and "B2" at (25,5) on layer TXT, as a DXF file.
     ''' </summary>
     Private Shared Function DrawingFile() As String
@@ -83,6 +83,7 @@ Public Class PaletteTests
                        Next
                    End Sub
         poly(True, {0, 0, 10, 0, 10, 10, 0, 10})
+        poly(True, {3, 3, 4, 3, 4, 4, 3, 4})
         poly(True, {20, 0, 30, 0, 30, 10, 20, 10})
         poly(False, {0, 20, 30, 20})
         ents.AddRange({"0", "TEXT", "8", "TXT", "10", "5", "20", "5", "30", "0", "40", "1", "1", "A1"})
@@ -147,5 +148,153 @@ Public Class PaletteTests
             StopPlugIn(host)
         End Try
     End Sub
+
+    ''' <summary>The entities of model space.</summary>
+    Private Shared Function ModelSpaceIds() As List(Of Teigha.DatabaseServices.ObjectId)
+        Dim db = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+        Using tr = db.TransactionManager.StartTransaction()
+            Return CType(tr.GetObject(TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpaceID(db), Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord).Cast(Of Teigha.DatabaseServices.ObjectId)().ToList()
+        End Using
+    End Function
+
+    ''' <summary>Opens the entity for reading (erased ones too).</summary>
+    Private Shared Function Ent(id As Teigha.DatabaseServices.ObjectId) As Teigha.DatabaseServices.Entity
+        Using tr = id.Database.TransactionManager.StartTransaction()
+            Return CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead, True), Teigha.DatabaseServices.Entity)
+        End Using
+    End Function
+
+    ''' <summary>Clicks the menu item of the main tab (after selecting the tree node of path, when given)
+    ''' and runs the queued OOCCommand with the answers; answers what the command line printed.</summary>
+    Private Shared Function Click(host As CadHost.Host, item As String, treePath As String, ParamArray answers As String()) As String
+        Dim tree = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of TreeView)().Single()
+        If treePath IsNot Nothing Then
+            Dim node As TreeNode = Nothing
+            For Each part In treePath.Split("\"c)
+                node = If(node Is Nothing, tree.Nodes, node.Nodes).Cast(Of TreeNode)().Single(Function(n) n.Text = part)
+            Next
+            tree.SelectedNode = node
+        End If
+        Dim strip = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single()
+        strip.Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Name = "MNU_" & item).PerformClick()
+        ' an Enter at the end of the answers needs a line after it
+        Return host.RunCommand("", If(answers.Length > 0 AndAlso answers.Last() = "", answers.Concat({""}).ToArray(), answers))
+    End Function
+
+    <Fact>
+    Public Sub EachMenuItemQueuesItsSub_TheQueuedCommandRunsIt()
+        Dim drawing = DrawingFile()
+        Dim host = StartPlugIn(drawing)
+        My_Settings.CadGeom_Delete = True
+        Try
+            AnswerModal = Sub(f) PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+            Assign(host, "302", "0,5")
+            Assign(host, "201", "15,20")
+            Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+            Dim wald = EntityAt(0, 5)
+            Dim leitung = EntityAt(15, 20)
+            Dim square2 = EntityAt(30, 5)
+            Dim tempLayer As String = My_Settings.TempLayer_Name
+            Dim onTempLayer = Function() ModelSpaceIds().Where(Function(id) Ent(id).Layer = tempLayer).ToList()
+            Dim added = Function(earlier As List(Of Teigha.DatabaseServices.ObjectId)) ModelSpaceIds().Except(earlier).ToList()
+
+            ' the objects at a point, listed; a double-click on a row selects its entity
+            Dim rows As String = ""
+            AnswerModal = Sub(f)
+                              Dim grid = PlugInStart.Controls(f).OfType(Of DataGridView)().Single()
+                              rows = String.Join(";", CType(grid.DataSource, DataTable).Rows.Cast(Of DataRow)().Select(Function(r) String.Join(",", r.ItemArray)))
+                              grid.GetType().GetMethod("OnCellDoubleClick", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(grid, {New DataGridViewCellEventArgs(0, 0)})
+                              f.Close()
+                          End Sub
+            Click(host, "OOCGeomSelAtPoint", Nothing, "5,5")
+            Assert.Contains("300,Flächennutzung,302,Wald," & Hex(wald.Handle.Value), rows)
+            Assert.Equal({wald}, doc.Editor.SelectImplied().Value.GetObjectIds())
+            Click(host, "OOCGeomInfoAtPoint", Nothing, "5,5")
+            Assert.Contains("Wald", rows)
+            AnswerModal = Nothing
+            doc.Editor.SetImpliedSelection(New Teigha.DatabaseServices.ObjectId() {})
+
+            ' helper geometry on the helper layer
+            Click(host, "OOCTempLayerSet", Nothing)
+            Assert.Equal(tempLayer, TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc).ActiveLayer.Name)
+            Click(host, "OOCTempLayerMoveObjectsTo", Nothing, "30,5", "")
+            Assert.Equal(tempLayer, Ent(square2).Layer)
+            Click(host, "OOCTempGeomBufferCreate", Nothing, "30,5", "1")
+            Assert.Equal(3, onTempLayer().Count)
+            Dim before = ModelSpaceIds()
+            Click(host, "OOCTempGeomCenterLine", Nothing, "20,5", "20,5")
+            Assert.Equal(tempLayer, Ent(added(before).Single()).Layer)
+            Assert.Contains("Unknown command ""(OOCTEMP)""", Click(host, "OOCTempGeomGPoly", Nothing))
+            Assert.Contains("(noch) nicht unterstützt", Click(host, "OOCTempGeomClosedPoly", Nothing))
+            before = ModelSpaceIds()
+            Click(host, "OOCTempGeomFollowLine", Nothing, "0,20", "15,20", "ESC")
+            Assert.Equal(New Teigha.Geometry.Point3d(15, 20, 0), CType(Ent(added(before).Single()), Teigha.DatabaseServices.Polyline).EndPoint)
+            Assert.DoesNotContain("Fehler", Click(host, "OOCTempLayerObjectsHighlight", Nothing))
+            Click(host, "OOCTempLayerObjectsErase", Nothing)
+            Assert.Empty(onTempLayer())
+            Assert.True(square2.IsErased)
+
+            ' editing GIS objects
+            Assert.Contains("1 Annotation(s) an Kernel übergeben", Click(host, "OOCAnnotation_Create", Nothing, "5,5", "ESC"))
+            Click(host, "OOCGeomPedit_PlineReverse", Nothing, "25,20")
+            Assert.Equal(New Teigha.Geometry.Point3d(30, 20, 0), CType(Ent(leitung), Teigha.DatabaseServices.Polyline).StartPoint)
+            Dim xdataBefore = String.Join(";", ModelSpaceIds().Select(Function(id) XDataText(id)))
+            Click(host, "AttMove", Nothing, "5,5", "6,6")
+            Assert.NotEqual(xdataBefore, String.Join(";", ModelSpaceIds().Select(Function(id) XDataText(id))))
+            ' the display representations off, so that picks find the GIS objects under them
+            Using tr = doc.Database.TransactionManager.StartTransaction()
+                Dim layers = CType(tr.GetObject(doc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
+                For Each layerId As Teigha.DatabaseServices.ObjectId In layers
+                    Dim layer = CType(tr.GetObject(layerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
+                    If layer.Name.StartsWith("DR_") Then layer.IsOff = True
+                Next
+                tr.Commit()
+            End Using
+            Click(host, "OOCGeomPedit_VertexAdd", Nothing, "25,20", "12,20", "12,21")
+            Assert.Equal(3, CType(Ent(leitung), Teigha.DatabaseServices.Polyline).NumberOfVertices)
+            Dim lines = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Theme_GetByID(200).GeomObjects
+            Click(host, "OOCGeomPedit_PlineBreak", Nothing, "25,20", "20,20", "22,20")
+            Assert.Equal(2, lines.Count)
+            Dim areas = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Theme_GetByID(300).GeomObjects
+            Click(host, "OOCGisIsland", Nothing, "5,5", "3,3.5")
+            Assert.Equal(2, areas.Count)
+            Click(host, "OOCGisEntwidmen", Nothing, "5,5")
+            Assert.Equal("301", KernelAttribute(300, EntityAt(0, 5), "OOCObjectID"))
+
+            ' on the theme or object type selected in the tree
+            Assert.DoesNotContain("Fehler", Click(host, "OOCGeom_Highlight", "Flächennutzung\Wiese"))
+            Assert.Equal(301, OOCDocCommands.OOCGeom_Highlight_OOCObjectID)
+            Click(host, "OOCGeom_Grip", "Flächennutzung\Wiese")
+            Assert.Contains(ModalTexts, Function(t) t.StartsWith("OOC-Attributfilter"))
+            Assert.Contains(EntityAt(0, 5), doc.Editor.SelectImplied().Value.GetObjectIds())
+            Assert.DoesNotContain("Fehler", Click(host, "OOCGeom_Dissolve", "Flächennutzung"))
+            Assert.Equal(300, OOCDocCommands.OOCGeom_Dissolve_ThemeID)
+            Assert.DoesNotContain("Fehler", Click(host, "OOCFindIslands", "Flächennutzung"))
+            Assert.Equal(-1, OOCDocCommands.OOCGeom_FindIslands_ThemeID)
+            Click(host, "OOCAreaReport_Update", Nothing, "", "")
+
+            ' exchange
+            Dim exported = IO.Path.ChangeExtension(drawing, Nothing) & "_" & Hex(EntityAt(0, 5).Handle.Value) & ".dwg"
+            IO.File.Delete(exported)
+            Click(host, "OOCExchange_DwgExport", Nothing, "0,5", "", "")
+            Assert.True(IO.File.Exists(exported))
+            Assert.Contains("(noch) nicht implementiert", Click(host, "OOCExchange_ShapeExport", Nothing))
+            Click(host, "OOCExchange_ShapeExportToISHSHP", Nothing)
+            Assert.Contains(ModalTexts, Function(t) t.StartsWith("OOC-Austausch SHP"))
+            Assert.Contains("Fehler bei ShapeExport", Click(host, "OOCExchange_ShapeExportToFDO", Nothing))
+            Click(host, "OOCExchange_ShapeImportFromISHSHP", Nothing)
+            Assert.Contains(ModalTexts, Function(t) t.StartsWith("OOC-Import SHP"))
+            Assert.Contains("FDO in basierend auf BricsCAD (noch) nicht aktiviert", Click(host, "OOCExchange_ShapeImportFromFDO", Nothing))
+        Finally
+            My_Settings.CadGeom_Delete = False
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    Private Shared ReadOnly Property My_Settings As Object
+        Get
+            Return GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+        End Get
+    End Property
 
 End Class
