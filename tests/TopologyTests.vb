@@ -128,6 +128,26 @@ Public Class TopologyTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Drags the object type's node from the palette's tree onto the drawing at DropPoint with the
+    ''' action chosen in the palette; the attribute form is answered with OK; answers the queued
+    ''' drop's prompts.
+    ''' </summary>
+    Private Function Drop(ObjectID As Integer, Action As String, DropPoint As String, ParamArray Input As String()) As String
+        Dim Ui = OOC_UiMain.OOCMainUI
+        Controls(Ui).OfType(Of ComboBox)().First(Function(C) C.Name = "CBO_ActionType").SelectedItem = Action
+        Dim Tree = Controls(Ui).OfType(Of TreeView)().First(Function(T) T.Name = "TREE_OOCObjectStructure")
+        AnswerModal = Sub(F) Controls(F).OfType(Of Button)().First(Function(B) B.Text = "OK").PerformClick()
+        host.TypeAhead(DropPoint)
+        GetType(TreeView).GetMethod("OnItemDrag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Tree, {New ItemDragEventArgs(MouseButtons.Left, OOC_UiMain.OOCConfigData.OOCObjectColl(ObjectID.ToString).Node)})
+        Return host.RunCommand("", Input.Concat({""}).ToArray())
+    End Function
+
+    ''' <summary>The area inside the polygon's outline (its islands not taken off).</summary>
+    Private Shared Function OutlineArea(Obj As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase) As Double
+        Return Obj.AreaNetto + Obj.ChildObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase).Sum(Function(C) OutlineArea(C))
+    End Function
+
     ''' <summary>Queues the OOCDocCommands Sub as the palette's menu does and lets the host run it, the prompts answered by Input.</summary>
     Private Shared Function RunQueued(host As CadHost.Host, Name As String, ParamArray Input As String()) As String
         OOCDocCommands.OOCCommandStartFromInternal(Name)
@@ -221,6 +241,67 @@ Public Class TopologyTests
     End Sub
 #End Region
 
+#Region "Split and join by drop"
+
+    <Fact>
+    Public Sub SplitAndJoinByDrop_AreasAndLines()
+        StartWithDrawing()
+        DrawPolyline(False, 6, -2, 6, 12)
+        DrawPolyline(True, 15, -2, 25, -2, 25, 12, 15, 12)
+
+        Drop(303, "Teilen", "8,5", "6,-1", "8,5", "")
+
+        Dim A = ObjectAt(AreaTheme, 3, 8)
+        Dim Piece = ObjectAt(AreaTheme, 8, 5)
+        Assert.Equal(56.0, A.AreaNetto, 6)
+        Assert.Same(A, ObjectAt(AreaTheme, 3, 3).ParentObject)
+        Assert.Equal("303", Att(Piece, "OOCObjectID"))
+        Assert.Equal(303, Link(Piece.ExternalID).OOCObjectID)
+        Assert.Equal(40.0, Entities(Of Teigha.DatabaseServices.Polyline)(AreaLayer).Single(Function(P) P.Handle.Value = Piece.ExternalID).Area, 6)
+
+        Drop(302, "Teilen mehrfach (Auswahl)", "15,5", "20,-2", "")
+
+        Assert.Equal({40.0, 50.0, 50.0, 60.0}, Objects(AreaTheme).Where(Function(O) O.ParentObject Is Nothing).Select(Function(O) Math.Round(OutlineArea(O), 6)).OrderBy(Function(X) X).ToArray())
+        Assert.Equal("302", Att(ObjectAt(AreaTheme, 18, 5), "OOCObjectID"))
+
+        DisplayLayersOff()
+        Drop(201, "Teilen", "5,20", "5,20", "5,20", "", "")
+        Assert.Equal({5.0, 15.0}, Objects(LineTheme).Select(Function(L) Math.Round(L.Length2D, 6)).OrderBy(Function(X) X).ToArray())
+
+        Drop(201, "Vereinigen", "5,20", "2,20", "12,20", "")
+        Assert.Equal(20.0, Objects(LineTheme).Single().Length2D, 6)
+        Dim Line = Entities(Of Teigha.DatabaseServices.Polyline)(LineLayer).Single()
+        Assert.Equal(20.0, Line.GetDistanceAtParameter(Line.EndParam), 6)
+
+        Drop(302, "Vereinigen", "3,8", "8,5", "", "")
+        Dim Joined = ObjectAt(AreaTheme, 8, 5)
+        Assert.Same(A, Joined)
+        Assert.Equal(96.0, Joined.AreaNetto, 6)
+        Assert.Equal(100.0, Entities(Of Teigha.DatabaseServices.Polyline)(AreaLayer).Single(Function(P) P.Handle.Value = A.ExternalID).Area, 6)
+        Assert.Equal(4, Objects(AreaTheme).Count)
+    End Sub
+
+    <Fact>
+    Public Sub ACutThatMissesTheArea_AndAJoinOfLinesThatDoNotTouch_ChangeNothing()
+        StartWithDrawing()
+        AddObjects({201}, Pts(30, 20, 40, 20))
+        DrawPolyline(False, 30, -2, 30, 12)
+
+        Dim Printed = Drop(303, "Teilen", "5,8", "30,-1", "5,8", "")
+
+        Assert.Contains("Schnittlinie teilt die Fläche nicht", Printed)
+        Assert.Equal(3, Objects(AreaTheme).Count)
+        Assert.Equal(96.0, ObjectAt(AreaTheme, 5, 8).AreaNetto, 6)
+
+        DisplayLayersOff()
+        Printed = Drop(201, "Vereinigen", "5,20", "5,20", "35,20", "")
+
+        Assert.Contains("Elemente konnten nicht vereinigt werden", Printed)
+        Assert.Equal({10.0, 20.0}, Objects(LineTheme).Select(Function(L) Math.Round(L.Length2D, 6)).OrderBy(Function(X) X).ToArray())
+    End Sub
+
+#End Region
+
 #Region "Editing GIS geometry"
 
     <Fact>
@@ -263,12 +344,27 @@ Public Class TopologyTests
         Assert.Equal(New Teigha.Geometry.Point3d(5, 20, 0), Reversed.EndPoint)
     End Sub
 
+    <Fact>
+    Public Sub VertexAdd_OnASharedBoundary_MovesItForBothAreas()
+        StartWithDrawing()
+        DisplayLayersOff()
+        Dim A = ObjectAt(AreaTheme, 5, 8), B = ObjectAt(AreaTheme, 15, 5)
+
+        RunQueued(host, "OOCGeomPedit_VertexAdd", "10,5", "10,5", "12,5")
+
+        Assert.Equal(106.0, A.AreaNetto, 6)
+        Assert.Equal(90.0, B.AreaNetto, 6)
+        Dim Plines = Entities(Of Teigha.DatabaseServices.Polyline)(AreaLayer)
+        Assert.Equal(110.0, Plines.Single(Function(P) P.Handle.Value = A.ExternalID).Area, 6)
+        Assert.Equal(90.0, Plines.Single(Function(P) P.Handle.Value = B.ExternalID).Area, 6)
+    End Sub
+
 #End Region
 
 #Region "Temporary geometry and reports"
 
     <Fact>
-    Public Sub CenterLine_Buffer_TempLayer()
+    Public Sub CenterLine_Buffer_TempLayerMoveSetErase()
         StartWithDrawing()
         DrawPolyline(True, 0, 30, 100, 30, 100, 40, 0, 40)
         Const TempLayer As String = "OOC_TEMP"
@@ -291,6 +387,16 @@ Public Class TopologyTests
         ' the job keeps the distance in the user's settings; put the earlier one back
         Settings.GeomBufferDist = BufferDist
         Settings.Save()
+
+        DrawPolyline(False, 50, 50, 60, 50)
+        Dim Moved = RunQueued(host, "OOCTempLayerMoveObjectsTo", "55,50", "15,0", "")
+
+        Assert.Contains("Elemente mit OOC-Informationen nicht verschoben: 1", Moved)
+        Assert.Equal(3, Entities(Of Teigha.DatabaseServices.Entity)(TempLayer).Count)
+
+        RunQueued(host, "OOCTempLayerSet")
+
+        Assert.Equal(TempLayer, CStr(Bricscad.ApplicationServices.Application.GetSystemVariable("CLAYER")))
 
         RunQueued(host, "OOCTempLayerObjectsErase")
 
