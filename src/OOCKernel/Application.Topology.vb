@@ -277,18 +277,13 @@ Namespace OOCKernel
             If D1 > D2 Then
                 Dim D As Double = D1 : D1 = D2 : D2 = D
             End If
-            Dim Closed As Boolean = Path.Count > 2 AndAlso OOCGeomCalc.DistanceToPath(Path(0)(0), Path(0)(1), New List(Of Double()) From {Path(Path.Count - 1)}, False) <= TopoTol
+            Dim Closed As Boolean = Path.Count > 2 AndAlso Math.Abs(Path(0)(0) - Path(Path.Count - 1)(0)) <= TopoTol AndAlso Math.Abs(Path(0)(1) - Path(Path.Count - 1)(1)) <= TopoTol
             Dim Pieces As New List(Of List(Of Double()))
             If Closed Then
-                If D2 - D1 <= TopoTol Then
-                    Dim Around As New List(Of Double())(Path)
-                    Around.AddRange(Path.Skip(1))
-                    Pieces.Add(OOCTopoCalc.SubPath(Around, OOCTopoCalc.Stations(Around), D1, D1 + Length))
-                Else
-                    Dim Around As New List(Of Double())(Path)
-                    Around.AddRange(Path.Skip(1))
-                    Pieces.Add(OOCTopoCalc.SubPath(Around, OOCTopoCalc.Stations(Around), D2, D1 + Length))
-                End If
+                ' The ring twice around: opened at D1, or the part from D2 round to D1 kept.
+                Dim Around As New List(Of Double())(Path)
+                Around.AddRange(Path.Skip(1))
+                Pieces.Add(OOCTopoCalc.SubPath(Around, OOCTopoCalc.Stations(Around), If(D2 - D1 <= TopoTol, D1, D2), D1 + Length))
             Else
                 If D1 > TopoTol Then Pieces.Add(OOCTopoCalc.SubPath(Path, Station, 0, D1))
                 If D2 < Length - TopoTol Then Pieces.Add(OOCTopoCalc.SubPath(Path, Station, D2, Length))
