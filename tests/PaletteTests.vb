@@ -164,6 +164,20 @@ Public Class PaletteTests
         End Using
     End Function
 
+    ''' <summary>Turns the layers of the display representations ("DR_…") off, so that picks find the
+    ''' GIS objects and texts under them.</summary>
+    Private Shared Sub DisplayLayersOff()
+        Dim db = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim layers = CType(tr.GetObject(db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
+            For Each layerId As Teigha.DatabaseServices.ObjectId In layers
+                Dim layer = CType(tr.GetObject(layerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
+                If layer.Name.StartsWith("DR_") Then layer.IsOff = True
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
     ''' <summary>Clicks the menu item of the main tab (after selecting the tree node of path, when given)
     ''' and runs the queued OOCCommand with the answers; answers what the command line printed.</summary>
     Private Shared Function Click(host As CadHost.Host, item As String, treePath As String, ParamArray answers As String()) As String
@@ -175,17 +189,23 @@ Public Class PaletteTests
             Next
             tree.SelectedNode = node
         End If
+        Clicked.Add(item)
         Dim strip = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single()
         strip.Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Name = "MNU_" & item).PerformClick()
         ' an Enter at the end of the answers needs a line after it
         Return host.RunCommand("", If(answers.Length > 0 AndAlso answers.Last() = "", answers.Concat({""}).ToArray(), answers))
     End Function
 
+    Private Shared ReadOnly Clicked As New List(Of String)
+
     <Fact>
     Public Sub EachMenuItemQueuesItsSub_TheQueuedCommandRunsIt()
+        Clicked.Clear()
         Dim drawing = DrawingFile()
         Dim host = StartPlugIn(drawing)
+        Dim storedTempLayer As String = My_Settings.TempLayer_Name
         My_Settings.CadGeom_Delete = True
+        My_Settings.TempLayer_Name = "OOC_TEMP"
         Try
             AnswerModal = Sub(f) PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
             Assign(host, "302", "0,5")
@@ -241,15 +261,7 @@ Public Class PaletteTests
             Dim xdataBefore = String.Join(";", ModelSpaceIds().Select(Function(id) XDataText(id)))
             Click(host, "AttMove", Nothing, "5,5", "6,6")
             Assert.NotEqual(xdataBefore, String.Join(";", ModelSpaceIds().Select(Function(id) XDataText(id))))
-            ' the display representations off, so that picks find the GIS objects under them
-            Using tr = doc.Database.TransactionManager.StartTransaction()
-                Dim layers = CType(tr.GetObject(doc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
-                For Each layerId As Teigha.DatabaseServices.ObjectId In layers
-                    Dim layer = CType(tr.GetObject(layerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
-                    If layer.Name.StartsWith("DR_") Then layer.IsOff = True
-                Next
-                tr.Commit()
-            End Using
+            DisplayLayersOff()
             Click(host, "OOCGeomPedit_VertexAdd", Nothing, "25,20", "12,20", "12,21")
             Assert.Equal(3, CType(Ent(leitung), Teigha.DatabaseServices.Polyline).NumberOfVertices)
             Dim lines = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Theme_GetByID(200).GeomObjects
@@ -285,8 +297,43 @@ Public Class PaletteTests
             Click(host, "OOCExchange_ShapeImportFromISHSHP", Nothing)
             Assert.Contains(ModalTexts, Function(t) t.StartsWith("OOC-Import SHP"))
             Assert.Contains("FDO in basierend auf BricsCAD (noch) nicht aktiviert", Click(host, "OOCExchange_ShapeImportFromFDO", Nothing))
+            Dim items = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single().Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)())
+            Assert.Equal(items.Select(Function(i) i.Name.Substring(4)).OrderBy(Function(n) n), Clicked.OrderBy(Function(n) n))
         Finally
             My_Settings.CadGeom_Delete = False
+            My_Settings.TempLayer_Name = storedTempLayer
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AttFromText_TakesTheTextsIntoTheAreasUnderThem_AttFromFile_TheFileLinesByTheirID()
+        Dim host = StartPlugIn(DrawingFile())
+        Try
+            Assign(host, "301", "0,5")
+            Assign(host, "301", "20,5")
+            Dim wiese1 = EntityAt(0, 5)
+            Dim wiese2 = EntityAt(20, 5)
+
+            DisplayLayersOff()
+            Dim printed = host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
+            Assert.Equal("A1", KernelAttribute(300, wiese1, "Bezeichnung"))
+            Assert.Equal("B2", KernelAttribute(300, wiese2, "Bezeichnung"))
+
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "PaletteTests.csv")
+            IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "C3;7" & vbCrLf)
+            Dim flaecheBefore = KernelAttribute(300, wiese2, "Flaeche")
+            ' the file dialog (Mono's): the file name typed, then Open
+            AnswerModal = Sub(f)
+                              PlugInStart.Controls(f).OfType(Of ComboBox)().ElementAt(1).Text = file
+                              PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "Open").PerformClick()
+                          End Sub
+            printed = host.RunCommand("OOCAttFromFile", "300", "-1")
+
+            Assert.Equal("123", KernelAttribute(300, wiese1, "Flaeche"))
+            Assert.Equal(flaecheBefore, KernelAttribute(300, wiese2, "Flaeche"))
+            Assert.DoesNotContain("Fehler", printed)
+        Finally
             StopPlugIn(host)
         End Try
     End Sub
