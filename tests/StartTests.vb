@@ -7,8 +7,12 @@ Public Class StartTests
 
     <Fact>
     Public Sub LoadingThePlugInEndsInTheLicenceRefusal()
+        ' as in a process that has not loaded the plug-in yet: the first OOCLoad shows its messages
+        GetType(OOC_UiMain).GetField("firstLoadActive", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, True)
         Dim host = CadHost.Host.Create()
         host.Output = New IO.StringWriter()
+        ' a start before this one (another test) used up the plug-in's first load, which shows the messages
+        GetType(OOC_UiMain).GetField("firstLoadActive", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, True)
 
         Dim printed = host.LoadPlugin(GetType(OOC_UiMain).Assembly.Location)
 

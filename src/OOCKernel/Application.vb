@@ -324,10 +324,11 @@ Namespace OOCKernel
         End Function
 
         ''' <summary>
-        ''' Takes the object out of the kernel. An annotation leaves its object's labels; a
-        ''' geometry object leaves its parent's islands (which is marked to be drawn), its islands
-        ''' move to that parent, and its annotations are removed too (RemoveAnnotations, marked to
-        ''' be erased) or left without object.
+        ''' Takes the object out of the kernel. An annotation leaves its object's labels (the
+        ''' drawing erases its label with it; the object is not drawn again). A geometry object
+        ''' leaves its parent's islands (the parent is marked to be drawn), its islands move to
+        ''' that parent, and its annotations are removed too (RemoveAnnotations, marked to be
+        ''' erased) or left without object.
         ''' </summary>
         Friend Sub ObjRemove(ByVal Obj As OOCGeom.OOCGeomBase, ByVal RemoveAnnotations As Boolean, ByVal Changes As OOCKernelChanges)
             If Not ObjContains(Obj) Then Return
@@ -335,10 +336,7 @@ Namespace OOCKernel
             If TypeOf Obj Is OOCGeom.OOCGeomAnnotation Then
                 pAnnoByID.Remove(Obj.ExternalID)
                 Obj.Theme.AnnotationObjects.Remove(Obj)
-                If Obj.ParentObject IsNot Nothing Then
-                    Obj.ParentObject.LabelObjects.Remove(Obj)
-                    Changes.AddDraw(Obj.ParentObject)
-                End If
+                If Obj.ParentObject IsNot Nothing Then Obj.ParentObject.LabelObjects.Remove(Obj)
                 Obj.ParentObject = Nothing
                 Return
             End If
@@ -930,14 +928,15 @@ Namespace OOCKernel
         Public Function GeomAnnotationAdd(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long, ByVal Vertizes As TORTERIOArray) As Integer
             Dim ThemeIDs As New TORTERIOArray, IDs As New TORTERIOArray, VertArr As New TORTERIOArray
             ThemeIDs.Add(ThemeID) : IDs.Add(ExternalID) : VertArr.Add(Vertizes)
-            Return GeomAnnotationAdd(MsgID, ThemeIDs, IDs, VertArr, False, Nothing, Nothing, Nothing)
+            Return GeomAnnotationAdd(MsgID, ThemeIDs, IDs, VertArr, True, Nothing, Nothing, Nothing)
         End Function
 
         ''' <summary>
-        ''' Registers many annotations given as parallel lists (vertex lists with one point each).
-        ''' IsNew: the drawing has no label block for them yet, the draw callback makes them.
-        ''' OffsetArr (OOCGeomBaseXYZR), DisplayScaleFilterArr (String) and ScaleFactorArr (Double)
-        ''' may be Nothing. Returns the number added.
+        ''' Registers many label blocks (already in the drawing) as annotations, given as parallel
+        ''' lists (vertex lists with one point each). IsNew: they were just made, so the objects
+        ''' they label are drawn again; else (loading a drawing) they are only linked. OffsetArr
+        ''' (OOCGeomBaseXYZR), DisplayScaleFilterArr (String) and ScaleFactorArr (Double) may be
+        ''' Nothing. Returns the number added.
         ''' </summary>
         Public Function GeomAnnotationAdd(ByVal MsgID As OOCKernelMessage, ByVal ThemeIDArr As TORTERIOArray, ByVal ExternalIDArr As TORTERIOArray, ByVal VertizesArr As TORTERIOArray, ByVal IsNew As Boolean, ByVal OffsetArr As TORTERIOArray, ByVal DisplayScaleFilterArr As TORTERIOArray, ByVal ScaleFactorArr As TORTERIOArray) As Integer
             Dim Changes As New OOCKernelChanges
@@ -947,7 +946,7 @@ Namespace OOCKernel
                 Dim Theme As cOOCTheme = ThemeByID(CInt(ThemeIDArr(i)))
                 Dim Vertizes As TORTERIOArray = TryCast(VertizesArr(i), TORTERIOArray)
                 If Theme Is Nothing OrElse Vertizes Is Nothing OrElse Vertizes.Count = 0 Then Continue For
-                Dim Anno As New OOCGeom.OOCGeomAnnotation With {.Theme = Theme, .ExternalID = CLng(ExternalIDArr(i)), .IsNew = IsNew, .IsChanged = True}
+                Dim Anno As New OOCGeom.OOCGeomAnnotation With {.Theme = Theme, .ExternalID = CLng(ExternalIDArr(i)), .IsChanged = IsNew}
                 Anno.Vertizes = CopyVertizes(Vertizes)
                 Dim Offset As OOCGeom.OOCGeomBaseXYZR = Nothing
                 If OffsetArr IsNot Nothing AndAlso i < OffsetArr.Count Then Offset = TryCast(OffsetArr(i), OOCGeom.OOCGeomBaseXYZR)
@@ -963,9 +962,13 @@ Namespace OOCKernel
                 Added.Add(Anno)
             Next
             CalcParentsOrKeep(Added, Changes)
-            For Each Anno As OOCGeom.OOCGeomBase In Added
-                Changes.AddDraw(Anno.ParentObject)
-            Next
+            If IsNew Then
+                For Each Anno As OOCGeom.OOCGeomBase In Added
+                    Changes.AddDraw(Anno.ParentObject)
+                Next
+            Else
+                Changes.Draw.Clear()
+            End If
             RaiseChanges(MsgID, Changes)
             Return Added.Count
         End Function
@@ -1002,7 +1005,7 @@ Namespace OOCKernel
             Return If(ObjSetID(Anno, ExternalID), 0, -1)
         End Function
 
-        ''' <summary>Removes the annotations of the theme at the point; their objects are drawn again. Returns the number removed.</summary>
+        ''' <summary>Removes the annotations of the theme at the point. Returns the number removed.</summary>
         Public Function GeomAnnotationRemoved(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal Pnt As OOCGeom.OOCGeomBaseXYZR) As Integer
             Dim Theme As cOOCTheme = ThemeByID(ThemeID)
             If Theme Is Nothing OrElse Pnt Is Nothing Then Return 0
@@ -1016,14 +1019,14 @@ Namespace OOCKernel
             Return GeomAnnotationRemoved(MsgID, ThemeIDs, IDs)
         End Function
 
-        ''' <summary>Removes the annotation ExternalID; its object is drawn again. Returns the number removed.</summary>
+        ''' <summary>Removes the annotation ExternalID. Returns the number removed.</summary>
         Public Function GeomAnnotationRemoved(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal ExternalID As Long) As Integer
             Dim ThemeIDs As New TORTERIOArray, IDs As New TORTERIOArray
             ThemeIDs.Add(ThemeID) : IDs.Add(ExternalID)
             Return GeomAnnotationRemoved(MsgID, ThemeIDs, IDs)
         End Function
 
-        ''' <summary>Removes the annotations (parallel lists); their objects are drawn again. Returns the number removed.</summary>
+        ''' <summary>Removes the annotations (parallel lists). Returns the number removed.</summary>
         Public Function GeomAnnotationRemoved(ByVal MsgID As OOCKernelMessage, ByVal ThemeIDArr As TORTERIOArray, ByVal ExternalIDArr As TORTERIOArray) As Integer
             Dim Changes As New OOCKernelChanges
             Dim Count As Integer = 0

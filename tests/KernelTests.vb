@@ -1,0 +1,408 @@
+''' <summary>
+''' The kernel (OOCKernel.Application) and each drawing joined to it, run as the program joins them
+''' (StartPlugIn with the example configuration): connecting a drawing, following its edits,
+''' assigning object types by a drop from the palette's tree, formula labels and rule files.
+''' </summary>
+Public Class KernelTests
+
+    Private Const Wiese As Integer = 301, Wald As Integer = 302, Park As Integer = 303, Laubbaum As Integer = 101
+
+    ''' <summary>The kernel connection of the active drawing.</summary>
+    Private Shared Function Conn() As OOCKernelConnDoc
+        Return OOC_UiMain.KernelConnApp.KernelConnDocActive
+    End Function
+
+    Private Shared Function Db() As Teigha.DatabaseServices.Database
+        Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+    End Function
+
+    ''' <summary>The kernel's objects of the theme.</summary>
+    Private Shared Function KernelObjects(themeID As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Return Conn().OOCKernel.Themes.Theme_GetByID(themeID).GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)().ToList()
+    End Function
+
+    Private Shared Function Att(obj As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase, name As String) As String
+        Return CStr(CType(obj.Attributes("TORTERIOKey_" & name), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
+    End Function
+
+    ''' <summary>
+    ''' Starts the plug-in (StartPlugIn) on a new drawing or the drawing file; a start before it
+    ''' that was not unloaded is unloaded first, so that the kernel connection is built anew.
+    ''' </summary>
+    Private Shared Function Start(Optional file As String = Nothing) As CadHost.Host
+        If OOC_UiMain.KernelConnApp IsNot Nothing Then OOC_UiMain.OOCInitialize.myFinalize()
+        Return StartPlugIn(file)
+    End Function
+
+    ''' <summary>Draws a polyline (closed: an outline) on the layer into model space; answers its handle.</summary>
+    Private Shared Function AddPolyline(layer As String, ParamArray xy As Double()) As Long
+        Using tr = Db().TransactionManager.StartTransaction()
+            Dim ms = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, Db(), Teigha.DatabaseServices.OpenMode.ForWrite)
+            Dim pl As New Teigha.DatabaseServices.Polyline()
+            For i = 0 To xy.Length - 1 Step 2
+                pl.AddVertexAt(i \ 2, New Teigha.Geometry.Point2d(xy(i), xy(i + 1)), 0, 0, 0)
+            Next
+            pl.Closed = True
+            pl.LayerId = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(tr, Db(), layer)
+            ms.AppendEntity(pl)
+            tr.AddNewlyCreatedDBObject(pl, True)
+            tr.Commit()
+            Return pl.Handle.Value
+        End Using
+    End Function
+
+    ''' <summary>Writes a text on the layer at (x, y) into model space.</summary>
+    Private Shared Sub AddText(layer As String, x As Double, y As Double, text As String)
+        Using tr = Db().TransactionManager.StartTransaction()
+            Dim ms = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, Db(), Teigha.DatabaseServices.OpenMode.ForWrite)
+            Dim t As New Teigha.DatabaseServices.DBText With {.Position = New Teigha.Geometry.Point3d(x, y, 0), .TextString = text, .Height = 2}
+            t.LayerId = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(tr, Db(), layer)
+            ms.AppendEntity(t)
+            tr.AddNewlyCreatedDBObject(t, True)
+            tr.Commit()
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Drags the object type's node from the palette's tree onto the drawing at DropPoint with the
+    ''' action chosen in the palette, as a person does it; answers the queued drop's prompts.
+    ''' </summary>
+    Private Shared Function Drop(host As CadHost.Host, objectID As Integer, action As String, dropPoint As String, ParamArray answers As String()) As String
+        Dim ui = OOC_UiMain.OOCMainUI
+        Controls(ui).OfType(Of ComboBox)().First(Function(c) c.Name = "CBO_ActionType").SelectedItem = action
+        Dim tree = Controls(ui).OfType(Of TreeView)().First(Function(t) t.Name = "TREE_OOCObjectStructure")
+        host.TypeAhead(dropPoint)
+        GetType(TreeView).GetMethod("OnItemDrag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tree, {New ItemDragEventArgs(MouseButtons.Left, OOC_UiMain.OOCConfigData.OOCObjectColl(objectID.ToString).Node)})
+        Return host.RunCommand("", answers)
+    End Function
+
+    ''' <summary>Answers an attribute form: types the values into its grid, then clicks OK (or Cancel).</summary>
+    Private Shared Function FillForm(ok As Boolean, ParamArray nameValues As String()) As Action(Of Form)
+        Return Sub(f)
+                   Dim grid = Controls(f).OfType(Of PropertyGrid)().First()
+                   For i = 0 To nameValues.Length - 1 Step 2
+                       System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)(nameValues(i)).SetValue(grid.SelectedObject, nameValues(i + 1))
+                   Next
+                   Controls(f).OfType(Of Button)().First(Function(b) b.Text = If(ok, "OK", "Abbrechen")).PerformClick()
+               End Sub
+    End Function
+
+    ''' <summary>The entities of model space.</summary>
+    Private Shared Function Entities() As List(Of Teigha.DatabaseServices.Entity)
+        Dim result As New List(Of Teigha.DatabaseServices.Entity)
+        Using tr = Db().TransactionManager.StartTransaction()
+            For Each id As Teigha.DatabaseServices.ObjectId In TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, Db(), Teigha.DatabaseServices.OpenMode.ForRead)
+                result.Add(CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity))
+            Next
+        End Using
+        Return result
+    End Function
+
+    ''' <summary>The XData of the entity as "code:value|code:value…".</summary>
+    Private Shared Function XData(e As Teigha.DatabaseServices.Entity) As String
+        If e.XData Is Nothing Then Return ""
+        Return String.Join("|", e.XData.AsArray().Select(Function(v) v.TypeCode & ":" & Convert.ToString(v.Value, Globalization.CultureInfo.InvariantCulture)))
+    End Function
+
+    ''' <summary>The entity with the handle.</summary>
+    Private Shared Function Entity(handle As Long) As Teigha.DatabaseServices.Entity
+        Return Entities().First(Function(e) e.Handle.Value = handle)
+    End Function
+
+    ''' <summary>The display entities drawn for the GIS entity (their ISHXOOC_DispRep group names its handle).</summary>
+    Private Shared Function DisplayOf(handle As Long) As List(Of Teigha.DatabaseServices.Entity)
+        Return Entities().Where(Function(e) XData(e).Contains("1001:ISHXOOC_DispRep|1005:" & Hex(handle) & "|")).ToList()
+    End Function
+
+    ''' <summary>The texts of the block reference's attributes, "TAG=text;…".</summary>
+    Private Shared Function BlockTexts(e As Teigha.DatabaseServices.Entity) As String
+        Dim texts As New List(Of String)
+        Using tr = Db().TransactionManager.StartTransaction()
+            For Each id As Teigha.DatabaseServices.ObjectId In CType(e, Teigha.DatabaseServices.BlockReference).AttributeCollection
+                Dim a = CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeReference)
+                texts.Add(a.Tag & "=" & a.TextString)
+            Next
+        End Using
+        Return String.Join(";", texts)
+    End Function
+
+    ''' <summary>An area 100 x 80 with an island 20 x 20 assigned as Wiese (the island first: a picked point inside a drawn area picks its fill).</summary>
+    Private Shared Sub AssignAreaWithIsland(host As CadHost.Host)
+        AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        AddPolyline("GRUND", 20, 20, 40, 20, 40, 40, 20, 40)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "40,30", "100,40", "")
+    End Sub
+
+    <Fact>
+    Public Sub ConnectingADrawingWithGisObjects_FillsTheKernelWithTheAreaItsIslandAndTheirLabels()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_connect.dxf")
+        Dim host = Start()
+        AssignAreaWithIsland(host)
+        Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
+        StopPlugIn(host)
+
+        host = Start(file)
+
+        Dim areas = KernelObjects(300)
+        Assert.Equal(2, areas.Count)
+        Dim outer = areas.OrderByDescending(Function(a) a.Length2D).First()
+        Dim island = areas.OrderBy(Function(a) a.Length2D).First()
+        Assert.Equal(New Object() {island}, outer.ChildObjects.Cast(Of Object)().ToArray())
+        Assert.Same(outer, island.ParentObject)
+        Assert.Equal(8000 - 400, outer.AreaNetto, 6)
+        Assert.Equal(CStr(Wiese), Att(outer, "OOCObjectID"))
+        Assert.Contains("1001:ISHXOOC_OOCInfo|1071:301", XData(Entity(outer.ExternalID)))
+        Assert.Equal(2, Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects.Count)
+        Assert.Equal(1, outer.LabelObjects.Count)
+        Assert.Equal(1, island.LabelObjects.Count)
+        StopPlugIn(host)
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill()
+        Dim host = Start()
+        host.RegisterPlugInCommands(GetType(HostEditCommands).Assembly)
+        AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        Dim area = KernelObjects(300).Single()
+
+        host.RunCommand("C")
+        host.RunCommand("100,40")
+        host.RunCommand("MOVE", "0,0", "1000,500")
+
+        Assert.Equal(New Double() {1000, 500, 1100, 580}, {area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Min(Function(p) p.X), area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Min(Function(p) p.Y), area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Max(Function(p) p.X), area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Max(Function(p) p.Y)})
+        Dim fill = DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_WIESE_FUELLUNG")
+        Assert.Equal(1000, fill.GeometricExtents.MinPoint.X, 6)
+        Assert.Equal(580, fill.GeometricExtents.MaxPoint.Y, 6)
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
+    Public Sub ErasingAGisAreaWithItsLabel_TakesBothOutOfTheKernelAndItsDisplayOutOfTheDrawing()
+        Dim host = Start()
+        host.RegisterPlugInCommands(GetType(HostEditCommands).Assembly)
+        Dim source = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        Assert.Single(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
+
+        host.RunCommand("C")
+        host.RunCommand("100,40")
+        host.RunCommand("ERASE")
+
+        Assert.Empty(KernelObjects(300))
+        Assert.Empty(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
+        Assert.Equal({source}, Entities().Select(Function(e) e.Handle.Value).ToArray())
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
+    Public Sub AssignCAD_PointAtATypedPosition_WithTheValueTypedIntoTheAttributeForm()
+        Dim host = Start()
+        Dim laub = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Laubbaum)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Try
+            AnswerModal = FillForm(True, "Nummer", "B7")
+            Drop(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
+
+            Dim tree = KernelObjects(100).Single()
+            Dim p = CType(tree.Vertizes(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
+            Assert.Equal({60.0, 60.0}, {p.X, p.Y})
+            Assert.Equal("B7", Att(tree, "Nummer"))
+            Dim block = CType(Entity(tree.ExternalID), Teigha.DatabaseServices.BlockReference)
+            Assert.Equal(New Teigha.Geometry.Point3d(60, 60, 0), block.Position)
+            Assert.Contains("1071:101", XData(block))
+            Assert.Contains("1000:Nummer:B7", XData(block))
+            Assert.Contains(DisplayOf(tree.ExternalID), Function(e) e.Layer = "DR_BAEUME_SYMBOL" AndAlso TypeOf e Is Teigha.DatabaseServices.BlockReference)
+        Finally
+            laub.resetAttValues()
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AssignOOC_GivesTheAreaUnderTheDropTheNewObjectTypeAndItsDisplay()
+        Dim host = Start()
+        Dim waldObj = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Wald)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Try
+            AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+            Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+            Dim area = KernelObjects(300).Single()
+            AnswerModal = FillForm(True, "Bestand", "Auwald")
+
+            Drop(host, Wald, "Umwidmen (OOC-Objekt)", "50,50", "")
+
+            Assert.Equal(CStr(Wald), Att(area, "OOCObjectID"))
+            Assert.Equal("Auwald", Att(area, "Bestand"))
+            Assert.Contains("1000:Bestand:Auwald", XData(Entity(area.ExternalID)))
+            Dim layers = DisplayOf(area.ExternalID).Select(Function(e) e.Layer).ToList()
+            Assert.Contains("DR_WALD_FUELLUNG", layers)
+            Assert.DoesNotContain("DR_WIESE_FUELLUNG", layers)
+        Finally
+            waldObj.resetAttValues()
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AssignMultiple_ByLayer_TakesEveryOutlineOfThePickedLayer()
+        Dim host = Start()
+        Dim a = AddPolyline("WIESEN", 0, 0, 100, 0, 100, 80, 0, 80)
+        Dim b = AddPolyline("WIESEN", 200, 0, 260, 0, 260, 50, 200, 50)
+        AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
+
+        Drop(host, Wiese, "Zuweisen mehrfach (nach Layer)", "50,50", "100,40")
+
+        Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
+        Assert.Contains("1001:ISHXOOC_OOCInfo|1071:301", XData(Entity(b)))
+        Assert.Contains(DisplayOf(b), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
+    Public Sub AssignMultiple_BySelection_TakesTheSelectedOutlines()
+        Dim host = Start()
+        Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
+        AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
+
+        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
+
+        Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
+        Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
+    Public Sub FormulaLabel_ShowsAnAttributeTypedIntoTheSubObjectFormAndTheArea()
+        Dim host = Start()
+        Dim label = CType(CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Park)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).OOCDrawFuncColl()("3033"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
+        Dim attFill = label.AttFill
+        Try
+            ' the label of the example shows the name only; here with the area (the formula attribute Flaeche = <<OOCEntArea>>)
+            label.AttFill = "TEXT:='<<Bezeichnung>> ' + Math.round(<<Flaeche>>) + ' m²'"
+            AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+            AnswerModal = FillForm(True, "Bezeichnung", "Stadtpark")
+
+            Drop(host, Park, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+
+            Dim area = KernelObjects(300).Single()
+            Assert.Equal("Stadtpark", Att(area, "Bezeichnung"))
+            Dim labelBlock = DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_PARK_BESCHRIFTUNG")
+            Assert.Contains("TEXT=Stadtpark 8000 m²", BlockTexts(labelBlock))
+        Finally
+            label.AttFill = attFill
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RuleFile_TwoRulesAssignTheAreasUnderTheirTexts_ALineNoRuleMatchesStaysAsItIs()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_rules.cfg")
+        IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf)
+        Dim host = Start()
+        Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
+        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
+        AddText("TXT_WALD", 50, 40, "Forst")
+        AddText("TXT_WIESE", 230, 20, "Anger")
+        Dim lineHandle As Long
+        Using tr = Db().TransactionManager.StartTransaction()
+            Dim line As New Teigha.DatabaseServices.Line(New Teigha.Geometry.Point3d(210, 10, 0), New Teigha.Geometry.Point3d(250, 10, 0))
+            line.LayerId = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(tr, Db(), "NOTIZ")
+            TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, Db(), Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(line)
+            tr.AddNewlyCreatedDBObject(line, True)
+            tr.Commit()
+            lineHandle = line.Handle.Value
+        End Using
+
+        Drop(host, Wiese, "Zuweisen aus Konfigurationsdatei", "50,50", file)
+
+        Dim areaA = CType(Conn().OOCKernel.GetObjectByExternalID(a), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Dim areaB = CType(Conn().OOCKernel.GetObjectByExternalID(b), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Assert.Equal({CStr(Wald), "Forst"}, {Att(areaA, "OOCObjectID"), Att(areaA, "Bezeichnung")})
+        Assert.Equal({CStr(Wiese), "Anger"}, {Att(areaB, "OOCObjectID"), Att(areaB, "Bezeichnung")})
+        Assert.Contains("1000:Bezeichnung:Forst", XData(Entity(a)))
+        Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WALD_FUELLUNG")
+        Assert.Equal("", XData(Entity(lineHandle)))
+        StopPlugIn(host)
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
+    Public Sub DroppedObjectType_WhoseAttributeFormIsCancelled_ChangesNothing()
+        Dim host = Start()
+        Dim laub = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Laubbaum)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Dim before = Entities().Count
+        AnswerModal = FillForm(False, "Nummer", "B7")
+
+        Dim printed = Drop(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
+
+        Assert.DoesNotContain("Position zeigen", printed)
+        Assert.Empty(KernelObjects(100))
+        Assert.Equal(before, Entities().Count)
+        Assert.Equal("", CStr(CType(laub.OOCAttributeColl()("TORTERIOKey_Nummer"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute)("ValDefault")))
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
+    Public Sub DevEnvKernelWindow_ListsTheThemesWithTheirObjectCounts()
+        Dim host = Start()
+        AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        Dim tabs = CType(OOC_UiMain.OOCMainUI.Parent.Parent, TabControl)
+        tabs.SelectedTab = tabs.TabPages.Cast(Of TabPage)().Single(Function(t) t.Text = "OOC-DevEnv")
+
+        Controls(tabs.SelectedTab).OfType(Of Button)().Single(Function(b) b.Name = "CMD_Kernel_OpenForm").PerformClick()
+
+        Dim window = Application.OpenForms.Cast(Of Form)().Single(Function(f) f.Text = "OOC-Kernel")
+        Dim rows = CType(window.Controls("LST_Themes"), ListView).Items.Cast(Of ListViewItem)().Select(Function(i) String.Join(",", i.SubItems.Cast(Of ListViewItem.ListViewSubItem)().Select(Function(x) x.Text))).ToArray()
+        Assert.Equal({"100,Baeume,1,0,0", "200,Leitungen,2,0,0", "300,Flaechen,3,1,1"}, rows)
+        StopPlugIn(host)
+        Assert.True(window.IsDisposed)
+    End Sub
+
+End Class
+
+''' <summary>
+''' The host's own MOVE and ERASE commands, which the host stand-in does not have: MOVE moves the
+''' pick-first selection (else a picked entity) from a base point to a second point, ERASE erases the
+''' pick-first selection, each in one transaction, so that the host raises CommandWillStart, the
+''' database events and CommandEnded as the real ones do.
+''' </summary>
+Public Class HostEditCommands
+
+    <Teigha.Runtime.CommandMethod("MOVE", Teigha.Runtime.CommandFlags.UsePickSet)>
+    Public Shared Sub MoveEntities()
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Dim ids As New List(Of Teigha.DatabaseServices.ObjectId)
+        Dim implied = doc.Editor.SelectImplied()
+        If implied.Status = Bricscad.EditorInput.PromptStatus.OK Then
+            ids.AddRange(implied.Value.GetObjectIds())
+        Else
+            ids.Add(doc.Editor.GetEntity("Objekt wählen: ").ObjectId)
+        End If
+        Dim basePoint = doc.Editor.GetPoint("Basispunkt: ")
+        Dim secondPoint = doc.Editor.GetPoint("Zweiter Punkt: ")
+        If secondPoint.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
+        Using tr = doc.Database.TransactionManager.StartTransaction()
+            For Each id In ids
+                CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.Entity).TransformBy(Teigha.Geometry.Matrix3d.Displacement(basePoint.Value.GetVectorTo(secondPoint.Value)))
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
+    <Teigha.Runtime.CommandMethod("ERASE", Teigha.Runtime.CommandFlags.UsePickSet)>
+    Public Shared Sub EraseEntities()
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Dim implied = doc.Editor.SelectImplied()
+        If implied.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
+        Using tr = doc.Database.TransactionManager.StartTransaction()
+            For Each id In implied.Value.GetObjectIds()
+                tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite).Erase()
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
+End Class
