@@ -338,10 +338,79 @@ Public Class PaletteTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub DevEnvTab_EachButtonDoesItsJob()
+        Dim drawing = IO.Path.ChangeExtension(DrawingFile(), ".dwg")
+        IO.File.Copy(IO.Path.ChangeExtension(drawing, ".dxf"), drawing, True)
+        Dim host = StartPlugIn(drawing)
+        host.RegisterPlugInCommands(GetType(PaletteTests).Assembly)
+        Try
+            Assign(host, "301", "0,5")
+            Dim wiese = EntityAt(0, 5)
+            DisplayLayersOff()
+            host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
+            Dim kernel = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel
+            Dim devEnv = OOC_UiMain.OOCDevEnvUI
+            ' the tab shown (a click reaches only a visible button)
+            CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
+            Dim control = Function(name As String) PlugInStart.Controls(devEnv).Single(Function(c) c.Name = name)
+
+            CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = True
+            Assert.True(kernel.DebugDrawEnable)
+            CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = False
+            Assert.False(kernel.DebugDrawEnable)
+
+            Dim shp = IO.Path.ChangeExtension(drawing, Nothing) & "_Flaechen.SHP"
+            IO.File.Delete(shp)
+            CType(control("CMD_ExportPrim"), Button).PerformClick()
+            Assert.True(IO.File.Exists(shp))
+
+            ' the buttons that ask in the drawing: clicked while the host reads the answers
+            Dim clickAsking = Function(name As String, answers As String())
+                                  PaletteTestCommands.Button = CType(control(name), Button)
+                                  Return host.RunCommand("PALETTETESTCLICK", answers)
+                              End Function
+            ' the label of the area erased, so that the window finds it missing
+            Dim label = ModelSpaceIds().Single(Function(id) XDataText(id).Contains("ISHXOOC_GISAnno"))
+            Dim labelAt = CType(Ent(label), Teigha.DatabaseServices.BlockReference).Position
+            host.RunCommand(labelAt.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & labelAt.Y.ToString(Globalization.CultureInfo.InvariantCulture))
+            host.RunCommand("ERASE")
+            Assert.Contains("1 Annotations erzeugt", clickAsking("CMD_CreateAnnoWin", {"-1,-1", "40,40", "", ""}))
+
+            ' copying between themes needs two area themes; the example has one, whose areas are the base
+            CType(control("CMD_CopyAttBetweenThemes"), Button).PerformClick()
+            Assert.Contains("Keine OOC-Objekte in Zielthema gefunden", host.RunCommand("", "300", "Bezeichnung", "300", "Flaeche"))
+
+            Assert.DoesNotContain("Fehler", clickAsking("CMD_BlockVisibility", {}))
+            ' the multi-storey and legend buttons look for their customer's layers and attributes
+            Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigObjectsToZ", {}))
+            Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigLayoutsCreate", {}))
+            Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateLegendTextBesideAnnotation", {"", ""}))
+            Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateIndexList", {"", ""}))
+        Finally
+            StopPlugIn(host)
+        End Try
+    End Sub
+
     Private Shared ReadOnly Property My_Settings As Object
         Get
             Return GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
         End Get
     End Property
+
+End Class
+
+''' <summary>
+''' A command of the tests: clicks a palette button while a command runs, so that the host reads the
+''' answers of the button's prompts (the host reads typed input only for a running command).
+''' </summary>
+Public Class PaletteTestCommands
+
+    Public Shared Button As Button
+
+    <Teigha.Runtime.CommandMethod("PALETTETESTCLICK")>
+    Public Shared Sub Click()
+        Button.PerformClick()
+    End Sub
 
 End Class
