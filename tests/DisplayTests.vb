@@ -300,6 +300,19 @@ Public Class DisplayTests
         Assert.True(wood.Position.Y < meadow.Position.Y)
     End Sub
 
+    <Fact>
+    Public Sub DissolvedOutline_OneOutlineAroundNeighbouringAreasOfTheSameKind()
+        Dim host = Start()
+        AddPolyline(True, 10, 10, 30, 10, 30, 20, 10, 20)
+        Assign(host, "305", "20,10")
+        AddPolyline(True, 30, 10, 50, 10, 50, 20, 30, 20)
+        Assign(host, "305", "40,10")
+        host.RunCommand("OOCDispRepRegen")
+        Dim outline = CType(Assert.Single(OnLayer("DR_GEBUESCH_UMRISS")), Polyline)
+        Assert.Equal(400, outline.Area, 6)
+        Assert.Equal(4, outline.NumberOfVertices)
+    End Sub
+
     ' ---------------- job 2: annotations ----------------
 
     <Fact>
