@@ -60,6 +60,29 @@ Public Class HostTests
     End Sub
 
     <Fact>
+    Public Sub AWindowSelectionWithTheFilterForPolylines_FindEqualVerticesLinksOnlyThePolylinesNearVertices()
+        Dim file = CopyOfDrawing("NearVertices.dxf")
+        Try
+            Dim host = StartPlugIn(file)
+
+            ' the window takes both polylines and the line; the filter keeps the polylines, so the line's
+            ' start beside the first polyline's start gets no link
+            host.RunCommand("OOCFindEqualVertices", "W", "-1,-1", "25,6", "", "0.5")
+            Dim db = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+            Using tr = db.TransactionManager.StartTransaction()
+                Dim lines = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, db).Cast(Of Teigha.DatabaseServices.ObjectId)().
+                    Select(Function(id) tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead)).OfType(Of Teigha.DatabaseServices.Line)().ToList()
+                Assert.Equal(2, lines.Count)
+                Assert.Equal(New Teigha.Geometry.Point3d(10, 0, 0), lines(1).StartPoint)
+                Assert.Equal(New Teigha.Geometry.Point3d(10.2, 0.1, 0), lines(1).EndPoint)
+            End Using
+            host.Quit()
+        Finally
+            IO.File.Delete(file)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub TheOffsetSignFollowsThePolylinesDirection_ALabelLineIsExtendedToMeetTheOutline()
         Dim host = StartPlugIn()
         Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
