@@ -169,6 +169,70 @@ Namespace Teigha.DatabaseServices
             Return LoopRings().SelectMany(Function(t) t.Item1).ToList()
         End Function
 
+        ''' <summary>The line families (angle in degrees, distance of the lines) of the host's built-in
+        ''' predefined patterns that the stand-in knows (metric sizes).</summary>
+        Private Shared ReadOnly s_patterns As New Dictionary(Of String, Double()())(StringComparer.OrdinalIgnoreCase) From {
+            {"ANSI31", {New Double() {45, 3.175}}},
+            {"ANSI37", {New Double() {45, 3.175}, New Double() {135, 3.175}}},
+            {"LINE", {New Double() {0, 3.175}}},
+            {"NET", {New Double() {0, 3.175}, New Double() {90, 3.175}}}}
+
+        ''' <summary>What the hatch is made of: for SOLID its boundary loops, for a pattern the pattern's
+        ''' lines inside the boundary (each family at the pattern angle, its distance times the pattern
+        ''' scale). A pattern the stand-in doesn't know can't be exploded.</summary>
+        Public Overrides Sub Explode(entitySet As DBObjectCollection)
+            If String.Equals(_patternName, "SOLID", StringComparison.OrdinalIgnoreCase) Then
+                For Each l In _loops
+                    For Each e In l
+                        Dim c = DirectCast(e.Clone(), Entity)
+                        c.CopyPropertiesFrom(Me)
+                        entitySet.Add(c)
+                    Next
+                Next
+                Return
+            End If
+            Dim families As Double()() = Nothing
+            If Not s_patterns.TryGetValue(_patternName, families) Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotApplicable, "pattern " & _patternName)
+            Dim rings = LoopRings()
+            If rings.Count = 0 Then Return
+            Dim z = rings(0).Item1(0).P0.Z
+            Dim count = 0
+            For Each fam In families
+                Dim a = fam(0) * Math.PI / 180 + _patternAngle
+                Dim dx = Math.Cos(a), dy = Math.Sin(a)
+                Dim nx = -dy, ny = dx
+                Dim gap = fam(1) * _patternScale
+                If gap <= 0 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "pattern scale")
+                Dim pts = rings.SelectMany(Function(r) r.Item2).ToList()
+                Dim pmin = pts.Min(Function(p) p.X * nx + p.Y * ny), pmax = pts.Max(Function(p) p.X * nx + p.Y * ny)
+                For k = CLng(Math.Ceiling(pmin / gap)) To CLng(Math.Floor(pmax / gap))
+                    Dim off = k * gap
+                    ' where the line crosses the ring edges, along its direction
+                    Dim ts As New List(Of Double)
+                    For Each r In rings
+                        Dim ring = r.Item2
+                        For i = 0 To ring.Count - 1
+                            Dim p = ring(i), q = ring((i + 1) Mod ring.Count)
+                            Dim sp = p.X * nx + p.Y * ny - off, sq = q.X * nx + q.Y * ny - off
+                            If (sp > 0) = (sq > 0) Then Continue For
+                            Dim f = sp / (sp - sq)
+                            Dim x = p.X + (q.X - p.X) * f, y = p.Y + (q.Y - p.Y) * f
+                            ts.Add(x * dx + y * dy)
+                        Next
+                    Next
+                    ts.Sort()
+                    For i = 0 To ts.Count - 2 Step 2
+                        count += 1
+                        If count > 100000 Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "too many pattern lines")
+                        Dim ln As New Line(New Teigha.Geometry.Point3d(off * nx + ts(i) * dx, off * ny + ts(i) * dy, z),
+                                           New Teigha.Geometry.Point3d(off * nx + ts(i + 1) * dx, off * ny + ts(i + 1) * dy, z))
+                        ln.CopyPropertiesFrom(Me)
+                        entitySet.Add(ln)
+                    Next
+                Next
+            Next
+        End Sub
+
         Friend Overrides Function Areas() As List(Of List(Of Teigha.Geometry.Point2d))
             Return LoopRings().Select(Function(t) t.Item2).ToList()
         End Function
