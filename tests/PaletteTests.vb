@@ -204,12 +204,19 @@ Public Class PaletteTests
         Dim drawing = DrawingFile()
         Dim host = StartPlugIn(drawing)
         Dim storedTempLayer As String = My_Settings.TempLayer_Name
-        My_Settings.CadGeom_Delete = True
         My_Settings.TempLayer_Name = "OOC_TEMP"
         Try
             AnswerModal = Sub(f) PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
+            Dim originals = {EntityAt(0, 5), EntityAt(15, 20)}
             Assign(host, "302", "0,5")
             Assign(host, "201", "15,20")
+            ' the drawn outlines that the assignment copied, out of the way of the picks
+            Using tr = originals(0).Database.TransactionManager.StartTransaction()
+                For Each id In originals
+                    tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite).Erase()
+                Next
+                tr.Commit()
+            End Using
             Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
             Dim wald = EntityAt(0, 5)
             Dim leitung = EntityAt(15, 20)
@@ -300,7 +307,6 @@ Public Class PaletteTests
             Dim items = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single().Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)())
             Assert.Equal(items.Select(Function(i) i.Name.Substring(4)).OrderBy(Function(n) n), Clicked.OrderBy(Function(n) n))
         Finally
-            My_Settings.CadGeom_Delete = False
             My_Settings.TempLayer_Name = storedTempLayer
             StopPlugIn(host)
         End Try
