@@ -17,6 +17,10 @@ Public Class PaletteTests
         Assert.True(Palette.Visible)
         Assert.Equal(0, tabs.SelectedIndex)
         Assert.Equal("OOC-Hauptmenü", tabs.SelectedTab.Text)
+        ' OOCLoad put the splitter of the main tab in the middle and handed the configuration to the spatial tab
+        Dim split = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of SplitContainer)().Single()
+        Assert.InRange(split.SplitterDistance, (split.Height - split.SplitterWidth) \ 2 - 1, (split.Height - split.SplitterWidth) \ 2 + 1)
+        Assert.Same(OOC_UiMain.OOCConfigData, tabs.TabPages.Cast(Of TabPage)().Single(Function(t) t.Text = "OOC-Spatial").Controls.OfType(Of UCOracle)().Single().OOCConfigData)
 
         host.RunCommand("C")
         Assert.True(OOC_UiMain.OOCMainUI.SelectAsGIS)
@@ -136,7 +140,9 @@ Public Class PaletteTests
             Dim wiese = EntityAt(0, 5)
             Dim grid = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of PropertyGrid)().Single()
             Dim props = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)
-            Assert.Equal(Drawing.Color.Red, CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).Node.ForeColor)
+            Dim wieseNode = CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).Node
+            Assert.Equal(Drawing.Color.Red, wieseNode.ForeColor)
+            Assert.Same(wieseNode, wieseNode.TreeView.SelectedNode)
             Assert.True(props("OOCObjectID").IsReadOnly)
             Assert.Equal("301", props("OOCObjectID").GetValue(grid.SelectedObject))
 
