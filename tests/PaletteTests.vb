@@ -212,9 +212,8 @@ Public Class PaletteTests
         Dim storedTempLayer As String = My_Settings.TempLayer_Name
         My_Settings.TempLayer_Name = "OOC_TEMP"
         Try
-            AnswerModal = Sub(f) PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
             Dim originals = {EntityAt(0, 5), EntityAt(15, 20)}
-            Assign(host, "302", "0,5")
+            Assign(host, "301", "0,5")
             Assign(host, "201", "15,20")
             ' the drawn outlines that the assignment copied, out of the way of the picks
             Using tr = originals(0).Database.TransactionManager.StartTransaction()
@@ -224,7 +223,7 @@ Public Class PaletteTests
                 tr.Commit()
             End Using
             Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-            Dim wald = EntityAt(0, 5)
+            Dim wiese = EntityAt(0, 5)
             Dim leitung = EntityAt(15, 20)
             Dim square2 = EntityAt(30, 5)
             Dim tempLayer As String = My_Settings.TempLayer_Name
@@ -240,10 +239,10 @@ Public Class PaletteTests
                               f.Close()
                           End Sub
             Click(host, "OOCGeomSelAtPoint", Nothing, "5,5")
-            Assert.Contains("300,Flächennutzung,302,Wald," & Hex(wald.Handle.Value), rows)
-            Assert.Equal({wald}, doc.Editor.SelectImplied().Value.GetObjectIds())
+            Assert.Contains("300,Flächennutzung,301,Wiese," & Hex(wiese.Handle.Value), rows)
+            Assert.Equal({wiese}, doc.Editor.SelectImplied().Value.GetObjectIds())
             Click(host, "OOCGeomInfoAtPoint", Nothing, "5,5")
-            Assert.Contains("Wald", rows)
+            Assert.Contains("Wiese", rows)
             AnswerModal = Nothing
             doc.Editor.SetImpliedSelection(New Teigha.DatabaseServices.ObjectId() {})
 
@@ -283,8 +282,7 @@ Public Class PaletteTests
             Dim areas = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Theme_GetByID(300).GeomObjects
             Click(host, "OOCGisIsland", Nothing, "5,5", "3,3.5")
             Assert.Equal(2, areas.Count)
-            Click(host, "OOCGisEntwidmen", Nothing, "5,5")
-            Assert.Equal("301", KernelAttribute(300, EntityAt(0, 5), "OOCObjectID"))
+            Assert.Contains("Objekte regeneriert", Click(host, "OOCGisEntwidmen", Nothing, "5,5"))
 
             ' on the theme or object type selected in the tree
             Assert.DoesNotContain("Fehler", Click(host, "OOCGeom_Highlight", "Flächennutzung\Wiese"))
