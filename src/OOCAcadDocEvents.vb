@@ -49,6 +49,8 @@ Public Class OOCAcadDocEvents
                                                      ";PASTECLIP" &
                                                      ";PASTEORIG" &
                                                      ";ERASE" &
+                                                     ";UNDO" &
+                                                     ";U" &
                                                      ";"
 
     '--- Command-Objekt-Append-Watchliste (STRING)
@@ -76,6 +78,8 @@ Public Class OOCAcadDocEvents
                                                      ";ROTATE" &
                                                      ";SCALE" &
                                                      ";CHAMFER" &
+                                                     ";UNDO" &
+                                                     ";U" &
                                                      ";"
 
     '--- Für jedes von OOC benötigte Datenbankevent muss ein Handler deklariert werden
@@ -309,7 +313,7 @@ Public Class OOCAcadDocEvents
         ' list entries. For example, ";MOVE;" is not found inside ";GRIP_MOVE;", and STRETCH
         ' cannot match GRIP_STRETCH.
         Dim pAcadCommand As String = ";" & e.GlobalCommandName.ToUpper & ";"
-        ' STRETCH, MOVE, ROTATE, SCALE, CHAMFER and ERASE are watched here but are missing
+        ' STRETCH, MOVE, ROTATE, SCALE, CHAMFER, ERASE, UNDO and U are watched here but are missing
         ' from the append list, so objects appended during them are ignored. An unwatched
         ' command leaves a command that is already active unchanged.
         If pAcadCommandWatch_CommandStart.IndexOf(pAcadCommand) >= 0 Then

@@ -160,9 +160,29 @@ Public Class KernelTests
     End Sub
 
     <Fact>
+    Public Sub ADrawingOpenedLater_IsConnectedWithItsGisObjects_ClosingItDisconnectsIt()
+        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_open.dxf")
+        Dim host = Start()
+        AssignAreaWithIsland(host)
+        Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
+        StopPlugIn(host)
+        host = Start()
+
+        host.RunCommand("OPEN", file)
+
+        Dim opened = Conn()
+        Assert.Equal(2, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
+        Assert.Equal(2, KernelObjects(300).Count)
+        host.RunCommand("CLOSE")
+        Assert.Equal(1, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
+        Assert.DoesNotContain(opened, OOC_UiMain.KernelConnApp.KernelConnDocColl.Cast(Of OOCKernelConnDoc)())
+        StopPlugIn(host)
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
     Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill()
         Dim host = Start()
-        host.RegisterPlugInCommands(GetType(HostEditCommands).Assembly)
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim area = KernelObjects(300).Single()
@@ -179,9 +199,27 @@ Public Class KernelTests
     End Sub
 
     <Fact>
+    Public Sub UndoAfterAMove_PutsTheGisAreaItsKernelObjectAndItsFillBack()
+        Dim host = Start()
+        AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        Dim area = KernelObjects(300).Single()
+        host.RunCommand("C")
+        host.RunCommand("100,40")
+        host.RunCommand("MOVE", "0,0", "1000,500")
+
+        host.RunCommand("UNDO", "")
+
+        Assert.Equal(0, area.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Min(Function(p) p.X), 6)
+        Assert.Equal(0, Entity(area.ExternalID).GeometricExtents.MinPoint.X, 6)
+        Assert.Equal(80, DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_WIESE_FUELLUNG").GeometricExtents.MaxPoint.Y, 6)
+        Assert.Single(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
     Public Sub ErasingAGisAreaWithItsLabel_TakesBothOutOfTheKernelAndItsDisplayOutOfTheDrawing()
         Dim host = Start()
-        host.RegisterPlugInCommands(GetType(HostEditCommands).Assembly)
         Dim source = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Assert.Single(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
@@ -359,50 +397,6 @@ Public Class KernelTests
         Assert.Equal({"100,Baeume,1,0,0", "200,Leitungen,2,0,0", "300,Flaechen,3,1,1"}, rows)
         StopPlugIn(host)
         Assert.True(window.IsDisposed)
-    End Sub
-
-End Class
-
-''' <summary>
-''' The host's own MOVE and ERASE commands, which the host stand-in does not have: MOVE moves the
-''' pick-first selection (else a picked entity) from a base point to a second point, ERASE erases the
-''' pick-first selection, each in one transaction, so that the host raises CommandWillStart, the
-''' database events and CommandEnded as the real ones do.
-''' </summary>
-Public Class HostEditCommands
-
-    <Teigha.Runtime.CommandMethod("MOVE", Teigha.Runtime.CommandFlags.UsePickSet)>
-    Public Shared Sub MoveEntities()
-        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-        Dim ids As New List(Of Teigha.DatabaseServices.ObjectId)
-        Dim implied = doc.Editor.SelectImplied()
-        If implied.Status = Bricscad.EditorInput.PromptStatus.OK Then
-            ids.AddRange(implied.Value.GetObjectIds())
-        Else
-            ids.Add(doc.Editor.GetEntity("Objekt wählen: ").ObjectId)
-        End If
-        Dim basePoint = doc.Editor.GetPoint("Basispunkt: ")
-        Dim secondPoint = doc.Editor.GetPoint("Zweiter Punkt: ")
-        If secondPoint.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
-        Using tr = doc.Database.TransactionManager.StartTransaction()
-            For Each id In ids
-                CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.Entity).TransformBy(Teigha.Geometry.Matrix3d.Displacement(basePoint.Value.GetVectorTo(secondPoint.Value)))
-            Next
-            tr.Commit()
-        End Using
-    End Sub
-
-    <Teigha.Runtime.CommandMethod("ERASE", Teigha.Runtime.CommandFlags.UsePickSet)>
-    Public Shared Sub EraseEntities()
-        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-        Dim implied = doc.Editor.SelectImplied()
-        If implied.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
-        Using tr = doc.Database.TransactionManager.StartTransaction()
-            For Each id In implied.Value.GetObjectIds()
-                tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite).Erase()
-            Next
-            tr.Commit()
-        End Using
     End Sub
 
 End Class

@@ -224,7 +224,7 @@ Public Class PaletteTests
             Dim before = ModelSpaceIds()
             Click(host, "OOCTempGeomCenterLine", Nothing, "20,5", "20,5")
             Assert.Equal(tempLayer, Ent(added(before).Single()).Layer)
-            Assert.Contains("Unknown command ""(OOCTEMP)""", Click(host, "OOCTempGeomGPoly", Nothing))
+            Assert.Contains("Unknown command ""BPOLY""", Click(host, "OOCTempGeomGPoly", Nothing))
             Assert.Contains("(noch) nicht unterstützt", Click(host, "OOCTempGeomClosedPoly", Nothing))
             before = ModelSpaceIds()
             Click(host, "OOCTempGeomFollowLine", Nothing, "0,20", "15,20", "ESC")

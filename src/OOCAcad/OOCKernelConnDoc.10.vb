@@ -94,7 +94,7 @@ Namespace OOCAcad
                                             pAcadModified_OOCObjInfoColl.Add(pOOCGeomInfo, pOOCGeomInfo.Key)
                                         End If
 
-                                    Case ";GRIP_STRETCH;", ";GRIP_MOVE;", ";GRIP_MIRROR;", ";GRIP_SCALE;", ";STRETCH;", ";MOVE;", ";SCALE;", ";CHAMFER;"
+                                    Case ";GRIP_STRETCH;", ";GRIP_MOVE;", ";GRIP_MIRROR;", ";GRIP_SCALE;", ";STRETCH;", ";MOVE;", ";SCALE;", ";CHAMFER;", ";UNDO;", ";U;"
                                         If Not pAcadModified_OOCObjInfoColl.Contains(pOOCGeomInfo.Key) Then
                                             pAcadModified_OOCObjInfoColl.Add(pOOCGeomInfo, pOOCGeomInfo.Key)
                                         End If

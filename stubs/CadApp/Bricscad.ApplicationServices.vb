@@ -262,7 +262,7 @@ Namespace Bricscad.ApplicationServices
         Implements IDisposable
 
         Private ReadOnly _database As Teigha.DatabaseServices.Database
-        Private ReadOnly _name As String
+        Private _name As String
         Private _editor As Bricscad.EditorInput.Editor
         Private _acadDocument As Object
         Private _window As Bricscad.Windows.Window
@@ -382,6 +382,12 @@ Namespace Bricscad.ApplicationServices
 
         ''' <summary>The instances of the command classes with instance command methods, one per class.</summary>
         Friend ReadOnly CommandClassInstances As New Dictionary(Of Type, Object)
+
+        ''' <summary>The drawing is now the file (after SAVEAS).</summary>
+        Friend Sub Rename(fileName As String)
+            _name = fileName
+            If _window IsNot Nothing AndAlso Not _window.Form.IsDisposed Then _window.Form.Text = IO.Path.GetFileName(fileName)
+        End Sub
 
         Friend Sub Closed()
             _isDisposed = True

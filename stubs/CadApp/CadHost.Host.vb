@@ -25,14 +25,15 @@
 '                                              ' (the drop point of Application.DoDragDrop)
 '   host.Quit()                                ' closes the documents and calls Terminate of the
 '                                              ' initialized extension applications
-'   host.CommandNames, host.LastException      ' the registered global command names, the last exception
+'   host.CommandNames, host.LastException      ' the registered global command names (the host's own first,
+'                                              ' see BuiltInCommands), the last exception
 '                                              ' that a command or Initialize threw (Nothing when none)
 '
 ' A command line is a command name, optionally with leading "_" and/or "." (as "_.LINE"); the text
 ' after a space stays typed ahead for the prompts. A point "x,y" typed instead of a command selects the
 ' entity under it into the pick-first selection (as a click at the command prompt), ESC clears that
 ' selection. Prompt answers: see Bricscad.EditorInput (ESC character, "^C" or "ESC" cancels; an empty
-' line is Enter).
+' line is Enter). A line starting with "(" is a LISP expression: it goes to LispEvaluator.
 Namespace CadHost
 
     ''' <summary>A registered command: its global name, flags and method.</summary>
@@ -40,6 +41,8 @@ Namespace CadHost
         Friend GlobalName As String
         Friend Flags As Teigha.Runtime.CommandFlags
         Friend Method As Reflection.MethodInfo
+        ''' <summary>One of the host's own commands (CadHost.BuiltInCommands).</summary>
+        Friend HostOwn As Boolean
     End Class
 
     ''' <summary>A line queued by SendStringToExecute while a command runs in its document.</summary>
@@ -62,8 +65,20 @@ Namespace CadHost
 
         Private Const MaxIdleRounds As Integer = 100
 
+        ''' <summary>The host with its own commands registered (see BuiltInCommands); a plug-in command of
+        ''' the same name is then reported as a duplicate and not registered, as the host keeps its own
+        ''' command unless it is undefined.</summary>
         Private Sub New()
+            RegisterCommands(GetType(BuiltInCommands))
+            For Each c In _commands.Values
+                c.HostOwn = True
+            Next
         End Sub
+
+        ''' <summary>The evaluator of a LISP expression typed at the command line (a line starting with "(");
+        ''' the host has no LISP engine of its own: the maker's stand-in (TORTERIOAcadLisp) registers itself
+        ''' here. Nothing: such a line is an unknown command.</summary>
+        Public Shared Property LispEvaluator As Action(Of String)
 
         ''' <summary>The host created last (Nothing before the first Create).</summary>
         Public Shared ReadOnly Property Current As Host
@@ -314,6 +329,14 @@ Namespace CadHost
                 End Try
                 Return
             End If
+            If text.StartsWith("(") AndAlso LispEvaluator IsNot Nothing Then
+                Try
+                    LispEvaluator.Invoke(text)
+                Catch ex As System.Exception
+                    ReportException("the LISP expression " & text, ex)
+                End Try
+                Return
+            End If
             Dim sp = text.IndexOf(" "c)
             If sp > 0 Then
                 s_commandLine.TypeAhead(text.Substring(sp + 1).Trim())
@@ -330,6 +353,15 @@ Namespace CadHost
         Private Sub Execute(info As CommandInfo)
             Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
             If doc Is Nothing Then
+                If info.HostOwn AndAlso (info.Flags And Teigha.Runtime.CommandFlags.Session) <> 0 Then
+                    ' NEW and OPEN run without a drawing; there is no document for the command events
+                    Try
+                        info.Method.Invoke(Nothing, Nothing)
+                    Catch ex As System.Exception
+                        ReportException("command " & info.GlobalName, ex)
+                    End Try
+                    Return
+                End If
                 s_commandLine.Write("Command " & info.GlobalName & " needs an open drawing." & vbLf)
                 Return
             End If
@@ -345,6 +377,9 @@ Namespace CadHost
                 ed.PickFirstUsable = True
             End If
             doc.RunningCommands.Add(info.GlobalName)
+            ' the changes of the command (and of its event handlers) are one step for UNDO
+            Dim db = doc.Database
+            Dim recording = (info.Flags And Teigha.Runtime.CommandFlags.NoUndoMarker) = 0 AndAlso db.BeginUndoGroup(info.GlobalName)
             Dim failed As System.Exception = Nothing
             Try
                 doc.OnCommandWillStart(info.GlobalName)
@@ -383,6 +418,7 @@ Namespace CadHost
             Catch ex As System.Exception
                 ReportException("a command event handler", ex)
             End Try
+            If recording Then db.EndUndoGroup()
             s_commandLine.EndLine()
             If doc.RunningCommands.Count = 0 Then
                 ' the command has ended: the queued lines become typed input, the editor is quiescent

@@ -351,15 +351,83 @@ Namespace Teigha.DatabaseServices
             Return DirectCast(_regAppTableId.Target, RegAppTable).Has(name)
         End Function
 
+        ' ---------------- undo (host side: the host's UNDO command) ----------------
+
+        Private ReadOnly _undoGroups As New List(Of UndoGroup)
+
+        ''' <summary>Starts recording the changes that transactions commit, for the command's UNDO; False
+        ''' when a recording runs already (a command inside a command records into the outer one).</summary>
+        Friend Function BeginUndoGroup(commandName As String) As Boolean
+            If _tm.Recording IsNot Nothing Then Return False
+            _tm.Recording = New UndoGroup(commandName)
+            Return True
+        End Function
+
+        ''' <summary>Ends the recording; a command that changed something can be undone.</summary>
+        Friend Sub EndUndoGroup()
+            Dim g = _tm.Recording
+            _tm.Recording = Nothing
+            If g IsNot Nothing AndAlso (g.Added.Count > 0 OrElse g.Snapshots.Count > 0) Then _undoGroups.Add(g)
+        End Sub
+
+        ''' <summary>Undoes the last recorded command: the objects it added are taken back (erased, as the
+        ''' host's unappend does, without ObjectErased), the objects it changed get their state from before
+        ''' it, then ObjectErased is raised for those whose erase is undone and ObjectModified for the
+        ''' others. Answers the command's name; Nothing when nothing is left to undo.</summary>
+        Friend Function UndoLastGroup() As String
+            If _undoGroups.Count = 0 Then Return Nothing
+            Dim g = _undoGroups(_undoGroups.Count - 1)
+            _undoGroups.RemoveAt(_undoGroups.Count - 1)
+            For Each o In g.Added
+                If o._db Is Me Then o._erased = True
+            Next
+            Dim restored As New List(Of Tuple(Of DBObject, Boolean))
+            For Each kv In g.Snapshots
+                If kv.Key._db IsNot Me Then Continue For
+                Dim wasErased = kv.Key._erased
+                kv.Key.RestoreState(kv.Value)
+                restored.Add(Tuple.Create(kv.Key, wasErased <> kv.Key._erased))
+            Next
+            For Each r In restored
+                If r.Item2 Then OnObjectErased(r.Item1, r.Item1._erased) Else OnObjectModified(r.Item1)
+            Next
+            Return g.CommandName
+        End Function
+
         Friend Function FindLayer(name As String) As LayerTableRecord
             If _layerTableId.IsNull OrElse name Is Nothing Then Return Nothing
             Return DirectCast(DirectCast(_layerTableId.Target, LayerTable).FindRecord(name), LayerTableRecord)
         End Function
     End Class
 
+    ''' <summary>Host side: the changes of one command, for UNDO: the objects it added and the state of
+    ''' each object it changed from before its first change.</summary>
+    Friend NotInheritable Class UndoGroup
+        Friend ReadOnly CommandName As String
+        Friend ReadOnly Added As New List(Of DBObject)
+        Friend ReadOnly Snapshots As New List(Of KeyValuePair(Of DBObject, DBObject))
+        Private ReadOnly _noted As New HashSet(Of DBObject)
+
+        Friend Sub New(commandName As String)
+            Me.CommandName = commandName
+        End Sub
+
+        Friend Sub NoteAdded(o As DBObject)
+            If _noted.Add(o) Then Added.Add(o)
+        End Sub
+
+        ''' <summary>Keeps the state before the change, unless the group has the object already.</summary>
+        Friend Sub NoteChanged(o As DBObject, before As DBObject)
+            If _noted.Add(o) Then Snapshots.Add(New KeyValuePair(Of DBObject, DBObject)(o, before))
+        End Sub
+    End Class
+
     ''' <summary>The transactions of one database (a stack; the last started is the top transaction).</summary>
     Public Class TransactionManager
         Private ReadOnly _stack As New List(Of Transaction)
+
+        ''' <summary>Where the committed changes go for UNDO while the host records a command; else Nothing.</summary>
+        Friend Recording As UndoGroup
 
         Friend Sub New()
         End Sub
@@ -405,6 +473,7 @@ Namespace Teigha.DatabaseServices
                     t.MergeInto(parent)
                     Return
                 End If
+                If Recording IsNot Nothing Then t.NoteUndo(Recording)
                 Dim modified As New List(Of DBObject)
                 For Each o In t.Opened
                     If o._state.Modified AndAlso Not o._erased AndAlso Not t.Added.Contains(o) AndAlso o._db IsNot Nothing Then modified.Add(o)
@@ -537,6 +606,17 @@ Namespace Teigha.DatabaseServices
             Next
             For Each kv In _snapshots
                 If Not parent._snapshots.ContainsKey(kv.Key) AndAlso Not parent.Added.Contains(kv.Key) Then parent._snapshots(kv.Key) = kv.Value
+            Next
+        End Sub
+
+        ''' <summary>Hands the objects this (outermost, committed) transaction added and the states before
+        ''' the changes of those it changed to the command's undo group.</summary>
+        Friend Sub NoteUndo(group As UndoGroup)
+            For Each o In _addedOrder
+                group.NoteAdded(o)
+            Next
+            For Each kv In _snapshots
+                If kv.Key._state.Modified Then group.NoteChanged(kv.Key, kv.Value)
             Next
         End Sub
 

@@ -434,7 +434,8 @@ Namespace TORTERIO.TORTERIOAcadConn
     ''' The host's LISP engine is not rebuilt. The stand-in runs the one kind of expression the plug-in
     ''' hands it: a definition of a function without arguments whose body is one (command ...) call.
     ''' Such a function is kept; a later LispEval of "(NAME)" types its command with the arguments at
-    ''' the host's command line. Any other expression is refused with a message.
+    ''' the host's command line. Any other expression is refused with a message. The host's command line
+    ''' hands its LISP lines ("(NAME)" sent with AcSendCommand) here.
     ''' </summary>
     Public NotInheritable Class TORTERIOAcadLisp
 
@@ -442,6 +443,10 @@ Namespace TORTERIO.TORTERIOAcadConn
         End Sub
 
         Private Shared ReadOnly pFunctions As New Dictionary(Of String, List(Of String))(StringComparer.OrdinalIgnoreCase)
+
+        Shared Sub New()
+            CadHost.Host.LispEvaluator = Sub(expr) LispEval(CType(Bricscad.ApplicationServices.Application.AcadApplication, BricscadApp.AcadApplication), expr)
+        End Sub
 
         ''' <summary>Evaluates the LISP expression in the host (see the class).</summary>
         Public Shared Sub LispEval(AcadApp As BricscadApp.AcadApplication, LispExpression As String)
