@@ -17,12 +17,19 @@ Public Module PlugInStart
 
     Private WithEvents ModalWatch As Timer
 
+    Private ReadOnly SettingsFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "TORTERIOOOC.Tests-" & Diagnostics.Process.GetCurrentProcess().Id)
+
     ''' <summary>The host with the plug-in started on a new drawing, or on the drawing file named.
     ''' Command-line output goes to host.Output (a StringWriter).</summary>
     Public Function StartPlugIn(Optional drawingFileName As String = Nothing) As CadHost.Host
         AnswerModal = Nothing
         ModalTexts.Clear()
-        If ModalWatch Is Nothing Then ModalWatch = New Timer With {.Interval = 100, .Enabled = True}
+        ' A timer ticks in the message loops of the thread that made it: one for this test's thread.
+        If ModalWatch IsNot Nothing Then ModalWatch.Dispose()
+        ModalWatch = New Timer With {.Interval = 100, .Enabled = True}
+        ' The plug-in's settings of this test run are kept apart from the user's (Mono keeps them
+        ' under XDG_DATA_HOME), so that each run starts from the settings' defaults.
+        If Environment.GetEnvironmentVariable("XDG_DATA_HOME") <> SettingsFolder Then Environment.SetEnvironmentVariable("XDG_DATA_HOME", SettingsFolder)
         Dim host = CadHost.Host.Create(drawingFileName)
         host.Output = New IO.StringWriter()
         Dim asm = GetType(OOC_UiMain).Assembly
