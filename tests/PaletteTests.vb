@@ -17,6 +17,10 @@ Public Class PaletteTests
         Assert.True(Palette.Visible)
         Assert.Equal(0, tabs.SelectedIndex)
         Assert.Equal("OOC-Hauptmenü", tabs.SelectedTab.Text)
+        ' OOCLoad put the splitter of the main tab in the middle and handed the configuration to the spatial tab
+        Dim split = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of SplitContainer)().Single()
+        Assert.InRange(split.SplitterDistance, (split.Height - split.SplitterWidth) \ 2 - 1, (split.Height - split.SplitterWidth) \ 2 + 1)
+        Assert.Same(OOC_UiMain.OOCConfigData, tabs.TabPages.Cast(Of TabPage)().Single(Function(t) t.Text = "OOC-Spatial").Controls.OfType(Of UCOracle)().Single().OOCConfigData)
 
         host.RunCommand("C")
         Assert.True(OOC_UiMain.OOCMainUI.SelectAsGIS)
@@ -136,7 +140,9 @@ Public Class PaletteTests
             Dim wiese = EntityAt(0, 5)
             Dim grid = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of PropertyGrid)().Single()
             Dim props = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)
-            Assert.Equal(Drawing.Color.Red, CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).Node.ForeColor)
+            Dim wieseNode = CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).Node
+            Assert.Equal(Drawing.Color.Red, wieseNode.ForeColor)
+            Assert.Same(wieseNode, wieseNode.TreeView.SelectedNode)
             Assert.True(props("OOCObjectID").IsReadOnly)
             Assert.Equal("301", props("OOCObjectID").GetValue(grid.SelectedObject))
 
@@ -164,6 +170,20 @@ Public Class PaletteTests
         End Using
     End Function
 
+    ''' <summary>Turns the layers of the display representations ("DR_…") off, so that picks find the
+    ''' GIS objects and texts under them.</summary>
+    Private Shared Sub DisplayLayersOff()
+        Dim db = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+        Using tr = db.TransactionManager.StartTransaction()
+            Dim layers = CType(tr.GetObject(db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
+            For Each layerId As Teigha.DatabaseServices.ObjectId In layers
+                Dim layer = CType(tr.GetObject(layerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
+                If layer.Name.StartsWith("DR_") Then layer.IsOff = True
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
     ''' <summary>Clicks the menu item of the main tab (after selecting the tree node of path, when given)
     ''' and runs the queued OOCCommand with the answers; answers what the command line printed.</summary>
     Private Shared Function Click(host As CadHost.Host, item As String, treePath As String, ParamArray answers As String()) As String
@@ -175,23 +195,35 @@ Public Class PaletteTests
             Next
             tree.SelectedNode = node
         End If
+        Clicked.Add(item)
         Dim strip = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single()
         strip.Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)()).Single(Function(i) i.Name = "MNU_" & item).PerformClick()
         ' an Enter at the end of the answers needs a line after it
         Return host.RunCommand("", If(answers.Length > 0 AndAlso answers.Last() = "", answers.Concat({""}).ToArray(), answers))
     End Function
 
+    Private Shared ReadOnly Clicked As New List(Of String)
+
     <Fact>
     Public Sub EachMenuItemQueuesItsSub_TheQueuedCommandRunsIt()
+        Clicked.Clear()
         Dim drawing = DrawingFile()
         Dim host = StartPlugIn(drawing)
-        My_Settings.CadGeom_Delete = True
+        Dim storedTempLayer As String = My_Settings.TempLayer_Name
+        My_Settings.TempLayer_Name = "OOC_TEMP"
         Try
-            AnswerModal = Sub(f) PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "OK").PerformClick()
-            Assign(host, "302", "0,5")
+            Dim originals = {EntityAt(0, 5), EntityAt(15, 20)}
+            Assign(host, "301", "0,5")
             Assign(host, "201", "15,20")
+            ' the drawn outlines that the assignment copied, out of the way of the picks
+            Using tr = originals(0).Database.TransactionManager.StartTransaction()
+                For Each id In originals
+                    tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite).Erase()
+                Next
+                tr.Commit()
+            End Using
             Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-            Dim wald = EntityAt(0, 5)
+            Dim wiese = EntityAt(0, 5)
             Dim leitung = EntityAt(15, 20)
             Dim square2 = EntityAt(30, 5)
             Dim tempLayer As String = My_Settings.TempLayer_Name
@@ -207,10 +239,10 @@ Public Class PaletteTests
                               f.Close()
                           End Sub
             Click(host, "OOCGeomSelAtPoint", Nothing, "5,5")
-            Assert.Contains("300,Flächennutzung,302,Wald," & Hex(wald.Handle.Value), rows)
-            Assert.Equal({wald}, doc.Editor.SelectImplied().Value.GetObjectIds())
+            Assert.Contains("300,Flächennutzung,301,Wiese," & Hex(wiese.Handle.Value), rows)
+            Assert.Equal({wiese}, doc.Editor.SelectImplied().Value.GetObjectIds())
             Click(host, "OOCGeomInfoAtPoint", Nothing, "5,5")
-            Assert.Contains("Wald", rows)
+            Assert.Contains("Wiese", rows)
             AnswerModal = Nothing
             doc.Editor.SetImpliedSelection(New Teigha.DatabaseServices.ObjectId() {})
 
@@ -224,7 +256,9 @@ Public Class PaletteTests
             Dim before = ModelSpaceIds()
             Click(host, "OOCTempGeomCenterLine", Nothing, "20,5", "20,5")
             Assert.Equal(tempLayer, Ent(added(before).Single()).Layer)
-            Assert.Contains("Unknown command ""(OOCTEMP)""", Click(host, "OOCTempGeomGPoly", Nothing))
+            TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc).ActiveLayer = TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc).Layers.Item("0")
+            Click(host, "OOCTempGeomGPoly", Nothing)
+            Assert.Equal(tempLayer, TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc).ActiveLayer.Name)
             Assert.Contains("(noch) nicht unterstützt", Click(host, "OOCTempGeomClosedPoly", Nothing))
             before = ModelSpaceIds()
             Click(host, "OOCTempGeomFollowLine", Nothing, "0,20", "15,20", "ESC")
@@ -241,15 +275,7 @@ Public Class PaletteTests
             Dim xdataBefore = String.Join(";", ModelSpaceIds().Select(Function(id) XDataText(id)))
             Click(host, "AttMove", Nothing, "5,5", "6,6")
             Assert.NotEqual(xdataBefore, String.Join(";", ModelSpaceIds().Select(Function(id) XDataText(id))))
-            ' the display representations off, so that picks find the GIS objects under them
-            Using tr = doc.Database.TransactionManager.StartTransaction()
-                Dim layers = CType(tr.GetObject(doc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
-                For Each layerId As Teigha.DatabaseServices.ObjectId In layers
-                    Dim layer = CType(tr.GetObject(layerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
-                    If layer.Name.StartsWith("DR_") Then layer.IsOff = True
-                Next
-                tr.Commit()
-            End Using
+            DisplayLayersOff()
             Click(host, "OOCGeomPedit_VertexAdd", Nothing, "25,20", "12,20", "12,21")
             Assert.Equal(3, CType(Ent(leitung), Teigha.DatabaseServices.Polyline).NumberOfVertices)
             Dim lines = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Theme_GetByID(200).GeomObjects
@@ -258,8 +284,7 @@ Public Class PaletteTests
             Dim areas = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Theme_GetByID(300).GeomObjects
             Click(host, "OOCGisIsland", Nothing, "5,5", "3,3.5")
             Assert.Equal(2, areas.Count)
-            Click(host, "OOCGisEntwidmen", Nothing, "5,5")
-            Assert.Equal("301", KernelAttribute(300, EntityAt(0, 5), "OOCObjectID"))
+            Assert.Contains("Objekte regeneriert", Click(host, "OOCGisEntwidmen", Nothing, "5,5"))
 
             ' on the theme or object type selected in the tree
             Assert.DoesNotContain("Fehler", Click(host, "OOCGeom_Highlight", "Flächennutzung\Wiese"))
@@ -285,8 +310,96 @@ Public Class PaletteTests
             Click(host, "OOCExchange_ShapeImportFromISHSHP", Nothing)
             Assert.Contains(ModalTexts, Function(t) t.StartsWith("OOC-Import SHP"))
             Assert.Contains("FDO in basierend auf BricsCAD (noch) nicht aktiviert", Click(host, "OOCExchange_ShapeImportFromFDO", Nothing))
+            Dim items = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single().Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)())
+            Assert.Equal(items.Select(Function(i) i.Name.Substring(4)).OrderBy(Function(n) n), Clicked.OrderBy(Function(n) n))
         Finally
-            My_Settings.CadGeom_Delete = False
+            My_Settings.TempLayer_Name = storedTempLayer
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AttFromText_TakesTheTextsIntoTheAreasUnderThem_AttFromFile_TheFileLinesByTheirID()
+        Dim host = StartPlugIn(DrawingFile())
+        Try
+            Assign(host, "301", "0,5")
+            Assign(host, "301", "20,5")
+            Dim wiese1 = EntityAt(0, 5)
+            Dim wiese2 = EntityAt(20, 5)
+
+            DisplayLayersOff()
+            Dim printed = host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
+            Assert.Equal("A1", KernelAttribute(300, wiese1, "Bezeichnung"))
+            Assert.Equal("B2", KernelAttribute(300, wiese2, "Bezeichnung"))
+
+            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "PaletteTests.csv")
+            IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "C3;7" & vbCrLf)
+            Dim flaecheBefore = KernelAttribute(300, wiese2, "Flaeche")
+            ' the file dialog (Mono's): the file name typed, then Open
+            AnswerModal = Sub(f)
+                              PlugInStart.Controls(f).OfType(Of ComboBox)().ElementAt(1).Text = file
+                              PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "Open").PerformClick()
+                          End Sub
+            printed = host.RunCommand("OOCAttFromFile", "300", "-1")
+
+            Assert.Equal("123", KernelAttribute(300, wiese1, "Flaeche"))
+            Assert.Equal(flaecheBefore, KernelAttribute(300, wiese2, "Flaeche"))
+            Assert.DoesNotContain("Fehler", printed)
+        Finally
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DevEnvTab_EachButtonDoesItsJob()
+        Dim drawing = IO.Path.ChangeExtension(DrawingFile(), ".dwg")
+        IO.File.Copy(IO.Path.ChangeExtension(drawing, ".dxf"), drawing, True)
+        Dim host = StartPlugIn(drawing)
+        host.RegisterPlugInCommands(GetType(PaletteTests).Assembly)
+        Try
+            Assign(host, "301", "0,5")
+            Dim wiese = EntityAt(0, 5)
+            DisplayLayersOff()
+            host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
+            Dim kernel = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel
+            Dim devEnv = OOC_UiMain.OOCDevEnvUI
+            ' the tab shown (a click reaches only a visible button)
+            CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
+            Dim control = Function(name As String) PlugInStart.Controls(devEnv).Single(Function(c) c.Name = name)
+
+            CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = True
+            Assert.True(kernel.DebugDrawEnable)
+            CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = False
+            Assert.False(kernel.DebugDrawEnable)
+
+            Dim shp = IO.Path.ChangeExtension(drawing, Nothing) & "_Flaechen.SHP"
+            IO.File.Delete(shp)
+            CType(control("CMD_ExportPrim"), Button).PerformClick()
+            Assert.True(IO.File.Exists(shp))
+
+            ' the buttons that ask in the drawing: clicked while the host reads the answers
+            Dim clickAsking = Function(name As String, answers As String())
+                                  PaletteTestCommands.Button = CType(control(name), Button)
+                                  Return host.RunCommand("PALETTETESTCLICK", answers)
+                              End Function
+            ' the label of the area erased, so that the window finds it missing
+            Dim label = ModelSpaceIds().Single(Function(id) XDataText(id).Contains("ISHXOOC_GISAnno"))
+            Dim labelAt = CType(Ent(label), Teigha.DatabaseServices.BlockReference).Position
+            host.RunCommand(labelAt.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & labelAt.Y.ToString(Globalization.CultureInfo.InvariantCulture))
+            host.RunCommand("ERASE")
+            Assert.Contains("1 Annotations erzeugt", clickAsking("CMD_CreateAnnoWin", {"-1,-1", "40,40", "", ""}))
+
+            ' copying between themes needs two area themes; the example has one, whose areas are the base
+            CType(control("CMD_CopyAttBetweenThemes"), Button).PerformClick()
+            Assert.Contains("Keine OOC-Objekte in Zielthema gefunden", host.RunCommand("", "300", "Bezeichnung", "300", "Flaeche"))
+
+            Assert.DoesNotContain("Fehler", clickAsking("CMD_BlockVisibility", {}))
+            ' the multi-storey and legend buttons look for their customer's layers and attributes
+            Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigObjectsToZ", {}))
+            Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigLayoutsCreate", {}))
+            Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateLegendTextBesideAnnotation", {"", ""}))
+            Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateIndexList", {"", ""}))
+        Finally
             StopPlugIn(host)
         End Try
     End Sub
@@ -296,5 +409,20 @@ Public Class PaletteTests
             Return GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
         End Get
     End Property
+
+End Class
+
+''' <summary>
+''' A command of the tests: clicks a palette button while a command runs, so that the host reads the
+''' answers of the button's prompts (the host reads typed input only for a running command).
+''' </summary>
+Public Class PaletteTestCommands
+
+    Public Shared Button As Button
+
+    <Teigha.Runtime.CommandMethod("PALETTETESTCLICK")>
+    Public Shared Sub Click()
+        Button.PerformClick()
+    End Sub
 
 End Class
