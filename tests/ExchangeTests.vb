@@ -202,7 +202,7 @@ Public Class ExchangeTests
     End Sub
 
     <Fact>
-    Public Sub ShapeExport_TheLinesAndAreasAreWrittenIntoCopiesOfTheTemplatesWithTheirAttributes_ThePrjIsCopied()
+    Public Sub ShapeExport_TheObjectsAreWrittenIntoCopiesOfTheTemplatesWithTheirAttributes_ThePrjIsCopied()
         Dim dir = NewFolder("export")
         Dim templates = IO.Path.Combine(dir, "templates")
         Dim dest = IO.Path.Combine(dir, "out")
@@ -213,6 +213,11 @@ Public Class ExchangeTests
 
         RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
 
+        Dim tree = Assert.Single(ReadShp(IO.Path.Combine(dest, "BAEUME.SHP")))
+        Assert.Equal("B1", tree.Attributes("NR"))
+        Assert.Equal(12, CInt(tree.Attributes("HOEHE")))
+        Assert.Equal("Linde", tree.Attributes("ART"))
+        Assert.Equal(New Coordinate(10, 20), tree.Geometry.Coordinate)
         Dim pipe = Assert.Single(ReadShp(IO.Path.Combine(dest, "LEITUNGEN.SHP")))
         Assert.Equal(150, CInt(pipe.Attributes("DN")))
         Assert.Equal("Wasser", pipe.Attributes("MEDIUM"))
@@ -234,6 +239,28 @@ Public Class ExchangeTests
         Assert.Contains("Kein Quellverzeichnis angegeben", answer)
         Assert.Contains("Fehler bei Erstellen der Ziel-SHP's aus den Vorlagen.", answer)
         Assert.False(IO.Directory.Exists(IO.Path.Combine(dir, "out")))
+    End Sub
+
+    <Fact>
+    Public Sub ShapeExport_AScaleFilterLeavesOutThePointsNotShownAtThatScale()
+        Dim dir = NewFolder("export_scalefilter")
+        Dim templates = IO.Path.Combine(dir, "templates")
+        Dim dest = IO.Path.Combine(dir, "out")
+        IO.Directory.CreateDirectory(templates)
+        WriteTemplates(templates)
+        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+        settings.OOCScalesToShowDefault = "500" ' the new points are shown at 1:500 only
+        Try
+            Dim host = StartWithImportedShapes(dir)
+            AnswerModal = FillExchangeDialog(templates, dest, 1000)
+
+            RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
+        Finally
+            settings.OOCScalesToShowDefault = ""
+        End Try
+
+        Assert.Empty(ReadShp(IO.Path.Combine(dest, "BAEUME.SHP")))
+        Assert.Single(ReadShp(IO.Path.Combine(dest, "LEITUNGEN.SHP")))
     End Sub
 
     <Fact>
@@ -266,7 +293,7 @@ Public Class ExchangeTests
             Using tr = db.TransactionManager.StartTransaction()
                 Dim ents = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, db).Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(id) CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity)).ToList()
                 ' the lime tree and the pipe lie inside the outline, the meadow outside
-                Assert.Single(ents, Function(e) TypeOf e Is Teigha.DatabaseServices.DBPoint)
+                Assert.Single(ents, Function(e) e.Layer = "OOC_BAEUME")
                 Assert.Single(ents, Function(e) e.Layer = "OOC_LEITUNGEN")
                 Assert.DoesNotContain(ents, Function(e) e.Layer = "OOC_FLAECHEN")
             End Using
@@ -274,7 +301,7 @@ Public Class ExchangeTests
     End Sub
 
     <Fact>
-    Public Sub IfcExport_EachEntityIsAProxy_AMeshWithItsFaces()
+    Public Sub IfcExport_EachEntityIsAProxy_ADisplayEntityWithItsObjectsAttributes_AMeshWithItsFaces()
         Dim dir = NewFolder("ifc")
         Dim host = StartWithImportedShapes(dir)
         Dim mesh As New Teigha.DatabaseServices.PolyFaceMesh()
@@ -305,7 +332,15 @@ Public Class ExchangeTests
         Assert.Equal("ISO-10303-21;", ifc.First())
         Assert.Equal(blockRefs + 1, ifc.Count(Function(l) l.Contains("=IFCBUILDINGELEMENTPROXY(")))
         Assert.Equal(4, ifc.Count(Function(l) l.Contains("=IFCFACE(")))
-        Assert.Equal(ifc.Count(Function(l) l.Contains("=IFCPROPERTYSET(")), ifc.Count(Function(l) l.Contains("=IFCRELDEFINESBYPROPERTIES(")))
+        ' the lime tree's symbol (a display entity) with the tree's attributes as its property set
+        Dim ref = Function(line As String) line.Substring(0, line.IndexOf("="c))
+        Dim symbol = Assert.Single(ifc, Function(l) l.Contains("=IFCBUILDINGELEMENTPROXY(") AndAlso l.Contains(",'Laubbaum',"))
+        Dim pset = Assert.Single(ifc, Function(l) l.Contains("=IFCPROPERTYSET("))
+        Dim rel = Assert.Single(ifc, Function(l) l.Contains("=IFCRELDEFINESBYPROPERTIES("))
+        Assert.EndsWith(",(" & ref(symbol) & ")," & ref(pset) & ");", rel)
+        For Each prop In {"'Nummer',$,IFCLABEL('B1')", "'Hoehe',$,IFCLABEL('12')", "'OOCIFCThemeName',$,IFCLABEL('Baeume')"}
+            Assert.Contains(ref(Assert.Single(ifc, Function(l) l.Contains("=IFCPROPERTYSINGLEVALUE(" & prop))), pset.Split("("c, ","c, ")"c))
+        Next
     End Sub
 
     <Fact>

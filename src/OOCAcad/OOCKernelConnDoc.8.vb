@@ -125,7 +125,10 @@ Retry_Handle:
                     ' And binds tighter than OrElse. The object counts as new if it is flagged
                     ' new, if its ExternalID is negative, or if its ExternalID, read as a hex
                     ' handle, no longer opens an object.
-                    If geomobject.IsNew OrElse Not geomobject.IsNew And geomobject.ExternalID < 0 OrElse TrAct.GetObject(getObjectIDByHandle(AcadDocDB, Hex(geomobject.ExternalID)), OpenMode.ForRead) Is Nothing Then
+                    ' A point's GIS entity is the point block: a point or text whose handle the kernel
+                    ' took over (shape import, multiple assignment) gets its block as a new object.
+                    If geomobject.IsNew OrElse Not geomobject.IsNew And geomobject.ExternalID < 0 OrElse TrAct.GetObject(getObjectIDByHandle(AcadDocDB, Hex(geomobject.ExternalID)), OpenMode.ForRead) Is Nothing OrElse
+                        geomobject.Theme.Type = 1 AndAlso Not TypeOf TrAct.GetObject(getObjectIDByHandle(AcadDocDB, Hex(geomobject.ExternalID)), OpenMode.ForRead) Is BlockReference Then
                         ' NEW
 
                         GeomObjID = OOCDrawObjectSingle_CreateGISGraphic(TrAct, geomobject)
