@@ -37,7 +37,7 @@ Public Class HostTests
                 Assert.Equal({New Teigha.DatabaseServices.TypedValue(1001, "OOC"), New Teigha.DatabaseServices.TypedValue(1000, "Flaeche 1"), New Teigha.DatabaseServices.TypedValue(1070, CShort(7))},
                              XDataOf(db, &H2A).AsArray())
             End Using
-            host.Quit()
+            StopPlugIn(host)
         Finally
             IO.File.Delete(file)
         End Try
@@ -53,7 +53,7 @@ Public Class HostTests
             Assert.Contains("Selektiertes Element ist kein Block", host.RunCommand("OOCPlotByBlock", "5,0.02"))
             ' a point beside everything picks nothing, so the next point is asked for
             Assert.Contains("Kein Block selektiert", host.RunCommand("OOCPlotByBlock", "50,50", ""))
-            host.Quit()
+            StopPlugIn(host)
         Finally
             IO.File.Delete(file)
         End Try
@@ -76,7 +76,7 @@ Public Class HostTests
                 Assert.Equal(New Teigha.Geometry.Point3d(10, 0, 0), lines(1).StartPoint)
                 Assert.Equal(New Teigha.Geometry.Point3d(10.2, 0.1, 0), lines(1).EndPoint)
             End Using
-            host.Quit()
+            StopPlugIn(host)
         Finally
             IO.File.Delete(file)
         End Try
@@ -106,7 +106,7 @@ Public Class HostTests
         Dim hits = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getIntersectPoints(square(False), label, Teigha.DatabaseServices.Intersect.ExtendArgument)
         Assert.Equal({New Teigha.Geometry.Point3d(0, 5, 0), New Teigha.Geometry.Point3d(10, 5, 0)}, hits.Cast(Of Teigha.Geometry.Point3d)().OrderBy(Function(p) p.X))
         Assert.Equal(0, TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getIntersectPoints(square(False), label, Teigha.DatabaseServices.Intersect.OnBothOperands).Count)
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
 End Class

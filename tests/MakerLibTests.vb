@@ -86,7 +86,7 @@ Public Class MakerLibTests
         ' within 0.3 of a target vertex: onto it; otherwise onto the foot point on the target
         Assert.Contains("10,10 25,10 40,29.7", Model(Of Polyline, String)(AddressOf Vertices))
         Assert.Equal({"(10.1,10.2,0)", "(25,10.4,0)", "(39.8,29.7,0)"}, Model(Of DBPoint, String)(Function(p) p.Position.ToString()))
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -102,7 +102,7 @@ Public Class MakerLibTests
         Dim layers = Model(Of Line, String)(Function(l) l.Layer)
         Assert.Single(layers.Where(Function(l) l = "SnapTypeA"))
         Assert.Contains("SnapTypeB", layers)
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -113,7 +113,7 @@ Public Class MakerLibTests
         host.RunCommand("OOCFindEqualVertices", "ALL", "", "0.05")
 
         Assert.Equal({"(10,0,0)-(10.03,0.02,0)"}, Model(Of Line, String)(Function(l) l.StartPoint.ToString() & "-" & l.EndPoint.ToString()))
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -127,7 +127,7 @@ Public Class MakerLibTests
         Assert.True(outline.Closed)
         Assert.Equal(25 * 30, outline.Area, 6)
         Assert.Equal(New Extents3d(New Point3d(35, 10, 0), New Point3d(60, 40, 0)).ToString(), outline.GeometricExtents.ToString())
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -153,7 +153,7 @@ Public Class MakerLibTests
 
         Assert.Contains("Objekte geändert: 1", printed)
         Assert.All(Model(Of Line, ResultBuffer)(Function(l) l.XData), Sub(x) Assert.Null(x))
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -192,7 +192,7 @@ Public Class MakerLibTests
         Assert.Contains("1 Objekte abgefragt", printed)
         Assert.Equal({"Kanal"}, Model(Of Entity, String)(Function(e) e.Layer))
         Assert.Contains(ModalTexts, Function(t) t.Contains("Bitte Zeichung mit Speichern beenden"))
-        host.Quit()
+        StopPlugIn(host)
         IO.File.Delete(source)
     End Sub
 
@@ -204,7 +204,7 @@ Public Class MakerLibTests
         RunMenuItem(host, "OOCTempGeomFollowLine", "25,21", "61,45", "")
 
         Assert.Equal({"25,20 40,20 60,20 60,45"}, Model(Of Polyline, String)(AddressOf Vertices))
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -215,7 +215,7 @@ Public Class MakerLibTests
         RunMenuItem(host, "OOCTempGeomClosedPoly")
 
         Assert.Contains("Funktion in OoC basierend auf BricsCAD (noch) nicht unterstützt", output.ToString())
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -248,7 +248,7 @@ Public Class MakerLibTests
         Assert.Empty(Model(Of BlockReference, Point3d)(Function(b) b.Position))
         Assert.Equal({"(10,5,0)-(12,5,0)", "(20,5,0)-(22,5,0)"}, Model(Of Line, String)(Function(l) l.StartPoint.ToString() & "-" & l.EndPoint.ToString()).OrderBy(Function(s) s).ToArray())
         Assert.Equal({"S10", "S20"}, Model(Of DBText, String)(Function(t) t.TextString).OrderBy(Function(s) s).ToArray())
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     ' ---------------- the rules they rest on ----------------
@@ -262,7 +262,7 @@ Public Class MakerLibTests
 
         Assert.Contains("5,0.6 15,0", Model(Of Polyline, String)(AddressOf Vertices))
         Assert.Equal({"(15,0.4,0)"}, Model(Of DBPoint, String)(Function(p) p.Position.ToString()))
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -277,7 +277,7 @@ Public Class MakerLibTests
         Assert.Equal(-outerSign, islandSign)
         Assert.Equal(12 * 12, CType(outer.GetOffsetCurves(outerSign)(0), Curve).Area, 6)
         Assert.Equal(5 * 5, CType(island.GetOffsetCurves(islandSign)(0), Curve).Area, 6)
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -306,7 +306,7 @@ Public Class MakerLibTests
 
         Assert.Equal({lines(0).ObjectId}, gis.Cast(Of ObjectId)().ToArray())
         Assert.Equal({lines(0).ObjectId, lines(1).ObjectId}, anyOoc.Cast(Of ObjectId)().ToArray())
-        host.Quit()
+        StopPlugIn(host)
     End Sub
 
 End Class

@@ -17,11 +17,17 @@ Public Module PlugInStart
 
     Private WithEvents ModalWatch As Timer
 
+    ''' <summary>The host of the last StartPlugIn until StopPlugIn.</summary>
+    Private Running As CadHost.Host
+
     Private ReadOnly SettingsFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "TORTERIOOOC.Tests-" & Diagnostics.Process.GetCurrentProcess().Id)
 
     ''' <summary>The host with the plug-in started on a new drawing, or on the drawing file named.
     ''' Command-line output goes to host.Output (a StringWriter).</summary>
     Public Function StartPlugIn(Optional drawingFileName As String = Nothing) As CadHost.Host
+        ' A host process starts without the plug-in: a start that its test left loaded (it failed
+        ' before its StopPlugIn) is stopped first.
+        If Running IsNot Nothing Then StopPlugIn(Running)
         AnswerModal = Nothing
         ModalTexts.Clear()
         ' A timer ticks in the message loops of the thread that made it: one for this test's thread.
@@ -31,6 +37,7 @@ Public Module PlugInStart
         ' under XDG_DATA_HOME), so that each run starts from the settings' defaults.
         If Environment.GetEnvironmentVariable("XDG_DATA_HOME") <> SettingsFolder Then Environment.SetEnvironmentVariable("XDG_DATA_HOME", SettingsFolder)
         Dim host = CadHost.Host.Create(drawingFileName)
+        Running = host
         host.Output = New IO.StringWriter()
         Dim asm = GetType(OOC_UiMain).Assembly
         host.RegisterPlugInCommands(asm)
@@ -60,11 +67,17 @@ Public Module PlugInStart
         Return host
     End Function
 
-    ''' <summary>Unloads the plug-in (its command OOCUnLoad) and ends the host. The controls that the
-    ''' unload disposes but keeps are dropped as a new process would have them, so that the next
-    ''' StartPlugIn builds the palette anew.</summary>
+    ''' <summary>Unloads the plug-in (its command OOCUnLoad; with no drawing left open for the command,
+    ''' the unload that the host's Terminate runs) and ends the host. The controls that the unload
+    ''' disposes but keeps are dropped as a new process would have them, so that the next StartPlugIn
+    ''' builds the palette anew.</summary>
     Public Sub StopPlugIn(host As CadHost.Host)
-        host.RunCommand("OOCUnLoad")
+        Running = Nothing
+        If Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument IsNot Nothing Then
+            host.RunCommand("OOCUnLoad")
+        Else
+            OOC_UiMain.OOCInitialize.myFinalize()
+        End If
         host.Quit()
         For Each name In {"pOOCPalette", "pOOCMainUI", "pOOCDrawingProperties", "pOOCProperties", "pOOCDevEnv"}
             GetType(OOC_UiMain).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
