@@ -24,7 +24,7 @@ Public Class ExchangeTests
 
     ''' <summary>A new empty folder for the test's files.</summary>
     Private Shared Function NewFolder(name As String) As String
-        Dim dir = IO.Path.Combine(IO.Path.GetTempPath(), "ooc_exchange_" & name)
+        Dim dir = TempPath("ooc_exchange_" & name)
         If IO.Directory.Exists(dir) Then IO.Directory.Delete(dir, True)
         IO.Directory.CreateDirectory(dir)
         Return dir

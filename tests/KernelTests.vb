@@ -135,7 +135,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub ConnectingADrawingWithGisObjects_FillsTheKernelWithTheAreaItsIslandAndTheirLabels()
-        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_connect.dxf")
+        Dim file = TempPath("KernelTests_connect.dxf")
         Dim host = Start()
         AssignAreaWithIsland(host)
         Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
@@ -161,7 +161,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub ADrawingOpenedLater_IsConnectedWithItsGisObjects_ClosingItDisconnectsIt()
-        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_open.dxf")
+        Dim file = TempPath("KernelTests_open.dxf")
         Dim host = Start()
         AssignAreaWithIsland(host)
         Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
@@ -335,7 +335,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub RuleFile_TwoRulesAssignTheAreasUnderTheirTexts_ALineNoRuleMatchesStaysAsItIs()
-        Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "KernelTests_rules.cfg")
+        Dim file = TempPath("KernelTests_rules.cfg")
         IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf)
         Dim host = Start()
         Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)

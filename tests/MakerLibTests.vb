@@ -159,7 +159,7 @@ Public Class MakerLibTests
     <Fact>
     Public Sub DwgQuery_CopiesTheObjectsOfTheQueriedDrawing_AndReportsTheirCount()
         Dim host = StartPlugIn()
-        Dim source = IO.Path.Combine(IO.Path.GetTempPath(), "MakerLibTests_query.dxf")
+        Dim source = TempPath("MakerLibTests_query.dxf")
         Using db As New Database(True, True)
             Using tr = db.TransactionManager.StartTransaction()
                 Dim ms = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, db, Teigha.DatabaseServices.OpenMode.ForWrite)

@@ -92,7 +92,7 @@ Public Class PaletteTests
         poly(False, {0, 20, 30, 20})
         ents.AddRange({"0", "TEXT", "8", "TXT", "10", "5", "20", "5", "30", "0", "40", "1", "1", "A1"})
         ents.AddRange({"0", "TEXT", "8", "TXT", "10", "25", "20", "5", "30", "0", "40", "1", "1", "B2"})
-        Dim fileName = IO.Path.Combine(IO.Path.GetTempPath(), "PaletteTests.dxf")
+        Dim fileName = TempPath("PaletteTests.dxf")
         IO.File.WriteAllLines(fileName, {"0", "SECTION", "2", "ENTITIES"}.Concat(ents).Concat({"0", "ENDSEC", "0", "EOF"}))
         Return fileName
     End Function
@@ -332,7 +332,7 @@ Public Class PaletteTests
             Assert.Equal("A1", KernelAttribute(300, wiese1, "Bezeichnung"))
             Assert.Equal("B2", KernelAttribute(300, wiese2, "Bezeichnung"))
 
-            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "PaletteTests.csv")
+            Dim file = TempPath("PaletteTests.csv")
             IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "C3;7" & vbCrLf)
             Dim flaecheBefore = KernelAttribute(300, wiese2, "Flaeche")
             ' the file dialog (Mono's): the file name typed, then Open

@@ -20,7 +20,15 @@ Public Module PlugInStart
     ''' <summary>The host of the last StartPlugIn until StopPlugIn.</summary>
     Private Running As CadHost.Host
 
-    Private ReadOnly SettingsFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "TORTERIOOOC.Tests-" & Diagnostics.Process.GetCurrentProcess().Id)
+    ''' <summary>This test run's own temp folder: test runs of other processes on the machine keep theirs.</summary>
+    Private ReadOnly RunFolder As String = IO.Path.Combine(IO.Path.GetTempPath(), "TORTERIOOOC.Tests-" & Diagnostics.Process.GetCurrentProcess().Id)
+
+    Private ReadOnly SettingsFolder As String = IO.Path.Combine(RunFolder, "settings")
+
+    ''' <summary>The path of the test's file or folder of that name in this test run's temp folder.</summary>
+    Public Function TempPath(name As String) As String
+        Return IO.Path.Combine(IO.Directory.CreateDirectory(RunFolder).FullName, name)
+    End Function
 
     ''' <summary>The host with the plug-in started on a new drawing, or on the drawing file named.
     ''' Command-line output goes to host.Output (a StringWriter).</summary>
