@@ -569,6 +569,11 @@ Namespace Bricscad.EditorInput
         ''' <summary>The entities of the current space (model space, or the layout of CTAB), in the order
         ''' they were made.</summary>
         Private Function SpaceEntities() As List(Of Teigha.DatabaseServices.ObjectId)
+            Return CurrentSpace().Cast(Of Teigha.DatabaseServices.ObjectId)().ToList()
+        End Function
+
+        ''' <summary>The current space: model space, or the layout of CTAB.</summary>
+        Friend Function CurrentSpace() As Teigha.DatabaseServices.BlockTableRecord
             Dim db = Document.Database
             Dim bt = DirectCast(db.BlockTableId.Target, Teigha.DatabaseServices.BlockTable)
             Dim tab = CStr(Document.GetVariable("CTAB"))
@@ -579,7 +584,7 @@ Namespace Bricscad.EditorInput
                 If String.Equals(DirectCast(btr.LayoutId.Target, Teigha.DatabaseServices.Layout).LayoutName, tab, StringComparison.OrdinalIgnoreCase) Then space = btr
             Next
             If space Is Nothing Then space = DirectCast(bt(Teigha.DatabaseServices.BlockTableRecord.ModelSpace).Target, Teigha.DatabaseServices.BlockTableRecord)
-            Return space.Cast(Of Teigha.DatabaseServices.ObjectId)().ToList()
+            Return space
         End Function
 
         ''' <summary>True for a live entity of the space that passes the filter, is visible and not on a
@@ -656,6 +661,17 @@ Namespace Bricscad.EditorInput
                 If Usable(ids(i), filter, False) Then Return ids(i)
             Next
             Return Teigha.DatabaseServices.ObjectId.Null
+        End Function
+
+        ''' <summary>The boundary around the seed point (world), as BPOLY finds it: from the curves of the
+        ''' current space that are visible in the current view (see CadHost.BoundarySet). New closed
+        ''' polylines, not in the drawing: the outer boundary, then (detectIslands) the islands in it;
+        ''' empty when no closed boundary holds the point.</summary>
+        Public Function TraceBoundary(seedPoint As Teigha.Geometry.Point3d, detectIslands As Boolean) As Teigha.DatabaseServices.DBObjectCollection
+            Dim screen = DirectCast(Bricscad.ApplicationServices.Application.GetApplicationVariable("SCREENSIZE"), Teigha.Geometry.Point2d)
+            Dim inView = InBox(PointToWorld(New System.Drawing.Point(0, 0)), PointToWorld(New System.Drawing.Point(CInt(screen.X), CInt(screen.Y))), True, Nothing)
+            Dim curves = inView.Select(Function(id) TryCast(id.Target, Teigha.DatabaseServices.Curve)).Where(Function(c) c IsNot Nothing)
+            Return New CadHost.BoundarySet(curves).Trace(seedPoint, detectIslands)
         End Function
 
         ' ---------------- the view ----------------

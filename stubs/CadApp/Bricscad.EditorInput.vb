@@ -28,9 +28,13 @@ Namespace Bricscad.EditorInput
             _names.Add(globalAndLocalName)
         End Sub
 
-        ''' <summary>The keyword typed (the whole name, or an unambiguous start of it, in any case);
-        ''' Nothing when the text names none.</summary>
+        ''' <summary>The keyword that Enter answers at GetKeywords (shown as the prompt's default).</summary>
+        Public Property [Default] As String
+
+        ''' <summary>The keyword typed (the whole name, or an unambiguous start of it, in any case; a
+        ''' leading "_" asks for the global name); Nothing when the text names none.</summary>
         Friend Function Match(text As String) As String
+            If text IsNot Nothing AndAlso text.StartsWith("_") Then text = text.Substring(1)
             If String.IsNullOrEmpty(text) Then Return Nothing
             For Each name In _names
                 If String.Equals(name, text, StringComparison.OrdinalIgnoreCase) Then Return name
@@ -414,9 +418,10 @@ Namespace Bricscad.EditorInput
 
         Public Function GetKeywords(options As PromptKeywordOptions) As PromptResult
             Do
-                Dim line = Ask(options.PromptText(Nothing), False)
+                Dim line = Ask(options.PromptText(If(String.IsNullOrEmpty(options.Keywords.Default), Nothing, options.Keywords.Default)), False)
                 If line Is Nothing Then Return New PromptResult(PromptStatus.Cancel, "")
                 If line.Length = 0 Then
+                    If Not String.IsNullOrEmpty(options.Keywords.Default) Then Return New PromptResult(PromptStatus.OK, options.Keywords.Default)
                     If options.AllowNone Then Return New PromptResult(PromptStatus.None, "")
                 Else
                     Dim keyword = options.Keywords.Match(line)

@@ -1,10 +1,11 @@
 ' Stand-in for the CAD host's own (built-in) commands that the plug-in sends or follows, and that a user of
 ' the stand-in needs to edit drawings: REDRAW, REGEN, REGENALL (there is no screen: they change nothing);
-' the editing commands MOVE, COPY, ERASE, ROTATE, SCALE, STRETCH and UNDO; the drawing commands NEW, OPEN,
-' CLOSE, QSAVE and SAVEAS. The host registers them as its own before any plug-in (see Host); they run
-' like any command (command events, pick-first set, document lock) and prompt as the host does with
-' FILEDIA=0. The edits run in one transaction each, so that the database raises ObjectModified,
-' ObjectAppended and ObjectErased as the real edits do, and UNDO takes the last command's changes back.
+' the editing commands MOVE, COPY, ERASE, ROTATE, SCALE, STRETCH and UNDO; BPOLY (boundary polylines
+' around internal points); the drawing commands NEW, OPEN, CLOSE, QSAVE and SAVEAS. The host registers them
+' as its own before any plug-in (see Host); they run like any command (command events, pick-first set,
+' document lock) and prompt as the host does with FILEDIA=0. The edits run in one transaction each, so
+' that the database raises ObjectModified, ObjectAppended and ObjectErased as the real edits do, and UNDO
+' takes the last command's changes back.
 Namespace CadHost
 
     Friend NotInheritable Class BuiltInCommands
@@ -207,6 +208,58 @@ Namespace CadHost
                 End If
                 ed.WriteMessage(name & vbLf)
             Next
+        End Sub
+
+        ' ---------------- boundaries ----------------
+
+        ''' <summary>BPOLY: internal points, one a prompt until Enter; each makes the closed polylines of the
+        ''' boundary around it (Editor.TraceBoundary) in the current space, on the current layer. Advanced
+        ''' leads to the options: Island detection (asked Yes/No; on at the start of the command: the
+        ''' islands in the area get polylines of their own), eXit back to the points.</summary>
+        <Teigha.Runtime.CommandMethod("BPOLY")>
+        Friend Shared Sub BoundaryPolylines()
+            Dim ed = Doc.Editor
+            Dim islands = True
+            Do
+                Dim pointOptions As New Bricscad.EditorInput.PromptPointOptions("Pick internal point or") With {.AllowNone = True}
+                pointOptions.Keywords.Add("Advanced")
+                Dim r = ed.GetPoint(pointOptions)
+                If r.Status = Bricscad.EditorInput.PromptStatus.Keyword Then
+                    Do
+                        Dim optionPrompt As New Bricscad.EditorInput.PromptKeywordOptions("Enter an option")
+                        optionPrompt.Keywords.Add("Island")
+                        optionPrompt.Keywords.Add("eXit")
+                        optionPrompt.Keywords.Default = "eXit"
+                        Dim o = ed.GetKeywords(optionPrompt)
+                        If o.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
+                        If o.StringResult = "eXit" Then Exit Do
+                        Dim islandPrompt As New Bricscad.EditorInput.PromptKeywordOptions("Do you want island detection?")
+                        islandPrompt.Keywords.Add("Yes")
+                        islandPrompt.Keywords.Add("No")
+                        islandPrompt.Keywords.Default = If(islands, "Yes", "No")
+                        Dim yesNo = ed.GetKeywords(islandPrompt)
+                        If yesNo.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
+                        islands = yesNo.StringResult = "Yes"
+                    Loop
+                    Continue Do
+                End If
+                If r.Status <> Bricscad.EditorInput.PromptStatus.OK Then Return
+                Dim boundary = ed.TraceBoundary(r.Value.TransformBy(ed.CurrentUserCoordinateSystem), islands)
+                If boundary.Count = 0 Then
+                    ed.WriteMessage("No closed boundary found around the point." & vbLf)
+                    Continue Do
+                End If
+                Using tr = Doc.Database.TransactionManager.StartTransaction()
+                    Dim space = CType(tr.GetObject(ed.CurrentSpace().ObjectId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTableRecord)
+                    For Each pl As Teigha.DatabaseServices.Entity In boundary
+                        pl.SetDatabaseDefaults()
+                        space.AppendEntity(pl)
+                        tr.AddNewlyCreatedDBObject(pl, True)
+                    Next
+                    tr.Commit()
+                End Using
+                ed.WriteMessage("BPOLY created " & boundary.Count & If(boundary.Count = 1, " polyline", " polylines") & vbLf)
+            Loop
         End Sub
 
         ' ---------------- drawings ----------------

@@ -176,10 +176,6 @@ Namespace TORTERIO.TORTERIOAcadConn
             Return GeometryFactory.CreateLineString(pts.Select(Function(p) New NetTopologySuite.Geometries.Coordinate(p.X, p.Y)).ToArray())
         End Function
 
-        Friend Function ToPoint3dList(Coords As IEnumerable(Of NetTopologySuite.Geometries.Coordinate), Z As Double) As List(Of Teigha.Geometry.Point3d)
-            Return Coords.Select(Function(c) New Teigha.Geometry.Point3d(c.X, c.Y, Z)).ToList()
-        End Function
-
     End Module
 
 End Namespace

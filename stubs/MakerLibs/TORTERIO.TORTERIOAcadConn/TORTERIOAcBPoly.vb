@@ -1,7 +1,7 @@
 ' Stand-in for the maker's boundary library (TORTERIO.TORTERIOAcadConn.TORTERIOAcBPoly): finds the closed
 ' outline around a picked point from the line work in the current view. The line work is noded and
-' cut into faces with NetTopologySuite; the outline is the outer ring of the face around the point
-' (islands inside it are not looked for).
+' cut into faces by the host's boundary engine (CadHost.BoundarySet, the one behind BPOLY); the outline
+' is the outer ring of the face around the point (islands inside it are not looked for).
 Namespace TORTERIO.TORTERIOAcadConn
 
     Public NotInheritable Class TORTERIOAcBPoly
@@ -12,18 +12,18 @@ Namespace TORTERIO.TORTERIOAcadConn
         ''' <summary>The prepared boundary segments of a base selection: the faces they enclose.</summary>
         Public Class BPolyData
 
-            Friend Faces As List(Of NetTopologySuite.Geometries.Polygon)
+            Friend Boundaries As CadHost.BoundarySet
 
             ''' <summary>True when the segments are prepared for findOutline.</summary>
             Public ReadOnly Property isReady As Boolean
                 Get
-                    Return Faces IsNot Nothing
+                    Return Boundaries IsNot Nothing
                 End Get
             End Property
 
             ''' <summary>Releases the prepared data.</summary>
             Public Sub myFinalize()
-                Faces = Nothing
+                Boundaries = Nothing
             End Sub
 
         End Class
@@ -70,19 +70,14 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>Prepares the boundary segments of the selected curves: noded where they cross, cut into faces.</summary>
         Public Shared Function prepareBaseSelection(AcadDoc As Bricscad.ApplicationServices.Document, TrAct As Teigha.DatabaseServices.Transaction, Ids As Teigha.DatabaseServices.ObjectIdCollection) As BPolyData
-            Dim lines As New List(Of NetTopologySuite.Geometries.Geometry)
+            Dim curves As New List(Of Teigha.DatabaseServices.Curve)
             For Each id As Teigha.DatabaseServices.ObjectId In Ids
                 Dim c = TryCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Curve)
-                If c Is Nothing Then Continue For
-                Dim ls = StandInHelpers.ToLineString(c)
-                If ls IsNot Nothing Then lines.Add(ls)
+                If c IsNot Nothing Then curves.Add(c)
             Next
             Dim data As New BPolyData()
-            If lines.Count = 0 Then Return data
-            Dim noded = NetTopologySuite.Operation.Union.UnaryUnionOp.Union(lines)
-            Dim polygonizer As New NetTopologySuite.Operation.Polygonize.Polygonizer()
-            polygonizer.Add(noded)
-            data.Faces = polygonizer.GetPolygons().OfType(Of NetTopologySuite.Geometries.Polygon)().ToList()
+            If curves.Count = 0 Then Return data
+            data.Boundaries = New CadHost.BoundarySet(curves)
             Return data
         End Function
 
@@ -104,11 +99,10 @@ Namespace TORTERIO.TORTERIOAcadConn
         ''' </summary>
         Public Shared Function findOutline(AcadDoc As Bricscad.ApplicationServices.Document, TrAct As Teigha.DatabaseServices.Transaction, InnerPnt As Teigha.Geometry.Point3d, Data As BPolyData) As Teigha.DatabaseServices.Curve
             If Data Is Nothing OrElse Not Data.isReady OrElse Double.IsNaN(InnerPnt.X) OrElse Double.IsNaN(InnerPnt.Y) Then Return Nothing
-            Dim pnt = StandInHelpers.GeometryFactory.CreatePoint(New NetTopologySuite.Geometries.Coordinate(InnerPnt.X, InnerPnt.Y))
-            Dim face = Data.Faces.Where(Function(f) f.Contains(pnt)).OrderBy(Function(f) f.Area).FirstOrDefault()
-            If face Is Nothing Then Return Nothing
             Dim z As Double = If(Double.IsNaN(InnerPnt.Z), 0.0, InnerPnt.Z)
-            Return StandInHelpers.PolylineFromPoints(StandInHelpers.ToPoint3dList(face.ExteriorRing.Coordinates, z), True)
+            Dim outline = Data.Boundaries.Trace(New Teigha.Geometry.Point3d(InnerPnt.X, InnerPnt.Y, z), False)
+            If outline.Count = 0 Then Return Nothing
+            Return CType(outline(0), Teigha.DatabaseServices.Curve)
         End Function
 
     End Class
