@@ -92,7 +92,7 @@ Public Class PaletteTests
         poly(False, {0, 20, 30, 20})
         ents.AddRange({"0", "TEXT", "8", "TXT", "10", "5", "20", "5", "30", "0", "40", "1", "1", "A1"})
         ents.AddRange({"0", "TEXT", "8", "TXT", "10", "25", "20", "5", "30", "0", "40", "1", "1", "B2"})
-        Dim fileName = IO.Path.Combine(IO.Path.GetTempPath(), "PaletteTests.dxf")
+        Dim fileName = TempPath("PaletteTests.dxf")
         IO.File.WriteAllLines(fileName, {"0", "SECTION", "2", "ENTITIES"}.Concat(ents).Concat({"0", "ENDSEC", "0", "EOF"}))
         Return fileName
     End Function
@@ -257,8 +257,13 @@ Public Class PaletteTests
             Click(host, "OOCTempGeomCenterLine", Nothing, "20,5", "20,5")
             Assert.Equal(tempLayer, Ent(added(before).Single()).Layer)
             TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc).ActiveLayer = TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc).Layers.Item("0")
-            Click(host, "OOCTempGeomGPoly", Nothing)
+            before = ModelSpaceIds()
+            Click(host, "OOCTempGeomGPoly", Nothing, "5,5", "")
             Assert.Equal(tempLayer, TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(doc).ActiveLayer.Name)
+            ' the outline around the point without the island in it (island detection off)
+            Dim boundary = CType(Ent(added(before).Single()), Teigha.DatabaseServices.Polyline)
+            Assert.Equal(tempLayer, boundary.Layer)
+            Assert.Equal(100.0, boundary.Area, 6)
             Assert.Contains("(noch) nicht unterstützt", Click(host, "OOCTempGeomClosedPoly", Nothing))
             before = ModelSpaceIds()
             Click(host, "OOCTempGeomFollowLine", Nothing, "0,20", "15,20", "ESC")
@@ -332,7 +337,7 @@ Public Class PaletteTests
             Assert.Equal("A1", KernelAttribute(300, wiese1, "Bezeichnung"))
             Assert.Equal("B2", KernelAttribute(300, wiese2, "Bezeichnung"))
 
-            Dim file = IO.Path.Combine(IO.Path.GetTempPath(), "PaletteTests.csv")
+            Dim file = TempPath("PaletteTests.csv")
             IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "C3;7" & vbCrLf)
             Dim flaecheBefore = KernelAttribute(300, wiese2, "Flaeche")
             ' the file dialog (Mono's): the file name typed, then Open
