@@ -168,6 +168,14 @@ Public Class ExchangeTests
         Return ent.Handle.ToString()
     End Function
 
+    Private Shared Function Polyline2d(ParamArray xy As Double()) As Teigha.DatabaseServices.Polyline
+        Dim pl As New Teigha.DatabaseServices.Polyline()
+        For i = 0 To xy.Length - 1 Step 2
+            pl.AddVertexAt(pl.NumberOfVertices, New Teigha.Geometry.Point2d(xy(i), xy(i + 1)), 0, 0, 0)
+        Next
+        Return pl
+    End Function
+
     Private Shared Function Square2d(x As Double, y As Double, size As Double) As Teigha.DatabaseServices.Polyline
         Dim pl As New Teigha.DatabaseServices.Polyline()
         For Each p In {New Teigha.Geometry.Point2d(x, y), New Teigha.Geometry.Point2d(x + size, y), New Teigha.Geometry.Point2d(x + size, y + size), New Teigha.Geometry.Point2d(x, y + size)}
@@ -375,6 +383,59 @@ Public Class ExchangeTests
             Assert.Equal(objs.Select(Function(o) o.Name), lines.Skip(1).Select(Function(l) l("TEXT")))
             Assert.Equal(objs.Select(Function(o) o.ID.ToString()), lines.Skip(1).Select(Function(l) l("OOCOBJIDS")))
         End Using
+    End Sub
+
+    ''' <summary>Runs the statement on the database file, its values as the parameters @p0, @p1, ….</summary>
+    Private Shared Sub SqlExecute(dbFile As String, sql As String, ParamArray values As Object())
+        Using conn = CType(Activator.CreateInstance(Type.GetType("Mono.Data.Sqlite.SqliteConnection, Mono.Data.Sqlite", True), "Data Source=" & dbFile), Data.Common.DbConnection), cmd = conn.CreateCommand()
+            conn.Open()
+            cmd.CommandText = sql
+            For i = 0 To values.Length - 1
+                Dim p = cmd.CreateParameter()
+                p.ParameterName = "@p" & i
+                p.Value = values(i)
+                cmd.Parameters.Add(p)
+            Next
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StmkLtgKnickpunkteExport_WritesTheInnerVerticesOfEachSewerBesideTheDrawing()
+        Dim dir = NewFolder("knickpunkte")
+        ' its own configuration: the example's (with its blocks) and a line theme 800000001 of sewers with their number
+        Dim example = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(OOC_UiMain).Assembly.Location), "..", "..", "TORTERIOOoC", "Config")
+        Dim config = IO.Path.Combine(dir, "Config", "OOCConfig.sqlite")
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "Config", "Blocks"))
+        IO.File.Copy(IO.Path.Combine(example, "OOCConfig.sqlite"), config)
+        For Each block In IO.Directory.GetFiles(IO.Path.Combine(example, "Blocks"))
+            IO.File.Copy(block, IO.Path.Combine(dir, "Config", "Blocks", IO.Path.GetFileName(block)))
+        Next
+        SqlExecute(config, "INSERT INTO OOCTheme (ID, Name, Description, DefThemeTypeVID, OOCLayerName) VALUES (@p0, @p1, @p1, 2, @p2)", 800000001, "Haltungen", "OOC_HALTUNGEN")
+        SqlExecute(config, "INSERT INTO OOCObject (ID, ThemeVID, Name, Description) VALUES (@p0, @p1, @p2, @p2)", 800000101, 800000001, "Haltung")
+        SqlExecute(config, "INSERT INTO OOCAttribute (ID, ObjectVID, Name, Description, AttTypeVID) VALUES (@p0, @p1, @p2, @p2, 1)", 800000001, 800000101, "HaltungNr")
+        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+        Dim exampleConfig As String = settings.OOCConfigDatabaseName
+        settings.OOCConfigDatabaseName = config
+        Try
+            Dim host = StartPlugIn(NewDrawingFile(dir))
+            AddToModelSpace(Polyline2d(0, 0, 10, 0, 10, 10, 20, 10))
+            AnswerModal = Sub(f)
+                              Dim grid = Controls(f).OfType(Of PropertyGrid)().First()
+                              System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)("HaltungNr").SetValue(grid.SelectedObject, "H7")
+                              Controls(f).OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+                          End Sub
+            Controls(OOC_UiMain.OOCMainUI).OfType(Of ComboBox)().First(Function(c) c.Name = "CBO_ActionType").SelectedItem = "Zuweisen (CAD-Objekt)"
+            host.TypeAhead("5,5")
+            GetType(TreeView).GetMethod("OnItemDrag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Controls(OOC_UiMain.OOCMainUI).OfType(Of TreeView)().First(Function(t) t.Name = "TREE_OOCObjectStructure"), {New ItemDragEventArgs(MouseButtons.Left, OOC_UiMain.OOCConfigData.OOCObjectColl("800000101").Node)})
+            host.RunCommand("", "5,0", "")
+
+            host.RunCommand("OOCStmkLtgKnickpunkteExport")
+        Finally
+            settings.OOCConfigDatabaseName = exampleConfig
+        End Try
+
+        Assert.Equal("H7,1,10.000,0.000" & vbNewLine & "H7,2,10.000,10.000" & vbNewLine, IO.File.ReadAllText(IO.Path.Combine(dir, "knickpunkte.txt")))
     End Sub
 
 End Class
