@@ -217,20 +217,19 @@ Partial Public Class OOCDocCommands
                             ' layout. Each is counted separately.
                             If onePrint.isForRasterOut = True Then
                                 ' This takes the drawing's folder, for example "C:\Proj" from
-                                ' "C:\Proj\net.dwg". Every "<DwgDir>" in the setting is then
-                                ' replaced with it, ignoring case.
-                                Dim TiffFileName As String = Left(acDoc.Name, acDoc.Name.LastIndexOf("\"))
+                                ' "C:\Proj\net.dwg" (by the system's separator). Every "<DwgDir>"
+                                ' in the setting is then replaced with it, ignoring case.
+                                Dim TiffFileName As String = IO.Path.GetDirectoryName(acDoc.Name)
                                 TiffFileName = Replace(My.Settings.OOCMBPlot_TiffOutDir, "<DwgDir>", TiffFileName, 1, -1, CompareMethod.Text)
                                 If My.Computer.FileSystem.DirectoryExists(TiffFileName) = False Then
                                     My.Computer.FileSystem.CreateDirectory(TiffFileName)
                                 End If
 
-                                ' Mid is 1-based while LastIndexOf is 0-based, so +2 starts
-                                ' just after the backslash. For example, "C:\Proj\net.dwg"
-                                ' gives "net.dwg". The next line cuts the last four
-                                ' characters, which assumes a three-letter extension, and
-                                ' appends the sheet number, giving "net_12".
-                                Dim TiffZeichName As String = Mid(acDoc.Name, acDoc.Name.LastIndexOf("\") + 2)
+                                ' The drawing's file name: "C:\Proj\net.dwg" gives "net.dwg".
+                                ' The next line cuts the last four characters, which assumes a
+                                ' three-letter extension, and appends the sheet number, giving
+                                ' "net_12".
+                                Dim TiffZeichName As String = IO.Path.GetFileName(acDoc.Name)
                                 TiffZeichName = Left(TiffZeichName, TiffZeichName.Length - 4) & "_" & onePrint.MblNr
 
                                 Dim FullPfadName As String = My.Computer.FileSystem.CombinePath(TiffFileName, TiffZeichName)

@@ -96,6 +96,14 @@ Public Class ExchangeTests
         Return CStr(CType(geom.Attributes("TORTERIOKey_" & name.ToUpper), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
     End Function
 
+    ''' <summary>The types of the model space's entities.</summary>
+    Private Shared Function ModelSpaceTypes() As List(Of Type)
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using tr = doc.TransactionManager.StartTransaction()
+            Return TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, doc.Database).Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(id) tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead).GetType()).ToList()
+        End Using
+    End Function
+
     ''' <summary>The layers of the model space's entities.</summary>
     Private Shared Function ModelSpaceLayers() As List(Of String)
         Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
@@ -436,6 +444,101 @@ Public Class ExchangeTests
         End Try
 
         Assert.Equal("H7,1,10.000,0.000" & vbNewLine & "H7,2,10.000,10.000" & vbNewLine, IO.File.ReadAllText(IO.Path.Combine(dir, "knickpunkte.txt")))
+    End Sub
+
+    ''' <summary>The drawing with sheets (tests/Drawings/PlotSheets.dxf) as plan.dwg in the folder. Its model
+    ''' space: the sheet blocks SCHACHTBLATT (40 x 40, the attribute SCHACHTID and a photo slot IMG01) of the
+    ''' manholes S1 at 0,0 and S2 at 100,0, and the sheets MBL 1/1 (raster and layout) at 0,100 and 2/1
+    ''' (layout) at 40,100. Its layouts, each with its paper viewport and a model viewport: "Schacht" (plot
+    ''' configuration "DWG to PDF.pc3") and "Blatt" (none; a title block whose attribute's tag computes the
+    ''' sheet's title).</summary>
+    Private Shared Function SheetsDrawing(dir As String) As String
+        Dim fileName = IO.Path.Combine(dir, "plan.dwg")
+        IO.File.Copy(IO.Path.Combine(IO.Path.GetDirectoryName(GetType(ExchangeTests).Assembly.Location), "Drawings", "PlotSheets.dxf"), fileName)
+        Return fileName
+    End Function
+
+    ''' <summary>The texts of the attributes of the model space's block references at the point, "TAG=text".</summary>
+    Private Shared Function AttributesAt(x As Double, y As Double) As List(Of String)
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using tr = doc.TransactionManager.StartTransaction()
+            Dim br = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, doc.Database).Cast(Of Teigha.DatabaseServices.ObjectId)().
+                Select(Function(id) TryCast(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)).
+                First(Function(b) b IsNot Nothing AndAlso b.Position = New Teigha.Geometry.Point3d(x, y, 0))
+            Return br.AttributeCollection.Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(a) CType(tr.GetObject(a, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeReference)).Select(Function(a) a.Tag & "=" & a.TextString).ToList()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub PlotByBlock_PlotsTheLayoutToOneFilePerSheetBlockCentredOnIt_PhotosGoIntoTheSlots_OnlyForDwgToPdf()
+        Dim dir = NewFolder("plotbyblock")
+        Dim photos = IO.Directory.CreateDirectory(IO.Path.Combine(dir, "S1", "JPG_PROTOKOLL")).FullName
+        Using photo As New Drawing.Bitmap(4, 3)
+            photo.Save(IO.Path.Combine(photos, "FOTO1.JPG"), Drawing.Imaging.ImageFormat.Jpeg)
+        End Using
+        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+        Dim host = StartPlugIn(SheetsDrawing(dir))
+        Try
+            ' a layout with another plot configuration: the code's message, nothing plotted
+            Assert.Contains("nur die Plotkonfiguration 'DWG to PDF.PC3' unterstützt", host.RunCommand("OOCPlotByBlock", "40,20", "ALL", "", "SCHACHTID", "Blatt"))
+            Assert.False(IO.Directory.Exists(IO.Path.Combine(dir, "PDF_DOKU")))
+
+            host.RunCommand("OOCPlotByBlock", "40,20", "ALL", "", "SCHACHTID", "Schacht")
+        Finally
+            settings.OOCPlotByBlock_BlockName = ""
+            settings.OOCPlotByBlock_BlockAttributeSchachtID = ""
+            settings.OOCPlotByBlock_LayoutName = ""
+        End Try
+
+        Dim plots = IO.Directory.GetFiles(IO.Path.Combine(dir, "PDF_DOKU")).OrderBy(Function(f) f).ToList()
+        Assert.Equal({"plan_S1.PDF", "plan_S2.PDF"}, plots.Select(Function(f) IO.Path.GetFileName(f)))
+        For Each plot In plots.Zip({"20,20", "120,20"}, Function(f, center) Tuple.Create(IO.File.ReadAllLines(f), center))
+            Assert.Contains("Layout: Schacht", plot.Item1)
+            Assert.Contains("Device: DWG to PDF.pc3", plot.Item1)
+            ' the model viewport (the second) shows the sheet block
+            Assert.Contains(", View: " & plot.Item2 & " height", plot.Item1.Where(Function(l) l.StartsWith("Viewport: ")).ElementAt(1))
+        Next
+        ' the photo of S1 named in its slot; the photo itself is gone after the plot
+        Assert.Contains("IMG01_FILENAME=FOTO1.JPG", AttributesAt(0, 0))
+        Assert.Contains("IMG01_FILENAME=", AttributesAt(100, 0))
+        Assert.DoesNotContain(ModelSpaceTypes(), Function(t) t Is GetType(Teigha.DatabaseServices.RasterImage))
+    End Sub
+
+    <Fact>
+    Public Sub Plot_TheSheetsBecomeLayoutsWithTheirTitles_TheRasterSheetAnImageWithItsWorldFile()
+        Dim dir = NewFolder("plot")
+        Dim host = StartPlugIn(SheetsDrawing(dir))
+        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+        ' the images' folder with this system's separator (the image library gets the name as it is)
+        settings.OOCMBPlot_TiffOutDir = "<DwgDir>/TIFF"
+        Dim answer As String
+        Try
+            answer = host.RunCommand("OOCPlot", "W", "-1,99", "81,141", "")
+        Finally
+            settings.OOCMBPlot_TiffOutDir = "<DwgDir>\TIFF"
+        End Try
+
+        Assert.Contains("RasterFiles:  1 / Layouts: 2 erzeugt", answer)
+        ' each sheet's layout, a copy of "Blatt": its model viewport centred on the sheet, its title computed
+        Dim db = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
+        Using tr = db.TransactionManager.StartTransaction()
+            For Each sheet In {Tuple.Create("Blatt_11", New Teigha.Geometry.Point2d(20, 120), "Blatt 1-1, rechts 2"), Tuple.Create("Blatt_21", New Teigha.Geometry.Point2d(60, 120), "Blatt 2-1, rechts ")}
+                Dim layout = TORTERIO.TORTERIOAcadConn.TORTERIOAcLayout.getLayout(tr, db, sheet.Item1, Teigha.DatabaseServices.OpenMode.ForRead)
+                Dim ents = CType(tr.GetObject(layout.BlockTableRecordId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockTableRecord).Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(id) tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead)).ToList()
+                Assert.Equal(sheet.Item2, ents.OfType(Of Teigha.DatabaseServices.Viewport)().ElementAt(1).ViewCenter)
+                Dim title = CType(tr.GetObject(ents.OfType(Of Teigha.DatabaseServices.BlockReference)().Single().AttributeCollection(0), Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeReference)
+                Assert.Equal(sheet.Item3, title.TextString)
+            Next
+        End Using
+        ' the raster sheet 1/1 (40 x 40 at 0,100) as an image of 80 x 80 pixels with its world file
+        Using image = Drawing.Image.FromFile(IO.Path.Combine(dir, "TIFF", "plan_11.tif"))
+            Assert.Equal(New Drawing.Size(80, 80), image.Size)
+        End Using
+        Dim world = IO.File.ReadAllLines(IO.Path.Combine(dir, "TIFF", "plan_11.tfw")).Select(Function(l) Double.Parse(l, Globalization.CultureInfo.InvariantCulture)).ToArray()
+        Assert.Equal(0.0, world(1))
+        Assert.True(world(0) > 0 AndAlso world(3) = -world(0))
+        Assert.InRange(world(4), 0.0, world(0))
+        Assert.InRange(world(5), 140.0 - world(0), 140.0)
     End Sub
 
 End Class

@@ -61,6 +61,13 @@ Namespace BricscadApp
             Return DirectCast(layouts.GetAt(layoutName).Target, Teigha.DatabaseServices.Layout).PlotConfigurationName
         End Function
 
+        ''' <summary>The viewports of the layout of that name, in the order of its block (its paper viewport first).</summary>
+        Friend Function LayoutViewports(layoutName As String) As List(Of Teigha.DatabaseServices.Viewport)
+            Dim layouts = DirectCast(_database.LayoutDictionaryId.Target, Teigha.DatabaseServices.DBDictionary)
+            Dim space = DirectCast(DirectCast(layouts.GetAt(layoutName).Target, Teigha.DatabaseServices.Layout).BlockTableRecordId.Target, Teigha.DatabaseServices.BlockTableRecord)
+            Return space.Cast(Of Teigha.DatabaseServices.ObjectId)().Where(Function(id) Not id.IsErased).Select(Function(id) id.Target).OfType(Of Teigha.DatabaseServices.Viewport)().ToList()
+        End Function
+
         Public ReadOnly Property Application As AcadApplication Implements IAcadDocument.Application
             Get
                 Return _application

@@ -47,15 +47,16 @@ Namespace BricscadApp
         End Property
     End Class
 
-    ''' <summary>The host's search paths: a list separated by ";" (SupportPath) and the folder of the plotter configurations.</summary>
+    ''' <summary>The host's search paths: a list separated by ";" (SupportPath) and the folder of the plotter
+    ''' configurations (the host's own folder among the user's application data, made when missing).</summary>
     Public Class AcadPreferencesFiles
         Public Property SupportPath As String = ""
-        Public Property PrinterConfigPath As String = ""
+        Public Property PrinterConfigPath As String = IO.Directory.CreateDirectory(IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.LocalApplicationData), "CadHost", "PlotConfig")).FullName
     End Class
 
     ''' <summary>The plot engine of a document. No plot device is rebuilt: a plot writes, at the file
     ''' name asked for, a plain text that records what was asked (layout, device, paper, window, scale,
-    ''' style).</summary>
+    ''' style; of a paper space layout its viewports and their views).</summary>
     Public Class AcadPlot
         Private ReadOnly _document As AcadDocument
 
@@ -88,6 +89,9 @@ Namespace BricscadApp
                 text.AppendLine("PlotHidden: " & c.PlotHidden.ToString())
             Else
                 text.AppendLine("Device: " & _document.LayoutPlotConfigurationName(tab))
+                For Each v In _document.LayoutViewports(tab)
+                    text.AppendLine(String.Format(inv, "Viewport: {0},{1} {2} x {3}, View: {4},{5} height {6}", v.CenterPoint.X, v.CenterPoint.Y, v.Width, v.Height, v.ViewCenter.X, v.ViewCenter.Y, v.ViewHeight))
+                Next
             End If
             IO.File.WriteAllText(plotFile, text.ToString())
             Return True

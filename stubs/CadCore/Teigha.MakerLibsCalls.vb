@@ -226,10 +226,8 @@ Namespace Teigha.DatabaseServices
             Dim newLayout = DirectCast(CreateLayout(newName).Target, Layout)
             DBObject.RunInternal(Sub() newLayout.CopyFrom(layout))
             Dim target = DirectCast(newLayout.BlockTableRecordId.Target, BlockTableRecord)
-            For Each id As ObjectId In DirectCast(layout.BlockTableRecordId.Target, BlockTableRecord)
-                Dim copy = DirectCast(id.Target.Clone(), Entity)
-                DBObject.RunInternal(Sub() target.AppendEntity(copy))
-            Next
+            ' copied with what they own (a block reference's attributes)
+            DbCloner.CloneEntities(layout.Database, DirectCast(layout.BlockTableRecordId.Target, BlockTableRecord).Cast(Of ObjectId)(), layout.Database, target, DuplicateRecordCloning.Ignore, Nothing, Nothing)
         End Sub
 
         ''' <summary>Erases the layout and its paper space block with its entities.</summary>
