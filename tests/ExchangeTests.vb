@@ -22,6 +22,9 @@ Public Class ExchangeTests
 
     Private Shared ReadOnly Gf As New GeometryFactory()
 
+    ''' <summary>The plug-in's settings (My.Settings).</summary>
+    Private Shared ReadOnly Settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+
     ''' <summary>A new empty folder for the test's files.</summary>
     Private Shared Function NewFolder(name As String) As String
         Dim dir = TempPath("ooc_exchange_" & name)
@@ -264,15 +267,14 @@ Public Class ExchangeTests
         Dim dest = IO.Path.Combine(dir, "out")
         IO.Directory.CreateDirectory(templates)
         WriteTemplates(templates)
-        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
-        settings.OOCScalesToShowDefault = "500" ' the new points are shown at 1:500 only
+        Settings.OOCScalesToShowDefault = "500" ' the new points are shown at 1:500 only
         Try
             Dim host = StartWithImportedShapes(dir)
             AnswerModal = FillExchangeDialog(templates, dest, 1000)
 
             RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
         Finally
-            settings.OOCScalesToShowDefault = ""
+            Settings.OOCScalesToShowDefault = ""
         End Try
 
         Assert.Empty(ReadShp(IO.Path.Combine(dest, "BAEUME.SHP")))
@@ -422,9 +424,8 @@ Public Class ExchangeTests
         SqlExecute(config, "INSERT INTO OOCTheme (ID, Name, Description, DefThemeTypeVID, OOCLayerName) VALUES (@p0, @p1, @p1, 2, @p2)", 800000001, "Haltungen", "OOC_HALTUNGEN")
         SqlExecute(config, "INSERT INTO OOCObject (ID, ThemeVID, Name, Description) VALUES (@p0, @p1, @p2, @p2)", 800000101, 800000001, "Haltung")
         SqlExecute(config, "INSERT INTO OOCAttribute (ID, ObjectVID, Name, Description, AttTypeVID) VALUES (@p0, @p1, @p2, @p2, 1)", 800000001, 800000101, "HaltungNr")
-        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
-        Dim exampleConfig As String = settings.OOCConfigDatabaseName
-        settings.OOCConfigDatabaseName = config
+        Dim exampleConfig As String = Settings.OOCConfigDatabaseName
+        Settings.OOCConfigDatabaseName = config
         Try
             Dim host = StartPlugIn(NewDrawingFile(dir))
             AddToModelSpace(Polyline2d(0, 0, 10, 0, 10, 10, 20, 10))
@@ -440,7 +441,7 @@ Public Class ExchangeTests
 
             host.RunCommand("OOCStmkLtgKnickpunkteExport")
         Finally
-            settings.OOCConfigDatabaseName = exampleConfig
+            Settings.OOCConfigDatabaseName = exampleConfig
         End Try
 
         Assert.Equal("H7,1,10.000,0.000" & vbNewLine & "H7,2,10.000,10.000" & vbNewLine, IO.File.ReadAllText(IO.Path.Combine(dir, "knickpunkte.txt")))
@@ -476,7 +477,6 @@ Public Class ExchangeTests
         Using photo As New Drawing.Bitmap(4, 3)
             photo.Save(IO.Path.Combine(photos, "FOTO1.JPG"), Drawing.Imaging.ImageFormat.Jpeg)
         End Using
-        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
         Dim host = StartPlugIn(SheetsDrawing(dir))
         Try
             ' a layout with another plot configuration: the code's message, nothing plotted
@@ -485,9 +485,9 @@ Public Class ExchangeTests
 
             host.RunCommand("OOCPlotByBlock", "40,20", "ALL", "", "SCHACHTID", "Schacht")
         Finally
-            settings.OOCPlotByBlock_BlockName = ""
-            settings.OOCPlotByBlock_BlockAttributeSchachtID = ""
-            settings.OOCPlotByBlock_LayoutName = ""
+            Settings.OOCPlotByBlock_BlockName = ""
+            Settings.OOCPlotByBlock_BlockAttributeSchachtID = ""
+            Settings.OOCPlotByBlock_LayoutName = ""
         End Try
 
         Dim plots = IO.Directory.GetFiles(IO.Path.Combine(dir, "PDF_DOKU")).OrderBy(Function(f) f).ToList()
@@ -508,14 +508,13 @@ Public Class ExchangeTests
     Public Sub Plot_TheSheetsBecomeLayoutsWithTheirTitles_TheRasterSheetAnImageWithItsWorldFile()
         Dim dir = NewFolder("plot")
         Dim host = StartPlugIn(SheetsDrawing(dir))
-        Dim settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
         ' the images' folder with this system's separator (the image library gets the name as it is)
-        settings.OOCMBPlot_TiffOutDir = "<DwgDir>/TIFF"
+        Settings.OOCMBPlot_TiffOutDir = "<DwgDir>/TIFF"
         Dim answer As String
         Try
             answer = host.RunCommand("OOCPlot", "W", "-1,99", "81,141", "")
         Finally
-            settings.OOCMBPlot_TiffOutDir = "<DwgDir>\TIFF"
+            Settings.OOCMBPlot_TiffOutDir = "<DwgDir>\TIFF"
         End Try
 
         Assert.Contains("RasterFiles:  1 / Layouts: 2 erzeugt", answer)
