@@ -35,7 +35,7 @@ Public Module PlugInStart
     Public Function StartPlugIn(Optional drawingFileName As String = Nothing) As CadHost.Host
         ' A host process starts without the plug-in: a start that its test left loaded (it failed
         ' before its StopPlugIn) is stopped first.
-        If Running IsNot Nothing Then StopPlugIn(Running)
+        If Running IsNot Nothing AndAlso OOC_UiMain.OOCMainUI IsNot Nothing Then StopPlugIn(Running)
         AnswerModal = Nothing
         ModalTexts.Clear()
         ' A timer ticks in the message loops of the thread that made it: one for this test's thread.
