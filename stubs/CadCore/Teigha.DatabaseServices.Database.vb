@@ -159,6 +159,26 @@ Namespace Teigha.DatabaseServices
             End Get
         End Property
 
+        ''' <summary>The dictionary of the drawing's materials ("ACAD_MATERIAL" in the named objects
+        ''' dictionary; made when first asked for).</summary>
+        Public ReadOnly Property MaterialDictionaryId As ObjectId
+            Get
+                Return NamedDictionaryId("ACAD_MATERIAL", True)
+            End Get
+        End Property
+
+        ''' <summary>The dictionary of that name in the named objects dictionary: made when missing with
+        ''' create, else Null when missing.</summary>
+        Friend Function NamedDictionaryId(name As String, create As Boolean) As ObjectId
+            If _namedObjectsDictionaryId.IsNull Then Return ObjectId.Null
+            Dim nod = DirectCast(_namedObjectsDictionaryId.Target, DBDictionary)
+            If Not nod.Contains(name) Then
+                If Not create Then Return ObjectId.Null
+                DBObject.RunInternal(Sub() nod.SetAt(name, New DBDictionary()))
+            End If
+            Return nod.GetAt(name)
+        End Function
+
         ''' <summary>The current layer.</summary>
         Public Property Clayer As ObjectId
             Get

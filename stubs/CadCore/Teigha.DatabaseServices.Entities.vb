@@ -1,6 +1,6 @@
 ' Stand-in for the CAD host's other entities the plug-in uses: Hatch (pattern, boundary loops, area),
-' Region (polygon work by NetTopologySuite), PolyFaceMesh with its vertices and faces, RasterImage and the
-' paper space Viewport.
+' Region (polygon work by NetTopologySuite), PolyFaceMesh with its vertices and faces, RasterImage with its
+' definition (RasterImageDef) and the paper space Viewport.
 Namespace Teigha.DatabaseServices
 
     Public Class Hatch
@@ -573,14 +573,63 @@ Namespace Teigha.DatabaseServices
         End Function
     End Class
 
+    ''' <summary>The definition of a raster image: the image file, shared by its placed references.</summary>
+    Public Class RasterImageDef
+        Inherits DBObject
+
+        Private _sourceFileName As String = ""
+
+        Public Sub New()
+        End Sub
+
+        Public Property SourceFileName As String
+            Get
+                Return _sourceFileName
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _sourceFileName = value
+            End Set
+        End Property
+
+        ''' <summary>The drawing's image dictionary ("ACAD_IMAGE_DICT"); Null when it has none yet.</summary>
+        Public Shared Function GetImageDictionary(database As Database) As ObjectId
+            Return database.NamedDictionaryId("ACAD_IMAGE_DICT", False)
+        End Function
+
+        Public Shared Function CreateImageDictionary(database As Database) As ObjectId
+            Return database.NamedDictionaryId("ACAD_IMAGE_DICT", True)
+        End Function
+    End Class
+
     ''' <summary>A placed raster image; of its placement only the vector along its height is kept.</summary>
     Public Class RasterImage
         Inherits Entity
 
         Private _v As Teigha.Geometry.Vector3d = Teigha.Geometry.Vector3d.YAxis
+        Private _imageDefId As ObjectId
 
         Public Sub New()
         End Sub
+
+        Public Property ImageDefId As ObjectId
+            Get
+                Return _imageDefId
+            End Get
+            Set(value As ObjectId)
+                AssertWriteEnabled()
+                _imageDefId = value
+            End Set
+        End Property
+
+        ''' <summary>Places the image: the lower left corner, the vector along its bottom edge (its width)
+        ''' and the one along its left edge (its height). Of these the stand-in keeps the height vector.</summary>
+        Public WriteOnly Property Orientation As Teigha.Geometry.CoordinateSystem3d
+            Set(value As Teigha.Geometry.CoordinateSystem3d)
+                AssertWriteEnabled()
+                _v = value.Yaxis
+            End Set
+        End Property
 
         ''' <summary>The height of the placed image in drawing units.</summary>
         Public ReadOnly Property Height As Double

@@ -1,5 +1,5 @@
 ' Stand-in for the CAD host's Entity (the base of everything drawn: layer, colour, linetype, line weight,
-' visibility, hyperlinks, extents, transform) and Extents3d (an axis-aligned box), with the small plane
+' visibility, material, hyperlinks, extents, transform) and Extents3d (an axis-aligned box), with the small plane
 ' (OCS) helpers the entities share.
 Namespace Teigha.DatabaseServices
 
@@ -13,6 +13,7 @@ Namespace Teigha.DatabaseServices
         Private _lineWeight As LineWeight = LineWeight.ByLayer
         Private _visible As Boolean = True
         Private _transparency As Teigha.Colors.Transparency
+        Private _materialId As ObjectId
         Friend _hyperlinks As New HyperLinkCollection()
 
         Protected Sub New()
@@ -132,6 +133,18 @@ Namespace Teigha.DatabaseServices
             Set(value As Teigha.Colors.Transparency)
                 AssertWriteEnabled()
                 _transparency = value
+            End Set
+        End Property
+
+        ''' <summary>The entity's material (Null: by layer).</summary>
+        Public Property MaterialId As ObjectId
+            Get
+                Return _materialId
+            End Get
+            Set(value As ObjectId)
+                AssertWriteEnabled()
+                If Not value.IsNull AndAlso Not TypeOf value.Target Is Material Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "no material")
+                _materialId = value
             End Set
         End Property
 

@@ -1,6 +1,6 @@
 ' Stand-in for the CAD host's symbol tables (blocks, layers, text styles, linetypes, registered
-' applications) and their records, the dictionaries (DBDictionary, Xrecord), layouts and the draw order
-' table of a block.
+' applications) and their records, the dictionaries (DBDictionary, Xrecord) and the materials kept in one,
+' layouts with the layout manager that makes, clones and deletes them, and the draw order table of a block.
 Namespace Teigha.DatabaseServices
 
     Public MustInherit Class SymbolTable
@@ -339,6 +339,15 @@ Namespace Teigha.DatabaseServices
         End Function
 
         Public Sub MoveToBottom(objectIds As ObjectIdCollection)
+            MoveTo(objectIds, True)
+        End Sub
+
+        Public Sub MoveToTop(objectIds As ObjectIdCollection)
+            MoveTo(objectIds, False)
+        End Sub
+
+        ''' <summary>Puts the objects, in their given order, under (bottom) or over all the others of the block.</summary>
+        Private Sub MoveTo(objectIds As ObjectIdCollection, bottom As Boolean)
             AssertWriteEnabled()
             Dim full = FullOrder()
             Dim moved As New List(Of ObjectId)
@@ -347,8 +356,7 @@ Namespace Teigha.DatabaseServices
                 If Not moved.Contains(id) Then moved.Add(id)
             Next
             full.RemoveAll(Function(id) moved.Contains(id))
-            moved.AddRange(full)
-            _order = moved
+            _order = If(bottom, moved.Concat(full), full.Concat(moved)).ToList()
         End Sub
 
     End Class
@@ -468,6 +476,38 @@ Namespace Teigha.DatabaseServices
         End Property
     End Class
 
+    ''' <summary>A material of the drawing (its name and diffuse colour), kept in the material dictionary.</summary>
+    Public Class Material
+        Inherits DBObject
+
+        Private _name As String = ""
+        Private _diffuseColor As Teigha.Colors.Color = Teigha.Colors.Color.FromColorIndex(Teigha.Colors.ColorMethod.ByLayer, 256)
+
+        Public Sub New()
+        End Sub
+
+        Public Property Name As String
+            Get
+                Return _name
+            End Get
+            Set(value As String)
+                AssertWriteEnabled()
+                _name = value
+            End Set
+        End Property
+
+        ''' <summary>The colour of the lit surface (by layer: the entity's colour).</summary>
+        Public Property DiffuseColor As Teigha.Colors.Color
+            Get
+                Return _diffuseColor
+            End Get
+            Set(value As Teigha.Colors.Color)
+                AssertWriteEnabled()
+                _diffuseColor = value
+            End Set
+        End Property
+    End Class
+
     Public MustInherit Class PlotSettings
         Inherits DBObject
 
@@ -478,6 +518,12 @@ Namespace Teigha.DatabaseServices
                 Return _plotConfigurationName
             End Get
         End Property
+
+        ''' <summary>Takes the plot settings of the other layout or plot settings.</summary>
+        Public Sub CopyFrom(otherObject As DBObject)
+            AssertWriteEnabled()
+            _plotConfigurationName = DirectCast(otherObject, PlotSettings)._plotConfigurationName
+        End Sub
     End Class
 
     ''' <summary>A layout (the model tab or a paper space sheet) and the block that holds its entities.</summary>
@@ -508,6 +554,74 @@ Namespace Teigha.DatabaseServices
                 _blockTableRecordId = value
             End Set
         End Property
+    End Class
+
+    ''' <summary>The layouts of the working database: made, cloned and deleted with their paper space blocks.</summary>
+    Public NotInheritable Class LayoutManager
+        Private Shared ReadOnly s_current As New LayoutManager()
+
+        Private Sub New()
+        End Sub
+
+        Public Shared ReadOnly Property Current As LayoutManager
+            Get
+                Return s_current
+            End Get
+        End Property
+
+        Private Shared ReadOnly Property Db As Database
+            Get
+                Dim d = HostApplicationServices.WorkingDatabase
+                If d Is Nothing Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.NotInDatabase, "no working database")
+                Return d
+            End Get
+        End Property
+
+        ''' <summary>Makes a layout with a paper space block of its own; the layout's id.</summary>
+        Public Function CreateLayout(newLayoutName As String) As ObjectId
+            Dim d = Db
+            Dim layouts = DirectCast(d.LayoutDictionaryId.Target, DBDictionary)
+            If String.IsNullOrEmpty(newLayoutName) OrElse layouts.Contains(newLayoutName) Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.DuplicateRecordName, newLayoutName)
+            Dim bt = DirectCast(d.BlockTableId.Target, BlockTable)
+            Dim n = 0
+            Do While bt.Has(BlockTableRecord.PaperSpace & n.ToString())
+                n += 1
+            Loop
+            Dim btr As New BlockTableRecord() With {.Name = BlockTableRecord.PaperSpace & n.ToString()}
+            Dim layout As New Layout() With {.LayoutName = newLayoutName}
+            DBObject.RunInternal(
+                Sub()
+                    bt.Add(btr)
+                    layouts.SetAt(newLayoutName, layout)
+                End Sub)
+            layout.BlockTableRecordId = btr.ObjectId
+            btr._layoutId = layout.ObjectId
+            Return layout.ObjectId
+        End Function
+
+        ''' <summary>Copies the layout with its entities and plot settings as newName.</summary>
+        Public Sub CloneLayout(layout As Layout, newName As String, tabOrder As Integer)
+            Dim newLayout = DirectCast(CreateLayout(newName).Target, Layout)
+            DBObject.RunInternal(Sub() newLayout.CopyFrom(layout))
+            Dim target = DirectCast(newLayout.BlockTableRecordId.Target, BlockTableRecord)
+            ' copied with what they own (a block reference's attributes)
+            DbCloner.CloneEntities(layout.Database, DirectCast(layout.BlockTableRecordId.Target, BlockTableRecord).Cast(Of ObjectId)(), layout.Database, target, DuplicateRecordCloning.Ignore, Nothing, Nothing)
+        End Sub
+
+        ''' <summary>Erases the layout and its paper space block with its entities.</summary>
+        Public Sub DeleteLayout(layoutName As String)
+            Dim layouts = DirectCast(Db.LayoutDictionaryId.Target, DBDictionary)
+            Dim layout = DirectCast(layouts.GetAt(layoutName).Target, Layout)
+            Dim btr = DirectCast(layout.BlockTableRecordId.Target, BlockTableRecord)
+            DBObject.RunInternal(
+                Sub()
+                    For Each id As ObjectId In btr
+                        id.Target.Erase()
+                    Next
+                    btr.Erase()
+                    layout.Erase()
+                End Sub)
+        End Sub
     End Class
 
 End Namespace

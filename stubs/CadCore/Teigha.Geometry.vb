@@ -255,6 +255,11 @@ Namespace Teigha.Geometry
             _zAxis = zAxis
         End Sub
 
+        ''' <summary>The system with the origin and the X and Y axes (Z is their cross product).</summary>
+        Public Sub New(origin As Point3d, xAxis As Vector3d, yAxis As Vector3d)
+            Me.New(origin, xAxis, yAxis, xAxis.Cross(yAxis))
+        End Sub
+
         Public ReadOnly Property Origin As Point3d
             Get
                 Return _origin
