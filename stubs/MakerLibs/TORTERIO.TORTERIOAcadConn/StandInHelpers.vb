@@ -1,5 +1,5 @@
 ' Helpers shared by the stand-ins of the maker's host libraries (no part of the maker's API): the points
-' of a curve, the host's wildcard matching, and the conversion of curves to NetTopologySuite geometry.
+' of a curve, a polyline through points, and the conversion of curves to NetTopologySuite geometry.
 Namespace TORTERIO.TORTERIOAcadConn
 
     Friend Module StandInHelpers
@@ -67,102 +67,6 @@ Namespace TORTERIO.TORTERIOAcadConn
             If n > 0 Then pl.Elevation = Pts(0).Z
             pl.Closed = Closed
             Return pl
-        End Function
-
-        ' ---------------- the host's wildcards ----------------
-
-        ''' <summary>
-        ''' The host's wildcard matching (as its selection filters and WCMATCH do), without regard to
-        ''' case: comma-separated patterns, of which one must match; a pattern starting with ~ matches
-        ''' what it would not; * any text, ? any character, # a digit, @ a letter, . a character that
-        ''' is neither, [..] one of the characters (ranges a-z, [~..] none of them), ` takes the next
-        ''' character literally.
-        ''' </summary>
-        Friend Function WcMatch(Text As String, Pattern As String) As Boolean
-            If Pattern Is Nothing Then Return False
-            Text = If(Text, "").ToUpperInvariant()
-            For Each part In SplitPatterns(Pattern.ToUpperInvariant())
-                Dim negate = part.StartsWith("~") AndAlso part.Length > 1
-                Dim p = If(negate, part.Substring(1), part)
-                If MatchAt(Text, 0, p, 0) <> negate Then Return True
-            Next
-            Return False
-        End Function
-
-        Private Function SplitPatterns(Pattern As String) As List(Of String)
-            Dim parts As New List(Of String)
-            Dim cur As New Text.StringBuilder()
-            Dim i = 0
-            Do While i < Pattern.Length
-                Dim c = Pattern(i)
-                If c = "`"c AndAlso i + 1 < Pattern.Length Then
-                    cur.Append(c).Append(Pattern(i + 1))
-                    i += 2
-                    Continue Do
-                End If
-                If c = ","c Then
-                    parts.Add(cur.ToString())
-                    cur.Clear()
-                Else
-                    cur.Append(c)
-                End If
-                i += 1
-            Loop
-            parts.Add(cur.ToString())
-            Return parts
-        End Function
-
-        Private Function MatchAt(T As String, ti As Integer, P As String, pi As Integer) As Boolean
-            Do While pi < P.Length
-                Dim c = P(pi)
-                Select Case c
-                    Case "*"c
-                        For k = ti To T.Length
-                            If MatchAt(T, k, P, pi + 1) Then Return True
-                        Next
-                        Return False
-                    Case "["c
-                        Dim close = P.IndexOf("]"c, pi + 1)
-                        If close < 0 OrElse ti >= T.Length Then Return False
-                        Dim cls = P.Substring(pi + 1, close - pi - 1)
-                        Dim neg = cls.StartsWith("~")
-                        If neg Then cls = cls.Substring(1)
-                        Dim hit = False
-                        Dim k2 = 0
-                        Do While k2 < cls.Length
-                            If k2 + 2 < cls.Length AndAlso cls(k2 + 1) = "-"c Then
-                                If T(ti) >= cls(k2) AndAlso T(ti) <= cls(k2 + 2) Then hit = True
-                                k2 += 3
-                            Else
-                                If T(ti) = cls(k2) Then hit = True
-                                k2 += 1
-                            End If
-                        Loop
-                        If hit = neg Then Return False
-                        ti += 1
-                        pi = close + 1
-                        Continue Do
-                End Select
-                If ti >= T.Length Then Return False
-                Dim ch = T(ti)
-                Select Case c
-                    Case "?"c
-                    Case "#"c
-                        If Not Char.IsDigit(ch) Then Return False
-                    Case "@"c
-                        If Not Char.IsLetter(ch) Then Return False
-                    Case "."c
-                        If Char.IsLetterOrDigit(ch) Then Return False
-                    Case "`"c
-                        If pi + 1 >= P.Length OrElse P(pi + 1) <> ch Then Return False
-                        pi += 1
-                    Case Else
-                        If c <> ch Then Return False
-                End Select
-                ti += 1
-                pi += 1
-            Loop
-            Return ti = T.Length
         End Function
 
         ' ---------------- NetTopologySuite ----------------

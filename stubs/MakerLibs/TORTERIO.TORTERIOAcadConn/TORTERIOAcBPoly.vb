@@ -59,9 +59,9 @@ Namespace TORTERIO.TORTERIOAcadConn
             Dim minX = Corners.Min(Function(p) p.X), minY = Corners.Min(Function(p) p.Y)
             Dim maxX = Corners.Max(Function(p) p.X), maxY = Corners.Max(Function(p) p.Y)
             For Each id As Teigha.DatabaseServices.ObjectId In TORTERIOAcTools.getModelSpace(TrAct, AcadDoc.Database)
-                If Not StandInHelpers.WcMatch(id.ObjectClass.DxfName, TypeFilter) Then Continue For
+                If Not CadHost.Wildcards.Match(id.ObjectClass.DxfName, TypeFilter) Then Continue For
                 Dim c = TryCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Curve)
-                If c Is Nothing OrElse Not StandInHelpers.WcMatch(c.Layer, LayerFilter) Then Continue For
+                If c Is Nothing OrElse Not CadHost.Wildcards.Match(c.Layer, LayerFilter) Then Continue For
                 Dim e = c.GeometricExtents
                 If e.MaxPoint.X >= minX AndAlso e.MinPoint.X <= maxX AndAlso e.MaxPoint.Y >= minY AndAlso e.MinPoint.Y <= maxY Then ids.Add(id)
             Next

@@ -92,7 +92,7 @@ Namespace TORTERIO.TORTERIOAcadConn
                 Using tr As Teigha.DatabaseServices.Transaction = src.TransactionManager.StartTransaction()
                     For Each id As Teigha.DatabaseServices.ObjectId In TORTERIOAcTools.getModelSpace(tr, src)
                         Dim ent = TryCast(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity)
-                        If ent Is Nothing OrElse Not StandInHelpers.WcMatch(ent.Layer, If(String.IsNullOrEmpty(LayerFilter), "*", LayerFilter)) Then Continue For
+                        If ent Is Nothing OrElse Not CadHost.Wildcards.Match(ent.Layer, If(String.IsNullOrEmpty(LayerFilter), "*", LayerFilter)) Then Continue For
                         If Window IsNot Nothing Then
                             Dim e = ent.GeometricExtents
                             If e.MaxPoint.X < Window(0) OrElse e.MinPoint.X > Window(2) OrElse e.MaxPoint.Y < Window(1) OrElse e.MinPoint.Y > Window(3) Then Continue For

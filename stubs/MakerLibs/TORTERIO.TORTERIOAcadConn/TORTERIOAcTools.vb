@@ -873,7 +873,7 @@ Namespace TORTERIO.TORTERIOAcadConn
             If ss Is Nothing Then Return ids
             For Each id As Teigha.DatabaseServices.ObjectId In ss.GetObjectIds()
                 Dim br = TryCast(TrAct.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.BlockReference)
-                If br IsNot Nothing AndAlso StandInHelpers.WcMatch(getBlockName(TrAct, br, True), BlockName) Then ids.Add(id)
+                If br IsNot Nothing AndAlso CadHost.Wildcards.Match(getBlockName(TrAct, br, True), BlockName) Then ids.Add(id)
             Next
             Return ids
         End Function
@@ -909,7 +909,7 @@ Namespace TORTERIO.TORTERIOAcadConn
         ''' case); another one is refused and the user asked again. ObjectId.Null on a cancel.
         ''' </summary>
         Public Function selectSingle_byGeomName_asID(TrAct As Teigha.DatabaseServices.Transaction, AcadDoc As Bricscad.ApplicationServices.Document, Prompt As String, GeomName As String) As Teigha.DatabaseServices.ObjectId
-            Return PickEntity(AcadDoc.Editor, Prompt, Function(id) StandInHelpers.WcMatch(id.ObjectClass.DxfName, GeomName))
+            Return PickEntity(AcadDoc.Editor, Prompt, Function(id) CadHost.Wildcards.Match(id.ObjectClass.DxfName, GeomName))
         End Function
 
         ''' <summary>Asks until an entity that passes is picked; ObjectId.Null on a cancel or Enter.</summary>
