@@ -1132,27 +1132,31 @@ Namespace Teigha.DatabaseServices
             _normal = normal
         End Sub
 
-        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
-            AssertWriteEnabled()
-            ' the same rules as for the lightweight polyline
+        ''' <summary>The same geometry as a lightweight polyline, whose rules (transform, offset, join) this one follows.</summary>
+        Private Function AsPolyline() As Polyline
             Dim pl As New Polyline()
             pl.SetGeometry(_points, _bulges, _closed, _elevation, _normal)
+            Return pl
+        End Function
+
+        Private Sub SetGeometry(pl As Polyline)
+            SetGeometry(pl._vertices.Select(Function(v) v.Pt).ToList(), pl._vertices.Select(Function(v) v.Bulge).ToList(), pl.Closed, pl.Elevation, pl.Normal)
+        End Sub
+
+        Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
+            AssertWriteEnabled()
+            Dim pl = AsPolyline()
             pl.TransformBy(transform)
-            _points = pl._vertices.Select(Function(v) v.Pt).ToList()
-            _bulges = pl._vertices.Select(Function(v) v.Bulge).ToList()
-            _elevation = pl.Elevation
-            _normal = pl.Normal
+            SetGeometry(pl)
         End Sub
 
         Friend Overrides Function OffsetCore(dist As Double) As List(Of Curve)
-            Dim pieces = OffsetPieces(PathPieces(_points, _bulges, _closed), _closed, dist)
             Dim r As New List(Of Curve)
-            If pieces.Count = 0 Then Return r
-            Dim pts As New List(Of Teigha.Geometry.Point2d), bulges As New List(Of Double)
-            PiecesToVertices(pieces, _closed, pts, bulges)
-            Dim p As New Polyline2d()
-            p.SetGeometry(pts, bulges, _closed, _elevation, _normal)
-            r.Add(p)
+            For Each pl As Polyline In AsPolyline().OffsetCore(dist)
+                Dim p As New Polyline2d()
+                p.SetGeometry(pl)
+                r.Add(p)
+            Next
             Return r
         End Function
 
@@ -1164,15 +1168,9 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         Friend Overrides Sub JoinCore(others As Entity())
-            Dim plane = New Ocs(_normal)
-            Dim pieces = PathPieces(_points, _bulges, _closed)
-            Dim closed = _closed
-            JoinPieces(pieces, closed, others.Select(Function(e) PiecesInPlane(DirectCast(e, Curve), plane)).ToList())
-            Dim pts As New List(Of Teigha.Geometry.Point2d), bulges As New List(Of Double)
-            PiecesToVertices(pieces, closed, pts, bulges)
-            _points = pts
-            _bulges = bulges
-            _closed = closed
+            Dim pl = AsPolyline()
+            pl.JoinCore(others)
+            SetGeometry(pl)
         End Sub
     End Class
 

@@ -69,6 +69,20 @@ Namespace Teigha.DatabaseServices
         Friend Function BoxArea(c As List(Of Teigha.Geometry.Point3d)) As List(Of List(Of Teigha.Geometry.Point2d))
             Return New List(Of List(Of Teigha.Geometry.Point2d)) From {c.Select(Function(p) New Teigha.Geometry.Point2d(p.X, p.Y)).ToList()}
         End Function
+
+        ''' <summary>Turns a text's plane (normal) and base-line angle (rotation) with the transform; a mirror
+        ''' turns the plane over, so that the text reads mirrored. Answers the scale in the text's plane.</summary>
+        Friend Function TransformFrame(transform As Teigha.Geometry.Matrix3d, ByRef normal As Teigha.Geometry.Vector3d, ByRef rotation As Double) As Double
+            Dim oldOcs As New Ocs(normal)
+            Dim s = UniformScaleInPlane(transform, oldOcs)
+            Dim dir = oldOcs.VectorToWorld(Math.Cos(rotation), Math.Sin(rotation)).TransformBy(transform)
+            Dim n = oldOcs.XAxis.TransformBy(transform).Cross(oldOcs.YAxis.TransformBy(transform)).Normalized()
+            Dim newOcs As New Ocs(n)
+            normal = n
+            rotation = Math.Atan2(dir.Dot(newOcs.YAxis), dir.Dot(newOcs.XAxis))
+            If rotation < 0 Then rotation += 2 * Math.PI
+            Return s
+        End Function
     End Module
 
     ''' <summary>A single-line text.</summary>
@@ -227,12 +241,6 @@ Namespace Teigha.DatabaseServices
             stretchPoints.Add(If(IsDefaultAlignment, _position, _alignmentPoint))
         End Sub
 
-        Friend ReadOnly Property NormalInternal As Teigha.Geometry.Vector3d
-            Get
-                Return _normal
-            End Get
-        End Property
-
         ''' <summary>The corners of the text's box (world).</summary>
         Friend Function BoxCorners() As List(Of Teigha.Geometry.Point3d)
             Dim n = If(_textString, "").Length
@@ -277,20 +285,13 @@ Namespace Teigha.DatabaseServices
             Return BoxArea(BoxCorners())
         End Function
 
-        ''' <summary>Moves, turns and scales the text; a mirror turns its plane over, so that it reads mirrored.</summary>
+        ''' <summary>Moves, turns and scales the text (a mirror: it reads mirrored).</summary>
         Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
             AssertWriteEnabled()
-            Dim oldOcs As New Ocs(_normal)
-            Dim s = UniformScaleInPlane(transform, oldOcs)
-            Dim dir = oldOcs.VectorToWorld(Math.Cos(_rotation), Math.Sin(_rotation)).TransformBy(transform)
-            Dim n = oldOcs.XAxis.TransformBy(transform).Cross(oldOcs.YAxis.TransformBy(transform)).Normalized()
-            Dim newOcs As New Ocs(n)
+            Dim s = TransformFrame(transform, _normal, _rotation)
             _position = _position.TransformBy(transform)
             _alignmentPoint = _alignmentPoint.TransformBy(transform)
             _height *= s
-            _normal = n
-            _rotation = Math.Atan2(dir.Dot(newOcs.YAxis), dir.Dot(newOcs.XAxis))
-            If _rotation < 0 Then _rotation += 2 * Math.PI
         End Sub
     End Class
 
@@ -432,17 +433,10 @@ Namespace Teigha.DatabaseServices
 
         Public Overrides Sub TransformBy(transform As Teigha.Geometry.Matrix3d)
             AssertWriteEnabled()
-            Dim oldOcs As New Ocs(_normal)
-            Dim s = UniformScaleInPlane(transform, oldOcs)
-            Dim dir = oldOcs.VectorToWorld(Math.Cos(_rotation), Math.Sin(_rotation)).TransformBy(transform)
-            Dim n = oldOcs.XAxis.TransformBy(transform).Cross(oldOcs.YAxis.TransformBy(transform)).Normalized()
-            Dim newOcs As New Ocs(n)
+            Dim s = TransformFrame(transform, _normal, _rotation)
             _location = _location.TransformBy(transform)
             _textHeight *= s
             _width *= s
-            _normal = n
-            _rotation = Math.Atan2(dir.Dot(newOcs.YAxis), dir.Dot(newOcs.XAxis))
-            If _rotation < 0 Then _rotation += 2 * Math.PI
         End Sub
 
         Public Sub New()

@@ -395,12 +395,17 @@ Namespace TORTERIO.TORTERIOAcadConn
                 If Not att.Visible Then Continue For
                 parts.Add(TextOf(att))
             Next
-            Dim space = DirectCast(TrAct.GetObject(BlkRef.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTableRecord)
-            For Each o As Teigha.DatabaseServices.DBObject In parts
+            Return AppendToSpace(TrAct, BlkRef.OwnerId, parts)
+        End Function
+
+        ''' <summary>Appends the parts to the space (block) of that id; answers the parts.</summary>
+        Private Function AppendToSpace(TrAct As Teigha.DatabaseServices.Transaction, SpaceId As Teigha.DatabaseServices.ObjectId, Parts As Teigha.DatabaseServices.DBObjectCollection) As Teigha.DatabaseServices.DBObjectCollection
+            Dim space = DirectCast(TrAct.GetObject(SpaceId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTableRecord)
+            For Each o As Teigha.DatabaseServices.DBObject In Parts
                 space.AppendEntity(DirectCast(o, Teigha.DatabaseServices.Entity))
                 TrAct.AddNewlyCreatedDBObject(o, True)
             Next
-            Return parts
+            Return Parts
         End Function
 
         ''' <summary>A text like the attribute (place, size, text, style, layer, colour).</summary>
@@ -436,12 +441,7 @@ Namespace TORTERIO.TORTERIOAcadConn
         Public Function HatchExplode(TrAct As Teigha.DatabaseServices.Transaction, Db As Teigha.DatabaseServices.Database, HatchEnt As Teigha.DatabaseServices.Hatch) As Teigha.DatabaseServices.DBObjectCollection
             Dim parts As New Teigha.DatabaseServices.DBObjectCollection()
             HatchEnt.Explode(parts)
-            Dim space = DirectCast(TrAct.GetObject(HatchEnt.OwnerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTableRecord)
-            For Each o As Teigha.DatabaseServices.DBObject In parts
-                space.AppendEntity(DirectCast(o, Teigha.DatabaseServices.Entity))
-                TrAct.AddNewlyCreatedDBObject(o, True)
-            Next
-            Return parts
+            Return AppendToSpace(TrAct, HatchEnt.OwnerId, parts)
         End Function
 
         ''' <summary>
