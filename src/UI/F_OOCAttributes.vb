@@ -91,17 +91,18 @@ Public Class F_OOCAttributes
 End Class
 
 ''' <summary>
-''' The attributes of an object as text properties of a property grid: values read and written
-''' through the given functions; OOCObjectID only to read.
+''' The attributes of one or more objects as text properties of a property grid (this form's and the
+''' main tab's UC_OOCAttributes): values read and written through the given functions; OOCObjectID, or
+''' with AllReadOnly every attribute, only to read.
 ''' </summary>
 Friend Class OOCAttributeValueSet
     Inherits System.ComponentModel.CustomTypeDescriptor
 
     Private ReadOnly pProps As New System.ComponentModel.PropertyDescriptorCollection(Nothing)
 
-    Public Sub New(ByVal Names As IEnumerable(Of String), ByVal Getter As Func(Of String, String), ByVal Setter As Action(Of String, String))
+    Public Sub New(ByVal Names As IEnumerable(Of String), ByVal Getter As Func(Of String, String), ByVal Setter As Action(Of String, String), Optional ByVal AllReadOnly As Boolean = False)
         For Each tName As String In Names
-            pProps.Add(New ValueProperty(tName, Getter, Setter))
+            pProps.Add(New ValueProperty(tName, Getter, Setter, AllReadOnly OrElse tName = "OOCObjectID"))
         Next
     End Sub
 
@@ -122,11 +123,13 @@ Friend Class OOCAttributeValueSet
 
         Private ReadOnly pGetter As Func(Of String, String)
         Private ReadOnly pSetter As Action(Of String, String)
+        Private ReadOnly pReadOnly As Boolean
 
-        Public Sub New(ByVal Name As String, ByVal Getter As Func(Of String, String), ByVal Setter As Action(Of String, String))
+        Public Sub New(ByVal Name As String, ByVal Getter As Func(Of String, String), ByVal Setter As Action(Of String, String), ByVal IsReadOnly As Boolean)
             MyBase.New(Name, New System.Attribute() {New System.ComponentModel.CategoryAttribute("OOC-Attribute")})
             pGetter = Getter
             pSetter = Setter
+            pReadOnly = IsReadOnly
         End Sub
 
         Public Overrides ReadOnly Property ComponentType As System.Type
@@ -143,7 +146,7 @@ Friend Class OOCAttributeValueSet
 
         Public Overrides ReadOnly Property IsReadOnly As Boolean
             Get
-                Return Me.Name = "OOCObjectID"
+                Return pReadOnly
             End Get
         End Property
 

@@ -26,7 +26,7 @@ Public Class UC_OOCAttributes
             If pOOCGeomInfoColl.Length = 0 Then
                 Me.PROPGRID_Attributes.SelectedObject = Nothing
             Else
-                Me.PROPGRID_Attributes.SelectedObject = New AttributeSet(Me)
+                Me.PROPGRID_Attributes.SelectedObject = New OOCAttributeValueSet(pAttNamesInAll(), AddressOf pAttValueGet, AddressOf pAttValueSet, ShowReadOnly)
             End If
         End Set
     End Property
@@ -115,88 +115,14 @@ Public Class UC_OOCAttributes
         End If
     End Sub
 
-    ''' <summary>
-    ''' What the property grid shows: one text property per attribute that all objects shown have
-    ''' (OOCObjectID only to read).
-    ''' </summary>
-    Private Class AttributeSet
-        Inherits System.ComponentModel.CustomTypeDescriptor
-
-        Private ReadOnly pProps As New System.ComponentModel.PropertyDescriptorCollection(Nothing)
-
-        Public Sub New(ByVal Owner As UC_OOCAttributes)
-            For Each tAtt As Global.TORTERIO.OOC.OOCKernel.TORTERIOAttribute In Owner.pOOCGeomInfoColl(0).OOCAttributes
-                Dim tInAll As Boolean = True
-                For Each tInfo As OOCGeomInfo In Owner.pOOCGeomInfoColl
-                    If pAttGet(tInfo, tAtt.Name) Is Nothing Then tInAll = False
-                Next
-                If tInAll Then pProps.Add(New AttributeProperty(Owner, tAtt.Name, Owner.ShowReadOnly OrElse tAtt.Name = "OOCObjectID"))
-            Next
-        End Sub
-
-        Public Overrides Function GetProperties() As System.ComponentModel.PropertyDescriptorCollection
-            Return pProps
-        End Function
-
-        Public Overrides Function GetProperties(ByVal attributes() As System.Attribute) As System.ComponentModel.PropertyDescriptorCollection
-            Return pProps
-        End Function
-
-        Public Overrides Function GetPropertyOwner(ByVal pd As System.ComponentModel.PropertyDescriptor) As Object
-            Return Me
-        End Function
-    End Class
-
-    ''' <summary>One attribute as a text property of the grid.</summary>
-    Private Class AttributeProperty
-        Inherits System.ComponentModel.PropertyDescriptor
-
-        Private ReadOnly pOwner As UC_OOCAttributes
-        Private ReadOnly pReadOnly As Boolean
-
-        Public Sub New(ByVal Owner As UC_OOCAttributes, ByVal Name As String, ByVal IsReadOnly As Boolean)
-            MyBase.New(Name, New System.Attribute() {New System.ComponentModel.CategoryAttribute("OOC-Attribute")})
-            pOwner = Owner
-            pReadOnly = IsReadOnly
-        End Sub
-
-        Public Overrides ReadOnly Property ComponentType As System.Type
-            Get
-                Return GetType(AttributeSet)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property PropertyType As System.Type
-            Get
-                Return GetType(String)
-            End Get
-        End Property
-
-        Public Overrides ReadOnly Property IsReadOnly As Boolean
-            Get
-                Return pReadOnly
-            End Get
-        End Property
-
-        Public Overrides Function GetValue(ByVal component As Object) As Object
-            Return pOwner.pAttValueGet(Me.Name)
-        End Function
-
-        Public Overrides Sub SetValue(ByVal component As Object, ByVal value As Object)
-            pOwner.pAttValueSet(Me.Name, If(value Is Nothing, "", value.ToString))
-        End Sub
-
-        Public Overrides Function CanResetValue(ByVal component As Object) As Boolean
-            Return False
-        End Function
-
-        Public Overrides Sub ResetValue(ByVal component As Object)
-        End Sub
-
-        Public Overrides Function ShouldSerializeValue(ByVal component As Object) As Boolean
-            Return False
-        End Function
-    End Class
+    ''' <summary>The names of the attributes that all objects shown have.</summary>
+    Private Function pAttNamesInAll() As List(Of String)
+        Dim tNames As New List(Of String)
+        For Each tAtt As Global.TORTERIO.OOC.OOCKernel.TORTERIOAttribute In pOOCGeomInfoColl(0).OOCAttributes
+            If pOOCGeomInfoColl.All(Function(tInfo) pAttGet(tInfo, tAtt.Name) IsNot Nothing) Then tNames.Add(tAtt.Name)
+        Next
+        Return tNames
+    End Function
 
 End Class
 
