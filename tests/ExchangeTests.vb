@@ -9,15 +9,9 @@ Imports NetTopologySuite.IO.Esri
 Public Class ExchangeTests
     Implements IDisposable
 
-    ''' <summary>Each test starts the plug-in anew: one that an earlier test left loaded is unloaded first.</summary>
-    Public Sub New()
-        If OOC_UiMain.OOCMainUI IsNot Nothing AndAlso CadHost.Host.Current IsNot Nothing Then CadHost.Host.Current.RunCommand("OOCUnLoad")
-    End Sub
-
-    ''' <summary>Unloads the plug-in and closes the host after each test, so that the next test starts anew.</summary>
+    ''' <summary>Each test ends with the plug-in stopped, also when it fails.</summary>
     Public Sub Dispose() Implements IDisposable.Dispose
-        If OOC_UiMain.OOCMainUI IsNot Nothing Then CadHost.Host.Current.RunCommand("OOCUnLoad")
-        CadHost.Host.Current.Quit()
+        StopPlugIn(CadHost.Host.Current)
     End Sub
 
     Private Shared ReadOnly Gf As New GeometryFactory()

@@ -25,15 +25,6 @@ Public Class KernelTests
         Return CStr(CType(obj.Attributes("TORTERIOKey_" & name), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
     End Function
 
-    ''' <summary>
-    ''' Starts the plug-in (StartPlugIn) on a new drawing or the drawing file; a start before it
-    ''' that was not unloaded is unloaded first, so that the kernel connection is built anew.
-    ''' </summary>
-    Private Shared Function Start(Optional file As String = Nothing) As CadHost.Host
-        If OOC_UiMain.KernelConnApp IsNot Nothing Then OOC_UiMain.OOCInitialize.myFinalize()
-        Return StartPlugIn(file)
-    End Function
-
     ''' <summary>Draws a polyline (closed: an outline) on the layer into model space; answers its handle.</summary>
     Private Shared Function AddPolyline(layer As String, ParamArray xy As Double()) As Long
         Using tr = Db().TransactionManager.StartTransaction()
@@ -136,12 +127,12 @@ Public Class KernelTests
     <Fact>
     Public Sub ConnectingADrawingWithGisObjects_FillsTheKernelWithTheAreaItsIslandAndTheirLabels()
         Dim file = TempPath("KernelTests_connect.dxf")
-        Dim host = Start()
+        Dim host = StartPlugIn()
         AssignAreaWithIsland(host)
         Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
         StopPlugIn(host)
 
-        host = Start(file)
+        host = StartPlugIn(file)
 
         Dim areas = KernelObjects(300)
         Assert.Equal(2, areas.Count)
@@ -156,17 +147,16 @@ Public Class KernelTests
         Assert.Equal(1, outer.LabelObjects.Count)
         Assert.Equal(1, island.LabelObjects.Count)
         StopPlugIn(host)
-        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub ADrawingOpenedLater_IsConnectedWithItsGisObjects_ClosingItDisconnectsIt()
         Dim file = TempPath("KernelTests_open.dxf")
-        Dim host = Start()
+        Dim host = StartPlugIn()
         AssignAreaWithIsland(host)
         Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
         StopPlugIn(host)
-        host = Start()
+        host = StartPlugIn()
 
         host.RunCommand("OPEN", file)
 
@@ -177,12 +167,11 @@ Public Class KernelTests
         Assert.Equal(1, OOC_UiMain.KernelConnApp.KernelConnDocColl.Count)
         Assert.DoesNotContain(opened, OOC_UiMain.KernelConnApp.KernelConnDocColl.Cast(Of OOCKernelConnDoc)())
         StopPlugIn(host)
-        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim area = KernelObjects(300).Single()
@@ -200,7 +189,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub UndoAfterAMove_PutsTheGisAreaItsKernelObjectAndItsFillBack()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim area = KernelObjects(300).Single()
@@ -219,7 +208,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub ErasingAGisAreaWithItsLabel_TakesBothOutOfTheKernelAndItsDisplayOutOfTheDrawing()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim source = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Assert.Single(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
@@ -236,7 +225,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub AssignCAD_PointAtATypedPosition_WithTheValueTypedIntoTheAttributeForm()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim laub = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Laubbaum)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
         Try
             AnswerModal = FillForm(True, "Nummer", "B7")
@@ -259,7 +248,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub AssignOOC_GivesTheAreaUnderTheDropTheNewObjectTypeAndItsDisplay()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim waldObj = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Wald)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
         Try
             AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
@@ -283,7 +272,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub AssignMultiple_ByLayer_TakesEveryOutlineOfThePickedLayer()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim a = AddPolyline("WIESEN", 0, 0, 100, 0, 100, 80, 0, 80)
         Dim b = AddPolyline("WIESEN", 200, 0, 260, 0, 260, 50, 200, 50)
         AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
@@ -298,7 +287,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub AssignMultiple_BySelection_TakesTheSelectedOutlines()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
         AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
@@ -312,7 +301,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub FormulaLabel_ShowsAnAttributeTypedIntoTheSubObjectFormAndTheArea()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim label = CType(CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Park)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).OOCDrawFuncColl()("3033"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
         Dim attFill = label.AttFill
         Try
@@ -337,7 +326,7 @@ Public Class KernelTests
     Public Sub RuleFile_TwoRulesAssignTheAreasUnderTheirTexts_ALineNoRuleMatchesStaysAsItIs()
         Dim file = TempPath("KernelTests_rules.cfg")
         IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf)
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
         Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
@@ -363,12 +352,11 @@ Public Class KernelTests
         Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WALD_FUELLUNG")
         Assert.Equal("", XData(Entity(lineHandle)))
         StopPlugIn(host)
-        IO.File.Delete(file)
     End Sub
 
     <Fact>
     Public Sub DroppedObjectType_WhoseAttributeFormIsCancelled_ChangesNothing()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         Dim laub = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Laubbaum)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
         Dim before = Entities().Count
         AnswerModal = FillForm(False, "Nummer", "B7")
@@ -384,7 +372,7 @@ Public Class KernelTests
 
     <Fact>
     Public Sub DevEnvKernelWindow_ListsTheThemesWithTheirObjectCounts()
-        Dim host = Start()
+        Dim host = StartPlugIn()
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim tabs = CType(OOC_UiMain.OOCMainUI.Parent.Parent, TabControl)

@@ -193,7 +193,6 @@ Public Class MakerLibTests
         Assert.Equal({"Kanal"}, Model(Of Entity, String)(Function(e) e.Layer))
         Assert.Contains(ModalTexts, Function(t) t.Contains("Bitte Zeichung mit Speichern beenden"))
         StopPlugIn(host)
-        IO.File.Delete(source)
     End Sub
 
     <Fact>

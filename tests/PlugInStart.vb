@@ -43,7 +43,11 @@ Public Module PlugInStart
         ModalWatch = New Timer With {.Interval = 100, .Enabled = True}
         ' The plug-in's settings of this test run are kept apart from the user's (Mono keeps them
         ' under XDG_DATA_HOME), so that each run starts from the settings' defaults.
-        If Environment.GetEnvironmentVariable("XDG_DATA_HOME") <> SettingsFolder Then Environment.SetEnvironmentVariable("XDG_DATA_HOME", SettingsFolder)
+        If Environment.GetEnvironmentVariable("XDG_DATA_HOME") <> SettingsFolder Then
+            Environment.SetEnvironmentVariable("XDG_DATA_HOME", SettingsFolder)
+            ' the run's folder goes with the tests' application domain, which xunit unloads when the run ends
+            AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() If IO.Directory.Exists(RunFolder) Then IO.Directory.Delete(RunFolder, True)
+        End If
         Dim host = CadHost.Host.Create(drawingFileName)
         Running = host
         host.Output = New IO.StringWriter()
@@ -76,9 +80,7 @@ Public Module PlugInStart
     End Function
 
     ''' <summary>Unloads the plug-in (its command OOCUnLoad; with no drawing left open for the command,
-    ''' the unload that the host's Terminate runs) and ends the host. The controls that the unload
-    ''' disposes but keeps are dropped as a new process would have them, so that the next StartPlugIn
-    ''' builds the palette anew.</summary>
+    ''' the unload that the host's Terminate runs) and ends the host.</summary>
     Public Sub StopPlugIn(host As CadHost.Host)
         Running = Nothing
         If Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument IsNot Nothing Then
@@ -87,9 +89,6 @@ Public Module PlugInStart
             OOC_UiMain.OOCInitialize.myFinalize()
         End If
         host.Quit()
-        For Each name In {"pOOCPalette", "pOOCMainUI", "pOOCDrawingProperties", "pOOCProperties", "pOOCDevEnv"}
-            GetType(OOC_UiMain).GetField(name, Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
-        Next
     End Sub
 
     Private Sub ModalWatch_Tick(sender As Object, e As EventArgs) Handles ModalWatch.Tick
