@@ -216,7 +216,7 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
-    Public Sub PointSymbolAndLabels()
+    Public Sub PointSymbolAndLabel()
         Dim host = Start()
         Assign(host, "101", "50,40")
         Dim symbol = CType(Assert.Single(OnLayer("DR_BAEUME_SYMBOL")), BlockReference)
@@ -224,11 +224,6 @@ Public Class DisplayTests
         Assert.Equal(0.5, symbol.ScaleFactors.X, 6)
         Dim label = CType(Assert.Single(OnLayer("DR_BAEUME_BESCHRIFTUNG")), BlockReference)
         Assert.NotNull(Attribute(label, "TEXT"))
-
-        AddPolyline(False, 0, 0, 30, 0)
-        Assign(host, "201", "10,0")
-        Assert.Equal(0.25, CType(Assert.Single(OnLayer("DR_WASSER")), Polyline).ConstantWidth, 6)
-        Assert.Equal("W", CType(Assert.Single(OnLayer("DR_WASSER_BESCHRIFTUNG")), DBText).TextString)
     End Sub
 
     <Fact>
@@ -276,11 +271,12 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
-    Public Sub DisplayScale_ARepresentationDrawnAtAnotherScaleScalesItsWidths()
+    Public Sub DisplayScale_TheWaterLineWithItsLabel_DrawnAtAnotherScaleItsWidthScales()
         Dim host = Start()
         AddPolyline(False, 0, 0, 30, 0)
         Assign(host, "201", "10,0")
         Assert.Equal(0.25, CType(Assert.Single(OnLayer("DR_WASSER")), Polyline).ConstantWidth, 6)
+        Assert.Equal("W", CType(Assert.Single(OnLayer("DR_WASSER_BESCHRIFTUNG")), DBText).TextString)
 
         Info.getDispRepInfo("1").M2 = 2 ' 1:5000
         host.RunCommand("OOCDispRepRegen")

@@ -170,7 +170,7 @@ Public Class KernelTests
     End Sub
 
     <Fact>
-    Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill()
+    Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill_UndoPutsThemBack()
         Dim host = StartPlugIn()
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
@@ -184,18 +184,6 @@ Public Class KernelTests
         Dim fill = DisplayOf(area.ExternalID).Single(Function(e) e.Layer = "DR_WIESE_FUELLUNG")
         Assert.Equal(1000, fill.GeometricExtents.MinPoint.X, 6)
         Assert.Equal(580, fill.GeometricExtents.MaxPoint.Y, 6)
-        StopPlugIn(host)
-    End Sub
-
-    <Fact>
-    Public Sub UndoAfterAMove_PutsTheGisAreaItsKernelObjectAndItsFillBack()
-        Dim host = StartPlugIn()
-        AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
-        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
-        Dim area = KernelObjects(300).Single()
-        host.RunCommand("C")
-        host.RunCommand("100,40")
-        host.RunCommand("MOVE", "0,0", "1000,500")
 
         host.RunCommand("UNDO", "")
 

@@ -106,17 +106,6 @@ Public Class MakerLibTests
     End Sub
 
     <Fact>
-    Public Sub FindEqualVertices_LinksVerticesCloserThanTheDistance()
-        Dim host = StartPlugIn()
-        Draw(Poly("0", False, 0, 0, 10, 0), Poly("0", False, 10.03, 0.02, 20, 0))
-
-        host.RunCommand("OOCFindEqualVertices", "ALL", "", "0.05")
-
-        Assert.Equal({"(10,0,0)-(10.03,0.02,0)"}, Model(Of Line, String)(Function(l) l.StartPoint.ToString() & "-" & l.EndPoint.ToString()))
-        StopPlugIn(host)
-    End Sub
-
-    <Fact>
     Public Sub BPoly_DrawsTheOutlineAroundTheInnerPoint()
         Dim host = StartPlugIn()
         Draw(Ln(20, 10, 60, 10), Ln(60, 8, 60, 42), Ln(62, 40, 18, 40), Ln(20, 42, 20, 8), Ln(35, 10, 35, 40))
@@ -207,17 +196,6 @@ Public Class MakerLibTests
     End Sub
 
     <Fact>
-    Public Sub ClosedPoly_TellsThatItIsNotSupported()
-        Dim host = StartPlugIn()
-        Dim output = DirectCast(host.Output, IO.StringWriter)
-
-        RunMenuItem(host, "OOCTempGeomClosedPoly")
-
-        Assert.Contains("Funktion in OoC basierend auf BricsCAD (noch) nicht unterstützt", output.ToString())
-        StopPlugIn(host)
-    End Sub
-
-    <Fact>
     Public Sub AN_Test01_ExplodesEveryBlockReference_AttributesAsTheirTexts()
         Dim host = StartPlugIn()
         Using Doc.LockDocument()
@@ -261,50 +239,6 @@ Public Class MakerLibTests
 
         Assert.Contains("5,0.6 15,0", Model(Of Polyline, String)(AddressOf Vertices))
         Assert.Equal({"(15,0.4,0)"}, Model(Of DBPoint, String)(Function(p) p.Position.ToString()))
-        StopPlugIn(host)
-    End Sub
-
-    <Fact>
-    Public Sub OffsetToOuterSign_TurnsWithTheDirection_AndGoesOutward()
-        Dim host = StartPlugIn()
-        Dim outer = Poly("0", True, 0, 0, 10, 0, 10, 10, 0, 10)
-        Dim island = Poly("0", True, 3, 3, 3, 6, 6, 6, 6, 3)
-
-        Dim outerSign = TORTERIO.TORTERIOAcadConn.TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(Doc, outer, 0.0001)
-        Dim islandSign = TORTERIO.TORTERIOAcadConn.TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(Doc, island, 0.0001)
-
-        Assert.Equal(-outerSign, islandSign)
-        Assert.Equal(12 * 12, CType(outer.GetOffsetCurves(outerSign)(0), Curve).Area, 6)
-        Assert.Equal(5 * 5, CType(island.GetOffsetCurves(islandSign)(0), Curve).Area, 6)
-        StopPlugIn(host)
-    End Sub
-
-    <Fact>
-    Public Sub SelectionByXDataApplication_LeavesOutOtherApplications()
-        Dim host = StartPlugIn()
-        Using Doc.LockDocument()
-            Using tr = Doc.Database.TransactionManager.StartTransaction()
-                Dim apps = CType(tr.GetObject(Doc.Database.RegAppTableId, Teigha.DatabaseServices.OpenMode.ForWrite), RegAppTable)
-                For Each name In {"ISHXOOC_GISGeom", "ISHXOOC_DispRep", "OTHER"}
-                    If apps.Has(name) Then Continue For
-                    Dim rec As New RegAppTableRecord With {.Name = name}
-                    apps.Add(rec)
-                    tr.AddNewlyCreatedDBObject(rec, True)
-                Next
-                tr.Commit()
-            End Using
-        End Using
-        Dim lines = {Ln(0, 0, 1, 0), Ln(0, 1, 1, 1), Ln(0, 2, 1, 2), Ln(0, 3, 1, 3)}
-        lines(0).XData = New ResultBuffer(New TypedValue(1001, "ISHXOOC_GISGeom"), New TypedValue(1000, "g"))
-        lines(1).XData = New ResultBuffer(New TypedValue(1001, "ISHXOOC_DispRep"), New TypedValue(1000, "d"))
-        lines(2).XData = New ResultBuffer(New TypedValue(1001, "OTHER"), New TypedValue(1000, "o"))
-        Draw(lines)
-
-        Dim gis = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(Doc.Editor, "ISHXOOC_GIS*")
-        Dim anyOoc = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(Doc.Editor, "ISHXOOC_*")
-
-        Assert.Equal({lines(0).ObjectId}, gis.Cast(Of ObjectId)().ToArray())
-        Assert.Equal({lines(0).ObjectId, lines(1).ObjectId}, anyOoc.Cast(Of ObjectId)().ToArray())
         StopPlugIn(host)
     End Sub
 

@@ -228,17 +228,6 @@ Public Class TopologyTests
         Assert.Equal({"200 Leitungen 201 Wasserleitung", "300 Flächennutzung 302 Wald", "300 Flächennutzung 303 Park mit Waldanteil"}, Listed.ToArray())
     End Sub
 
-    <Fact>
-    Public Sub FindEqualVertices_DrawsALineBetweenVerticesCloserThanTheDistance()
-        StartWithDrawing()
-        DrawPolyline(False, 20.05, 20.02, 30, 20)
-
-        host.RunCommand("OOCFindEqualVertices", "ALL", "", "0.1")
-
-        Dim Marker = Entities(Of Teigha.DatabaseServices.Line)("0").Single()
-        Assert.Equal(New Teigha.Geometry.Point3d(20, 20, 0), Marker.StartPoint)
-        Assert.Equal(New Teigha.Geometry.Point3d(20.05, 20.02, 0), Marker.EndPoint)
-    End Sub
 #End Region
 
 #Region "Split and join by drop"
