@@ -5,8 +5,6 @@
 ''' </summary>
 Public Class ConfigTests
 
-    Private Shared ReadOnly Settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
-
     Private Shared Function ObjectTree() As TreeView
         Return PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of TreeView)().Single(Function(t) t.Name = "TREE_OOCObjectStructure")
     End Function

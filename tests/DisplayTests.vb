@@ -35,12 +35,6 @@ Public Class DisplayTests
         Return host
     End Function
 
-    Private Shared ReadOnly Property Settings As Object
-        Get
-            Return GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
-        End Get
-    End Property
-
     Private Shared ReadOnly Property Doc As Bricscad.ApplicationServices.Document
 
         Get

@@ -16,9 +16,6 @@ Public Class ExchangeTests
 
     Private Shared ReadOnly Gf As New GeometryFactory()
 
-    ''' <summary>The plug-in's settings (My.Settings).</summary>
-    Private Shared ReadOnly Settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
-
     ''' <summary>A new empty folder for the test's files.</summary>
     Private Shared Function NewFolder(name As String) As String
         Dim dir = TempPath("ooc_exchange_" & name)
@@ -73,24 +70,6 @@ Public Class ExchangeTests
                    CType(c("CBO_DispRep"), ComboBox).SelectedItem = "SHP"
                    CType(c("CMD_OK"), Button).PerformClick()
                End Sub
-    End Function
-
-    ''' <summary>Clicks the palette's menu item of the OOCDocCommands Sub and runs the command it queues.</summary>
-    Private Shared Function RunFromMenu(host As CadHost.Host, subName As String, ParamArray input As String()) As String
-        Dim menu = Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().First()
-        Dim item = menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem)()).First(Function(i) i.Name = "MNU_" & subName)
-        item.PerformClick()
-        Return host.RunCommand("", input)
-    End Function
-
-    ''' <summary>The kernel's objects of the theme.</summary>
-    Private Shared Function KernelObjects(themeID As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-        Dim theme = TORTERIO.OOC.OOCKernel.TORTERIOArray.Theme_GetByID(OOCKernelConnApp.KernelConnDocActive_shared.OOCKernel.Themes, themeID)
-        Return theme.GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)().ToList()
-    End Function
-
-    Private Shared Function Att(geom As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase, name As String) As String
-        Return CStr(CType(geom.Attributes("TORTERIOKey_" & name.ToUpper), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
     End Function
 
     ''' <summary>The types of the model space's entities.</summary>
@@ -149,7 +128,7 @@ Public Class ExchangeTests
         WriteExampleShapes(dir)
         Dim host = StartPlugIn(NewDrawingFile(dir))
         AnswerModal = FillExchangeDialog(dir)
-        RunFromMenu(host, "OOCExchange_ShapeImportFromISHSHP")
+        RunMenuItem(host, "OOCExchange_ShapeImportFromISHSHP")
         Return host
     End Function
 
@@ -197,7 +176,7 @@ Public Class ExchangeTests
         Dim host = StartPlugIn()
         AnswerModal = FillExchangeDialog(dir)
 
-        RunFromMenu(host, "OOCExchange_ShapeImportFromISHSHP")
+        RunMenuItem(host, "OOCExchange_ShapeImportFromISHSHP")
 
         Dim tree = Assert.Single(KernelObjects(100))
         Assert.Equal("B1", Att(tree, "Nummer"))
@@ -224,7 +203,7 @@ Public Class ExchangeTests
         Dim host = StartWithImportedShapes(dir)
         AnswerModal = FillExchangeDialog(templates, dest)
 
-        RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
+        RunMenuItem(host, "OOCExchange_ShapeExportToISHSHP")
 
         Dim tree = Assert.Single(ReadShp(IO.Path.Combine(dest, "BAEUME.SHP")))
         Assert.Equal("B1", tree.Attributes("NR"))
@@ -247,7 +226,7 @@ Public Class ExchangeTests
         Dim host = StartWithImportedShapes(dir)
         AnswerModal = FillExchangeDialog(IO.Path.Combine(dir, "templates"), IO.Path.Combine(dir, "out"))
 
-        Dim answer = RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
+        Dim answer = RunMenuItem(host, "OOCExchange_ShapeExportToISHSHP")
 
         Assert.Contains("Kein Quellverzeichnis angegeben", answer)
         Assert.Contains("Fehler bei Erstellen der Ziel-SHP's aus den Vorlagen.", answer)
@@ -266,7 +245,7 @@ Public Class ExchangeTests
             Dim host = StartWithImportedShapes(dir)
             AnswerModal = FillExchangeDialog(templates, dest, 1000)
 
-            RunFromMenu(host, "OOCExchange_ShapeExportToISHSHP")
+            RunMenuItem(host, "OOCExchange_ShapeExportToISHSHP")
         Finally
             Settings.OOCScalesToShowDefault = ""
         End Try
@@ -296,7 +275,7 @@ Public Class ExchangeTests
         Dim outline = AddToModelSpace(Square2d(-10, -10, 80))
         AnswerModal = AddressOf ClickOK
 
-        RunFromMenu(host, "OOCExchange_DwgExport", "-10,30", "", "")
+        RunMenuItem(host, "OOCExchange_DwgExport", "-10,30", "", "")
 
         Dim exported = IO.Path.Combine(dir, "plan_" & outline & ".dwg")
         Assert.True(IO.File.Exists(exported))
@@ -428,10 +407,7 @@ Public Class ExchangeTests
                               System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)("HaltungNr").SetValue(grid.SelectedObject, "H7")
                               Controls(f).OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
                           End Sub
-            Controls(OOC_UiMain.OOCMainUI).OfType(Of ComboBox)().First(Function(c) c.Name = "CBO_ActionType").SelectedItem = "Zuweisen (CAD-Objekt)"
-            host.TypeAhead("5,5")
-            GetType(TreeView).GetMethod("OnItemDrag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Controls(OOC_UiMain.OOCMainUI).OfType(Of TreeView)().First(Function(t) t.Name = "TREE_OOCObjectStructure"), {New ItemDragEventArgs(MouseButtons.Left, OOC_UiMain.OOCConfigData.OOCObjectColl("800000101").Node)})
-            host.RunCommand("", "5,0", "")
+            DropObjectType(host, 800000101, "Zuweisen (CAD-Objekt)", "5,5", "5,0", "")
 
             host.RunCommand("OOCStmkLtgKnickpunkteExport")
         Finally

@@ -16,15 +16,6 @@ Public Class KernelTests
         Return Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
     End Function
 
-    ''' <summary>The kernel's objects of the theme.</summary>
-    Private Shared Function KernelObjects(themeID As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-        Return Conn().OOCKernel.Themes.Theme_GetByID(themeID).GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)().ToList()
-    End Function
-
-    Private Shared Function Att(obj As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase, name As String) As String
-        Return CStr(CType(obj.Attributes("TORTERIOKey_" & name), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
-    End Function
-
     ''' <summary>Draws a polyline (closed: an outline) on the layer into model space; answers its handle.</summary>
     Private Shared Function AddPolyline(layer As String, ParamArray xy As Double()) As Long
         Using tr = Db().TransactionManager.StartTransaction()
@@ -53,19 +44,6 @@ Public Class KernelTests
             tr.Commit()
         End Using
     End Sub
-
-    ''' <summary>
-    ''' Drags the object type's node from the palette's tree onto the drawing at DropPoint with the
-    ''' action chosen in the palette, as a person does it; answers the queued drop's prompts.
-    ''' </summary>
-    Private Shared Function Drop(host As CadHost.Host, objectID As Integer, action As String, dropPoint As String, ParamArray answers As String()) As String
-        Dim ui = OOC_UiMain.OOCMainUI
-        Controls(ui).OfType(Of ComboBox)().First(Function(c) c.Name = "CBO_ActionType").SelectedItem = action
-        Dim tree = Controls(ui).OfType(Of TreeView)().First(Function(t) t.Name = "TREE_OOCObjectStructure")
-        host.TypeAhead(dropPoint)
-        GetType(TreeView).GetMethod("OnItemDrag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tree, {New ItemDragEventArgs(MouseButtons.Left, OOC_UiMain.OOCConfigData.OOCObjectColl(objectID.ToString).Node)})
-        Return host.RunCommand("", answers)
-    End Function
 
     ''' <summary>Answers an attribute form: types the values into its grid, then clicks OK (or Cancel).</summary>
     Private Shared Function FillForm(ok As Boolean, ParamArray nameValues As String()) As Action(Of Form)
@@ -121,7 +99,7 @@ Public Class KernelTests
     Private Shared Sub AssignAreaWithIsland(host As CadHost.Host)
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         AddPolyline("GRUND", 20, 20, 40, 20, 40, 40, 20, 40)
-        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "40,30", "100,40", "")
+        DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "40,30", "100,40", "")
     End Sub
 
     <Fact>
@@ -173,7 +151,7 @@ Public Class KernelTests
     Public Sub MovingAGisArea_MovesItsKernelObjectAndItsFill_UndoPutsThemBack()
         Dim host = StartPlugIn()
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
-        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim area = KernelObjects(300).Single()
 
         host.RunCommand("C")
@@ -198,7 +176,7 @@ Public Class KernelTests
     Public Sub ErasingAGisAreaWithItsLabel_TakesBothOutOfTheKernelAndItsDisplayOutOfTheDrawing()
         Dim host = StartPlugIn()
         Dim source = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
-        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Assert.Single(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
 
         host.RunCommand("C")
@@ -217,7 +195,7 @@ Public Class KernelTests
         Dim laub = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Laubbaum)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
         Try
             AnswerModal = FillForm(True, "Nummer", "B7")
-            Drop(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
+            DropObjectType(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
 
             Dim tree = KernelObjects(100).Single()
             Dim p = CType(tree.Vertizes(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
@@ -240,11 +218,11 @@ Public Class KernelTests
         Dim waldObj = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Wald)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
         Try
             AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
-            Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+            DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
             Dim area = KernelObjects(300).Single()
             AnswerModal = FillForm(True, "Bestand", "Auwald")
 
-            Drop(host, Wald, "Umwidmen (OOC-Objekt)", "50,50", "")
+            DropObjectType(host, Wald, "Umwidmen (OOC-Objekt)", "50,50", "")
 
             Assert.Equal(CStr(Wald), Att(area, "OOCObjectID"))
             Assert.Equal("Auwald", Att(area, "Bestand"))
@@ -265,7 +243,7 @@ Public Class KernelTests
         Dim b = AddPolyline("WIESEN", 200, 0, 260, 0, 260, 50, 200, 50)
         AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
 
-        Drop(host, Wiese, "Zuweisen mehrfach (nach Layer)", "50,50", "100,40")
+        DropObjectType(host, Wiese, "Zuweisen mehrfach (nach Layer)", "50,50", "100,40")
 
         Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
         Assert.Contains("1001:ISHXOOC_OOCInfo|1071:301", XData(Entity(b)))
@@ -280,7 +258,7 @@ Public Class KernelTests
         Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
         AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
 
-        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
+        DropObjectType(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
 
         Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
         Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
@@ -298,7 +276,7 @@ Public Class KernelTests
             AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
             AnswerModal = FillForm(True, "Bezeichnung", "Stadtpark")
 
-            Drop(host, Park, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+            DropObjectType(host, Park, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
 
             Dim area = KernelObjects(300).Single()
             Assert.Equal("Stadtpark", Att(area, "Bezeichnung"))
@@ -317,7 +295,7 @@ Public Class KernelTests
         Dim host = StartPlugIn()
         Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
-        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
+        DropObjectType(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
         AddText("TXT_WALD", 50, 40, "Forst")
         AddText("TXT_WIESE", 230, 20, "Anger")
         Dim lineHandle As Long
@@ -330,7 +308,7 @@ Public Class KernelTests
             lineHandle = line.Handle.Value
         End Using
 
-        Drop(host, Wiese, "Zuweisen aus Konfigurationsdatei", "50,50", file)
+        DropObjectType(host, Wiese, "Zuweisen aus Konfigurationsdatei", "50,50", file)
 
         Dim areaA = CType(Conn().OOCKernel.GetObjectByExternalID(a), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
         Dim areaB = CType(Conn().OOCKernel.GetObjectByExternalID(b), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
@@ -349,7 +327,7 @@ Public Class KernelTests
         Dim before = Entities().Count
         AnswerModal = FillForm(False, "Nummer", "B7")
 
-        Dim printed = Drop(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
+        Dim printed = DropObjectType(host, Laubbaum, "Zuweisen (CAD-Objekt)", "10,10", "60,60", "")
 
         Assert.DoesNotContain("Position zeigen", printed)
         Assert.Empty(KernelObjects(100))
@@ -362,7 +340,7 @@ Public Class KernelTests
     Public Sub DevEnvKernelWindow_ListsTheThemesWithTheirObjectCounts()
         Dim host = StartPlugIn()
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
-        Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+        DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim tabs = CType(OOC_UiMain.OOCMainUI.Parent.Parent, TabControl)
         tabs.SelectedTab = tabs.TabPages.Cast(Of TabPage)().Single(Function(t) t.Text = "OOC-DevEnv")
 

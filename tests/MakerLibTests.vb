@@ -65,14 +65,6 @@ Public Class MakerLibTests
         Return String.Join(" ", Enumerable.Range(0, pl.NumberOfVertices).Select(Function(i) pl.GetPoint2dAt(i).X.ToString("0.##", Globalization.CultureInfo.InvariantCulture) & "," & pl.GetPoint2dAt(i).Y.ToString("0.##", Globalization.CultureInfo.InvariantCulture)))
     End Function
 
-    ''' <summary>Runs the queued OOCDocCommands Sub behind the palette's menu item, with the typed answers.</summary>
-    Private Shared Sub RunMenuItem(host As CadHost.Host, subName As String, ParamArray answers As String())
-        Dim item = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().SelectMany(Function(m) m.Items.OfType(Of ToolStripMenuItem)()).
-            SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem)()).Single(Function(i) i.Name = "MNU_" & subName)
-        item.PerformClick()
-        host.Run(New IO.StringReader(String.Join(vbLf, answers) & vbLf))
-    End Sub
-
     ' ---------------- the jobs ----------------
 
     <Fact>

@@ -170,20 +170,6 @@ Public Class PaletteTests
         End Using
     End Function
 
-    ''' <summary>Turns the layers of the display representations ("DR_…") off, so that picks find the
-    ''' GIS objects and texts under them.</summary>
-    Private Shared Sub DisplayLayersOff()
-        Dim db = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
-        Using tr = db.TransactionManager.StartTransaction()
-            Dim layers = CType(tr.GetObject(db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
-            For Each layerId As Teigha.DatabaseServices.ObjectId In layers
-                Dim layer = CType(tr.GetObject(layerId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
-                If layer.Name.StartsWith("DR_") Then layer.IsOff = True
-            Next
-            tr.Commit()
-        End Using
-    End Sub
-
     ''' <summary>Clicks the menu item of the main tab (after selecting the tree node of path, when given)
     ''' and runs the queued OOCCommand with the answers; answers what the command line printed.</summary>
     Private Shared Function Click(host As CadHost.Host, item As String, treePath As String, ParamArray answers As String()) As String
@@ -209,8 +195,8 @@ Public Class PaletteTests
         Clicked.Clear()
         Dim drawing = DrawingFile()
         Dim host = StartPlugIn(drawing)
-        Dim storedTempLayer As String = My_Settings.TempLayer_Name
-        My_Settings.TempLayer_Name = "OOC_TEMP"
+        Dim storedTempLayer As String = Settings.TempLayer_Name
+        Settings.TempLayer_Name = "OOC_TEMP"
         Try
             Dim originals = {EntityAt(0, 5), EntityAt(15, 20)}
             Assign(host, "301", "0,5")
@@ -226,7 +212,7 @@ Public Class PaletteTests
             Dim wiese = EntityAt(0, 5)
             Dim leitung = EntityAt(15, 20)
             Dim square2 = EntityAt(30, 5)
-            Dim tempLayer As String = My_Settings.TempLayer_Name
+            Dim tempLayer As String = Settings.TempLayer_Name
             Dim onTempLayer = Function() ModelSpaceIds().Where(Function(id) Ent(id).Layer = tempLayer).ToList()
             Dim added = Function(earlier As List(Of Teigha.DatabaseServices.ObjectId)) ModelSpaceIds().Except(earlier).ToList()
 
@@ -318,7 +304,7 @@ Public Class PaletteTests
             Dim items = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single().Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)())
             Assert.Equal(items.Select(Function(i) i.Name.Substring(4)).OrderBy(Function(n) n), Clicked.OrderBy(Function(n) n))
         Finally
-            My_Settings.TempLayer_Name = storedTempLayer
+            Settings.TempLayer_Name = storedTempLayer
             StopPlugIn(host)
         End Try
     End Sub
@@ -408,12 +394,6 @@ Public Class PaletteTests
             StopPlugIn(host)
         End Try
     End Sub
-
-    Private Shared ReadOnly Property My_Settings As Object
-        Get
-            Return GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
-        End Get
-    End Property
 
 End Class
 

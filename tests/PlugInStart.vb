@@ -5,7 +5,8 @@
 ''' check has passed, then OOCLoad. The apps folder is the one Initialize derives from the plug-in's
 ''' location (three folders up), written with this system's path separator.
 ''' Message boxes and modal forms are answered by the test: AnswerModal decides (default: close the
-''' window with its first button), and ModalTexts records the texts each window showed.
+''' window with its first button), and ModalTexts records the texts each window showed. Below, the
+''' steps several tests take (a drop from the palette's tree, a menu item, the kernel's objects).
 ''' </summary>
 Public Module PlugInStart
 
@@ -58,8 +59,7 @@ Public Module PlugInStart
         If TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcConnect() Then
             GetType(OOC_UiMain).GetField("pAcadProfileName", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, TORTERIO.TORTERIOAcadConn.TORTERIOAcConn.AcadProfileName)
             Dim appsPath = IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(IO.Path.GetDirectoryName(asm.Location)))
-            Dim settings As Object = asm.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
-            settings.TORTERIOAcadAppsPath = appsPath & IO.Path.DirectorySeparatorChar
+            Settings.TORTERIOAcadAppsPath = appsPath & IO.Path.DirectorySeparatorChar
             OOC_UiMain.OOCInitialize.InitializeValues_SupportPath(appsPath)
             If Not errOccured() Then OOC_UiMain.OOCInitialize.InitializeValues_getConfigNameFromProfile()
             If Not errOccured() Then OOC_UiMain.OOCInitialize.InitializeValues_UserInterface()
@@ -90,6 +90,54 @@ Public Module PlugInStart
         End If
         host.Quit()
     End Sub
+
+    ''' <summary>The plug-in's settings (its My.Settings).</summary>
+    Public ReadOnly Property Settings As Object
+        Get
+            Return GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
+        End Get
+    End Property
+
+    ''' <summary>Drags the object type's node from the palette's tree onto the drawing at dropPoint with the
+    ''' action chosen in the palette, as a person does it; answers the queued drop's prompts.</summary>
+    Public Function DropObjectType(host As CadHost.Host, objectID As Integer, action As String, dropPoint As String, ParamArray answers As String()) As String
+        Controls(OOC_UiMain.OOCMainUI).OfType(Of ComboBox)().First(Function(c) c.Name = "CBO_ActionType").SelectedItem = action
+        Dim tree = Controls(OOC_UiMain.OOCMainUI).OfType(Of TreeView)().First(Function(t) t.Name = "TREE_OOCObjectStructure")
+        host.TypeAhead(dropPoint)
+        GetType(TreeView).GetMethod("OnItemDrag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(tree, {New ItemDragEventArgs(MouseButtons.Left, OOC_UiMain.OOCConfigData.OOCObjectColl(objectID.ToString).Node)})
+        Return host.RunCommand("", answers)
+    End Function
+
+    ''' <summary>Clicks the main tab's menu item of the OOCDocCommands Sub and runs the command it queues
+    ''' with the answers; answers what the command line printed.</summary>
+    Public Function RunMenuItem(host As CadHost.Host, subName As String, ParamArray answers As String()) As String
+        Dim menu = Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().First()
+        menu.Items.OfType(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.OfType(Of ToolStripMenuItem)()).First(Function(i) i.Name = "MNU_" & subName).PerformClick()
+        Return host.RunCommand("", answers)
+    End Function
+
+    ''' <summary>Turns the layers of the display representations ("DR_…") off, so that picks find the GIS
+    ''' objects and texts under them.</summary>
+    Public Sub DisplayLayersOff()
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using lock = doc.LockDocument(), tr = doc.Database.TransactionManager.StartTransaction()
+            For Each id As Teigha.DatabaseServices.ObjectId In CType(tr.GetObject(doc.Database.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
+                Dim layer = CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
+                If layer.Name.StartsWith("DR_") Then layer.IsOff = True
+            Next
+            tr.Commit()
+        End Using
+    End Sub
+
+    ''' <summary>The kernel's objects of the theme (the active drawing's kernel).</summary>
+    Public Function KernelObjects(themeID As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Return OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel.Themes.Theme_GetByID(themeID).GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)().ToList()
+    End Function
+
+    ''' <summary>The value of the kernel object's attribute.</summary>
+    Public Function Att(obj As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase, name As String) As String
+        Return CStr(CType(obj.Attributes("TORTERIOKey_" & name), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
+    End Function
 
     Private Sub ModalWatch_Tick(sender As Object, e As EventArgs) Handles ModalWatch.Tick
         Dim modal = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(f) f.Visible AndAlso f.Modal)

@@ -67,19 +67,9 @@ Public Class TopologyTests
                    Pts(2, 2, 4, 2, 4, 4, 2, 4, 2, 2), Pts(0, 20, 20, 20))
     End Sub
 
-    ''' <summary>The kernel objects of the theme.</summary>
-    Private Shared Function Objects(ThemeID As Integer) As List(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-        Return Doc.OOCKernel.Themes.Theme_GetByID(ThemeID).GeomObjects.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase).ToList()
-    End Function
-
     ''' <summary>The kernel object of the theme at the point (the innermost polygon).</summary>
     Private Shared Function ObjectAt(ThemeID As Integer, X As Double, Y As Double) As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase
         Return CType(Doc.OOCKernel.GetElementsByPoint(ThemeID, New TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR(X, Y, 0))(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
-    End Function
-
-    ''' <summary>The value of the object's attribute.</summary>
-    Private Shared Function Att(Obj As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase, Name As String) As String
-        Return CStr(CType(Obj.Attributes("TORTERIOKey_" & Name), TORTERIO.OOC.OOCKernel.TORTERIOAttribute).Value)
     End Function
 
     ''' <summary>The entities of the drawing's model space of the type on the layer.</summary>
@@ -116,31 +106,14 @@ Public Class TopologyTests
         End Using
     End Sub
 
-    ''' <summary>Switches the layers of the display representations ("DR_*") off, so that picks hit the GIS objects.</summary>
-    Private Shared Sub DisplayLayersOff()
-        Dim Db = Doc.AcadDocDB
-        Using Lock = Doc.AcadDoc.LockDocument(), Tr = Db.TransactionManager.StartTransaction()
-            For Each Id As Teigha.DatabaseServices.ObjectId In CType(Tr.GetObject(Db.LayerTableId, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.LayerTable)
-                Dim Layer = CType(Tr.GetObject(Id, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.LayerTableRecord)
-                If Layer.Name.StartsWith("DR_") Then Layer.IsOff = True
-            Next
-            Tr.Commit()
-        End Using
-    End Sub
-
     ''' <summary>
     ''' Drags the object type's node from the palette's tree onto the drawing at DropPoint with the
     ''' action chosen in the palette; the attribute form is answered with OK; answers the queued
     ''' drop's prompts.
     ''' </summary>
     Private Function Drop(ObjectID As Integer, Action As String, DropPoint As String, ParamArray Input As String()) As String
-        Dim Ui = OOC_UiMain.OOCMainUI
-        Controls(Ui).OfType(Of ComboBox)().First(Function(C) C.Name = "CBO_ActionType").SelectedItem = Action
-        Dim Tree = Controls(Ui).OfType(Of TreeView)().First(Function(T) T.Name = "TREE_OOCObjectStructure")
         AnswerModal = Sub(F) Controls(F).OfType(Of Button)().First(Function(B) B.Text = "OK").PerformClick()
-        host.TypeAhead(DropPoint)
-        GetType(TreeView).GetMethod("OnItemDrag", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(Tree, {New ItemDragEventArgs(MouseButtons.Left, OOC_UiMain.OOCConfigData.OOCObjectColl(ObjectID.ToString).Node)})
-        Return host.RunCommand("", Input.Concat({""}).ToArray())
+        Return DropObjectType(host, ObjectID, Action, DropPoint, Input.Concat({""}).ToArray())
     End Function
 
     ''' <summary>The area inside the polygon's outline (its islands not taken off).</summary>
@@ -168,7 +141,7 @@ Public Class TopologyTests
         RunQueued(host, "OOCGeom_Dissolve")
 
         Dim Wald = ObjectAt(AreaTheme, 15, 5)
-        Assert.Equal(3, Objects(AreaTheme).Count)
+        Assert.Equal(3, KernelObjects(AreaTheme).Count)
         Assert.Same(Wald, ObjectAt(AreaTheme, 5, 8))
         Assert.Equal(196.0, Wald.AreaNetto, 6)
         Assert.Same(Wald, ObjectAt(AreaTheme, 3, 3).ParentObject)
@@ -250,15 +223,15 @@ Public Class TopologyTests
 
         Drop(302, "Teilen mehrfach (Auswahl)", "15,5", "20,-2", "")
 
-        Assert.Equal({40.0, 50.0, 50.0, 60.0}, Objects(AreaTheme).Where(Function(O) O.ParentObject Is Nothing).Select(Function(O) Math.Round(OutlineArea(O), 6)).OrderBy(Function(X) X).ToArray())
+        Assert.Equal({40.0, 50.0, 50.0, 60.0}, KernelObjects(AreaTheme).Where(Function(O) O.ParentObject Is Nothing).Select(Function(O) Math.Round(OutlineArea(O), 6)).OrderBy(Function(X) X).ToArray())
         Assert.Equal("302", Att(ObjectAt(AreaTheme, 18, 5), "OOCObjectID"))
 
         DisplayLayersOff()
         Drop(201, "Teilen", "5,20", "5,20", "5,20", "", "")
-        Assert.Equal({5.0, 15.0}, Objects(LineTheme).Select(Function(L) Math.Round(L.Length2D, 6)).OrderBy(Function(X) X).ToArray())
+        Assert.Equal({5.0, 15.0}, KernelObjects(LineTheme).Select(Function(L) Math.Round(L.Length2D, 6)).OrderBy(Function(X) X).ToArray())
 
         Drop(201, "Vereinigen", "5,20", "2,20", "12,20", "")
-        Assert.Equal(20.0, Objects(LineTheme).Single().Length2D, 6)
+        Assert.Equal(20.0, KernelObjects(LineTheme).Single().Length2D, 6)
         Dim Line = Entities(Of Teigha.DatabaseServices.Polyline)(LineLayer).Single()
         Assert.Equal(20.0, Line.GetDistanceAtParameter(Line.EndParam), 6)
 
@@ -267,7 +240,7 @@ Public Class TopologyTests
         Assert.Same(A, Joined)
         Assert.Equal(96.0, Joined.AreaNetto, 6)
         Assert.Equal(100.0, Entities(Of Teigha.DatabaseServices.Polyline)(AreaLayer).Single(Function(P) P.Handle.Value = A.ExternalID).Area, 6)
-        Assert.Equal(4, Objects(AreaTheme).Count)
+        Assert.Equal(4, KernelObjects(AreaTheme).Count)
     End Sub
 
     <Fact>
@@ -279,14 +252,14 @@ Public Class TopologyTests
         Dim Printed = Drop(303, "Teilen", "5,8", "30,-1", "5,8", "")
 
         Assert.Contains("Schnittlinie teilt die Fläche nicht", Printed)
-        Assert.Equal(3, Objects(AreaTheme).Count)
+        Assert.Equal(3, KernelObjects(AreaTheme).Count)
         Assert.Equal(96.0, ObjectAt(AreaTheme, 5, 8).AreaNetto, 6)
 
         DisplayLayersOff()
         Printed = Drop(201, "Vereinigen", "5,20", "5,20", "35,20", "")
 
         Assert.Contains("Elemente konnten nicht vereinigt werden", Printed)
-        Assert.Equal({10.0, 20.0}, Objects(LineTheme).Select(Function(L) Math.Round(L.Length2D, 6)).OrderBy(Function(X) X).ToArray())
+        Assert.Equal({10.0, 20.0}, KernelObjects(LineTheme).Select(Function(L) Math.Round(L.Length2D, 6)).OrderBy(Function(X) X).ToArray())
     End Sub
 
 #End Region
@@ -321,7 +294,7 @@ Public Class TopologyTests
         DisplayLayersOff()
         RunQueued(host, "OOCGeomPedit_PlineBreak", "5,20", "5,20", "", "")
 
-        Dim Lines = Objects(LineTheme).OrderBy(Function(L) L.Length2D).ToList()
+        Dim Lines = KernelObjects(LineTheme).OrderBy(Function(L) L.Length2D).ToList()
         Assert.Equal({5.0, 15.0}, Lines.Select(Function(L) Math.Round(L.Length2D, 6)).ToArray())
         Assert.Equal(2, Entities(Of Teigha.DatabaseServices.Polyline)(LineLayer).Count)
         Assert.Equal(201, Link(Lines(1).ExternalID).OOCObjectID)
@@ -366,7 +339,6 @@ Public Class TopologyTests
         Assert.Equal(100.0, Center.GetDistanceAtParameter(Center.EndParam), 6)
 
         DisplayLayersOff()
-        Dim Settings As Object = GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
         Dim BufferDist As Double = Settings.GeomBufferDist
         RunQueued(host, "OOCTempGeomBufferCreate", "15,20", "2")
 
