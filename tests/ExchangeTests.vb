@@ -89,10 +89,10 @@ Public Class ExchangeTests
         End Using
     End Function
 
-
-    ''' <summary>Empty template shapefiles of the example's three shapes (with a PRJ for BAEUME), their
-    ''' extensions in capitals as the export looks for them.</summary>
+    ''' <summary>Empty template shapefiles of the example's three shapes (with a PRJ for BAEUME) in a new
+    ''' folder, their extensions in capitals as the export looks for them.</summary>
     Private Shared Sub WriteTemplates(dir As String)
+        IO.Directory.CreateDirectory(dir)
         Dim c = Function(name As String) CType(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfCharacterField(name, 30), NetTopologySuite.IO.Esri.Dbf.Fields.DbfField)
         Dim n = Function(name As String) CType(New NetTopologySuite.IO.Esri.Dbf.Fields.DbfNumericInt32Field(name), NetTopologySuite.IO.Esri.Dbf.Fields.DbfField)
         Dim templates As New Dictionary(Of String, Tuple(Of ShapeType, NetTopologySuite.IO.Esri.Dbf.Fields.DbfField())) From {
@@ -198,7 +198,6 @@ Public Class ExchangeTests
         Dim dir = NewFolder("export")
         Dim templates = IO.Path.Combine(dir, "templates")
         Dim dest = IO.Path.Combine(dir, "out")
-        IO.Directory.CreateDirectory(templates)
         WriteTemplates(templates)
         Dim host = StartWithImportedShapes(dir)
         AnswerModal = FillExchangeDialog(templates, dest)
@@ -238,7 +237,6 @@ Public Class ExchangeTests
         Dim dir = NewFolder("export_scalefilter")
         Dim templates = IO.Path.Combine(dir, "templates")
         Dim dest = IO.Path.Combine(dir, "out")
-        IO.Directory.CreateDirectory(templates)
         WriteTemplates(templates)
         Settings.OOCScalesToShowDefault = "500" ' the new points are shown at 1:500 only
         Try

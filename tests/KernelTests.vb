@@ -95,22 +95,22 @@ Public Class KernelTests
         Return String.Join(";", texts)
     End Function
 
-    ''' <summary>An area 100 x 80 with an island 20 x 20 assigned as Wiese (the island first: a picked point inside a drawn area picks its fill).</summary>
-    Private Shared Sub AssignAreaWithIsland(host As CadHost.Host)
+    ''' <summary>A drawing file (in the run's folder) made by the plug-in: an area 100 x 80 with an island 20 x 20
+    ''' assigned as Wiese (the island first: a picked point inside a drawn area picks its fill).</summary>
+    Private Shared Function DrawingWithAreaAndIsland(name As String) As String
+        Dim file = TempPath(name)
+        Dim host = StartPlugIn()
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         AddPolyline("GRUND", 20, 20, 40, 20, 40, 40, 20, 40)
         DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "40,30", "100,40", "")
-    End Sub
+        Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
+        StopPlugIn(host)
+        Return file
+    End Function
 
     <Fact>
     Public Sub ConnectingADrawingWithGisObjects_FillsTheKernelWithTheAreaItsIslandAndTheirLabels()
-        Dim file = TempPath("KernelTests_connect.dxf")
-        Dim host = StartPlugIn()
-        AssignAreaWithIsland(host)
-        Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
-        StopPlugIn(host)
-
-        host = StartPlugIn(file)
+        Dim host = StartPlugIn(DrawingWithAreaAndIsland("KernelTests_connect.dxf"))
 
         Dim areas = KernelObjects(300)
         Assert.Equal(2, areas.Count)
@@ -129,12 +129,8 @@ Public Class KernelTests
 
     <Fact>
     Public Sub ADrawingOpenedLater_IsConnectedWithItsGisObjects_ClosingItDisconnectsIt()
-        Dim file = TempPath("KernelTests_open.dxf")
+        Dim file = DrawingWithAreaAndIsland("KernelTests_open.dxf")
         Dim host = StartPlugIn()
-        AssignAreaWithIsland(host)
-        Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
-        StopPlugIn(host)
-        host = StartPlugIn()
 
         host.RunCommand("OPEN", file)
 
