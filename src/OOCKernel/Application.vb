@@ -99,7 +99,6 @@ Namespace OOCKernel
         Private pBackupAttributes As Dictionary(Of Long, Microsoft.VisualBasic.Collection)
         Private pGeomAdd_CalcParentEnable As Boolean = True
         Private pKernelForm As Form
-        Private Shared pActiveKernel As Application
 
         ''' <summary>
         ''' A kernel for the configuration ConfigData and the drawing extents Extents
@@ -139,13 +138,6 @@ Namespace OOCKernel
         Public ReadOnly Property Themes As TORTERIOArray
             Get
                 Return pThemes
-            End Get
-        End Property
-
-        ''' <summary>The kernel made current last (Activate).</summary>
-        Public Shared ReadOnly Property ActiveKernel As Application
-            Get
-                Return pActiveKernel
             End Get
         End Property
 
@@ -243,9 +235,9 @@ Namespace OOCKernel
             pKernelForm.BringToFront()
         End Sub
 
-        ''' <summary>Makes this kernel the current one (its drawing became the active document).</summary>
+        ''' <summary>Makes this kernel the current one (its drawing became the active document). Nothing in
+        ''' the kernel depends on which kernel is current, so there is nothing to do.</summary>
         Public Sub Activate()
-            pActiveKernel = Me
         End Sub
 
         ''' <summary>Releases the kernel's objects and callbacks.</summary>
@@ -257,7 +249,6 @@ Namespace OOCKernel
             pParentsPending.Clear()
             If pKernelForm IsNot Nothing AndAlso Not pKernelForm.IsDisposed Then pKernelForm.Dispose()
             pKernelForm = Nothing
-            If pActiveKernel Is Me Then pActiveKernel = Nothing
             GeomDrawHandlerAdress = Nothing
             GeomDeleteHandlerAdress = Nothing
             DebugDrawPlineHandlerAdress = Nothing

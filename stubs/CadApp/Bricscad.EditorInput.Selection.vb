@@ -17,10 +17,6 @@ Namespace Bricscad.EditorInput
             _values = If(value, New Teigha.DatabaseServices.TypedValue() {})
         End Sub
 
-        Public Function GetFilter() As Teigha.DatabaseServices.TypedValue()
-            Return CType(_values.Clone(), Teigha.DatabaseServices.TypedValue())
-        End Function
-
         ''' <summary>True when the entity passes the filter.</summary>
         Friend Function Matches(ent As Teigha.DatabaseServices.Entity) As Boolean
             Dim i = 0
@@ -287,13 +283,8 @@ Namespace Bricscad.EditorInput
                     Say("Requires a point" & If(options.Keywords.PromptText().Length > 0, " or option keyword.", "."))
                     Continue Do
                 End If
-                If id.IsNull Then
-                    Say("Nothing selected.")
-                ElseIf Not options.Accepts(id.Target) Then
-                    Say(options.RejectMessage)
-                Else
-                    Return New PromptEntityResult(PromptStatus.OK, "", id, ucs)
-                End If
+                If Not id.IsNull Then Return New PromptEntityResult(PromptStatus.OK, "", id, ucs)
+                Say("Nothing selected.")
             Loop
         End Function
 
@@ -311,11 +302,11 @@ Namespace Bricscad.EditorInput
                     ucs = options.NonInteractivePickPoint
                 Else
                     Dim line = Ask(options.PromptText(Nothing), False)
-                    If line Is Nothing Then Return New PromptNestedEntityResult(PromptStatus.Cancel, "", Teigha.DatabaseServices.ObjectId.Null, Nothing, Nothing, Nothing)
-                    If line.Length = 0 Then Return New PromptNestedEntityResult(If(options.AllowNone, PromptStatus.None, PromptStatus.Error), "", Teigha.DatabaseServices.ObjectId.Null, Nothing, Nothing, Nothing)
+                    If line Is Nothing Then Return New PromptNestedEntityResult(PromptStatus.Cancel, "", Teigha.DatabaseServices.ObjectId.Null, Nothing, Nothing)
+                    If line.Length = 0 Then Return New PromptNestedEntityResult(If(options.AllowNone, PromptStatus.None, PromptStatus.Error), "", Teigha.DatabaseServices.ObjectId.Null, Nothing, Nothing)
                     If Not TryParseUcsPoint(line, ucs) Then
                         Dim keyword = options.Keywords.Match(line)
-                        If keyword IsNot Nothing Then Return New PromptNestedEntityResult(PromptStatus.Keyword, keyword, Teigha.DatabaseServices.ObjectId.Null, Nothing, Nothing, Nothing)
+                        If keyword IsNot Nothing Then Return New PromptNestedEntityResult(PromptStatus.Keyword, keyword, Teigha.DatabaseServices.ObjectId.Null, Nothing, Nothing)
                         Say("Requires a point.")
                         Continue Do
                     End If
@@ -324,10 +315,10 @@ Namespace Bricscad.EditorInput
                 Dim id = PickAt(world, Nothing)
                 If id.IsNull Then
                     Say("Nothing selected.")
-                    If options.UseNonInteractivePickPoint Then Return New PromptNestedEntityResult(PromptStatus.Error, "", id, ucs, Nothing, Nothing)
+                    If options.UseNonInteractivePickPoint Then Return New PromptNestedEntityResult(PromptStatus.Error, "", id, ucs, Nothing)
                     Continue Do
                 End If
-                Dim containers As New List(Of Teigha.DatabaseServices.ObjectId)
+                Dim nested = False
                 Dim transform As Teigha.Geometry.Matrix3d = Nothing
                 Dim br = TryCast(id.Target, Teigha.DatabaseServices.BlockReference)
                 Do While br IsNot Nothing
@@ -347,17 +338,17 @@ Namespace Bricscad.EditorInput
                             best = sub_
                         End If
                     Next
-                    If Not attr.IsNull AndAlso DirectCast(attr.Target, Teigha.DatabaseServices.Entity).PickDistanceXY(world) <= bestD AndAlso containers.Count = 0 Then
+                    If Not attr.IsNull AndAlso DirectCast(attr.Target, Teigha.DatabaseServices.Entity).PickDistanceXY(world) <= bestD AndAlso Not nested Then
                         id = attr
                         Exit Do
                     End If
                     If best.IsNull Then Exit Do
-                    containers.Insert(0, br.ObjectId)
+                    nested = True
                     transform = ownTransform
                     id = best
                     br = TryCast(id.Target, Teigha.DatabaseServices.BlockReference)
                 Loop
-                Return New PromptNestedEntityResult(PromptStatus.OK, "", id, ucs, transform, containers.ToArray())
+                Return New PromptNestedEntityResult(PromptStatus.OK, "", id, ucs, transform)
             Loop
         End Function
 
@@ -482,15 +473,6 @@ Namespace Bricscad.EditorInput
         ''' <summary>The entities inside or crossing the window (corners in the UCS).</summary>
         Public Function SelectCrossingWindow(pt1 As Teigha.Geometry.Point3d, pt2 As Teigha.Geometry.Point3d, filter As SelectionFilter) As PromptSelectionResult
             Return Finish(InBox(pt1.TransformBy(CurrentUserCoordinateSystem), pt2.TransformBy(CurrentUserCoordinateSystem), True, filter))
-        End Function
-
-        Public Function SelectLast() As PromptSelectionResult
-            Dim last = LastEntity(Nothing)
-            Return Finish(If(last.IsNull, New Teigha.DatabaseServices.ObjectId() {}, {last}))
-        End Function
-
-        Public Function SelectPrevious() As PromptSelectionResult
-            Return Finish(_previous.Where(Function(id) Usable(id, Nothing, True)).ToArray())
         End Function
 
         ' ---------------- what is under a point, in a window ----------------

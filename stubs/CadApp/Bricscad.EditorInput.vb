@@ -160,28 +160,12 @@ Namespace Bricscad.EditorInput
     Public Class PromptEntityOptions
         Inherits PromptOptions
 
-        Friend ReadOnly AllowedClasses As New List(Of Tuple(Of Type, Boolean))
-        Friend RejectMessage As String = "Invalid object selected."
-
         Public Sub New(message As String)
             MyBase.New(message)
         End Sub
 
         Public Property AllowNone As Boolean
 
-        Public Sub SetRejectMessage(message As String)
-            RejectMessage = If(message, "")
-        End Sub
-
-        ''' <summary>Only entities of the class are accepted (exactMatch False: derived classes too).</summary>
-        Public Sub AddAllowedClass(type As Type, exactMatch As Boolean)
-            AllowedClasses.Add(Tuple.Create(type, exactMatch))
-        End Sub
-
-        Friend Function Accepts(ent As Teigha.DatabaseServices.DBObject) As Boolean
-            If AllowedClasses.Count = 0 Then Return True
-            Return AllowedClasses.Any(Function(a) If(a.Item2, ent.GetType() Is a.Item1, a.Item1.IsAssignableFrom(ent.GetType())))
-        End Function
     End Class
 
     Public Class PromptNestedEntityOptions
@@ -254,20 +238,13 @@ Namespace Bricscad.EditorInput
     Public Class PromptNestedEntityResult
         Inherits PromptEntityResult
 
-        Private ReadOnly _containers As Teigha.DatabaseServices.ObjectId()
-
         Friend Sub New(status As PromptStatus, stringResult As String, objectId As Teigha.DatabaseServices.ObjectId, pickedPoint As Teigha.Geometry.Point3d,
-                       transform As Teigha.Geometry.Matrix3d, containers As Teigha.DatabaseServices.ObjectId())
+                       transform As Teigha.Geometry.Matrix3d)
             MyBase.New(status, stringResult, objectId, pickedPoint)
             Me.Transform = transform
-            _containers = If(containers, New Teigha.DatabaseServices.ObjectId() {})
         End Sub
 
         Public ReadOnly Property Transform As Teigha.Geometry.Matrix3d
-
-        Public Function GetContainers() As Teigha.DatabaseServices.ObjectId()
-            Return CType(_containers.Clone(), Teigha.DatabaseServices.ObjectId())
-        End Function
     End Class
 
     Public Class PromptPointResult

@@ -567,16 +567,6 @@ Namespace Teigha.DatabaseServices
             Return chain
         End Function
 
-        ''' <summary>The area of an XY ring (always positive).</summary>
-        Friend Function RingArea(ring As List(Of Teigha.Geometry.Point2d)) As Double
-            Dim sum = 0.0
-            For i = 0 To ring.Count - 1
-                Dim a = ring(i), b = ring((i + 1) Mod ring.Count)
-                sum += a.X * b.Y - b.X * a.Y
-            Next
-            Return Math.Abs(sum / 2)
-        End Function
-
         ''' <summary>The exact area enclosed by closed pieces (arcs by their segments), always positive.</summary>
         Friend Function PiecesArea(segs As List(Of WSeg)) As Double
             Dim sum = 0.0

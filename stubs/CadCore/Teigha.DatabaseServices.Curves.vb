@@ -92,32 +92,6 @@ Namespace Teigha.DatabaseServices
             Return bestT
         End Function
 
-        Public Function GetDistAtPoint(point As Teigha.Geometry.Point3d) As Double
-            Return GetDistanceAtParameter(GetParameterAtPoint(point))
-        End Function
-
-        ''' <summary>The parameter at the distance from the start, measured along the curve.</summary>
-        Public Function GetParameterAtDistance(dist As Double) As Double
-            Dim segs = Segments()
-            Dim total = segs.Sum(Function(s) s.Length)
-            Dim tol = 0.000000001 * Math.Max(1.0, total)
-            If dist < -tol OrElse dist > total + tol Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.InvalidInput, "distance not on the curve")
-            Dim run = 0.0
-            For Each s In segs
-                Dim l = s.Length
-                If dist <= run + l OrElse s Is segs(segs.Count - 1) Then
-                    Dim u = If(l = 0, 0, Math.Min(1.0, Math.Max(0.0, (dist - run) / l)))
-                    Return s.ParamAt(u)
-                End If
-                run += l
-            Next
-            Return 0
-        End Function
-
-        Public Function GetPointAtDist(value As Double) As Teigha.Geometry.Point3d
-            Return GetPointAtParameter(GetParameterAtDistance(value))
-        End Function
-
         ''' <summary>The curves offset by the distance: positive to the right of the direction of travel
         ''' (outward for a counter-clockwise closed curve, a larger circle or arc), negative to the left.
         ''' Empty when nothing is left (a circle offset inward past its centre).</summary>

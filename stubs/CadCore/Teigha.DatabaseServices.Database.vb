@@ -339,12 +339,6 @@ Namespace Teigha.DatabaseServices
             Return _objects.OrderBy(Function(kv) kv.Key).Select(Function(kv) kv.Value).ToList()
         End Function
 
-        Friend Function ObjectByHandle(handle As Long) As DBObject
-            Dim o As DBObject = Nothing
-            _objects.TryGetValue(handle, o)
-            Return o
-        End Function
-
         Friend Function ModelSpaceRecord() As BlockTableRecord
             Return DirectCast(DirectCast(_blockTableId.Target, BlockTable).FindRecord(BlockTableRecord.ModelSpace), BlockTableRecord)
         End Function

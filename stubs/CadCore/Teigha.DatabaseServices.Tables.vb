@@ -191,12 +191,6 @@ Namespace Teigha.DatabaseServices
 
         Public Sub New()
         End Sub
-
-        Public ReadOnly Property Comments As String
-            Get
-                Return _comments
-            End Get
-        End Property
     End Class
 
     Public Class RegAppTableRecord
