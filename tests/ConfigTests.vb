@@ -16,34 +16,31 @@ Public Class ConfigTests
     <Fact>
     Public Sub TheExampleLoadsIntoTheObjectTreeAndReloads()
         Dim host = StartPlugIn()
-        Try
-            Assert.Contains("OOCConfigData loading", host.Output.ToString())
-            Dim tree = ObjectTree()
-            Assert.Equal({"Bäume", "Leitungen", "Flächennutzung"}, NodeTexts(tree.Nodes))
-            ' each theme's node holds its object types, as many as the configuration has
-            For Each themeNode As TreeNode In tree.Nodes
-                Dim objects = OOC_UiMain.OOCConfigData.OOCObjectColl.Cast(Of OOCConfig.OOCConfigData.OOCObject)().Where(Function(o) o.OOCTheme Is themeNode.Tag)
-                Assert.Equal(objects.Select(Function(o) o.Description), NodeTexts(themeNode.Nodes))
-            Next
-            Assert.Equal({"Laubbaum", "Nadelbaum"}, NodeTexts(tree.Nodes(0).Nodes).Take(2))
-            Assert.Equal({"Wasserleitung", "Gasleitung"}, NodeTexts(tree.Nodes(1).Nodes).Take(2))
-            ' each node links to its configuration object and back, the object to its theme
-            Dim parkNode = tree.Nodes(2).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Park mit Waldanteil")
-            Dim park = CType(parkNode.Tag, OOCConfig.OOCConfigData.OOCObject)
-            Assert.Same(parkNode, park.Node)
-            Assert.Same(tree.Nodes(2).Tag, park.OOCTheme)
-            Assert.Equal("Flächennutzung", parkNode.Parent.Text)
-            Assert.Same(OOC_UiMain.OOCConfigData.OOCObjectColl("302"), park.OOCSubObjects(1))
-            Assert.True(park.HoldsSubObjectsSameTheme)
+        Assert.Contains("OOCConfigData loading", host.Output.ToString())
+        Dim tree = ObjectTree()
+        Assert.Equal({"Bäume", "Leitungen", "Flächennutzung"}, NodeTexts(tree.Nodes))
+        ' each theme's node holds its object types, as many as the configuration has
+        For Each themeNode As TreeNode In tree.Nodes
+            Dim objects = OOC_UiMain.OOCConfigData.OOCObjectColl.Cast(Of OOCConfig.OOCConfigData.OOCObject)().Where(Function(o) o.OOCTheme Is themeNode.Tag)
+            Assert.Equal(objects.Select(Function(o) o.Description), NodeTexts(themeNode.Nodes))
+        Next
+        Assert.Equal({"Laubbaum", "Nadelbaum"}, NodeTexts(tree.Nodes(0).Nodes).Take(2))
+        Assert.Equal({"Wasserleitung", "Gasleitung"}, NodeTexts(tree.Nodes(1).Nodes).Take(2))
+        ' each node links to its configuration object and back, the object to its theme
+        Dim parkNode = tree.Nodes(2).Nodes.Cast(Of TreeNode)().Single(Function(n) n.Text = "Park mit Waldanteil")
+        Dim park = CType(parkNode.Tag, OOCConfig.OOCConfigData.OOCObject)
+        Assert.Same(parkNode, park.Node)
+        Assert.Same(tree.Nodes(2).Tag, park.OOCTheme)
+        Assert.Equal("Flächennutzung", parkNode.Parent.Text)
+        Assert.Same(OOC_UiMain.OOCConfigData.OOCObjectColl("302"), park.OOCSubObjects(1))
+        Assert.True(park.HoldsSubObjectsSameTheme)
 
-            Dim loaded = OOC_UiMain.OOCConfigData
-            host.RunCommand("OOCConfigReinit_doNotUse")
-            Assert.NotSame(loaded, OOC_UiMain.OOCConfigData)
-            Assert.Equal(3, ObjectTree().Nodes.Count)
-            Assert.Same(ObjectTree().Nodes(0).Nodes(0).Tag, OOC_UiMain.OOCConfigData.OOCObjectColl("101"))
-        Finally
-            StopPlugIn(host)
-        End Try
+        Dim loaded = OOC_UiMain.OOCConfigData
+        host.RunCommand("OOCConfigReinit_doNotUse")
+        Assert.NotSame(loaded, OOC_UiMain.OOCConfigData)
+        Assert.Equal(3, ObjectTree().Nodes.Count)
+        Assert.Same(ObjectTree().Nodes(0).Nodes(0).Tag, OOC_UiMain.OOCConfigData.OOCObjectColl("101"))
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -71,37 +68,34 @@ Public Class ConfigTests
     <Fact>
     Public Sub DrawFunctionAndFormulaAttributeRowsReachTheirProperties()
         Dim host = StartPlugIn()
-        Try
-            Dim config = OOC_UiMain.OOCConfigData
-            Dim gas = CType(config.OOCObjectColl("202"), OOCConfig.OOCConfigData.OOCObject)
-            Dim pline = CType(gas.OOCDrawFuncColl()("2021"), OOCConfig.OOCConfigData.OOCObjectDrawFunc)
-            Assert.Equal("PLine", CType(pline.OOCDefDrawFunc, TORTERIO.TORTERIOTools.TORTERIOTypeDescriptor.TORTERIOTypeDesc)("Name"))
-            Assert.IsType(Of OOCConfig.OOCConfigData.OOCObjectDrawFuncProps_PLine)(pline.OOCDrawFuncPropsSubType)
-            Assert.Same(config.OOCDispRepColl("1"), pline.OOCDispRep)
-            Assert.Same(pline, pline.OOCDrawFuncPropsA.OOCObjectDrawFunc)
-            Assert.Equal(0.35, pline.OOCDrawFuncPropsA.Width)
-            Assert.Equal("=<<Durchmesser>> / 100", pline.OOCDrawFuncPropsA.WidthMultiplyFormula)
-            Assert.Equal(CShort(2), pline.OOCDrawFuncPropsA.EntColor)
-            Assert.Equal("DR_GAS", pline.OOCDrawFuncPropsA.LayerName)
+        Dim config = OOC_UiMain.OOCConfigData
+        Dim gas = CType(config.OOCObjectColl("202"), OOCConfig.OOCConfigData.OOCObject)
+        Dim pline = CType(gas.OOCDrawFuncColl()("2021"), OOCConfig.OOCConfigData.OOCObjectDrawFunc)
+        Assert.Equal("PLine", CType(pline.OOCDefDrawFunc, TORTERIO.TORTERIOTools.TORTERIOTypeDescriptor.TORTERIOTypeDesc)("Name"))
+        Assert.IsType(Of OOCConfig.OOCConfigData.OOCObjectDrawFuncProps_PLine)(pline.OOCDrawFuncPropsSubType)
+        Assert.Same(config.OOCDispRepColl("1"), pline.OOCDispRep)
+        Assert.Same(pline, pline.OOCDrawFuncPropsA.OOCObjectDrawFunc)
+        Assert.Equal(0.35, pline.OOCDrawFuncPropsA.Width)
+        Assert.Equal("=<<Durchmesser>> / 100", pline.OOCDrawFuncPropsA.WidthMultiplyFormula)
+        Assert.Equal(CShort(2), pline.OOCDrawFuncPropsA.EntColor)
+        Assert.Equal("DR_GAS", pline.OOCDrawFuncPropsA.LayerName)
 
-            ' the formula attribute is global to the line theme
-            Dim formula = CType(gas.OOCAttributeColl(False)("TORTERIOKey_DurchmesserM"), OOCConfig.OOCConfigData.OOCObjectAttribute)
-            Assert.Equal("=<<Durchmesser>> / 1000", formula("ValDefault"))
-            Assert.Equal("Formel", formula("AttType"))
-            Assert.Equal(3, gas.OOCAttributesGlobalCount())
-            formula("ValDefault") = "=1"
-            gas.resetAttValues()
-            Assert.Equal("=<<Durchmesser>> / 1000", formula("ValDefault"))
+        ' the formula attribute is global to the line theme
+        Dim formula = CType(gas.OOCAttributeColl(False)("TORTERIOKey_DurchmesserM"), OOCConfig.OOCConfigData.OOCObjectAttribute)
+        Assert.Equal("=<<Durchmesser>> / 1000", formula("ValDefault"))
+        Assert.Equal("Formel", formula("AttType"))
+        Assert.Equal(3, gas.OOCAttributesGlobalCount())
+        formula("ValDefault") = "=1"
+        gas.resetAttValues()
+        Assert.Equal("=<<Durchmesser>> / 1000", formula("ValDefault"))
 
-            ' the park's fill takes the hatch of its sub-object, as FillSingle looks it up
-            Dim park = CType(config.OOCObjectColl("303"), OOCConfig.OOCConfigData.OOCObject)
-            Dim hatch = park.OOCDrawFuncColl(True).Cast(Of OOCConfig.OOCConfigData.OOCObjectDrawFunc)().Single(Function(f) f.OOCDispRep.ID = 1 AndAlso TypeOf f.OOCDrawFuncPropsSubType Is OOCConfig.OOCConfigData.OOCObjectDrawFuncProps_Hatch AndAlso f.OOCObject IsNot park)
-            Assert.Equal("ANSI31", hatch.OOCDrawFuncPropsA.HatchPatternName)
-            Assert.Equal(2.0, hatch.OOCDrawFuncPropsA.HatchPatternScale)
-            Assert.Equal("Mischwald", CType(park.OOCAttributeColl(True)("TORTERIOKey_OOCSubObj||||302||||Bestand"), OOCConfig.OOCConfigData.OOCObjectAttribute)("ValDefault"))
-        Finally
-            StopPlugIn(host)
-        End Try
+        ' the park's fill takes the hatch of its sub-object, as FillSingle looks it up
+        Dim park = CType(config.OOCObjectColl("303"), OOCConfig.OOCConfigData.OOCObject)
+        Dim hatch = park.OOCDrawFuncColl(True).Cast(Of OOCConfig.OOCConfigData.OOCObjectDrawFunc)().Single(Function(f) f.OOCDispRep.ID = 1 AndAlso TypeOf f.OOCDrawFuncPropsSubType Is OOCConfig.OOCConfigData.OOCObjectDrawFuncProps_Hatch AndAlso f.OOCObject IsNot park)
+        Assert.Equal("ANSI31", hatch.OOCDrawFuncPropsA.HatchPatternName)
+        Assert.Equal(2.0, hatch.OOCDrawFuncPropsA.HatchPatternScale)
+        Assert.Equal("Mischwald", CType(park.OOCAttributeColl(True)("TORTERIOKey_OOCSubObj||||302||||Bestand"), OOCConfig.OOCConfigData.OOCObjectAttribute)("ValDefault"))
+        StopPlugIn(host)
     End Sub
 
 End Class

@@ -133,26 +133,23 @@ Public Class PaletteTests
     <Fact>
     Public Sub PickingAGisObjectShowsItsAttributes_AnEditedValueReachesTheXDataAndTheKernel()
         Dim host = StartPlugIn(DrawingFile())
-        Try
-            Assign(host, "301", "0,5")
-            host.RunCommand("0,5")
+        Assign(host, "301", "0,5")
+        host.RunCommand("0,5")
 
-            Dim wiese = EntityAt(0, 5)
-            Dim grid = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of PropertyGrid)().Single()
-            Dim props = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)
-            Dim wieseNode = CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).Node
-            Assert.Equal(Drawing.Color.Red, wieseNode.ForeColor)
-            Assert.Same(wieseNode, wieseNode.TreeView.SelectedNode)
-            Assert.True(props("OOCObjectID").IsReadOnly)
-            Assert.Equal("301", props("OOCObjectID").GetValue(grid.SelectedObject))
+        Dim wiese = EntityAt(0, 5)
+        Dim grid = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of PropertyGrid)().Single()
+        Dim props = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)
+        Dim wieseNode = CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject).Node
+        Assert.Equal(Drawing.Color.Red, wieseNode.ForeColor)
+        Assert.Same(wieseNode, wieseNode.TreeView.SelectedNode)
+        Assert.True(props("OOCObjectID").IsReadOnly)
+        Assert.Equal("301", props("OOCObjectID").GetValue(grid.SelectedObject))
 
-            props("Bezeichnung").SetValue(grid.SelectedObject, "Festwiese")
+        props("Bezeichnung").SetValue(grid.SelectedObject, "Festwiese")
 
-            Assert.Contains("Festwiese", XDataText(wiese))
-            Assert.Equal("Festwiese", KernelAttribute(300, wiese, "Bezeichnung"))
-        Finally
-            StopPlugIn(host)
-        End Try
+        Assert.Contains("Festwiese", XDataText(wiese))
+        Assert.Equal("Festwiese", KernelAttribute(300, wiese, "Bezeichnung"))
+        StopPlugIn(host)
     End Sub
 
     ''' <summary>The entities of model space.</summary>
@@ -312,33 +309,30 @@ Public Class PaletteTests
     <Fact>
     Public Sub AttFromText_TakesTheTextsIntoTheAreasUnderThem_AttFromFile_TheFileLinesByTheirID()
         Dim host = StartPlugIn(DrawingFile())
-        Try
-            Assign(host, "301", "0,5")
-            Assign(host, "301", "20,5")
-            Dim wiese1 = EntityAt(0, 5)
-            Dim wiese2 = EntityAt(20, 5)
+        Assign(host, "301", "0,5")
+        Assign(host, "301", "20,5")
+        Dim wiese1 = EntityAt(0, 5)
+        Dim wiese2 = EntityAt(20, 5)
 
-            DisplayLayersOff()
-            Dim printed = host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
-            Assert.Equal("A1", KernelAttribute(300, wiese1, "Bezeichnung"))
-            Assert.Equal("B2", KernelAttribute(300, wiese2, "Bezeichnung"))
+        DisplayLayersOff()
+        Dim printed = host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
+        Assert.Equal("A1", KernelAttribute(300, wiese1, "Bezeichnung"))
+        Assert.Equal("B2", KernelAttribute(300, wiese2, "Bezeichnung"))
 
-            Dim file = TempPath("PaletteTests.csv")
-            IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "C3;7" & vbCrLf)
-            Dim flaecheBefore = KernelAttribute(300, wiese2, "Flaeche")
-            ' the file dialog (Mono's): the file name typed, then Open
-            AnswerModal = Sub(f)
-                              PlugInStart.Controls(f).OfType(Of ComboBox)().ElementAt(1).Text = file
-                              PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "Open").PerformClick()
-                          End Sub
-            printed = host.RunCommand("OOCAttFromFile", "300", "-1")
+        Dim file = TempPath("PaletteTests.csv")
+        IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "C3;7" & vbCrLf)
+        Dim flaecheBefore = KernelAttribute(300, wiese2, "Flaeche")
+        ' the file dialog (Mono's): the file name typed, then Open
+        AnswerModal = Sub(f)
+                          PlugInStart.Controls(f).OfType(Of ComboBox)().ElementAt(1).Text = file
+                          PlugInStart.Controls(f).OfType(Of Button)().Single(Function(b) b.Text = "Open").PerformClick()
+                      End Sub
+        printed = host.RunCommand("OOCAttFromFile", "300", "-1")
 
-            Assert.Equal("123", KernelAttribute(300, wiese1, "Flaeche"))
-            Assert.Equal(flaecheBefore, KernelAttribute(300, wiese2, "Flaeche"))
-            Assert.DoesNotContain("Fehler", printed)
-        Finally
-            StopPlugIn(host)
-        End Try
+        Assert.Equal("123", KernelAttribute(300, wiese1, "Flaeche"))
+        Assert.Equal(flaecheBefore, KernelAttribute(300, wiese2, "Flaeche"))
+        Assert.DoesNotContain("Fehler", printed)
+        StopPlugIn(host)
     End Sub
 
     <Fact>
@@ -347,52 +341,49 @@ Public Class PaletteTests
         IO.File.Copy(IO.Path.ChangeExtension(drawing, ".dxf"), drawing, True)
         Dim host = StartPlugIn(drawing)
         host.RegisterPlugInCommands(GetType(PaletteTests).Assembly)
-        Try
-            Assign(host, "301", "0,5")
-            Dim wiese = EntityAt(0, 5)
-            DisplayLayersOff()
-            host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
-            Dim kernel = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel
-            Dim devEnv = OOC_UiMain.OOCDevEnvUI
-            ' the tab shown (a click reaches only a visible button)
-            CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
-            Dim control = Function(name As String) PlugInStart.Controls(devEnv).Single(Function(c) c.Name = name)
+        Assign(host, "301", "0,5")
+        Dim wiese = EntityAt(0, 5)
+        DisplayLayersOff()
+        host.RunCommand("OOCAttFromText", "5,5", "300", "Bezeichnung")
+        Dim kernel = OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCKernel
+        Dim devEnv = OOC_UiMain.OOCDevEnvUI
+        ' the tab shown (a click reaches only a visible button)
+        CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
+        Dim control = Function(name As String) PlugInStart.Controls(devEnv).Single(Function(c) c.Name = name)
 
-            CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = True
-            Assert.True(kernel.DebugDrawEnable)
-            CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = False
-            Assert.False(kernel.DebugDrawEnable)
+        CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = True
+        Assert.True(kernel.DebugDrawEnable)
+        CType(control("CHK_Kernel_DebugDrawEnable"), CheckBox).Checked = False
+        Assert.False(kernel.DebugDrawEnable)
 
-            Dim shp = IO.Path.ChangeExtension(drawing, Nothing) & "_Flaechen.SHP"
-            IO.File.Delete(shp)
-            CType(control("CMD_ExportPrim"), Button).PerformClick()
-            Assert.True(IO.File.Exists(shp))
+        Dim shp = IO.Path.ChangeExtension(drawing, Nothing) & "_Flaechen.SHP"
+        IO.File.Delete(shp)
+        CType(control("CMD_ExportPrim"), Button).PerformClick()
+        Assert.True(IO.File.Exists(shp))
 
-            ' the buttons that ask in the drawing: clicked while the host reads the answers
-            Dim clickAsking = Function(name As String, answers As String())
-                                  PaletteTestCommands.Button = CType(control(name), Button)
-                                  Return host.RunCommand("PALETTETESTCLICK", answers)
-                              End Function
-            ' the label of the area erased, so that the window finds it missing
-            Dim label = ModelSpaceIds().Single(Function(id) XDataText(id).Contains("ISHXOOC_GISAnno"))
-            Dim labelAt = CType(Ent(label), Teigha.DatabaseServices.BlockReference).Position
-            host.RunCommand(labelAt.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & labelAt.Y.ToString(Globalization.CultureInfo.InvariantCulture))
-            host.RunCommand("ERASE")
-            Assert.Contains("1 Annotations erzeugt", clickAsking("CMD_CreateAnnoWin", {"-1,-1", "40,40", "", ""}))
+        ' the buttons that ask in the drawing: clicked while the host reads the answers
+        Dim clickAsking = Function(name As String, answers As String())
+                              PaletteTestCommands.Button = CType(control(name), Button)
+                              Return host.RunCommand("PALETTETESTCLICK", answers)
+                          End Function
+        ' the label of the area erased, so that the window finds it missing
+        Dim label = ModelSpaceIds().Single(Function(id) XDataText(id).Contains("ISHXOOC_GISAnno"))
+        Dim labelAt = CType(Ent(label), Teigha.DatabaseServices.BlockReference).Position
+        host.RunCommand(labelAt.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & labelAt.Y.ToString(Globalization.CultureInfo.InvariantCulture))
+        host.RunCommand("ERASE")
+        Assert.Contains("1 Annotations erzeugt", clickAsking("CMD_CreateAnnoWin", {"-1,-1", "40,40", "", ""}))
 
-            ' copying between themes needs two area themes; the example has one, whose areas are the base
-            CType(control("CMD_CopyAttBetweenThemes"), Button).PerformClick()
-            Assert.Contains("Keine OOC-Objekte in Zielthema gefunden", host.RunCommand("", "300", "Bezeichnung", "300", "Flaeche"))
+        ' copying between themes needs two area themes; the example has one, whose areas are the base
+        CType(control("CMD_CopyAttBetweenThemes"), Button).PerformClick()
+        Assert.Contains("Keine OOC-Objekte in Zielthema gefunden", host.RunCommand("", "300", "Bezeichnung", "300", "Flaeche"))
 
-            Assert.DoesNotContain("Fehler", clickAsking("CMD_BlockVisibility", {}))
-            ' the multi-storey and legend buttons look for their customer's layers and attributes
-            Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigObjectsToZ", {}))
-            Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigLayoutsCreate", {}))
-            Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateLegendTextBesideAnnotation", {"", ""}))
-            Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateIndexList", {"", ""}))
-        Finally
-            StopPlugIn(host)
-        End Try
+        Assert.DoesNotContain("Fehler", clickAsking("CMD_BlockVisibility", {}))
+        ' the multi-storey and legend buttons look for their customer's layers and attributes
+        Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigObjectsToZ", {}))
+        Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigLayoutsCreate", {}))
+        Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateLegendTextBesideAnnotation", {"", ""}))
+        Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateIndexList", {"", ""}))
+        StopPlugIn(host)
     End Sub
 
 End Class
