@@ -175,7 +175,7 @@ Partial Public Class OOCDrawFunc
                     'jetzt zeichnen:
                     Randomize()
                     Dim Scale As New Scale3d(BlockScale, BlockScale, BlockScale)
-                    Dim BlockRotOffset As Double = 0.0
+                    Dim BlockRotOffset As Double = RotateRad
                     ' The grid starts at the lower-left corner of the extents. A point falling
                     ' exactly on the maximum is included. The candidate count is about
                     ' (width/BlockDist+1)·(height/BlockDist+1), for example 101·101 = 10201 for
@@ -248,6 +248,8 @@ Partial Public Class OOCDrawFunc
                                 BlockRef = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA,
                                                                    BTR, InsPt, Scale, BlockRotOffset, DispRepInfo.DrawScale, Nothing)
 
+                                'zusätzliches Setzen von Default-Properties
+                                OOCDrawObjectSingle_SetDefaultProperties(KernelConnDoc, TrAct, CType(BlockRef, Entity), OOCDrawFuncPropsA, DispRepInfo, KernelGeomObj.Attributes, 0)
                                 Dim colEntInserts As New DBObjectCollection
                                 ' With EntExplode set, the exploded parts are returned and tracked
                                 ' instead of the reference itself.
@@ -256,8 +258,6 @@ Partial Public Class OOCDrawFunc
                                 Else
                                     colEntInserts.Add(BlockRef)
                                 End If
-                                'zusätzliches Setzen von Default-Properties
-                                OOCDrawObjectSingle_SetDefaultProperties(KernelConnDoc, TrAct, CType(BlockRef, Entity), OOCDrawFuncPropsA, DispRepInfo, KernelGeomObj.Attributes, 0)
                                 'Zeichnen und push auf DrawObjectsColl
                                 If colEntInserts IsNot Nothing AndAlso colEntInserts.Count > 0 Then
                                     Dim tmpGisGeom As OOCAcad.OOCGeomInfo = Nothing

@@ -202,6 +202,21 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
+    Public Sub BlockFill_TurnsTheSymbolsByTheConfiguredRotation_ExplodedTheirPartsLieOnItsLayer()
+        Dim host = Start()
+        Dim fill = CType(OOC_UiMain.OOCConfigData.OOCObjectColl("305").OOCDrawFuncColl(False)("3051"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
+        fill.RotationRad = 0.5
+        AddPolyline(True, 10, 10, 30, 10, 30, 20, 10, 20)
+        Assign(host, "305", "20,10")
+        Assert.All(OnLayer("DR_GEBUESCH").Cast(Of BlockReference)(), Sub(b) Assert.Equal(0.5, b.Rotation, 6))
+
+        fill.EntExplode = True
+        host.RunCommand("OOCDispRepRegen")
+        Assert.NotEmpty(OnLayer("DR_GEBUESCH"))
+        Assert.DoesNotContain(OnLayer("DR_GEBUESCH"), Function(e) TypeOf e Is BlockReference)
+    End Sub
+
+    <Fact>
     Public Sub LineSymbols_AlongTheLine_AtTheInnerVertex_AtTheStart()
         Dim host = Start()
         AddPolyline(False, 0, 50, 30, 50, 40, 60)
@@ -297,7 +312,8 @@ Public Class DisplayTests
         Assert.Equal("Wiese", Attribute(meadow, "TEXT").TextString)
         Assert.Equal("Mischwald", Attribute(wood, "TEXT").TextString)
         Assert.Equal(meadow.Position.X, wood.Position.X, 6)
-        Assert.True(wood.Position.Y < meadow.Position.Y)
+        ' one label below the other: apart by more than a text's height
+        Assert.True(meadow.Position.Y - wood.Position.Y > Attribute(meadow, "TEXT").Height, (meadow.Position.Y - wood.Position.Y).ToString())
     End Sub
 
     <Fact>

@@ -518,6 +518,8 @@ Public Class ExchangeTests
         End Try
 
         Assert.Contains("RasterFiles:  1 / Layouts: 2 erzeugt", answer)
+        ' the window is the first answer to the sheet prompt
+        Assert.DoesNotContain("Invalid selection", answer)
         ' each sheet's layout, a copy of "Blatt": its model viewport centred on the sheet, its title computed
         Dim db = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument.Database
         Using tr = db.TransactionManager.StartTransaction()

@@ -350,7 +350,8 @@ Public Class TopologyTests
         DisplayLayersOff()
         Dim A = ObjectAt(AreaTheme, 5, 8), B = ObjectAt(AreaTheme, 15, 5)
 
-        RunQueued(host, "OOCGeomPedit_VertexAdd", "10,5", "10,5", "12,5")
+        ' the redraw writes the GIS link of the changed entity (no "Entity does not exist")
+        Assert.DoesNotContain("Entity does not exist", RunQueued(host, "OOCGeomPedit_VertexAdd", "10,5", "10,5", "12,5"))
 
         Assert.Equal(106.0, A.AreaNetto, 6)
         Assert.Equal(90.0, B.AreaNetto, 6)

@@ -228,6 +228,10 @@ Namespace CadHost
                 ' one line per answer (a last "" is an Enter too)
                 Dim answers = If(input, New String() {})
                 s_commandLine.Input = New IO.StringReader(If(answers.Length = 0, "", String.Join(vbLf, answers) & vbLf))
+                ' lines queued while no command ran are run first, as the host runs them when it is idle
+                Do While s_commandLine.HasTypedAhead
+                    ExecuteLine(s_commandLine.ReadLine(CommandPrompt))
+                Loop
                 s_commandLine.WritePrompt(CommandPrompt)
                 s_commandLine.Write(If(commandLine, "") & vbLf)
                 ExecuteLine(commandLine)

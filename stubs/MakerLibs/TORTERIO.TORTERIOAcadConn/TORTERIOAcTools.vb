@@ -446,10 +446,11 @@ Namespace TORTERIO.TORTERIOAcadConn
 
         ''' <summary>
         ''' Fills MinPnt/MaxPnt with the extents of the block reference: with WithAttributes the box
-        ''' around its parts and its attributes, otherwise around its parts only. The meaning of the
-        ''' third argument is not known; it has no effect here.
+        ''' around its parts and its attributes (the labels measure their texts so), otherwise around
+        ''' its parts only (a plot sheet's frame). The meaning of the last argument is not known; it
+        ''' has no effect here.
         ''' </summary>
-        Public Sub getBlockRefExtents(TrAct As Teigha.DatabaseServices.Transaction, BlkRef As Teigha.DatabaseServices.BlockReference, b3 As Boolean, ByRef MinPnt As Teigha.Geometry.Point3d, ByRef MaxPnt As Teigha.Geometry.Point3d, WithAttributes As Boolean)
+        Public Sub getBlockRefExtents(TrAct As Teigha.DatabaseServices.Transaction, BlkRef As Teigha.DatabaseServices.BlockReference, WithAttributes As Boolean, ByRef MinPnt As Teigha.Geometry.Point3d, ByRef MaxPnt As Teigha.Geometry.Point3d, b6 As Boolean)
             Dim ext As Teigha.DatabaseServices.Extents3d
             If WithAttributes Then
                 ext = BlkRef.GeometricExtents
