@@ -356,6 +356,8 @@ Public Class DisplayTests
             Dim annos = OnLayer("OOC_FLAECHEN").OfType(Of BlockReference)().Select(Function(b) b.Position).ToList()
             Assert.Equal(2, annos.Count)
             Assert.Contains(annos, Function(p) p.X > 50 AndAlso p.X < 70 AndAlso p.Y > 10 AndAlso p.Y < 20)
+            ' and the area is drawn again with its label there
+            Assert.Contains(OnLayer("DR_WIESE_BESCHRIFTUNG").Cast(Of BlockReference)(), Function(b) b.Position.X > 50 AndAlso b.Position.X < 70)
         Finally
             Settings.GeomAdd_AutoSetAnno = True
         End Try

@@ -282,7 +282,7 @@ Public Class KernelTests
     End Sub
 
     <Fact>
-    Public Sub AssignMultiple_ByLayer_TakesEveryOutlineOfThePickedLayer()
+    Public Sub AssignMultiple_ByLayer_TakesEveryOutlineOfThePickedLayer_AgainOnTheirLayerWithANewOne()
         Dim host = Start()
         Dim a = AddPolyline("WIESEN", 0, 0, 100, 0, 100, 80, 0, 80)
         Dim b = AddPolyline("WIESEN", 200, 0, 260, 0, 260, 50, 200, 50)
@@ -293,6 +293,13 @@ Public Class KernelTests
         Assert.Equal({a, b}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
         Assert.Contains("1001:ISHXOOC_OOCInfo|1071:301", XData(Entity(b)))
         Assert.Contains(DisplayOf(b), Function(e) e.Layer = "DR_WIESE_FUELLUNG")
+
+        ' once more, on the layer of the assigned outlines with a third one drawn there: the two are
+        ' updated, the new one added, all three counted
+        Dim c = AddPolyline(Entity(a).Layer, 600, 0, 650, 0, 650, 50, 600, 50)
+        Dim printed = Drop(host, Wiese, "Zuweisen mehrfach (nach Layer)", "50,50", "650,20")
+        Assert.Contains("3 Element(e) an Kernel übergeben", printed)
+        Assert.Equal({a, b, c}, KernelObjects(300).Select(Function(o) o.ExternalID).OrderBy(Function(h) h).ToArray())
         StopPlugIn(host)
     End Sub
 
@@ -334,15 +341,55 @@ Public Class KernelTests
     End Sub
 
     <Fact>
-    Public Sub RuleFile_TwoRulesAssignTheAreasUnderTheirTexts_ALineNoRuleMatchesStaysAsItIs()
+    Public Sub ParkWithItsForestPart_EachDropGetsTheForestsAttributes_WhoseColonsOutlastAMove()
+        Dim host = Start()
+        Dim forest = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Wald)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Try
+            CType(forest.OOCAttributeColl()("TORTERIOKey_Bestand"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectAttribute)("ValDefault") = "Laub:Nadel 60:40"
+            Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+            AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
+            AnswerModal = FillForm(True, "Bezeichnung", "Stadtpark")
+
+            Drop(host, Park, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+            Drop(host, Park, "Zuweisen (CAD-Objekt)", "50,50", "260,20", "")
+
+            ' the second drop too (reading the first park's entities left the object type's sub-object in the configuration)
+            Assert.All(KernelObjects(300), Sub(p) Assert.Equal("Laub:Nadel 60:40", Att(p, "OOCSubObj||||302||||Bestand")))
+            ' a move sends the attributes as the moved entity's XData holds them
+            host.RunCommand("C")
+            host.RunCommand("100,40")
+            host.RunCommand("MOVE", "0,0", "0,500")
+            Dim moved = KernelObjects(300).Single(Function(p) p.Vertizes.Cast(Of TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)().Min(Function(v) v.Y) = 500)
+            Assert.Equal("Laub:Nadel 60:40", Att(moved, "OOCSubObj||||302||||Bestand"))
+        Finally
+            forest.resetAttValues()
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub RuleFile_RulesAssignTheAreasUnderTheirTextsByLayerOrXData_ALineNoRuleMatchesStaysAsItIs()
         Dim file = TempPath("KernelTests_rules.cfg")
-        IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf)
+        IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf & "302(Bezeichnung:=<<TEXTSTRING>>);Eed:=Vermessung|1|Wald" & vbCrLf)
         Dim host = Start()
         Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
-        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "300,100", "", "")
+        Dim c = AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
+        Drop(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "500,100", "", "")
         AddText("TXT_WALD", 50, 40, "Forst")
         AddText("TXT_WIESE", 230, 20, "Anger")
+        ' a text that another program marked in its XData (its application name in mixed case)
+        AddText("NOTIZ", 420, 20, "Hain")
+        Dim textId = Entities().Last().ObjectId
+        Using tr = Db().TransactionManager.StartTransaction()
+            Dim apps = CType(tr.GetObject(Db().RegAppTableId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.RegAppTable)
+            Dim app As New Teigha.DatabaseServices.RegAppTableRecord() With {.Name = "Vermessung"}
+            apps.Add(app)
+            tr.AddNewlyCreatedDBObject(app, True)
+            Dim text = tr.GetObject(textId, Teigha.DatabaseServices.OpenMode.ForWrite)
+            text.XData = New Teigha.DatabaseServices.ResultBuffer(New Teigha.DatabaseServices.TypedValue(1001, "Vermessung"), New Teigha.DatabaseServices.TypedValue(1000, "Wald"))
+            tr.Commit()
+        End Using
         Dim lineHandle As Long
         Using tr = Db().TransactionManager.StartTransaction()
             Dim line As New Teigha.DatabaseServices.Line(New Teigha.Geometry.Point3d(210, 10, 0), New Teigha.Geometry.Point3d(250, 10, 0))
@@ -359,6 +406,8 @@ Public Class KernelTests
         Dim areaB = CType(Conn().OOCKernel.GetObjectByExternalID(b), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
         Assert.Equal({CStr(Wald), "Forst"}, {Att(areaA, "OOCObjectID"), Att(areaA, "Bezeichnung")})
         Assert.Equal({CStr(Wiese), "Anger"}, {Att(areaB, "OOCObjectID"), Att(areaB, "Bezeichnung")})
+        Dim areaC = CType(Conn().OOCKernel.GetObjectByExternalID(c), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
+        Assert.Equal({CStr(Wald), "Hain"}, {Att(areaC, "OOCObjectID"), Att(areaC, "Bezeichnung")})
         Assert.Contains("1000:Bezeichnung:Forst", XData(Entity(a)))
         Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WALD_FUELLUNG")
         Assert.Equal("", XData(Entity(lineHandle)))

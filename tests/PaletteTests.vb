@@ -40,6 +40,21 @@ Public Class PaletteTests
         StopPlugIn(host)
     End Sub
 
+    <Fact>
+    Public Sub LoadWhenTheConfigurationDatabaseIsGone_ShowsTheProgramSettingsTab()
+        Dim host = StartPlugIn()
+        Dim tabs = CType(OOC_UiMain.OOCMainUI.Parent.Parent, TabControl)
+        Dim file = PlugInStart.Controls(tabs).OfType(Of TextBox)().Single(Function(t) t.Name = "TXT_ConfigDatabaseName").Text
+        IO.File.Move(file, file & ".weg")
+        Try
+            host.RunCommand("OOCLoad")
+            Assert.Equal("OOC-ProgEinstellungen", tabs.SelectedTab.Text)
+        Finally
+            IO.File.Move(file & ".weg", file)
+            StopPlugIn(host)
+        End Try
+    End Sub
+
     ''' <summary>Attributes as a GIS object holds them: TORTERIOAttribute keyed by "TORTERIOKey_" and the name.</summary>
     Private Shared Function Atts(ParamArray nameValues As String()) As Microsoft.VisualBasic.Collection
         Dim coll As New Microsoft.VisualBasic.Collection

@@ -1154,6 +1154,8 @@ Public Class OOCGeomInfo
                                     'attributes löschen
 
                                     getOOCGeomInfo.pOOCAttributes.Clear()
+                                    ' on a copy of its own: the configuration keeps its sub-objects
+                                    getOOCGeomInfo.pOOCObject = getOOCGeomInfo.OOCObject.Clone
                                     getOOCGeomInfo.OOCObject.OOCSubObjects = Nothing
                                 End If
                                 'Themenabhängige Zeichnungsregel definieren
@@ -1282,8 +1284,9 @@ Public Class OOCGeomInfo
                                             ' on the separator. An attribute
                                             ' "OOCSubObj||||<subObjID>||||<name>:value" has more
                                             ' than two. Example: "OOCSubObj||||12||||Depth:1.5"
-                                            ' splits into three parts.
-                                            Dim tmpOOCAttributePair() As String = Split(tmpProp, ":")
+                                            ' splits into three parts. Name and value part at the
+                                            ' first ":", so a value keeps its colons.
+                                            Dim tmpOOCAttributePair() As String = Split(tmpProp, ":", 2)
                                             If tmpOOCAttributePair.GetUpperBound(0) = 1 Then
                                                 Dim tmpSubObjKey() As String = Split(tmpOOCAttributePair(0), OOCGeomInfo.SubObjSep)
                                                 ' A marker clones the configured sub-object and

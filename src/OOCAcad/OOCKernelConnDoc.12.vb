@@ -470,7 +470,7 @@ Namespace OOCAcad
                                     ' 1000 "A", 1070 5) with index 2 reads 5.
                                     If TypedVal.TypeCode = 1001 Then
                                         '' wenn passende EEDAppName
-                                        Dim EEDAppName As String = TypedVal.Value.ToString
+                                        Dim EEDAppName As String = TypedVal.Value.ToString.ToUpper
                                         For Each EEDVal As EEDMatchValue In pAcEEDValues
                                             If EEDVal.pEEDAppName = "*" OrElse EEDAppName = EEDVal.pEEDAppName OrElse EEDAppName Like EEDVal.pEEDAppName Then
                                                 ' The bound check keeps an index past the end of the

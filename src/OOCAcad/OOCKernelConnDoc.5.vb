@@ -474,7 +474,7 @@ Partial Public Class OOCKernelConnDoc
                     If pOOCThemeIDs_AssAdd.Count > 0 Then
 
                         Dim addChangeParam As TORTERIOArray = Nothing
-                        cntKernelGeomAddedMod = Kernel_GeomAdd(pOOCThemeIDs_AssAdd, pGisGeomHandleList_AssAdd, pGisGeomPoints_AssAdd, pOOCAttVals_AssAdd, addChangeParam, Nothing, False)
+                        cntKernelGeomAddedMod += Kernel_GeomAdd(pOOCThemeIDs_AssAdd, pGisGeomHandleList_AssAdd, pGisGeomPoints_AssAdd, pOOCAttVals_AssAdd, addChangeParam, Nothing, False)
 
                     End If
 

@@ -349,8 +349,8 @@ Public Class OOC_UiMain
                 End If
             Else
                 TORTERIOTools.TORTERIOMessaging.MessageAdd2("ConfigurationDatabase not set", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Err)
-                ' Without a usable connection, the tab at index 1 is brought forward.
-                pOOCPalette.Activate(1)
+                ' Without a usable connection, the program settings tab (index 2) is brought forward.
+                pOOCPalette.Activate(2)
             End If
 
             On Error GoTo 0

@@ -933,8 +933,9 @@ Namespace OOCKernel
 
         ''' <summary>
         ''' Registers many label blocks (already in the drawing) as annotations, given as parallel
-        ''' lists (vertex lists with one point each). IsNew: they were just made, so the objects
-        ''' they label are drawn again; else (loading a drawing) they are only linked. OffsetArr
+        ''' lists (vertex lists with one point each); the objects they label are drawn again (loading
+        ''' a drawing switches GeomDrawEnable off, so there they are only linked). IsNew marks them
+        ''' changed. OffsetArr
         ''' (OOCGeomBaseXYZR), DisplayScaleFilterArr (String) and ScaleFactorArr (Double) may be
         ''' Nothing. Returns the number added.
         ''' </summary>
@@ -962,13 +963,9 @@ Namespace OOCKernel
                 Added.Add(Anno)
             Next
             CalcParentsOrKeep(Added, Changes)
-            If IsNew Then
-                For Each Anno As OOCGeom.OOCGeomBase In Added
-                    Changes.AddDraw(Anno.ParentObject)
-                Next
-            Else
-                Changes.Draw.Clear()
-            End If
+            For Each Anno As OOCGeom.OOCGeomBase In Added
+                Changes.AddDraw(Anno.ParentObject)
+            Next
             RaiseChanges(MsgID, Changes)
             Return Added.Count
         End Function
