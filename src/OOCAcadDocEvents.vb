@@ -295,7 +295,8 @@ Public Class OOCAcadDocEvents
     'Acad-EraseObject-Event empfangen und verarbeiten
     Private Sub AcadObject_Erased(sender As Object, e As ObjectErasedEventArgs)
         '* Abschalten des DatabaseEventens
-        If Not pDBEventsActive OrElse e.DBObject Is Nothing OrElse e.DBObject.XData Is Nothing OrElse pAcadCommandActive.Length <= 0 OrElse e.DBObject.XData.AsArray().GetUpperBound(0) < 0 Then Exit Sub
+        ' An unerase (UNDO of an erase) raises this event too, with Erased False: it is no erase.
+        If Not pDBEventsActive OrElse Not e.Erased OrElse e.DBObject Is Nothing OrElse e.DBObject.XData Is Nothing OrElse pAcadCommandActive.Length <= 0 OrElse e.DBObject.XData.AsArray().GetUpperBound(0) < 0 Then Exit Sub
 
         '--- Erase-Event verarbeitung
         pDBEventsActive = False

@@ -218,7 +218,7 @@ Public Class KernelTests
     End Sub
 
     <Fact>
-    Public Sub ErasingAGisAreaWithItsLabel_TakesBothOutOfTheKernelAndItsDisplayOutOfTheDrawing()
+    Public Sub ErasingAGisAreaWithItsLabel_TakesBothOutOfTheKernelAndItsDisplayOutOfTheDrawing_UndoBringsTheDrawingBack()
         Dim host = Start()
         Dim source = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Drop(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
@@ -226,11 +226,16 @@ Public Class KernelTests
 
         host.RunCommand("C")
         host.RunCommand("100,40")
+        Dim drawn = Entities().Select(Function(e) e.Handle.Value).ToArray()
         host.RunCommand("ERASE")
 
         Assert.Empty(KernelObjects(300))
         Assert.Empty(Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects)
         Assert.Equal({source}, Entities().Select(Function(e) e.Handle.Value).ToArray())
+
+        ' UNDO brings the drawing back whole; the plug-in takes the unerase for no erase
+        host.RunCommand("UNDO", "")
+        Assert.Equal(drawn, Entities().Select(Function(e) e.Handle.Value).ToArray())
         StopPlugIn(host)
     End Sub
 
