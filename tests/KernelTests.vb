@@ -103,13 +103,13 @@ Public Class KernelTests
         AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         AddPolyline("GRUND", 20, 20, 40, 20, 40, 40, 20, 40)
         DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "40,30", "100,40", "")
-        Db().SaveAs(file, Teigha.DatabaseServices.DwgVersion.AC1018)
+        host.RunCommand("SAVEAS", file)
         StopPlugIn(host)
         Return file
     End Function
 
     <Fact>
-    Public Sub ConnectingADrawingWithGisObjects_FillsTheKernelWithTheAreaItsIslandAndTheirLabels()
+    Public Sub ConnectingADrawingWithGisObjects_FillsTheKernelWithTheAreaItsIslandAndTheirLabels_TheSavedHandlesStillLinkTheDisplay()
         Dim host = StartPlugIn(DrawingWithAreaAndIsland("KernelTests_connect.dxf"))
 
         Dim areas = KernelObjects(300)
@@ -121,6 +121,8 @@ Public Class KernelTests
         Assert.Equal(8000 - 400, outer.AreaNetto, 6)
         Assert.Equal(CStr(Wiese), Att(outer, "OOCObjectID"))
         Assert.Contains("1001:ISHXOOC_OOCInfo|1071:301", XData(Entity(outer.ExternalID)))
+        ' the display entities read back name the area by the handle it had when they were drawn
+        Assert.Equal({"DR_WIESE_BESCHRIFTUNG", "DR_WIESE_FUELLUNG", "DR_WIESE_UMRISS", "DR_WIESE_UMRISS"}, DisplayOf(outer.ExternalID).Select(Function(e) e.Layer).OrderBy(Function(l) l))
         Assert.Equal(2, Conn().OOCKernel.Themes.Theme_GetByID(300).AnnotationObjects.Count)
         Assert.Equal(1, outer.LabelObjects.Count)
         Assert.Equal(1, island.LabelObjects.Count)
