@@ -319,6 +319,18 @@ Public Class DisplayTests
         Assert.Equal(4, outline.NumberOfVertices)
     End Sub
 
+    <Fact>
+    Public Sub OutlineOffset_IntoTheArea_TheOuterRingInward_TheIslandsRingOutward()
+        Dim host = Start()
+        ' the meadow's outline 2 (1 at 1:500) to the inside of the area
+        CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301").OOCDrawFuncColl(False)("3011"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA.OffsetDist = -2
+        AddPolyline(True, 0, 0, 100, 0, 100, 80, 0, 80)
+        AddPolyline(True, 20, 20, 20, 40, 40, 40, 40, 20) ' the island clockwise, the outer ring not
+        Assign(host, "302", "40,30")
+        Assign(host, "301", "100,40")
+        Assert.Equal({22.0 * 22, 98.0 * 78}, OnLayer("DR_WIESE_UMRISS").Select(Function(e) Math.Round(CType(e, Polyline).Area, 6)).OrderBy(Function(a) a))
+    End Sub
+
     ' ---------------- job 2: annotations ----------------
 
     <Fact>
@@ -383,6 +395,21 @@ Public Class DisplayTests
         Dim moved = Attribute(CType(Assert.Single(OnLayer("DR_WIESE_BESCHRIFTUNG")), BlockReference), "TEXT").Position
         Assert.Equal(25.0, moved.X, 3)
         Assert.Equal(18.0, moved.Y, 3)
+    End Sub
+
+    <Fact>
+    Public Sub LabelLeader_FromWhereTheLabelsBaseLineMeetsTheOutline_ToJustBeforeItsText()
+        Dim host = Start()
+        Dim label = CType(OOC_UiMain.OOCConfigData.OOCObjectColl("301").OOCDrawFuncColl(False)("3015"), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
+        label.AnnoLineDraw = True
+        label.AnnoLineToBorder = True
+        AddPolyline(True, 10, 10, 30, 10, 30, 20, 10, 20)
+        Assign(host, "301", "20,10")
+        Dim block = OnLayer("DR_WIESE_BESCHRIFTUNG").OfType(Of BlockReference)().Single()
+        Dim leader = OnLayer("DR_WIESE_BESCHRIFTUNG").OfType(Of Line)().Single()
+        ' from the nearer edge along the base line, ending a tenth of the text's height before the text
+        Assert.Equal(New Point3d(30, block.Position.Y, 0), leader.StartPoint)
+        Assert.Equal(block.GeometricExtents.MaxPoint.X + Attribute(block, "TEXT").Height / 10, leader.EndPoint.X, 6)
     End Sub
 
     ' ---------------- job 3: draw order ----------------

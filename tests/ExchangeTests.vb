@@ -321,7 +321,8 @@ Public Class ExchangeTests
         Assert.Equal("ISO-10303-21;", ifc.First())
         Assert.Equal(blockRefs + 1, ifc.Count(Function(l) l.Contains("=IFCBUILDINGELEMENTPROXY(")))
         Assert.Equal(4, ifc.Count(Function(l) l.Contains("=IFCFACE(")))
-        ' the lime tree's symbol (a display entity) with the tree's attributes as its property set
+        ' the lime tree's symbol (a display entity) with the tree's attributes as its property set; the tree's
+        ' own block, whose XData is of other applications than ISHXOOC_DispRep, is no second 'Laubbaum' with a set
         Dim ref = Function(line As String) line.Substring(0, line.IndexOf("="c))
         Dim symbol = Assert.Single(ifc, Function(l) l.Contains("=IFCBUILDINGELEMENTPROXY(") AndAlso l.Contains(",'Laubbaum',"))
         Dim pset = Assert.Single(ifc, Function(l) l.Contains("=IFCPROPERTYSET("))
