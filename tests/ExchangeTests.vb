@@ -282,7 +282,9 @@ Public Class ExchangeTests
             Using tr = db.TransactionManager.StartTransaction()
                 Dim ents = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, db).Cast(Of Teigha.DatabaseServices.ObjectId)().Select(Function(id) CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.Entity)).ToList()
                 ' the lime tree and the pipe lie inside the outline, the meadow outside
-                Assert.Single(ents, Function(e) e.Layer = "OOC_BAEUME")
+                Dim tree = Assert.Single(ents, Function(e) e.Layer = "OOC_BAEUME")
+                ' its link names the exported entity itself, as the host translates handles it copies
+                Assert.Contains(New Teigha.DatabaseServices.TypedValue(1005, tree.Handle.ToString()), tree.XData.AsArray())
                 Assert.Single(ents, Function(e) e.Layer = "OOC_LEITUNGEN")
                 Assert.DoesNotContain(ents, Function(e) e.Layer = "OOC_FLAECHEN")
             End Using

@@ -12,6 +12,8 @@ Namespace Teigha.DatabaseServices
             Friend Mapping As IdMapping
             Friend ReadOnly Done As New Dictionary(Of DBObject, ObjectId)
             Friend ReadOnly Created As New List(Of DBObject)
+            ''' <summary>The handle (hex) of each copied object, by the source object's handle.</summary>
+            Friend ReadOnly CopiedHandles As New Dictionary(Of String, String)
         End Class
 
         Friend Sub CloneEntities(src As Database, ids As IEnumerable(Of ObjectId), dst As Database, target As BlockTableRecord,
@@ -61,7 +63,15 @@ Namespace Teigha.DatabaseServices
             Return result
         End Function
 
+        ''' <summary>Closes the new objects; first, handles (1005) in their extended data that name a copied
+        ''' object name its copy, as the host translates them when it clones.</summary>
         Private Sub CloseNew(ctx As Context)
+            For Each o In ctx.Created.Where(Function(x) x._xdata IsNot Nothing)
+                For i = 0 To o._xdata.Count - 1
+                    Dim copied As String = Nothing
+                    If o._xdata(i).TypeCode = 1005 AndAlso ctx.CopiedHandles.TryGetValue(CStr(o._xdata(i).Value), copied) Then o._xdata(i) = New TypedValue(1005, copied)
+                Next
+            Next
             If ctx.Dst.TransactionManager.TopTransaction IsNot Nothing Then Return
             For Each o In ctx.Created
                 o._state.Close()
@@ -74,6 +84,7 @@ Namespace Teigha.DatabaseServices
             If move.HasValue Then c.TransformBy(move.Value)
             target.AppendEntity(c)
             ctx.Created.Add(c)
+            ctx.CopiedHandles(ent.ObjectId.Handle.ToString()) = c.ObjectId.Handle.ToString()
             If ctx.Mapping IsNot Nothing Then ctx.Mapping.Add(ent.ObjectId, c.ObjectId)
             Dim br = TryCast(ent, BlockReference)
             If br IsNot Nothing Then
