@@ -48,6 +48,10 @@ Public Module PlugInStart
             Environment.SetEnvironmentVariable("XDG_DATA_HOME", SettingsFolder)
             ' the run's folder goes with the tests' application domain, which xunit unloads when the run ends
             AddHandler AppDomain.CurrentDomain.DomainUnload, Sub() If IO.Directory.Exists(RunFolder) Then IO.Directory.Delete(RunFolder, True)
+            ' Mono's file dialogs open in the folder they were last left in (kept in its own config file);
+            ' one that is gone since (an earlier run's checkout) makes them hang, so this run's start here.
+            Dim mwfConfig = GetType(Form).Assembly.GetType("System.Windows.Forms.MWFConfig")
+            If mwfConfig IsNot Nothing Then mwfConfig.GetMethod("SetValue", Reflection.BindingFlags.Public Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).Invoke(Nothing, {"FileDialog", "LastFolder", Environment.CurrentDirectory})
         End If
         Dim host = CadHost.Host.Create(drawingFileName)
         Running = host
