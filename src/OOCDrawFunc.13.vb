@@ -251,7 +251,7 @@ Partial Public Class OOCDrawFunc
     End Function
 
     ''' <summary>
-    ''' Builds an unwidened, unbulged 2D polyline from X/Y of the vertices; Z is dropped. Fewer than
+    ''' Builds an unwidened 2D polyline from X/Y and bulge of the vertices; Z is dropped. Fewer than
     ''' two vertices gives Nothing. A last vertex within Tolerance of the first sets Closed instead
     ''' of adding a duplicate. For example, 5 vertices with last = first give a closed polyline of
     ''' 4.
@@ -269,7 +269,7 @@ Partial Public Class OOCDrawFunc
                 Dim tmp As New Teigha.Geometry.Point2d(GeomVertB.X, GeomVertB.Y)
                 If PolyCnt = 0 Then Vert0 = tmp
                 If PolyCnt < VertArr.Count - 1 Then
-                    PolY.AddVertexAt(I, tmp, 0.0, 0.0, 0.0)
+                    PolY.AddVertexAt(I, tmp, GeomVertB.Buldge, 0.0, 0.0)
                 Else
                     'Die if-bedingung prüft, ob der letzte Punkt dem ersten Punkt entspricht oder nicht.
                     If tmp.GetDistanceTo(Vert0) < Tolerance Then
@@ -277,7 +277,7 @@ Partial Public Class OOCDrawFunc
                         PolY.Closed = True
                     Else
                         'Es handelt sich um ein offenes Polygon
-                        PolY.AddVertexAt(I, tmp, 0.0, 0.0, 0.0)
+                        PolY.AddVertexAt(I, tmp, GeomVertB.Buldge, 0.0, 0.0)
                     End If
                 End If
                 PolyCnt += 1 'Zähler für die Punkte

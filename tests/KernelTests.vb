@@ -216,6 +216,28 @@ Public Class KernelTests
     End Sub
 
     <Fact>
+    Public Sub AssignCAD_ACircleAsArea_GivesAClosedGisPolylineWithItsArcsAndArea()
+        Dim host = StartPlugIn()
+        Using tr = Db().TransactionManager.StartTransaction()
+            Dim circle As New Teigha.DatabaseServices.Circle(New Teigha.Geometry.Point3d(40, 5, 0), Teigha.Geometry.Vector3d.ZAxis, 3)
+            TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, Db(), Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(circle)
+            tr.AddNewlyCreatedDBObject(circle, True)
+            tr.Commit()
+        End Using
+
+        DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "40,5", "43,5", "")
+
+        Dim area = KernelObjects(300).Single()
+        Assert.Equal(9 * Math.PI, area.AreaNetto, 6)
+        Dim outline = CType(Entity(area.ExternalID), Teigha.DatabaseServices.Polyline)
+        Assert.True(outline.Closed)
+        Assert.Equal(9 * Math.PI, outline.Area, 6)
+        Dim shown = DisplayOf(area.ExternalID).OfType(Of Teigha.DatabaseServices.Polyline)().Single(Function(p) p.Layer = "DR_WIESE_UMRISS")
+        Assert.Equal({1.0, 1.0}, {shown.GetBulgeAt(0), shown.GetBulgeAt(1)})
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
     Public Sub AssignOOC_GivesTheAreaUnderTheDropTheNewObjectTypeAndItsDisplay()
         Dim host = StartPlugIn()
         Dim waldObj = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Wald)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
