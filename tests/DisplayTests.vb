@@ -236,7 +236,7 @@ Public Class DisplayTests
     End Sub
 
     <Fact>
-    Public Sub Extrude_BuildsWallsAndRoofFromTheTerrain()
+    Public Sub Extrude_BuildsWallsAndRoofFromTheTerrain_TheDrawingSavesAndReadsThemBack()
         Dim host = Start()
         Draw3D()
         AddPolyline(True, 10, 10, 30, 10, 30, 20, 10, 20)
@@ -247,6 +247,14 @@ Public Class DisplayTests
             Assert.Equal({102.0, 108.0}, Vertices(tr, walls).Select(Function(p) Math.Round(p.Z, 6)).Distinct().OrderBy(Function(z) z))
         End Using
         Assert.Equal(200, OnLayer("DR_GEBAEUDE_3D").OfType(Of Region)().Single().Area, 6)
+        Dim file = TempPath("DisplayTests_3d.dxf")
+        host.RunCommand("SAVEAS", file)
+        host.RunCommand("OPEN", file)
+        Assert.Equal(file, Doc.Name)
+        Assert.Single(OnLayer("DR_GEBAEUDE_3D").OfType(Of PolyFaceMesh)())
+        Dim roof = OnLayer("DR_GEBAEUDE_3D").OfType(Of Region)().Single()
+        Assert.Equal(200, roof.Area, 6)
+        Assert.Equal(108, roof.GeometricExtents.MinPoint.Z, 6)
     End Sub
 
     <Fact>

@@ -449,12 +449,9 @@ Namespace Teigha.DatabaseServices
         End Sub
 
         Private Function WithElevation(g As NetTopologySuite.Geometries.Geometry, z As Double) As NetTopologySuite.Geometries.Geometry
-            Dim c = g.Copy()
-            For Each co In c.Coordinates
-                co.Z = z
-            Next
-            c.GeometryChanged()
-            Return c
+            ' the shape's coordinates are XY only: copied as XYZ
+            Return New NetTopologySuite.Geometries.Utilities.GeometryEditor(g.Factory).Edit(g, New NetTopologySuite.Geometries.Utilities.GeometryEditor.CoordinateSequenceOperation(
+                Function(s, x) g.Factory.CoordinateSequenceFactory.Create(s.ToCoordinateArray().Select(Function(c) New NetTopologySuite.Geometries.CoordinateZ(c.X, c.Y, z)).ToArray())))
         End Function
 
         Private Sub TextBody(w As DxfOut, t As DBText)
