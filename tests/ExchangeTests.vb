@@ -479,14 +479,7 @@ Public Class ExchangeTests
     Public Sub Plot_TheSheetsBecomeLayoutsWithTheirTitles_TheRasterSheetAnImageWithItsWorldFile()
         Dim dir = NewFolder("plot")
         Dim host = StartPlugIn(SheetsDrawing(dir))
-        ' the images' folder with this system's separator (the image library gets the name as it is)
-        Settings.OOCMBPlot_TiffOutDir = "<DwgDir>/TIFF"
-        Dim answer As String
-        Try
-            answer = host.RunCommand("OOCPlot", "W", "-1,99", "81,141", "")
-        Finally
-            Settings.OOCMBPlot_TiffOutDir = "<DwgDir>\TIFF"
-        End Try
+        Dim answer = host.RunCommand("OOCPlot", "W", "-1,99", "81,141", "")
 
         Assert.Contains("RasterFiles:  1 / Layouts: 2 erzeugt", answer)
         ' the window is the first answer to the sheet prompt

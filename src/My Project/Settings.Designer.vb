@@ -512,7 +512,7 @@ Namespace My
 
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("<DwgDir>\TIFF")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("<DwgDir>/TIFF")>  _
         Public Property OOCMBPlot_TiffOutDir() As String
             Get
                 Return CType(Me("OOCMBPlot_TiffOutDir"),String)

@@ -93,7 +93,9 @@ Public Class UC_OOCProperties
     End Sub
 
     Private Sub CMD_OOCConfigStartUI_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CMD_OOCConfigStartUI.Click
+        Dim MsgID As Long = TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
         OOCConfigStartUI()
+        If TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All) > MsgID Then TORTERIO.TORTERIOTools.TORTERIOMessaging.MessagesShow(MsgID, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
     End Sub
 
     ''' <summary>
