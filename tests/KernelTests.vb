@@ -240,6 +240,32 @@ Public Class KernelTests
     End Sub
 
     <Fact>
+    Public Sub AttributeForm_ValuesFromObject_ASecondForestTakesTheBestandOfThePickedFirstOne()
+        Dim host = StartPlugIn()
+        Dim waldObj = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(CStr(Wald)), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject)
+        Try
+            AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
+            AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
+            AnswerModal = FillForm(True, "Bestand", "Auwald")
+            DropObjectType(host, Wald, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
+            Dim first = KernelObjects(300).Single()
+            ' the form starts from the configured value again, the first one's comes from the pick
+            waldObj.resetAttValues()
+            AnswerModal = Sub(f)
+                              Controls(f).OfType(Of Button)().First(Function(b) b.Text = "Werte von Objekt ...").PerformClick()
+                              Controls(f).OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+                          End Sub
+
+            DropObjectType(host, Wald, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "260,20", "")
+
+            Assert.Equal("Auwald", Att(KernelObjects(300).Single(Function(o) o IsNot first), "Bestand"))
+        Finally
+            waldObj.resetAttValues()
+            StopPlugIn(host)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub AssignMultiple_ByLayer_TakesEveryOutlineOfThePickedLayer_AgainOnTheirLayerWithANewOne()
         Dim host = StartPlugIn()
         Dim a = AddPolyline("WIESEN", 0, 0, 100, 0, 100, 80, 0, 80)

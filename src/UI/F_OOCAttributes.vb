@@ -88,6 +88,29 @@ Public Class F_OOCAttributes
         Me.Close()
     End Sub
 
+    ''' <summary>
+    ''' Steps aside while the editor asks for a GIS object (a display element stands for its GIS
+    ''' object, as on the attribute panel) and takes its attribute values into the values of the
+    ''' attributes of the same name; a miss or ESC leaves them as they were.
+    ''' </summary>
+    Private Sub CMD_getDataFromExistingObject_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CMD_getDataFromExistingObject.Click
+        Dim tDoc As Bricscad.ApplicationServices.Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Me.Visible = False
+        Dim tRes As Bricscad.EditorInput.PromptEntityResult = tDoc.Editor.GetEntity("OOC-Objekt wählen: ")
+        If tRes.Status = Bricscad.EditorInput.PromptStatus.OK Then
+            Dim tConn As OOCAcad.OOCKernelConnDoc = OOCAcad.OOCKernelConnApp.KernelConnDocActive_shared
+            Dim tInfo As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(tConn, tRes.ObjectId, Nothing)
+            If tInfo IsNot Nothing AndAlso tInfo.IsDispGeom Then tInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(tConn, Global.TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectIDByHandle(tDoc.Database, tInfo.GisGeomHandle), Nothing)
+            If tInfo IsNot Nothing AndAlso tInfo.OOCAttributes IsNot Nothing Then
+                For Each tAtt As Global.TORTERIO.OOC.OOCKernel.TORTERIOAttribute In tInfo.OOCAttributes
+                    If pValues.ContainsKey(tAtt.Name) Then pValues(tAtt.Name) = If(tAtt.Value Is Nothing, "", tAtt.Value.ToString)
+                Next
+            End If
+        End If
+        Me.Visible = True
+        Me.UC_OOCAttributes.PROPGRID_Attributes.Refresh()
+    End Sub
+
 End Class
 
 ''' <summary>
