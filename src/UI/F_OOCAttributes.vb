@@ -95,8 +95,10 @@ Public Class F_OOCAttributes
     ''' </summary>
     Private Sub CMD_getDataFromExistingObject_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles CMD_getDataFromExistingObject.Click
         Dim tDoc As Bricscad.ApplicationServices.Document = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
-        Me.Visible = False
-        Dim tRes As Bricscad.EditorInput.PromptEntityResult = tDoc.Editor.GetEntity("OOC-Objekt wählen: ")
+        Dim tRes As Bricscad.EditorInput.PromptEntityResult
+        Using tInteraction As Bricscad.EditorInput.EditorUserInteraction = tDoc.Editor.StartUserInteraction(Me)
+            tRes = tDoc.Editor.GetEntity("OOC-Objekt wählen: ")
+        End Using
         If tRes.Status = Bricscad.EditorInput.PromptStatus.OK Then
             Dim tConn As OOCAcad.OOCKernelConnDoc = OOCAcad.OOCKernelConnApp.KernelConnDocActive_shared
             Dim tInfo As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(tConn, tRes.ObjectId, Nothing)
@@ -107,7 +109,6 @@ Public Class F_OOCAttributes
                 Next
             End If
         End If
-        Me.Visible = True
         Me.UC_OOCAttributes.PROPGRID_Attributes.Refresh()
     End Sub
 

@@ -335,6 +335,23 @@ Namespace Bricscad.EditorInput
         Public ReadOnly Property Selection As SelectionSet
     End Class
 
+    ''' <summary>A modal window stepped aside for the user's work in the drawing (Editor.StartUserInteraction).</summary>
+    Public NotInheritable Class EditorUserInteraction
+        Implements IDisposable
+
+        Private _form As System.Windows.Forms.Form
+
+        Friend Sub New(form As System.Windows.Forms.Form)
+            _form = form
+            _form.Visible = False
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If _form IsNot Nothing Then _form.Visible = True
+            _form = Nothing
+        End Sub
+    End Class
+
     ' ---------------- the editor ----------------
 
     ''' <summary>The editor of a document: the command line's messages and prompts, the implied
@@ -375,6 +392,12 @@ Namespace Bricscad.EditorInput
         Public Sub PostCommandPrompt()
             CadHost.Host.CommandLine.EndLine()
         End Sub
+
+        ''' <summary>Lets the user work in the drawing while a modal window waits: its form steps
+        ''' aside until the returned interaction is disposed, then shows again.</summary>
+        Public Function StartUserInteraction(modalDialog As System.Windows.Forms.Control) As EditorUserInteraction
+            Return New EditorUserInteraction(modalDialog.FindForm())
+        End Function
 
         ''' <summary>Brings the drawing's display up to date. The host stand-in has no display to refresh.</summary>
         Public Sub UpdateScreen()
