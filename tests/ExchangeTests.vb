@@ -369,32 +369,11 @@ Public Class ExchangeTests
         End Using
     End Sub
 
-    ''' <summary>Runs the statement on the database file, its values as the parameters @p0, @p1, ….</summary>
-    Private Shared Sub SqlExecute(dbFile As String, sql As String, ParamArray values As Object())
-        Using conn = CType(Activator.CreateInstance(Type.GetType("Mono.Data.Sqlite.SqliteConnection, Mono.Data.Sqlite", True), "Data Source=" & dbFile), Data.Common.DbConnection), cmd = conn.CreateCommand()
-            conn.Open()
-            cmd.CommandText = sql
-            For i = 0 To values.Length - 1
-                Dim p = cmd.CreateParameter()
-                p.ParameterName = "@p" & i
-                p.Value = values(i)
-                cmd.Parameters.Add(p)
-            Next
-            cmd.ExecuteNonQuery()
-        End Using
-    End Sub
-
     <Fact>
     Public Sub StmkLtgKnickpunkteExport_WritesTheInnerVerticesOfEachSewerBesideTheDrawing()
         Dim dir = NewFolder("knickpunkte")
         ' its own configuration: the example's (with its blocks) and a line theme 800000001 of sewers with their number
-        Dim example = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(OOC_UiMain).Assembly.Location), "..", "..", "TORTERIOOoC", "Config")
-        Dim config = IO.Path.Combine(dir, "Config", "OOCConfig.sqlite")
-        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "Config", "Blocks"))
-        IO.File.Copy(IO.Path.Combine(example, "OOCConfig.sqlite"), config)
-        For Each block In IO.Directory.GetFiles(IO.Path.Combine(example, "Blocks"))
-            IO.File.Copy(block, IO.Path.Combine(dir, "Config", "Blocks", IO.Path.GetFileName(block)))
-        Next
+        Dim config = ExampleConfigCopy(dir)
         SqlExecute(config, "INSERT INTO OOCTheme (ID, Name, Description, DefThemeTypeVID, OOCLayerName) VALUES (@p0, @p1, @p1, 2, @p2)", 800000001, "Haltungen", "OOC_HALTUNGEN")
         SqlExecute(config, "INSERT INTO OOCObject (ID, ThemeVID, Name, Description) VALUES (@p0, @p1, @p2, @p2)", 800000101, 800000001, "Haltung")
         SqlExecute(config, "INSERT INTO OOCAttribute (ID, ObjectVID, Name, Description, AttTypeVID) VALUES (@p0, @p1, @p2, @p2, 1)", 800000001, 800000101, "HaltungNr")

@@ -401,6 +401,77 @@ Public Class PaletteTests
         StopPlugIn(host)
     End Sub
 
+    ''' <summary>
+    ''' Starts the plug-in with a configuration of its own: the example's and the area themes 400 Nutzung
+    ''' (KGNummer; its objects 401 Entwidmet, the theme's default, and 402 Wohnen) and 500 Flwi (KGNummer,
+    ''' NutzungsUeberschreibung 'alt'; its object 501 Bauland). Its drawing (name.dxf): the Nutzung areas
+    ''' Wohnen (0,0)-(10,10) with KGNummer 1001 and Entwidmet (10,0)-(20,10) with 1003, the Bauland areas
+    ''' (1,1)-(9,9), (11,1)-(19,9) and (40,0)-(50,10).
+    ''' </summary>
+    Private Shared Function StartWithNutzungAndFlwi(name As String) As CadHost.Host
+        Dim dir = TempPath(name)
+        If IO.Directory.Exists(dir) Then IO.Directory.Delete(dir, True)
+        Dim config = ExampleConfigCopy(dir)
+        SqlExecute(config, "INSERT INTO OOCTheme (ID, Name, DefThemeTypeVID, OOCLayerName, DefaultObjectVID) VALUES (400, @p0, 3, @p1, 401), (500, @p2, 3, @p3, 0)", "Nutzung", "OOC_NUTZUNG", "Flwi", "OOC_FLWI")
+        SqlExecute(config, "INSERT INTO OOCObject (ID, ThemeVID, Name) VALUES (401, 400, @p0), (402, 400, @p1), (501, 500, @p2)", "Entwidmet", "Wohnen", "Bauland")
+        SqlExecute(config, "INSERT INTO OOCAttribute (ID, ThemeVID, Name, ValDefault) VALUES (800000020, 400, @p0, ''), (800000021, 500, @p0, ''), (800000022, 500, @p1, @p2)", "KGNummer", "NutzungsUeberschreibung", "alt")
+        Dim ents As New List(Of String)
+        Dim squares = {0, 0, 10, 10, 0, 10, 1, 1, 8, 11, 1, 8, 40, 0, 10} ' x, y, size
+        For i = 0 To squares.Length - 1 Step 3
+            Dim x = squares(i), y = squares(i + 1), d = squares(i + 2)
+            ents.AddRange({"0", "LWPOLYLINE", "8", "0", "90", "4", "70", "1", "10", CStr(x), "20", CStr(y), "10", CStr(x + d), "20", CStr(y), "10", CStr(x + d), "20", CStr(y + d), "10", CStr(x), "20", CStr(y + d)})
+        Next
+        ents.AddRange({"0", "TEXT", "8", "TXT", "10", "5", "20", "5", "30", "0", "40", "1", "1", "1001"})
+        ents.AddRange({"0", "TEXT", "8", "TXT", "10", "15", "20", "5", "30", "0", "40", "1", "1", "1003"})
+        Dim drawing = IO.Path.Combine(dir, name & ".dxf")
+        IO.File.WriteAllLines(drawing, {"0", "SECTION", "2", "ENTITIES"}.Concat(ents).Concat({"0", "ENDSEC", "0", "EOF"}))
+        Dim exampleConfig As String = Settings.OOCConfigDatabaseName
+        Settings.OOCConfigDatabaseName = config
+        Try
+            Dim host = StartPlugIn(drawing)
+            Assign(host, "402", "0,5")
+            Assign(host, "401", "20,5")
+            Assign(host, "501", "1,5", "11,5", "40,5")
+            host.RunCommand("OOCAttFromText", "5,5", "400", "KGNummer")
+            Return host
+        Finally
+            Settings.OOCConfigDatabaseName = exampleConfig
+        End Try
+    End Function
+
+    ''' <summary>Clicks the button of the DevEnv tab (shown first: a click reaches only a visible button) and
+    ''' runs the command it queues with the answers.</summary>
+    Private Shared Sub ClickDevEnv(host As CadHost.Host, name As String, ParamArray answers As String())
+        Dim devEnv = OOC_UiMain.OOCDevEnvUI
+        CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
+        CType(PlugInStart.Controls(devEnv).Single(Function(c) c.Name = name), Button).PerformClick()
+        host.RunCommand("", answers)
+    End Sub
+
+    <Fact>
+    Public Sub DevEnvCopyAttBetweenThemes_EachTargetAreaTakesTheValueOfTheBaseAreaItLiesIn()
+        Dim host = StartWithNutzungAndFlwi("copyatt")
+        Dim bauland = {EntityAt(1, 5), EntityAt(11, 5), EntityAt(40, 5)}
+
+        ClickDevEnv(host, "CMD_CopyAttBetweenThemes", "400", "KGNummer", "500", "KGNummer")
+
+        Assert.Equal({"1001", "1003", ""}, bauland.Select(Function(id) KernelAttribute(500, id, "KGNummer")))
+        Assert.Contains("KGNummer:1001", XDataText(bauland(0)))
+        StopPlugIn(host)
+    End Sub
+
+    <Fact>
+    Public Sub DevEnvCopyAttBetweenThemesZalsaVex_JaInABaseAreaNotOfTheThemesDefaultObject_ElseEmpty()
+        Dim host = StartWithNutzungAndFlwi("zalsavex")
+        Dim bauland = {EntityAt(1, 5), EntityAt(11, 5), EntityAt(40, 5)}
+
+        ClickDevEnv(host, "CMD_CopyAttBetweenThemes_NutzungZalsaVex", "400", "500")
+
+        Assert.Equal({"Ja", "", ""}, bauland.Select(Function(id) KernelAttribute(500, id, "NutzungsUeberschreibung")))
+        Assert.Contains("NutzungsUeberschreibung:Ja", XDataText(bauland(0)))
+        StopPlugIn(host)
+    End Sub
+
 End Class
 
 ''' <summary>

@@ -6,7 +6,8 @@
 ''' location (three folders up), written with this system's path separator.
 ''' Message boxes and modal forms are answered by the test: AnswerModal decides (default: close the
 ''' window with its first button), and ModalTexts records the texts each window showed. Below, the
-''' steps several tests take (a drop from the palette's tree, a menu item, the kernel's objects).
+''' steps several tests take (a configuration of their own, a drop from the palette's tree, a menu item,
+''' the kernel's objects).
 ''' </summary>
 Public Module PlugInStart
 
@@ -101,6 +102,34 @@ Public Module PlugInStart
             Return GetType(OOC_UiMain).Assembly.GetType("TORTERIO.OOC.My.MySettings", True).GetProperty("Default").GetValue(Nothing)
         End Get
     End Property
+
+    ''' <summary>A copy of the example configuration (with its blocks) in the folder's Config folder, for a
+    ''' test's own configuration; its database file.</summary>
+    Public Function ExampleConfigCopy(dir As String) As String
+        Dim example = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(OOC_UiMain).Assembly.Location), "..", "..", "TORTERIOOoC", "Config")
+        Dim config = IO.Path.Combine(dir, "Config", "OOCConfig.sqlite")
+        IO.Directory.CreateDirectory(IO.Path.Combine(dir, "Config", "Blocks"))
+        IO.File.Copy(IO.Path.Combine(example, "OOCConfig.sqlite"), config)
+        For Each block In IO.Directory.GetFiles(IO.Path.Combine(example, "Blocks"))
+            IO.File.Copy(block, IO.Path.Combine(dir, "Config", "Blocks", IO.Path.GetFileName(block)))
+        Next
+        Return config
+    End Function
+
+    ''' <summary>Runs the statement on the database file, its values as the parameters @p0, @p1, ….</summary>
+    Public Sub SqlExecute(dbFile As String, sql As String, ParamArray values As Object())
+        Using conn = CType(Activator.CreateInstance(Type.GetType("Mono.Data.Sqlite.SqliteConnection, Mono.Data.Sqlite", True), "Data Source=" & dbFile), Data.Common.DbConnection), cmd = conn.CreateCommand()
+            conn.Open()
+            cmd.CommandText = sql
+            For i = 0 To values.Length - 1
+                Dim p = cmd.CreateParameter()
+                p.ParameterName = "@p" & i
+                p.Value = values(i)
+                cmd.Parameters.Add(p)
+            Next
+            cmd.ExecuteNonQuery()
+        End Using
+    End Sub
 
     ''' <summary>Drags the object type's node from the palette's tree onto the drawing at dropPoint with the
     ''' action chosen in the palette, as a person does it; answers the queued drop's prompts.</summary>

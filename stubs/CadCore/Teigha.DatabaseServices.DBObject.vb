@@ -269,8 +269,10 @@ Namespace Teigha.DatabaseServices
             Loop
         End Sub
 
+        ''' <summary>The host hands out a wrapper per open: disposing one leaves the others and later opens of
+        ''' a database object live, so only an object outside a database is disposed here.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            _state.Disposed = True
+            If _db Is Nothing Then _state.Disposed = True
         End Sub
 
         ''' <summary>Makes the COM object of a database object; registered by the host's application part.</summary>

@@ -544,8 +544,6 @@ Namespace Teigha.DatabaseServices
             Dim o = id.Target
             If o._erased AndAlso Not openErased Then Throw DbError.Make(Teigha.Runtime.ErrorStatus.WasErased)
             NoteOpened(o, mode)
-            ' The host hands out a new wrapper on each open: one disposed after an earlier open is live again.
-            o._state.Disposed = False
             Return o
         End Function
 
