@@ -4,7 +4,8 @@ Imports NetTopologySuite.IO.Esri
 ''' <summary>
 ''' Exchange, plot and reports: shapefiles in and out (the example configuration's display
 ''' representation "SHP" with the shapes BAEUME, LEITUNGEN and FLAECHEN), DWG and IFC export, plotting
-''' by sheet blocks, the two reports and the formula test program, each started as the program starts it.
+''' by sheet blocks, the two reports and the formula test program, and the DevEnv tab's layout drawings of
+''' multi-storey areas, each started as the program starts it.
 ''' </summary>
 Public Class ExchangeTests
     Implements IDisposable
@@ -384,10 +385,8 @@ Public Class ExchangeTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub StmkLtgKnickpunkteExport_WritesTheInnerVerticesOfEachSewerBesideTheDrawing()
-        Dim dir = NewFolder("knickpunkte")
-        ' its own configuration: the example's (with its blocks) and a line theme 800000001 of sewers with their number
+    ''' <summary>A copy of the example's configuration database with its blocks in the folder; the database file.</summary>
+    Private Shared Function OwnConfig(dir As String) As String
         Dim example = IO.Path.Combine(IO.Path.GetDirectoryName(GetType(OOC_UiMain).Assembly.Location), "..", "..", "TORTERIOOoC", "Config")
         Dim config = IO.Path.Combine(dir, "Config", "OOCConfig.sqlite")
         IO.Directory.CreateDirectory(IO.Path.Combine(dir, "Config", "Blocks"))
@@ -395,6 +394,14 @@ Public Class ExchangeTests
         For Each block In IO.Directory.GetFiles(IO.Path.Combine(example, "Blocks"))
             IO.File.Copy(block, IO.Path.Combine(dir, "Config", "Blocks", IO.Path.GetFileName(block)))
         Next
+        Return config
+    End Function
+
+    <Fact>
+    Public Sub StmkLtgKnickpunkteExport_WritesTheInnerVerticesOfEachSewerBesideTheDrawing()
+        Dim dir = NewFolder("knickpunkte")
+        ' its own configuration: the example's (with its blocks) and a line theme 800000001 of sewers with their number
+        Dim config = OwnConfig(dir)
         SqlExecute(config, "INSERT INTO OOCTheme (ID, Name, Description, DefThemeTypeVID, OOCLayerName) VALUES (@p0, @p1, @p1, 2, @p2)", 800000001, "Haltungen", "OOC_HALTUNGEN")
         SqlExecute(config, "INSERT INTO OOCObject (ID, ThemeVID, Name, Description) VALUES (@p0, @p1, @p2, @p2)", 800000101, 800000001, "Haltung")
         SqlExecute(config, "INSERT INTO OOCAttribute (ID, ObjectVID, Name, Description, AttTypeVID) VALUES (@p0, @p1, @p2, @p2, 1)", 800000001, 800000101, "HaltungNr")
@@ -416,6 +423,104 @@ Public Class ExchangeTests
         End Try
 
         Assert.Equal("H7,1,10.000,0.000" & vbNewLine & "H7,2,10.000,10.000" & vbNewLine, IO.File.ReadAllText(IO.Path.Combine(dir, "knickpunkte.txt")))
+    End Sub
+
+    ''' <summary>Starts the plug-in on a new drawing in the folder with its own configuration (left in the
+    ''' settings for the caller to restore): the example's and the multi-storey theme on the layer that the
+    ''' DevEnv tab's jobs look for, its type 800000201 "Wohnen mehrgeschossig" with GeschossNr and Z_Index.
+    ''' Three squares of 10 are assigned to it: at 0,0 index A1 floor 1, at 20,0 A1 floor 2, at 40,0 B7 floor 0.</summary>
+    Private Shared Function StartOnMultiStoreyAreas(dir As String) As CadHost.Host
+        Dim config = OwnConfig(dir)
+        SqlExecute(config, "INSERT INTO OOCTheme (ID, Name, Description, DefThemeTypeVID, OOCLayerName) VALUES (@p0, @p1, @p1, 3, @p2)", 800000002, "Mehrgeschosswidmung", "P_RA_FW_FWG2___LP")
+        SqlExecute(config, "INSERT INTO OOCObject (ID, ThemeVID, Name, Description) VALUES (@p0, @p1, @p2, @p3)", 800000201, 800000002, "WohnenMG", "Wohnen mehrgeschossig")
+        SqlExecute(config, "INSERT INTO OOCAttribute (ID, ObjectVID, Name, Description, AttTypeVID) VALUES (@p0, @p1, @p2, @p2, 1), (@p3, @p1, @p4, @p4, 1)", 800000002, 800000201, "GeschossNr", 800000003, "Z_Index")
+        Settings.OOCConfigDatabaseName = config
+        Dim host = StartPlugIn(NewDrawingFile(dir))
+        For Each area In {Tuple.Create(0, "A1", "1"), Tuple.Create(20, "A1", "2"), Tuple.Create(40, "B7", "0")}
+            AddToModelSpace(Square2d(area.Item1, 0, 10))
+            AnswerModal = Sub(f)
+                              Dim grid = Controls(f).OfType(Of PropertyGrid)().First()
+                              System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)("Z_Index").SetValue(grid.SelectedObject, area.Item2)
+                              System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject)("GeschossNr").SetValue(grid.SelectedObject, area.Item3)
+                              Controls(f).OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()
+                          End Sub
+            DropObjectType(host, 800000201, "Zuweisen (CAD-Objekt)", "5,5", area.Item1 + 5 & ",0", "")
+        Next
+        Return host
+    End Function
+
+    ''' <summary>Clicks the button of the DevEnv tab while a command runs, so that the host reads the answers of its prompts.</summary>
+    Private Shared Function ClickDevEnv(host As CadHost.Host, name As String, ParamArray answers As String()) As String
+        Dim devEnv = OOC_UiMain.OOCDevEnvUI
+        CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
+        PaletteTestCommands.Button = CType(Controls(devEnv).Single(Function(c) c.Name = name), Button)
+        host.RegisterPlugInCommands(GetType(PaletteTestCommands).Assembly)
+        Return host.RunCommand("PALETTETESTCLICK", answers)
+    End Function
+
+    ''' <summary>The layout drawings' template in the folder: the layout "Anhang 4" and the sheet block SK_GeschossBlatt
+    ''' (a frame of 185 x 287, a viewport and the attribute TITEL "Geschoss &lt;&lt;GESCHOSSNR&gt;&gt; Index &lt;&lt;Z_INDEX&gt;&gt;").</summary>
+    Private Shared Function LayoutTemplate(dir As String) As String
+        Dim fileName = IO.Path.Combine(dir, "vorlage.dwg")
+        Dim working = HostApplicationServices.WorkingDatabase
+        Using db As New Database(True, True)
+            HostApplicationServices.WorkingDatabase = db
+            LayoutManager.Current.CreateLayout("Anhang 4")
+            HostApplicationServices.WorkingDatabase = working
+            Using tr = db.TransactionManager.StartTransaction()
+                Dim sheet As New BlockTableRecord() With {.Name = "SK_GeschossBlatt"}
+                CType(tr.GetObject(db.BlockTableId, Teigha.DatabaseServices.OpenMode.ForWrite), BlockTable).Add(sheet)
+                tr.AddNewlyCreatedDBObject(sheet, True)
+                For Each e As Entity In {Polyline2d(0, 0, 185, 0, 185, 287, 0, 287), New Viewport() With {.CenterPoint = New Point3d(92.5, 150, 0), .Width = 170, .Height = 250},
+                                         New AttributeDefinition() With {.Position = New Point3d(10, 10, 0), .Tag = "TITEL", .TextString = "Geschoss <<GESCHOSSNR>> Index <<Z_INDEX>>"}}
+                    sheet.AppendEntity(e)
+                    tr.AddNewlyCreatedDBObject(e, True)
+                Next
+                tr.Commit()
+            End Using
+            db.SaveAs(fileName, DwgVersion.AC1032)
+        End Using
+        Return fileName
+    End Function
+
+    ''' <summary>The sheets in the layout "Anhang 4" of the drawing file: each sheet block's title and position, each viewport's view centre.</summary>
+    Private Shared Function LayoutSheets(fileName As String) As List(Of String)
+        Using db As New Database(False, True)
+            db.ReadDwgFile(fileName, IO.FileShare.Read, True, "")
+            Using tr = db.TransactionManager.StartTransaction()
+                Dim anhang = TORTERIO.TORTERIOAcadConn.TORTERIOAcLayout.getLayout(tr, db, "Anhang 4", Teigha.DatabaseServices.OpenMode.ForRead)
+                Return CType(tr.GetObject(anhang.BlockTableRecordId, Teigha.DatabaseServices.OpenMode.ForRead), BlockTableRecord).Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead)).
+                    Where(Function(o) TypeOf o Is BlockReference OrElse TypeOf o Is Viewport).
+                    Select(Function(o) If(TypeOf o Is Viewport, "viewport on " & CType(o, Viewport).ViewCenter.ToString(),
+                                          CType(tr.GetObject(CType(o, BlockReference).AttributeCollection(0), Teigha.DatabaseServices.OpenMode.ForRead), AttributeReference).TextString & " at " & CType(o, BlockReference).Position.ToString())).ToList()
+            End Using
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub MehrgeschossLayouts_OneDrawingPerIndexFromTheTemplate_ASheetWithItsViewportPerFloor()
+        Dim dir = NewFolder("mehrgeschoss")
+        Dim exampleConfig As String = Settings.OOCConfigDatabaseName
+        Try
+            Dim host = StartOnMultiStoreyAreas(dir)
+            Dim template = LayoutTemplate(dir)
+            Dim fields = {"TXT_TemplateFile", template, "TXT_TemplateLayout", "Anhang 4", "TXT_TemplateBlockName_GeschossBlatt", "SK_GeschossBlatt",
+                          "TXT_DestDirName", IO.Path.Combine(dir, "layouts"), "TXT_FileNamePrefix", "FWP_"}
+            AnswerModal = Sub(f)
+                              For i = 0 To fields.Length - 1 Step 2
+                                  Controls(f).Single(Function(c) c.Name = fields(i)).Text = fields(i + 1)
+                              Next
+                              ClickOK(f)
+                          End Sub
+            ClickDevEnv(host, "CMD_MehrgeschossigLayoutsCreate")
+        Finally
+            Settings.OOCConfigDatabaseName = exampleConfig
+        End Try
+
+        Assert.Equal({"FWP_A1.dwg", "FWP_B7.dwg"}, IO.Directory.GetFiles(IO.Path.Combine(dir, "layouts")).Select(Function(f) IO.Path.GetFileName(f)).OrderBy(Function(f) f))
+        ' the floors' sheets side by side, each viewport on the middle of its whole index group
+        Assert.Equal({"Geschoss 1 Index A1 at (37,15,0)", "viewport on (15,5)", "Geschoss 2 Index A1 at (222,15,0)", "viewport on (15,5)"}, LayoutSheets(IO.Path.Combine(dir, "layouts", "FWP_A1.dwg")))
+        Assert.Equal({"Geschoss 0 Index B7 at (37,15,0)", "viewport on (45,5)"}, LayoutSheets(IO.Path.Combine(dir, "layouts", "FWP_B7.dwg")))
     End Sub
 
     ''' <summary>The drawing with sheets (tests/Drawings/PlotSheets.dxf) as plan.dwg in the folder. Its model

@@ -203,10 +203,13 @@ Namespace Bricscad.ApplicationServices
             Return AddDocument(New Document(db, fullName))
         End Function
 
+        ''' <summary>DocumentCreated, the activation's events, then Idle: the host has shown the new
+        ''' document's window and is idle in it before the call that opened it returns.</summary>
         Private Function AddDocument(doc As Document) As Document
             _documents.Add(doc)
             RaiseEvent DocumentCreated(Me, New DocumentCollectionEventArgs(doc))
             Activate(doc)
+            Application.RaiseIdle()
             Return doc
         End Function
 
