@@ -4,8 +4,8 @@ Imports NetTopologySuite.IO.Esri
 ''' <summary>
 ''' Exchange, plot and reports: shapefiles in and out (the example configuration's display
 ''' representation "SHP" with the shapes BAEUME, LEITUNGEN and FLAECHEN), DWG and IFC export, plotting
-''' by sheet blocks, the two reports and the formula test program, and the DevEnv tab's layout drawings of
-''' multi-storey areas, each started as the program starts it.
+''' by sheet blocks, the two reports and the formula test program, and the DevEnv tab's layout drawings and
+''' legend blocks of multi-storey areas, each started as the program starts it.
 ''' </summary>
 Public Class ExchangeTests
     Implements IDisposable
@@ -521,6 +521,27 @@ Public Class ExchangeTests
         ' the floors' sheets side by side, each viewport on the middle of its whole index group
         Assert.Equal({"Geschoss 1 Index A1 at (37,15,0)", "viewport on (15,5)", "Geschoss 2 Index A1 at (222,15,0)", "viewport on (15,5)"}, LayoutSheets(IO.Path.Combine(dir, "layouts", "FWP_A1.dwg")))
         Assert.Equal({"Geschoss 0 Index B7 at (37,15,0)", "viewport on (45,5)"}, LayoutSheets(IO.Path.Combine(dir, "layouts", "FWP_B7.dwg")))
+    End Sub
+
+    <Fact>
+    Public Sub LegendBesideAnnotation_OneLegendBlockPerOutlineWithItsObjectsNameDescriptionAndID()
+        Dim dir = NewFolder("legende")
+        Dim exampleConfig As String = Settings.OOCConfigDatabaseName
+        Try
+            Dim host = StartOnMultiStoreyAreas(dir)
+            ' all selected, each legend 12 to the right and 3 up of its outline's middle, at scale 1
+            ClickDevEnv(host, "CMD_CreateLegendTextBesideAnnotation", "ALL", "", "12", "3", "1")
+        Finally
+            Settings.OOCConfigDatabaseName = exampleConfig
+        End Try
+
+        Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
+        Using tr = doc.TransactionManager.StartTransaction()
+            Dim legends = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, doc.Database).Cast(Of ObjectId)().Select(Function(id) TryCast(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), BlockReference)).
+                Where(Function(b) b IsNot Nothing AndAlso CType(tr.GetObject(b.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForRead), BlockTableRecord).Name = "OOCLegendList").
+                Select(Function(b) b.Position.ToString() & ": " & String.Join(", ", b.AttributeCollection.Cast(Of ObjectId)().Select(Function(a) CType(tr.GetObject(a, Teigha.DatabaseServices.OpenMode.ForRead), AttributeReference)).Select(Function(a) a.Tag & "=" & a.TextString)))
+            Assert.Equal({17, 37, 57}.Select(Function(x) "(" & x & ",8,0): OOC_OBJNAME=WohnenMG, OOC_OBJDESC=Wohnen mehrgeschossig, OOC_OBJID=800000201"), legends.OrderBy(Function(l) l))
+        End Using
     End Sub
 
     ''' <summary>The drawing with sheets (tests/Drawings/PlotSheets.dxf) as plan.dwg in the folder. Its model
