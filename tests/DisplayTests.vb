@@ -1,6 +1,3 @@
-Imports Teigha.DatabaseServices
-Imports Teigha.Geometry
-
 ''' <summary>
 ''' The display representations: each draw-function family drawn through the kernel's draw callback
 ''' for an object assigned as the program assigns it (an object type dropped onto the drawing), the
@@ -48,14 +45,14 @@ Public Class DisplayTests
         End Get
     End Property
 
-    Private Shared Function ModelSpace(tr As Transaction, mode As OpenMode) As BlockTableRecord
-        Return CType(tr.GetObject(CType(tr.GetObject(Doc.Database.BlockTableId, OpenMode.ForRead), BlockTable)(BlockTableRecord.ModelSpace), mode), BlockTableRecord)
+    Private Shared Function ModelSpace(tr As Transaction, mode As Teigha.DatabaseServices.OpenMode) As BlockTableRecord
+        Return CType(tr.GetObject(CType(tr.GetObject(Doc.Database.BlockTableId, Teigha.DatabaseServices.OpenMode.ForRead), BlockTable)(BlockTableRecord.ModelSpace), mode), BlockTableRecord)
     End Function
 
     ''' <summary>Adds an entity to model space.</summary>
     Private Shared Function Add(ent As Entity) As ObjectId
         Using lock = Doc.LockDocument(), tr = Doc.Database.TransactionManager.StartTransaction()
-            Dim id = ModelSpace(tr, OpenMode.ForWrite).AppendEntity(ent)
+            Dim id = ModelSpace(tr, Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(ent)
             tr.AddNewlyCreatedDBObject(ent, True)
             tr.Commit()
             Return id
@@ -91,9 +88,9 @@ Public Class DisplayTests
     Private Shared Function OnLayer(layerName As String) As List(Of Entity)
         Dim result As New List(Of Entity)
         Using tr = Doc.Database.TransactionManager.StartTransaction()
-            Dim ms = ModelSpace(tr, OpenMode.ForRead)
-            For Each id As ObjectId In CType(tr.GetObject(ms.DrawOrderTableId, OpenMode.ForRead), DrawOrderTable).GetFullDrawOrder(0)
-                Dim e = CType(tr.GetObject(id, OpenMode.ForRead), Entity)
+            Dim ms = ModelSpace(tr, Teigha.DatabaseServices.OpenMode.ForRead)
+            For Each id As ObjectId In CType(tr.GetObject(ms.DrawOrderTableId, Teigha.DatabaseServices.OpenMode.ForRead), DrawOrderTable).GetFullDrawOrder(0)
+                Dim e = CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Entity)
                 If String.Equals(e.Layer, layerName, StringComparison.OrdinalIgnoreCase) Then result.Add(e)
             Next
         End Using
@@ -103,7 +100,7 @@ Public Class DisplayTests
     Private Shared Function Attribute(br As BlockReference, tag As String) As AttributeReference
         Using tr = Doc.Database.TransactionManager.StartTransaction()
             For Each id As ObjectId In br.AttributeCollection
-                Dim ar = CType(tr.GetObject(id, OpenMode.ForRead), AttributeReference)
+                Dim ar = CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), AttributeReference)
                 If ar.Tag = tag Then Return ar
             Next
         End Using
@@ -114,7 +111,7 @@ Public Class DisplayTests
     Private Shared Sub AddTerrain()
         Using lock = Doc.LockDocument(), tr = Doc.Database.TransactionManager.StartTransaction()
             Dim mesh As New PolyFaceMesh()
-            ModelSpace(tr, OpenMode.ForWrite).AppendEntity(mesh)
+            ModelSpace(tr, Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(mesh)
             tr.AddNewlyCreatedDBObject(mesh, True)
             For Each p In {New Point3d(0, 0, 100), New Point3d(100, 0, 110), New Point3d(100, 100, 120), New Point3d(0, 100, 110)}
                 Dim v As New PolyFaceMeshVertex(p)
@@ -124,7 +121,7 @@ Public Class DisplayTests
             Dim f As New FaceRecord(1, 2, 3, 4)
             mesh.AppendFaceRecord(f)
             tr.AddNewlyCreatedDBObject(f, True)
-            Dim apps = CType(tr.GetObject(Doc.Database.RegAppTableId, OpenMode.ForWrite), RegAppTable)
+            Dim apps = CType(tr.GetObject(Doc.Database.RegAppTableId, Teigha.DatabaseServices.OpenMode.ForWrite), RegAppTable)
             Dim app As New RegAppTableRecord() With {.Name = TORTERIO.HMap.HMapDGM.DgmAppName}
             apps.Add(app)
             tr.AddNewlyCreatedDBObject(app, True)
@@ -142,7 +139,7 @@ Public Class DisplayTests
     End Sub
 
     Private Shared Function Vertices(tr As Transaction, mesh As PolyFaceMesh) As List(Of Point3d)
-        Return mesh.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, OpenMode.ForRead)).OfType(Of PolyFaceMeshVertex)().Select(Function(v) v.Position).ToList()
+        Return mesh.Cast(Of ObjectId)().Select(Function(id) tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead)).OfType(Of PolyFaceMeshVertex)().Select(Function(v) v.Position).ToList()
     End Function
 
     ' ---------------- job 1: draw and regenerate ----------------
@@ -435,8 +432,8 @@ Public Class DisplayTests
         ' final draw order: solid fill 10 (just below its rank), outline 50 (the default), water line 60
         Dim order As New List(Of String)
         Using tr = Doc.Database.TransactionManager.StartTransaction()
-            For Each id As ObjectId In CType(tr.GetObject(ModelSpace(tr, OpenMode.ForRead).DrawOrderTableId, OpenMode.ForRead), DrawOrderTable).GetFullDrawOrder(0)
-                Dim layer = CType(tr.GetObject(id, OpenMode.ForRead), Entity).Layer
+            For Each id As ObjectId In CType(tr.GetObject(ModelSpace(tr, Teigha.DatabaseServices.OpenMode.ForRead).DrawOrderTableId, Teigha.DatabaseServices.OpenMode.ForRead), DrawOrderTable).GetFullDrawOrder(0)
+                Dim layer = CType(tr.GetObject(id, Teigha.DatabaseServices.OpenMode.ForRead), Entity).Layer
                 If {"DR_WIESE_UMRISS", "DR_WIESE_FUELLUNG", "DR_WASSER"}.Contains(layer) Then order.Add(layer)
             Next
         End Using

@@ -1,6 +1,3 @@
-Imports NetTopologySuite.Geometries
-Imports NetTopologySuite.IO.Esri
-
 ''' <summary>
 ''' Exchange, plot and reports: shapefiles in and out (the example configuration's display
 ''' representation "SHP" with the shapes BAEUME, LEITUNGEN and FLAECHEN), DWG and IFC export, plotting

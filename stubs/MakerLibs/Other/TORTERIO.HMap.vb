@@ -3,9 +3,6 @@
 ' A terrain model here is a polyface mesh in model space whose XData of the application HMAPDGM holds
 ' its name (and, for a cut copy, the name of its border); its faces are the triangles (a four-sided
 ' face counts as two). Heights are interpolated in the plane of the triangle under the point.
-Imports NetTopologySuite.Geometries
-Imports Db = Teigha.DatabaseServices
-Imports Geo = Teigha.Geometry
 
 Namespace TORTERIO.HMap
 
