@@ -72,7 +72,7 @@ Public Class TopologyTests
         Return CType(Doc.OOCKernel.GetElementsByPoint(ThemeID, New TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR(X, Y, 0))(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
     End Function
 
-    ''' <summary>The entities of the drawing's model space of the type on the layer.</summary>
+    ''' <summary>The entities of the drawing's model space of the type on the layer (Nothing: on any layer).</summary>
     Private Shared Function Entities(Of T As Teigha.DatabaseServices.Entity)(Layer As String) As List(Of T)
         Dim Db = Doc.AcadDocDB
         Using Tr = Db.TransactionManager.StartTransaction()
@@ -80,10 +80,16 @@ Public Class TopologyTests
             Dim Result As New List(Of T)
             For Each Id As Teigha.DatabaseServices.ObjectId In Ms
                 Dim E = TryCast(Tr.GetObject(Id, Teigha.DatabaseServices.OpenMode.ForRead), T)
-                If E IsNot Nothing AndAlso E.Layer = Layer Then Result.Add(E)
+                If E IsNot Nothing AndAlso (Layer Is Nothing OrElse E.Layer = Layer) Then Result.Add(E)
             Next
             Return Result
         End Using
+    End Function
+
+    ''' <summary>The layers of the display entities drawn for the GIS entity with the handle value, sorted.</summary>
+    Private Shared Function Display(Handle As Long) As String
+        Return String.Join(" ", Entities(Of Teigha.DatabaseServices.Entity)(Nothing).Where(Function(E) E.XData IsNot Nothing AndAlso
+            String.Join("|", E.XData.AsArray().Select(Function(V) V.Value)).Contains("ISHXOOC_DispRep|" & Hex(Handle) & "|")).Select(Function(E) E.Layer).OrderBy(Function(L) L))
     End Function
 
     ''' <summary>The GIS link (XData) of the drawing entity with the handle value.</summary>
@@ -150,6 +156,29 @@ Public Class TopologyTests
         Assert.Equal(3, Plines.Count)
         Assert.Equal(200.0, Plines.Single(Function(P) P.Handle.Value = Wald.ExternalID).Area, 6)
         Assert.Equal(302, Link(Wald.ExternalID).OOCObjectID)
+    End Sub
+
+    <Fact>
+    Public Sub Dissolve_DrawsEveryAreaLeftOnce_AndTheOtherThemesAgain()
+        StartWithDrawing()
+        ' C beside B, the theme's default type (Wiese), which the dissolve leaves alone
+        AddObjects({301}, Pts(20, 0, 30, 0, 30, 10, 20, 10, 20, 0))
+        Dim Line = KernelObjects(LineTheme).Single().ExternalID
+        Dim LineDisplay = Display(Line)
+
+        OOCDocCommands.OOCGeom_Dissolve_ThemeID = AreaTheme
+        RunQueued(host, "OOCGeom_Dissolve")
+        ' each area left has its outline, fill and label, as a regeneration draws them (none twice)
+        Dim Drawn = KernelObjects(AreaTheme).Select(Function(A) Display(A.ExternalID)).ToList()
+        Assert.Equal(3, Drawn.Count)
+        Assert.All(Drawn, Sub(D) Assert.Matches("BESCHRIFTUNG .*FUELLUNG .*UMRISS", D))
+        host.RunCommand("OOCDispRepRegen")
+        Assert.Equal(KernelObjects(AreaTheme).Select(Function(A) Display(A.ExternalID)), Drawn)
+
+        OOCDocCommands.OOCGeom_Dissolve_ThemeID = -1
+        RunQueued(host, "OOCGeom_Dissolve")
+        Assert.NotEmpty(LineDisplay)
+        Assert.Equal(LineDisplay, Display(Line))
     End Sub
 
     <Fact>

@@ -498,11 +498,20 @@ Namespace OOCKernel
         ''' Dissolves the theme's neighbouring polygons whose attributes are equal (all of them, or
         ''' those of MatchAttNames): each group of neighbours becomes its largest member with the
         ''' group's outline, the others are removed. Polygons matching one of ExcludeObjectsArr
-        ''' (attribute collections) stay as they are.
+        ''' (attribute collections) stay as they are. All objects of the theme that remain are drawn
+        ''' (the caller has erased the theme's display), those of a theme without areas too.
         ''' </summary>
         Private Sub TopoDissolvePolys(ByVal MsgID As OOCKernelMessage, ByVal ThemeID As Integer, ByVal MatchAttNames As String(), ByVal AllAttributes As Boolean, ByVal ExcludeObjectsArr As TORTERIOArray)
             Dim Theme As cOOCTheme = ThemeByID(ThemeID)
-            If Theme Is Nothing OrElse Theme.Type <> cOOCTheme.OOCThemeType.Polygon Then Return
+            If Theme Is Nothing Then Return
+            Dim Changes As New OOCKernelChanges
+            For Each Obj As OOCGeom.OOCGeomBase In Theme.GeomObjects
+                Changes.AddDraw(Obj)
+            Next
+            If Theme.Type <> cOOCTheme.OOCThemeType.Polygon Then
+                RaiseChanges(MsgID, Changes)
+                Return
+            End If
             Dim Names As String() = If(AllAttributes OrElse MatchAttNames Is Nothing OrElse MatchAttNames.Length = 0, Nothing, MatchAttNames)
             Dim Objs As New List(Of OOCGeom.OOCGeomBase)
             Dim Polys As New Dictionary(Of OOCGeom.OOCGeomBase, NetTopologySuite.Geometries.Geometry)
@@ -533,7 +542,6 @@ Namespace OOCKernel
                 End While
                 Groups.Add(Members)
             Next
-            Dim Changes As New OOCKernelChanges
             Dim Touched As New List(Of OOCGeom.OOCGeomBase)
             For Each Members As List(Of OOCGeom.OOCGeomBase) In Groups
                 If Members.Count < 2 Then Continue For
