@@ -273,6 +273,25 @@ Public Class TopologyTests
     End Sub
 
     <Fact>
+    Public Sub DebugDraw_WhileTheDevEnvBoxIsChecked_ASplitDrawsItsTwoPartsAsDebugPolylines()
+        StartWithDrawing()
+        DrawPolyline(False, 6, -2, 6, 12)
+        DrawPolyline(False, 15, -2, 15, 12)
+        Dim Box = CType(Controls(OOC_UiMain.OOCDevEnvUI).Single(Function(C) C.Name = "CHK_Kernel_DebugDrawEnable"), CheckBox)
+        Dim DebugPlines = Function() Entities(Of Teigha.DatabaseServices.Polyline)("0").Where(Function(P) P.ColorIndex = 1).Select(Function(P) Math.Round(P.Area, 6)).OrderBy(Function(X) X).ToArray()
+
+        Box.Checked = True
+        Assert.Contains("Objects drawn", Drop(303, "Teilen", "8,5", "6,-1", "8,5", ""))
+        ' A (0,0)-(6,10) and the piece (6,0)-(10,10), their islands not taken off
+        Assert.Equal({40.0, 60.0}, DebugPlines())
+
+        Box.Checked = False
+        Assert.DoesNotContain("Objects drawn", Drop(303, "Teilen", "17,5", "15,-1", "17,5", ""))
+        Assert.Equal({40.0, 60.0}, DebugPlines())
+        Assert.Equal(4, KernelObjects(AreaTheme).Where(Function(O) O.ParentObject Is Nothing).Count)
+    End Sub
+
+    <Fact>
     Public Sub ACutThatMissesTheArea_AndAJoinOfLinesThatDoNotTouch_ChangeNothing()
         StartWithDrawing()
         AddObjects({201}, Pts(30, 20, 40, 20))

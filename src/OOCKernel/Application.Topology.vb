@@ -100,6 +100,7 @@ Namespace OOCKernel
                 Todo.AddRange(Obj.LabelObjects.Cast(Of OOCGeom.OOCGeomBase))
             Next
             CalcParentsOrKeep(Todo, Changes)
+            RaiseDebugDraw(MsgID, Changes)
             RaiseChanges(MsgID, Changes)
         End Sub
 

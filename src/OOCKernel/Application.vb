@@ -81,6 +81,24 @@ Namespace OOCKernel
             End If
         End Sub
 
+        ''' <summary>
+        ''' While DebugDrawEnable is on, hands the objects whose geometry an edit changed (those to
+        ''' draw with IsChanged) to the debug callbacks: as polylines (colour index 1) and their
+        ''' vertices as points (colour index 3). Called before RaiseChanges, whose drawing resets IsChanged.
+        ''' </summary>
+        Private Sub RaiseDebugDraw(ByVal MsgID As OOCKernelMessage, ByVal Changes As OOCKernelChanges)
+            If Not DebugDrawEnable Then Return
+            Dim Plines As New TORTERIOArray, Points As New TORTERIOArray
+            For Each Obj As OOCGeom.OOCGeomBase In Changes.Draw
+                If Not Obj.IsChanged OrElse Not ObjContains(Obj) Then Continue For
+                Plines.Add(Obj)
+                Points.AddRange(Obj.Vertizes)
+            Next
+            If Plines.Count = 0 Then Return
+            If DebugDrawPlineHandlerAdress IsNot Nothing Then DebugDrawPlineHandlerAdress.Invoke(MsgID, Plines, 1)
+            If DebugDrawPointsHandlerAdress IsNot Nothing Then DebugDrawPointsHandlerAdress.Invoke(MsgID, Points, 3)
+        End Sub
+
 #End Region
 
 #Region "Constructor / state"
@@ -731,6 +749,7 @@ Namespace OOCKernel
             Dim Added As New List(Of OOCGeom.OOCGeomBase)
             Dim Ret As Integer = GeomAddOne(ThemeID, ExternalID, PointArr, Attributes, Nothing, UpdateComplexDispReps, AutoSetAnno, Added, Changes)
             CalcParentsOrKeep(Added, Changes)
+            RaiseDebugDraw(MsgID, Changes)
             RaiseChanges(MsgID, Changes)
             Return Ret
         End Function
@@ -761,6 +780,7 @@ Namespace OOCKernel
                 End If
             Next
             CalcParentsOrKeep(Added, Changes)
+            RaiseDebugDraw(MsgID, Changes)
             RaiseChanges(MsgID, Changes)
             Return Count
         End Function
@@ -831,6 +851,7 @@ Namespace OOCKernel
                 Count += 1
             Next
             CalcParentsOrKeep(Moved, Changes)
+            RaiseDebugDraw(MsgID, Changes)
             RaiseChanges(MsgID, Changes)
             Return Count
         End Function
