@@ -438,23 +438,27 @@ Public Class DisplayTests
     ' ---------------- job 4: the drawing tab ----------------
 
     <Fact>
-    Public Sub DrawingTab_ShowsTheSettings_SwitchingARepresentationOffErasesIt_OnDrawsIt()
+    Public Sub DrawingTab_ShowsTheSettings_SwitchingARepresentationOnDrawsOnlyIt_OffErasesOnlyIt()
         Dim host = Start()
         AddPolyline(True, 10, 10, 30, 10, 30, 20, 10, 20)
         Assign(host, "301", "20,10")
+        AddPolyline(True, 50, 10, 70, 10, 70, 20, 50, 20)
+        Assign(host, "301", "60,10")
         Dim tab = OOC_UiMain.OOCDrawingProperties
         Dim list = PlugInStart.Controls(tab).OfType(Of CheckedListBox)().Single(Function(c) c.Name = "LST_DispReps")
         Dim grid = PlugInStart.Controls(tab).OfType(Of PropertyGrid)().Single(Function(c) c.Name = "PROPGRID_DrawingInfo")
         Assert.Contains("OOCDgmName", ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject).Cast(Of ComponentModel.PropertyDescriptor)().Select(Function(p) p.Name))
-        Dim plan = list.Items.Cast(Of Object)().ToList().FindIndex(Function(i) i.ToString() = "Plan (1:500)")
-        Assert.True(list.GetItemChecked(plan))
+        ' the representation only for exchange (SHP) has nothing to draw
+        Assert.Equal({"Plan (1:500)", "Uebersicht (1:5000)", "3D (1:500)"}, list.Items.Cast(Of Object)().Select(Function(i) i.ToString()))
 
-        list.SetItemChecked(plan, False)
-        Assert.Empty(OnLayer("DR_WIESE_FUELLUNG"))
-        Assert.Equal(0, Info.getDispRepInfo("1").Active)
+        list.SetItemChecked(1, True)
+        Assert.Equal(2, OnLayer("DR_WIESE_UMRISS").Count)
+        Assert.Equal(2, OnLayer("DR_WIESE_UEBERSICHT").Count)
+        Assert.Equal(1, Info.getDispRepInfo("2").Active)
 
-        list.SetItemChecked(plan, True)
-        Assert.Single(OnLayer("DR_WIESE_FUELLUNG"))
+        list.SetItemChecked(1, False)
+        Assert.Equal(2, OnLayer("DR_WIESE_UMRISS").Count)
+        Assert.Empty(OnLayer("DR_WIESE_UEBERSICHT"))
     End Sub
 
 End Class

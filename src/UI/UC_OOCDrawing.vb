@@ -49,7 +49,7 @@ Public Class UC_OOCDrawing
 
     ''' <summary>
     ''' Shows the drawing's settings in the grid and its display representations (checked when
-    ''' active, with their scale) in the list.
+    ''' active, with their scale) in the list; those only for exchange have nothing to draw.
     ''' </summary>
     Private Sub DispRepsShow()
         pFilling = True
@@ -58,7 +58,7 @@ Public Class UC_OOCDrawing
         If pOOCKernelConnDoc IsNot Nothing AndAlso pOOCKernelConnDoc.OOCDrawingInfo IsNot Nothing Then
             PROPGRID_DrawingInfo.SelectedObject = New DrawingInfoView(pOOCKernelConnDoc.OOCDrawingInfo)
             For Each Item As LstItemDispRep In pOOCKernelConnDoc.OOCDrawingInfo.OOCDispRepColl
-                LST_DispReps.Items.Add(New DispRepEntry(Item), Item.Active = 1)
+                If Not Item.IsForExchange Then LST_DispReps.Items.Add(New DispRepEntry(Item), Item.Active = 1)
             Next
         End If
         LBL_DrawingInfo.Text = "Zeichnungseinstellungen:"
@@ -103,16 +103,16 @@ Public Class UC_OOCDrawing
     End Sub
 
     ''' <summary>
-    ''' Keeps the representations' flags and scales in the drawing, erases the entities of the
-    ''' representation and, when it is active, draws it again.
+    ''' Keeps the representations' flags and scales in the drawing, erases the entities of all
+    ''' representations and draws the active ones again (the draw functions draw every active one).
     ''' </summary>
     Private Sub DispRepRegen(ByVal Item As LstItemDispRep)
         pOOCKernelConnDoc.OOCDrawingInfo.Save()
-        Dim DispRepIDs() As Integer = {CInt(Item.ID)}
+        Dim DispRepIDs() As Integer = {-1}
         Dim DocLock As Bricscad.ApplicationServices.DocumentLock = pOOCKernelConnDoc.AcadDoc.LockDocument()
         Try
             pOOCKernelConnDoc.OOCDispRepObjectsRemove(DispRepIDs)
-            If Item.Active = 1 Then pOOCKernelConnDoc.OOCDispRepObjectsCreate(DispRepIDs)
+            pOOCKernelConnDoc.OOCDispRepObjectsCreate(DispRepIDs)
         Catch ex As System.Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Neugenerieren der Darstellung '" & Item.Name & "'", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.OOCError, False, Nothing)
         Finally
