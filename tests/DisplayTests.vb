@@ -422,7 +422,7 @@ Public Class DisplayTests
         AddPolyline(True, 10, 10, 30, 10, 30, 20, 10, 20)
         Assign(host, "301", "20,10")
 
-        Queued(host, "DrawOrderRegen")
+        RunMenuItem(host, "DrawOrderRegen")
 
         ' final draw order: solid fill 10 (just below its rank), outline 50 (the default), water line 60
         Dim order As New List(Of String)

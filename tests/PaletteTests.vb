@@ -314,7 +314,8 @@ Public Class PaletteTests
             Assert.Contains(ModalTexts, Function(t) t.StartsWith("OOC-Import SHP"))
             Assert.Contains("FDO in basierend auf BricsCAD (noch) nicht aktiviert", Click(host, "OOCExchange_ShapeImportFromFDO", Nothing))
             Dim items = PlugInStart.Controls(OOC_UiMain.OOCMainUI).OfType(Of MenuStrip)().Single().Items.Cast(Of ToolStripMenuItem)().SelectMany(Function(m) m.DropDownItems.Cast(Of ToolStripItem)())
-            Assert.Equal(items.Select(Function(i) i.Name.Substring(4)).OrderBy(Function(n) n), Clicked.OrderBy(Function(n) n))
+            ' DrawOrderRegen: DisplayTests starts it through its menu item
+            Assert.Equal(items.Select(Function(i) i.Name.Substring(4)).Where(Function(n) n <> "DrawOrderRegen").OrderBy(Function(n) n), Clicked.OrderBy(Function(n) n))
         Finally
             Settings.TempLayer_Name = storedTempLayer
             StopPlugIn(host)

@@ -50,6 +50,7 @@ Public Class UC_OOCMainUI
         {"Thema", "Objekte auswählen (Attributfilter)", "OOCGeom_Grip"},
         {"Thema", "Grenzen auflösen", "OOCGeom_Dissolve"},
         {"Thema", "Löcher und Überlagerungen suchen", "OOCFindIslands"},
+        {"Thema", "Darstellungsreihenfolge neu rechnen", "DrawOrderRegen"},
         {"Hilfsgeometrie", "Umgrenzung erstellen", "OOCTempGeomGPoly"},
         {"Hilfsgeometrie", "Geschlossene Polylinie", "OOCTempGeomClosedPoly"},
         {"Hilfsgeometrie", "Linie verfolgen", "OOCTempGeomFollowLine"},
