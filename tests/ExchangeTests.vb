@@ -404,8 +404,14 @@ Public Class ExchangeTests
         SqlExecute(config, "INSERT INTO OOCTheme (ID, Name, Description, DefThemeTypeVID, OOCLayerName) VALUES (@p0, @p1, @p1, 3, @p2)", 800000002, "Mehrgeschosswidmung", "P_RA_FW_FWG2___LP")
         SqlExecute(config, "INSERT INTO OOCObject (ID, ThemeVID, Name, Description) VALUES (@p0, @p1, @p2, @p3)", 800000201, 800000002, "WohnenMG", "Wohnen mehrgeschossig")
         SqlExecute(config, "INSERT INTO OOCAttribute (ID, ObjectVID, Name, Description, AttTypeVID) VALUES (@p0, @p1, @p2, @p2, 1), (@p3, @p1, @p4, @p4, 1)", 800000002, 800000201, "GeschossNr", 800000003, "Z_Index")
+        Dim exampleConfig As String = Settings.OOCConfigDatabaseName
         Settings.OOCConfigDatabaseName = config
-        Dim host = StartPlugIn(NewDrawingFile(dir))
+        Dim host As CadHost.Host
+        Try
+            host = StartPlugIn(NewDrawingFile(dir))
+        Finally
+            Settings.OOCConfigDatabaseName = exampleConfig
+        End Try
         For Each area In {Tuple.Create(0, "A1", "1"), Tuple.Create(20, "A1", "2"), Tuple.Create(40, "B7", "0")}
             AddToModelSpace(Square2d(area.Item1, 0, 10))
             AnswerModal = Sub(f)
@@ -417,15 +423,6 @@ Public Class ExchangeTests
             DropObjectType(host, 800000201, "Zuweisen (CAD-Objekt)", "5,5", area.Item1 + 5 & ",0", "")
         Next
         Return host
-    End Function
-
-    ''' <summary>Clicks the button of the DevEnv tab while a command runs, so that the host reads the answers of its prompts.</summary>
-    Private Shared Function ClickDevEnv(host As CadHost.Host, name As String, ParamArray answers As String()) As String
-        Dim devEnv = OOC_UiMain.OOCDevEnvUI
-        CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
-        PaletteTestCommands.Button = CType(Controls(devEnv).Single(Function(c) c.Name = name), Button)
-        host.RegisterPlugInCommands(GetType(PaletteTestCommands).Assembly)
-        Return host.RunCommand("PALETTETESTCLICK", answers)
     End Function
 
     ''' <summary>The layout drawings' template in the folder: the layout "Anhang 4" and the sheet block SK_GeschossBlatt
@@ -470,22 +467,17 @@ Public Class ExchangeTests
     <Fact>
     Public Sub MehrgeschossLayouts_OneDrawingPerIndexFromTheTemplate_ASheetWithItsViewportPerFloor()
         Dim dir = NewFolder("mehrgeschoss")
-        Dim exampleConfig As String = Settings.OOCConfigDatabaseName
-        Try
-            Dim host = StartOnMultiStoreyAreas(dir)
-            Dim template = LayoutTemplate(dir)
-            Dim fields = {"TXT_TemplateFile", template, "TXT_TemplateLayout", "Anhang 4", "TXT_TemplateBlockName_GeschossBlatt", "SK_GeschossBlatt",
-                          "TXT_DestDirName", IO.Path.Combine(dir, "layouts"), "TXT_FileNamePrefix", "FWP_"}
-            AnswerModal = Sub(f)
-                              For i = 0 To fields.Length - 1 Step 2
-                                  Controls(f).Single(Function(c) c.Name = fields(i)).Text = fields(i + 1)
-                              Next
-                              ClickOK(f)
-                          End Sub
-            ClickDevEnv(host, "CMD_MehrgeschossigLayoutsCreate")
-        Finally
-            Settings.OOCConfigDatabaseName = exampleConfig
-        End Try
+        Dim host = StartOnMultiStoreyAreas(dir)
+        Dim template = LayoutTemplate(dir)
+        Dim fields = {"TXT_TemplateFile", template, "TXT_TemplateLayout", "Anhang 4", "TXT_TemplateBlockName_GeschossBlatt", "SK_GeschossBlatt",
+                      "TXT_DestDirName", IO.Path.Combine(dir, "layouts"), "TXT_FileNamePrefix", "FWP_"}
+        AnswerModal = Sub(f)
+                          For i = 0 To fields.Length - 1 Step 2
+                              Controls(f).Single(Function(c) c.Name = fields(i)).Text = fields(i + 1)
+                          Next
+                          ClickOK(f)
+                      End Sub
+        ClickDevEnv(host, "CMD_MehrgeschossigLayoutsCreate")
 
         Assert.Equal({"FWP_A1.dwg", "FWP_B7.dwg"}, IO.Directory.GetFiles(IO.Path.Combine(dir, "layouts")).Select(Function(f) IO.Path.GetFileName(f)).OrderBy(Function(f) f))
         ' the floors' sheets side by side, each viewport on the middle of its whole index group
@@ -496,14 +488,9 @@ Public Class ExchangeTests
     <Fact>
     Public Sub LegendBesideAnnotation_OneLegendBlockPerOutlineWithItsObjectsNameDescriptionAndID()
         Dim dir = NewFolder("legende")
-        Dim exampleConfig As String = Settings.OOCConfigDatabaseName
-        Try
-            Dim host = StartOnMultiStoreyAreas(dir)
-            ' all selected, each legend 12 to the right and 3 up of its outline's middle, at scale 1
-            ClickDevEnv(host, "CMD_CreateLegendTextBesideAnnotation", "ALL", "", "12", "3", "1")
-        Finally
-            Settings.OOCConfigDatabaseName = exampleConfig
-        End Try
+        Dim host = StartOnMultiStoreyAreas(dir)
+        ' all selected, each legend 12 to the right and 3 up of its outline's middle, at scale 1
+        ClickDevEnv(host, "CMD_CreateLegendTextBesideAnnotation", "ALL", "", "12", "3", "1")
 
         Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.MdiActiveDocument
         Using tr = doc.TransactionManager.StartTransaction()

@@ -356,7 +356,6 @@ Public Class PaletteTests
         Dim drawing = IO.Path.ChangeExtension(DrawingFile(), ".dwg")
         IO.File.Copy(IO.Path.ChangeExtension(drawing, ".dxf"), drawing, True)
         Dim host = StartPlugIn(drawing)
-        host.RegisterPlugInCommands(GetType(PaletteTests).Assembly)
         Assign(host, "301", "0,5")
         Dim wiese = EntityAt(0, 5)
         DisplayLayersOff()
@@ -377,28 +376,23 @@ Public Class PaletteTests
         CType(control("CMD_ExportPrim"), Button).PerformClick()
         Assert.True(IO.File.Exists(shp))
 
-        ' the buttons that ask in the drawing: clicked while the host reads the answers
-        Dim clickAsking = Function(name As String, answers As String())
-                              PaletteTestCommands.Button = CType(control(name), Button)
-                              Return host.RunCommand("PALETTETESTCLICK", answers)
-                          End Function
         ' the label of the area erased, so that the window finds it missing
         Dim label = ModelSpaceIds().Single(Function(id) XDataText(id).Contains("ISHXOOC_GISAnno"))
         Dim labelAt = CType(Ent(label), Teigha.DatabaseServices.BlockReference).Position
         host.RunCommand(labelAt.X.ToString(Globalization.CultureInfo.InvariantCulture) & "," & labelAt.Y.ToString(Globalization.CultureInfo.InvariantCulture))
         host.RunCommand("ERASE")
-        Assert.Contains("1 Annotations erzeugt", clickAsking("CMD_CreateAnnoWin", {"-1,-1", "40,40", "", ""}))
+        Assert.Contains("1 Annotations erzeugt", ClickDevEnv(host, "CMD_CreateAnnoWin", "-1,-1", "40,40", "", ""))
 
         ' copying between themes needs two area themes; the example has one, whose areas are the base
         CType(control("CMD_CopyAttBetweenThemes"), Button).PerformClick()
         Assert.Contains("Keine OOC-Objekte in Zielthema gefunden", host.RunCommand("", "300", "Bezeichnung", "300", "Flaeche"))
 
-        Assert.DoesNotContain("Fehler", clickAsking("CMD_BlockVisibility", {}))
+        Assert.DoesNotContain("Fehler", ClickDevEnv(host, "CMD_BlockVisibility"))
         ' the multi-storey and legend buttons look for their customer's layers and attributes
-        Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigObjectsToZ", {}))
-        Assert.Contains("keine Mehrgeschoßwidmungen gefunden", clickAsking("CMD_MehrgeschossigLayoutsCreate", {}))
-        Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateLegendTextBesideAnnotation", {"", ""}))
-        Assert.Contains("Keine OoC-GIS-Objekte gewählt", clickAsking("CMD_CreateIndexList", {"", ""}))
+        Assert.Contains("keine Mehrgeschoßwidmungen gefunden", ClickDevEnv(host, "CMD_MehrgeschossigObjectsToZ"))
+        Assert.Contains("keine Mehrgeschoßwidmungen gefunden", ClickDevEnv(host, "CMD_MehrgeschossigLayoutsCreate"))
+        Assert.Contains("Keine OoC-GIS-Objekte gewählt", ClickDevEnv(host, "CMD_CreateLegendTextBesideAnnotation", "", ""))
+        Assert.Contains("Keine OoC-GIS-Objekte gewählt", ClickDevEnv(host, "CMD_CreateIndexList", "", ""))
         StopPlugIn(host)
     End Sub
 
@@ -440,9 +434,9 @@ Public Class PaletteTests
         End Try
     End Function
 
-    ''' <summary>Clicks the button of the DevEnv tab (shown first: a click reaches only a visible button) and
-    ''' runs the command it queues with the answers.</summary>
-    Private Shared Sub ClickDevEnv(host As CadHost.Host, name As String, ParamArray answers As String())
+    ''' <summary>Clicks the DevEnv tab's button that queues its job (shown first: a click reaches only a
+    ''' visible button), then runs the queued command with the answers.</summary>
+    Private Shared Sub QueueFromDevEnv(host As CadHost.Host, name As String, ParamArray answers As String())
         Dim devEnv = OOC_UiMain.OOCDevEnvUI
         CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
         CType(PlugInStart.Controls(devEnv).Single(Function(c) c.Name = name), Button).PerformClick()
@@ -454,7 +448,7 @@ Public Class PaletteTests
         Dim host = StartWithNutzungAndFlwi("copyatt")
         Dim bauland = {EntityAt(1, 5), EntityAt(11, 5), EntityAt(40, 5)}
 
-        ClickDevEnv(host, "CMD_CopyAttBetweenThemes", "400", "KGNummer", "500", "KGNummer")
+        QueueFromDevEnv(host, "CMD_CopyAttBetweenThemes", "400", "KGNummer", "500", "KGNummer")
 
         Assert.Equal({"1001", "1003", ""}, bauland.Select(Function(id) KernelAttribute(500, id, "KGNummer")))
         Assert.Contains("KGNummer:1001", XDataText(bauland(0)))
@@ -466,7 +460,7 @@ Public Class PaletteTests
         Dim host = StartWithNutzungAndFlwi("zalsavex")
         Dim bauland = {EntityAt(1, 5), EntityAt(11, 5), EntityAt(40, 5)}
 
-        ClickDevEnv(host, "CMD_CopyAttBetweenThemes_NutzungZalsaVex", "400", "500")
+        QueueFromDevEnv(host, "CMD_CopyAttBetweenThemes_NutzungZalsaVex", "400", "500")
 
         Assert.Equal({"Ja", "", ""}, bauland.Select(Function(id) KernelAttribute(500, id, "NutzungsUeberschreibung")))
         Assert.Contains("NutzungsUeberschreibung:Ja", XDataText(bauland(0)))

@@ -116,6 +116,15 @@ Public Module PlugInStart
         Return config
     End Function
 
+    ''' <summary>Clicks the button of the DevEnv tab (shown first: a click reaches only a visible button) while a command runs, so that the host reads the answers of its prompts.</summary>
+    Public Function ClickDevEnv(host As CadHost.Host, name As String, ParamArray answers As String()) As String
+        Dim devEnv = OOC_UiMain.OOCDevEnvUI
+        CType(devEnv.Parent.Parent, TabControl).SelectedTab = CType(devEnv.Parent, TabPage)
+        PaletteTestCommands.Button = CType(Controls(devEnv).Single(Function(c) c.Name = name), Button)
+        host.RegisterPlugInCommands(GetType(PaletteTestCommands).Assembly)
+        Return host.RunCommand("PALETTETESTCLICK", answers)
+    End Function
+
     ''' <summary>Runs the statement on the database file, its values as the parameters @p0, @p1, ….</summary>
     Public Sub SqlExecute(dbFile As String, sql As String, ParamArray values As Object())
         Using conn = CType(Activator.CreateInstance(Type.GetType("Mono.Data.Sqlite.SqliteConnection, Mono.Data.Sqlite", True), "Data Source=" & dbFile), Data.Common.DbConnection), cmd = conn.CreateCommand()
