@@ -705,6 +705,7 @@ Public Class OOCKernelConnApp
             If pEventHandlerActivated_DocumentCreated Then
                 'next line added 10.08.2010
                 RemoveHandler ACAD.Idle, AddressOf AcadDocMan_DocumentCreatedFinished
+                pEventHandlerActivated_DocumentCreated = False
                 ' the above didn't help to avoid an error in some cases with following line...
                 If Not ACAD.DocumentManager.MdiActiveDocument Is Nothing Then
                     Dim x1 As New OOCKernelConnDoc(Me, ACAD.DocumentManager.MdiActiveDocument, False)
@@ -715,7 +716,6 @@ Public Class OOCKernelConnApp
                         End If
                     End If
                 End If
-                pEventHandlerActivated_DocumentCreated = False
             End If
 
         Catch ex As Exception
