@@ -320,6 +320,7 @@ lbl_ReEnter_Area:
                             If ThAreaValue > 0 Then
                                 ThSQLCond = Left(ThAskRes.StringResult, 1)
                             Else
+                                ThAreaValue = -1
                                 AcSendMessage("ungültiger Zahlenwert", True, False, True)
                                 GoTo lbl_ReEnter_Area
                             End If
