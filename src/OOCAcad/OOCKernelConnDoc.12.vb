@@ -97,6 +97,7 @@ Namespace OOCAcad
                         Next
                         TrAct.Commit()
                     Catch ex As Exception
+                        RetBool = False
                         TORTERIOMessaging.MessageAdd2("Fehler bei Darstellung der Fehlerlinien", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                     Finally
                         ' Runs after the commit as well as after an exception. It disposes the
@@ -271,9 +272,9 @@ Namespace OOCAcad
                 Dim AcadDocFirst As Bricscad.ApplicationServices.Document = Nothing
                 Dim FirstDocFound As Boolean = False
                 For Each AcadDocument As Bricscad.ApplicationServices.Document In Bricscad.ApplicationServices.Application.DocumentManager
-                    ' Takes the first open document whose database has the same file name as this
-                    ' one, and locks that document.
-                    If AcadDocument.Database.Filename = Me.AcadDocDB.Filename Then
+                    ' Takes the open document whose database is this one, and locks that
+                    ' document.
+                    If AcadDocument.Database.Equals(Me.AcadDocDB) Then
                         AcadDocFirst = AcadDocument
                         Me.pAcadDocLock = AcadDocFirst.LockDocument
                         FirstDocFound = True
@@ -391,16 +392,16 @@ Namespace OOCAcad
                                         Dim AcBlkAttCol As AttributeCollection = DirectCast(DBObj, BlockReference).AttributeCollection
                                         If Not AcBlkAttCol Is Nothing AndAlso AcBlkAttCol.Count > 0 Then
                                             Dim MatchCount As Integer = 0
-                                            For Each AcAttrID As ObjectId In AcBlkAttCol
-                                                Dim AcAttr As AttributeReference = TrAct.GetObject(AcAttrID, OpenMode.ForRead)
-                                                Dim AcAttTagString As String = AcAttr.Tag.ToUpper
-                                                Dim AcAttTextString As String = AcAttr.TextString.ToUpper
-                                                ' Each attribute adds at most one, at the first rule
-                                                ' it satisfies, and the block matches when this
-                                                ' count equals the number of rules. A block without
-                                                ' attributes never matches while attribute rules
-                                                ' exist.
-                                                For Each AttMatch As OOCAutoAssignMatch.AttMatchValue In pAcAttValues
+                                            ' Each rule adds at most one, at the first attribute
+                                            ' that satisfies it, and the block matches when this
+                                            ' count equals the number of rules. A block without
+                                            ' attributes never matches while attribute rules
+                                            ' exist.
+                                            For Each AttMatch As OOCAutoAssignMatch.AttMatchValue In pAcAttValues
+                                                For Each AcAttrID As ObjectId In AcBlkAttCol
+                                                    Dim AcAttr As AttributeReference = TrAct.GetObject(AcAttrID, OpenMode.ForRead)
+                                                    Dim AcAttTagString As String = AcAttr.Tag.ToUpper
+                                                    Dim AcAttTextString As String = AcAttr.TextString.ToUpper
                                                     If AttMatch.pAttTagString = "*" OrElse AcAttTagString = AttMatch.pAttTagString OrElse AcAttTagString Like AttMatch.pAttTagString Then
                                                         If AcAttTextString = AttMatch.pAttTextString OrElse AcAttTextString Like AttMatch.pAttTextString Then
                                                             MatchCount = MatchCount + 1
@@ -463,6 +464,7 @@ Namespace OOCAcad
                                 Dim XDataArr As TypedValue() = DBObj.XData.AsArray
                                 Dim stepper As Integer = 0
                                 Dim matchcount As Integer = 0
+                                Dim MatchedEED As New System.Collections.Generic.List(Of EEDMatchValue)
                                 For Each TypedVal As TypedValue In XDataArr
                                     ' Group code 1001 starts the data of one registered
                                     ' application. stepper is the position of that entry, and
@@ -479,7 +481,10 @@ Namespace OOCAcad
                                                     '' wenn anzahl Typedvals "stimmt"
                                                     Dim EEDValIn As String = XDataArr(stepper + EEDVal.pEEDValIndex).Value.ToString
                                                     If EEDVal.pEEDValue.ToString = "*" OrElse EEDValIn = EEDVal.pEEDValue.ToString OrElse EEDValIn Like EEDVal.pEEDValue.ToString Then
-                                                        matchcount = matchcount + 1
+                                                        If Not MatchedEED.Contains(EEDVal) Then
+                                                            MatchedEED.Add(EEDVal)
+                                                            matchcount = matchcount + 1
+                                                        End If
                                                     End If
                                                 End If
                                             End If
@@ -487,7 +492,7 @@ Namespace OOCAcad
                                     End If
                                     stepper = stepper + 1
                                 Next
-                                ' Each matching pair of application entry and rule adds one. The
+                                ' Each rule matched by at least one application entry adds one. The
                                 ' object matches when the count equals the number of Eed rules.
                                 If matchcount = pAcEEDValues.Count Then
                                     MatchingInfo = True
