@@ -421,7 +421,7 @@ Namespace OOCAcad
         End Function
 
         Friend Function Kernel_GetDisolvedOutlineAttributeAr(ByRef OOCThemeID As Integer, ByRef ExternalID As Long, ByRef OOCObjIDArray As Kernel.TORTERIOArray, ByRef WithoutIslandOutlines As Boolean, ByRef ExactChildCheck As Boolean) As Kernel.TORTERIOArray
-            Return pKernel.GetDisolvedOutlineAttributeAr(New Kernel.OOCKernelMessage, OOCThemeID, ExternalID, OOCObjIDArray, WithoutIslandOutlines, False, True)
+            Return pKernel.GetDisolvedOutlineAttributeAr(New Kernel.OOCKernelMessage, OOCThemeID, ExternalID, OOCObjIDArray, WithoutIslandOutlines, False, ExactChildCheck)
 
         End Function
 
