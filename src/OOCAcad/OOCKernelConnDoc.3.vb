@@ -39,9 +39,9 @@ Partial Public Class OOCKernelConnDoc
 
                 If pTrans IsNot Nothing Then
                     For Each aGeom As OOCGeomBase In GeomObjects
-                        ' pCount is overwritten on each pass, so the message reports the value
-                        ' returned for the last object only.
-                        pCount = Me.DebugDrawObjectSingle_PLine(pTrans, aGeom, aColor)
+                        ' pCount adds up the value returned for each object, so the message
+                        ' reports the total.
+                        pCount += Me.DebugDrawObjectSingle_PLine(pTrans, aGeom, aColor)
                     Next
                     Me.AcadDocDB_TransActionStop(pTrans, True)
                 End If
@@ -69,7 +69,7 @@ Partial Public Class OOCKernelConnDoc
                     ' The typed loop variable casts every element, so the array must hold
                     ' OOCGeomBaseXYZR objects.
                     For Each aGeom As OOCGeomBaseXYZR In GeomObjects
-                        pCount = Me.DebugDrawObjectSingle_Point(pTrans, aGeom, aColor)
+                        pCount += Me.DebugDrawObjectSingle_Point(pTrans, aGeom, aColor)
                     Next
                     Me.AcadDocDB_TransActionStop(pTrans, True)
                 End If
@@ -96,7 +96,7 @@ Partial Public Class OOCKernelConnDoc
 
                 If pTrans IsNot Nothing Then
                     For Each aGeom As OOCGeomBaseXYZR In GeomObjs
-                        pCount = Me.DebugDrawObjectSingle_Text(pTrans, aGeom, TextHeight, aColor)
+                        pCount += Me.DebugDrawObjectSingle_Text(pTrans, aGeom, TextHeight, aColor)
                     Next
                     Me.AcadDocDB_TransActionStop(pTrans, True)
                 End If
@@ -498,6 +498,7 @@ Partial Public Class OOCKernelConnDoc
 
                                 ' Auswerten Formeln nur, wenn "=" am Anfang steht
                                 If aAttValueSingle.StartsWith("=") Then
+                                    On Error Resume Next
                                     Err.Clear()
                                     aFormel = aAttValueSingle.Substring(1)
                                     aAttValueSingle = Me.Kernel_FormulaEval(aFormel,,, ,)
@@ -508,6 +509,7 @@ Partial Public Class OOCKernelConnDoc
                                         aAttValueSingle = "???"
                                         Err.Clear()
                                     End If
+                                    On Error GoTo 0
                                 End If
                                 'Übergabe in Wert für OOCAtt
                                 If pAtt.Name.ToUpper = aAttNameSingle Then
