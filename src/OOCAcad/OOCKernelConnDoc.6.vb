@@ -30,7 +30,7 @@ Partial Public Class OOCKernelConnDoc
     ''' Converts the picked FDO polygons into temporary kernel objects, with points in one temp
     ''' theme and polylines in another. It then has the kernel split the temp polygon theme into
     ''' OOCObject's theme and removes the temp-theme geometry again. Events stay off for the whole
-    ''' run and the previous state is put back at the end, even after a swallowed exception.
+    ''' run and the previous state is put back at the end, even after a reported exception.
     ''' </summary>
     Public Sub OOCModify_AssignMultiple_FDOPolygon_OLDunused(ByRef OOCObject As OOCConfigData.OOCObject, ByVal ActionType As OOCKernelConnDoc.OOCActionType)
         ' Replaces the selected geometries with OOCObjects
@@ -210,6 +210,7 @@ Partial Public Class OOCKernelConnDoc
                 End If
 
             Catch ex As Exception
+                AcSendMessage("Fehler bei der Übernahme der FDO-Elemente: " & ex.Message, True, False, True)
             Finally
                 ' A transaction still open here, e.g. after an exception, is ended without commit.
                 If Not acadTrAct Is Nothing Then
@@ -491,6 +492,7 @@ Partial Public Class OOCKernelConnDoc
                     End If
 
                 Catch ex As Exception
+                    AcSendMessage("Elemente konnten nicht geteilt werden: " & ex.Message, True, False, True)
                 Finally
                     If Not acadTrAct Is Nothing Then
                         AcadDocDB_TransActionStop(acadTrAct, False, False)
