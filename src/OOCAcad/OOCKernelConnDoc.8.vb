@@ -367,9 +367,9 @@ Retry_Handle:
                                 For Each currDrawInfo As OOCGeomInfo In drawInfos
                                     OOCDrawObjects.Add(currDrawInfo)
                                     ' And binds tighter than OrElse, so this reads (Count > 0 And
-                                    ' Count Mod 50 = 0) OrElse elapsed. Milliseconds is the 0–999
-                                    ' part of the span, not its total, so 1050 ms reads as 50.
-                                    If OOCDrawObjects.Count > 0 AndAlso OOCDrawObjects.Count Mod 50 = 0 OrElse Now.Subtract(TimeNow).Duration.Milliseconds > 100 Then
+                                    ' Count Mod 50 = 0) OrElse elapsed. TotalMilliseconds is the
+                                    ' whole span, so 1050 ms reads as 1050.
+                                    If OOCDrawObjects.Count > 0 AndAlso OOCDrawObjects.Count Mod 50 = 0 OrElse Now.Subtract(TimeNow).Duration.TotalMilliseconds > 100 Then
                                         ' vbCr returns to the line start and the text is padded
                                         ' with spaces and cut to 79 characters, so each update
                                         ' overwrites the last one. Example: "120 Objekte
@@ -404,7 +404,7 @@ ErrExit_Handle_Next:
                             If Not drawInfos Is Nothing Then
                                 For Each currDrawInfo As OOCGeomInfo In drawInfos
                                     OOCDrawObjects.Add(currDrawInfo)
-                                    If OOCDrawObjects.Count > 0 AndAlso OOCDrawObjects.Count Mod 50 = 0 OrElse Now.Subtract(TimeNow).Duration.Milliseconds > 100 Then
+                                    If OOCDrawObjects.Count > 0 AndAlso OOCDrawObjects.Count Mod 50 = 0 OrElse Now.Subtract(TimeNow).Duration.TotalMilliseconds > 100 Then
                                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCr & Microsoft.VisualBasic.Left(OOCDrawObjects.Count + StartCounter & " Objekte regeneriert" & Space(79), 79), False, False, False)
                                         TimeNow = Now
                                     End If
