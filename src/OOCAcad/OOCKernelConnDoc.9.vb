@@ -275,6 +275,7 @@ Partial Public Class OOCKernelConnDoc
 
                 If pAcadTr IsNot Nothing Then AcadDocDB_TransActionStop(pAcadTr, False, False)
             Catch ex As System.Exception
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei der Auswahlverarbeitung: " & ex.Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             Finally
                 If pAcadTr IsNot Nothing Then AcadDocDB_TransActionStop(pAcadTr, False, False)
             End Try
@@ -443,6 +444,7 @@ Partial Public Class OOCKernelConnDoc
 
                 AcadDocDB_TransActionStop(pAcadTr, True, False)
             Catch ex As System.Exception
+                TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Verarbeiten eines angehängten Objekts: " & ex.Message, Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             Finally
                 If pAcadTr IsNot Nothing Then AcadDocDB_TransActionStop(pAcadTr, False, False)
             End Try
