@@ -138,7 +138,7 @@ Namespace OOCAcad
             End If
             Err.Clear()
             '
-            If AcadDocDB.TransactionManager.NumberOfActiveTransactions > 0 Then
+            If AcadDocDB IsNot Nothing AndAlso AcadDocDB.TransactionManager.NumberOfActiveTransactions > 0 Then
                 MsgBox("da sind noch transactions offen")
             End If
             If pAcadDocDB_NumberOfActiveTrAct_OoC > 0 Then
@@ -217,8 +217,8 @@ Namespace OOCAcad
                 End If
                 If erg = True Then
                     ' The min slots start at Double.MaxValue and the max slots at Double.MinValue,
-                    ' so the first usable entity sets all four. If none contributes, the result
-                    ' keeps min > max.
+                    ' so the first usable entity sets all four. A slot that no entity sets is
+                    ' reset to 0 after the loop.
                     ext(0) = Double.MaxValue
                     ext(1) = Double.MaxValue
                     ext(2) = Double.MinValue
@@ -247,6 +247,10 @@ Namespace OOCAcad
                             acEnt = Nothing
                         End If
                     Next
+                    If ext(0) = Double.MaxValue Then ext(0) = 0
+                    If ext(1) = Double.MaxValue Then ext(1) = 0
+                    If ext(2) = Double.MinValue Then ext(2) = 0
+                    If ext(3) = Double.MinValue Then ext(3) = 0
 
                 End If
 
@@ -634,6 +638,7 @@ Namespace OOCAcad
 
             ElseIf Not OOCGeomObj Is Nothing AndAlso OOCGeomObj.GetType.Equals(GetType(OOC.OOCKernel.OOCGeom.OOCGeomArc)) Then
                 Dim myattr As New OOC.OOCKernel.TORTERIOAttribute("OOCEntLength", OOCGeomObj.Length2D)
+                If OOCGeomObj.Attributes.Contains(myattr.Key) Then OOCGeomObj.Attributes.Remove(myattr.Key)
                 OOCGeomObj.Attributes.Add(myattr, myattr.Key)
                 buf = Trim(pKernel.OOCFormulaEvalJS(FormulaStr, OOCAttributes, Pnt, OOCDispRepScale))
                 If OOCGeomObj.Attributes.Contains("TORTERIOKey_OOCEntLength") Then OOCGeomObj.Attributes.Remove("TORTERIOKey_OOCEntLength")
