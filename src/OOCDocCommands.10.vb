@@ -66,6 +66,7 @@ Partial Public Class OOCDocCommands
             Else
                 pr = False
             End If
+            F_ExchangeShapeTORTERIO.Dispose()
         End If
 
         Dim OOCExportDispRep As OOCConfig.OOCConfigData.OOCDispRep = Nothing
@@ -97,6 +98,7 @@ Partial Public Class OOCDocCommands
             F_Attrib.ShowDialog()
             ManualAttributeDef = F_Attrib.ManualAttributes
             pr = F_Attrib.ButtonPressed_OK
+            F_Attrib.Dispose()
             If Not pr Then
             End If
         End If
@@ -219,6 +221,7 @@ Partial Public Class OOCDocCommands
                         If canCopy Then canCopy = Not FileIO.FileSystem.FileExists(TestDest & ".DBF")
                     End If
                     If canCopy OrElse PRJonly Then
+                        pr = True
                         For Each sourceFile As String In sourceFiles
                             Dim sourceShp As String = sourceFile
                             Dim destShp As String = My.Computer.FileSystem.CombinePath(DestFolder, New FileInfo(sourceFile).Name)
@@ -239,11 +242,13 @@ Partial Public Class OOCDocCommands
 
                         ' The dataset is read from the destination copy, not from the template, so
                         ' records are added to the copy that is saved later under the same path.
+                        If pr Then
                         Dim newDs As TORTERIOGisDataset = TORTERIOGisDataset.getDatasetFromSHP(My.Computer.FileSystem.CombinePath(DestFolder, Shape & ".SHP"), False)
                         ' The key is upper-cased because the export looks datasets up by the
                         ' upper-cased configured file name. A name listed twice, in any case,
                         ' makes Add throw.
                         ret.Add(Shape.ToUpper, newDs)
+                        End If
 
                     Else
                         'existing and NOT overwrite
@@ -372,6 +377,7 @@ Partial Public Class OOCDocCommands
 
                                                     Next
                                                 Catch ex As Exception
+                                                    MessageAdd2("Fehler bei Lesen der Beschriftungen (AcadHandle: &h" & Hex(OOC_Geom.ExternalID) & ")", ex, MsgTypes.All, False, Nothing)
                                                 Finally
                                                     If Not t Is Nothing Then
                                                         t.Dispose()
@@ -412,6 +418,7 @@ Partial Public Class OOCDocCommands
                                                             End If
 
                                                         Catch ex As Exception
+                                                            MessageAdd2("Fehler bei Lesen des Punktes (AcadHandle: &h" & Hex(OOC_Geom.ExternalID) & ")", ex, MsgTypes.All, False, Nothing)
                                                         Finally
                                                             If Not t Is Nothing Then
                                                                 t.Dispose()
@@ -480,7 +487,7 @@ Partial Public Class OOCDocCommands
                                             End Try
                                         End If
 
-                                        Dim prExport As Boolean = True
+                                        Dim prExport As Boolean = Not polys Is Nothing
                                         If prExport Then
                                             result = True
 
