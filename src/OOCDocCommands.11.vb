@@ -267,10 +267,10 @@ Partial Public Class OOCDocCommands
                         If ShpInfoAct1.Contains("<<OOCPntAbsX>>") Then
                             ' CDbl throws on a DBNull position. That is caught by the outer Catch,
                             ' ending all remaining rules.
-                            ShpInfoAct1 = ShpInfoAct1.Replace("<<OOCPntAbsX>>", CDbl(DestRow("AnnoPosX")).ToString)
+                            ShpInfoAct1 = ShpInfoAct1.Replace("<<OOCPntAbsX>>", CDbl(DestRow("AnnoPosX")).ToString.Replace(",", "."))
                         End If
                         If ShpInfoAct1.Contains("<<OOCPntAbsY>>") Then
-                            ShpInfoAct1 = ShpInfoAct1.Replace("<<OOCPntAbsY>>", CDbl(DestRow("AnnoPosY")).ToString)
+                            ShpInfoAct1 = ShpInfoAct1.Replace("<<OOCPntAbsY>>", CDbl(DestRow("AnnoPosY")).ToString.Replace(",", "."))
                         End If
 
                         Dim expression As String = TORTERIO_StringPart(ShpInfoAct1, 0, ":")
@@ -325,7 +325,7 @@ Partial Public Class OOCDocCommands
                                         ' "\n" here is the two characters backslash and n, because
                                         ' VB strings have no escapes. Repeated pairs are collapsed
                                         ' to one.
-                                        While tempStr.IndexOf("\n\n") > 0
+                                        While tempStr.IndexOf("\n\n") >= 0
                                             tempStr = tempStr.Replace("\n\n", "\n")
                                         End While 'while
                                         tempStr = tempStr.Trim
