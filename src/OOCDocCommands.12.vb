@@ -132,8 +132,8 @@ Partial Public Class OOCDocCommands
                                                             myNewDR("AnnoPosX") = myMctrlOrigo.X + myGeomInfo.AnnoMoveX
                                                             myNewDR("AnnoPosY") = myMctrlOrigo.Y + myGeomInfo.AnnoMoveY
                                                             ' Each annotation object must be a BlockReference. A
-                                                            ' failed cast ends the loop through the empty Catch,
-                                                            ' and rows collected before it are kept.
+                                                            ' failed cast ends the loop through the Catch, which
+                                                            ' logs it, and rows collected before it are kept.
                                                             myNewDR("AnnoRotRad") = CType(myAcadObj, BlockReference).Rotation
                                                             ' This grows the array by one. GetLength(0) of the
                                                             ' empty (-1) array is 0, so the first row lands at
@@ -143,6 +143,7 @@ Partial Public Class OOCDocCommands
                                                         End If
                                                     Next
                                                 Catch ex As System.Exception
+                                                    TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Geometrieableitung (AcadHandle: &h" & Hex(myOOCGeom.ExternalID) & ")", ex)
                                                 Finally
                                                     ' myTA is shared with the outer Finally. Resetting
                                                     ' it to Nothing prevents a second Dispose there.
@@ -182,6 +183,7 @@ Partial Public Class OOCDocCommands
                                                                 myOOCDBEnt("AnnoRotRad") = CType(myAcadObj, BlockReference).Rotation
                                                             End If
                                                         Catch ex As System.Exception
+                                                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Geometrieableitung (AcadHandle: &h" & Hex(myOOCGeom.ExternalID) & ")", ex)
                                                         Finally
                                                             If Not myTA Is Nothing Then
                                                                 myTA.Dispose()
@@ -470,10 +472,10 @@ Partial Public Class OOCDocCommands
                                                             ' Only node and annotation rows fill AnnoPosX and
                                                             ' AnnoPosY.
                                                             If Col1Name.Contains("<<OOCPntAbsX>>") Then
-                                                                Col1Name = Col1Name.Replace("<<OOCPntAbsX>>", CDbl(myOOCDBEntCnt.Item("AnnoPosX")).ToString)
+                                                                Col1Name = Col1Name.Replace("<<OOCPntAbsX>>", If(IsDBNull(myOOCDBEntCnt.Item("AnnoPosX")), "", CDbl(myOOCDBEntCnt.Item("AnnoPosX")).ToString.Replace(",", ".")))
                                                             End If
                                                             If Col1Name.Contains("<<OOCPntAbsY>>") Then
-                                                                Col1Name = Col1Name.Replace("<<OOCPntAbsY>>", CDbl(myOOCDBEntCnt.Item("AnnoPosY")).ToString)
+                                                                Col1Name = Col1Name.Replace("<<OOCPntAbsY>>", If(IsDBNull(myOOCDBEntCnt.Item("AnnoPosY")), "", CDbl(myOOCDBEntCnt.Item("AnnoPosY")).ToString.Replace(",", ".")))
                                                             End If
 
                                                             ' Each attribute entry has the form name part, a
@@ -546,7 +548,7 @@ Partial Public Class OOCDocCommands
                                                                             ' "\n" here is the two-character text backslash-n,
                                                                             ' not a line break. Repeated pairs are collapsed, so
                                                                             ' "A\n\n\nB" becomes "A\nB".
-                                                                            Do While myAddString.IndexOf("\n\n") > 0
+                                                                            Do While myAddString.IndexOf("\n\n") >= 0
                                                                                 myAddString = myAddString.Replace("\n\n", "\n")
                                                                             Loop
                                                                             myAddString = myAddString.Trim
