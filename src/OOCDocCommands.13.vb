@@ -118,7 +118,7 @@ Partial Public Class OOCDocCommands
                                         ' "|||" prefix above lets the first entry match as
                                         ' well, and the trailing comma there keeps e.g. "W"
                                         ' from matching "WIDTH".
-                                        If strAttr.ToUpper.StartsWith(VariableName.ToUpper) Then
+                                        If strAttr.ToUpper.StartsWith(VariableName.ToUpper & ",") Then
                                             'ok, gefunden, eval...
                                             If strAttr.Contains(":") Then
                                                 'there is an expression available
@@ -183,7 +183,7 @@ Partial Public Class OOCDocCommands
 
 
                                     'and eval it...
-                                    Dim strExpres = Mid(sT, sT.IndexOf(":"c) + 2).Trim
+                                    Dim strExpres = If(sT.Contains(":"), Mid(sT, sT.IndexOf(":"c) + 2).Trim, "")
                                     Dim strRet As String = ""
                                     If strExpres.StartsWith("=") Then
                                         'is fomula
