@@ -373,13 +373,14 @@ Partial Public Class OOCDocCommands
                 End If
 
                 Dim pOOCObjectID As String = ""
+                Dim pOOCThemeID As String = ""
                 For Each idx As System.Data.DataRowView In thisRowSort
 
-                    ' Only a change from the previous row's object ID adds a row. pOOCObjectID
+                    ' Only a change from the previous row's theme ID or object ID adds a row. pOOCObjectID
                     ' starts empty, so the first row is always taken. Sorted rows
                     ' (1,5),(1,5),(2,5) give (1,5),(2,5), so the same object ID still appears once
                     ' for each theme it occurs in.
-                    If Not idx.Row.ItemArray(2).ToString = pOOCObjectID Then
+                    If Not (idx.Row.ItemArray(2).ToString = pOOCObjectID AndAlso idx.Row.ItemArray(0).ToString = pOOCThemeID) Then
                         'get name
                         Dim pOOCObjectName As String = CType(thisOOCKernelConnDOC.pOOCConfigData.OOCObjectColl.Item(idx.Row.ItemArray(2).ToString), OOCConfig.OOCConfigData.OOCBaseClass).Description
 
@@ -391,6 +392,7 @@ Partial Public Class OOCDocCommands
                         End If
 
                         pOOCObjectID = idx.Row.ItemArray(2).ToString
+                        pOOCThemeID = idx.Row.ItemArray(0).ToString
                     End If
                 Next
 
