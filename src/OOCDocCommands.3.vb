@@ -266,6 +266,8 @@ Partial Public Class OOCDocCommands
                                         ImageConv.SetResolution(TiffImg.HorizontalResolution, TiffImg.VerticalResolution)
                                         Dim GrConv As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(ImageConv)
                                         GrConv.DrawImageUnscaled(TiffImg, 0, 0)
+                                        GrConv.Dispose()
+                                        TiffImg.Dispose()
                                         TiffImg = ImageConv
                                     End If
 
@@ -273,6 +275,7 @@ Partial Public Class OOCDocCommands
 
                                     'TFW-file schreiben
                                     TORTERIO.OOC.OOCPlot.createTfwFile(onePrint, TiffImg.Width, TiffImg.Height, FullPfadName)
+                                    TiffImg.Dispose()
 
                                     iFilesOk += 1
                                 End If
@@ -502,6 +505,7 @@ Partial Public Class OOCDocCommands
                 For Each onePickedEnt As SelectedObject In selRes
                     If onePickedEnt.ObjectId.IsValid = True AndAlso onePickedEnt.ObjectId.IsErased = False Then
                         Dim GeomInfos As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(KernelConnDoc, onePickedEnt.ObjectId, acTrans)
+                        If GeomInfos Is Nothing Then Continue For
                         ' The sort key is the final draw order times ten, so one decimal place
                         ' survives the conversion to Short. For example, 2.5 becomes 25. A key
                         ' outside the Short range throws, and the Catch below reports it.
