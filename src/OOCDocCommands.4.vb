@@ -279,7 +279,7 @@ Partial Public Class OOCDocCommands
 
                                 For Each OOCObjId As String In OOCObjId_Areas
                                     Dim OOCObjName As String = TORTERIOTools.TORTERIOString.TORTERIO_StringPart(OOCObjId, 0, "(").Trim
-                                    Dim OOCObjFilter2 As String = Mid(OOCObjId, OOCObjName.Length + 1).Trim
+                                    Dim OOCObjFilter2 As String = Mid(OOCObjId.Trim, OOCObjName.Length + 1).Trim
                                     If OOCObjFilter.Length > 0 Then
                                         ' With a block-wide filter "b=2", the result is
                                         ' "((a=1)) && (b=2)". An entry without its own filter
