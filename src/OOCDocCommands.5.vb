@@ -194,7 +194,7 @@ Partial Public Class OOCDocCommands
             End If
 
         Catch ex As Exception
-
+            TORTERIOMessaging.MessageAdd2("Unbekannter Fehler bei AttributsFuellung", ex)
 
         Finally
 
