@@ -199,6 +199,9 @@ Partial Public Class OOCDocCommands
                                     Dim myDocDest As Document = openAcadDocument(AcadDocCOLL,
                                                                                  myExportedDocname,
                                                                                  False)
+                                    Dim myWblockDocDestXport As Database = Nothing
+                                    Dim myTrans2 As Transaction = Nothing
+                                    Try
                                     OOCKernelConnApp.OOCKernelConnApp_Shared.AcadDocMan_DocumentCreatedFinished(Nothing, Nothing)
                                     AcadAppCOM.ZoomExtents()
 
@@ -219,9 +222,6 @@ Partial Public Class OOCDocCommands
 
                                     '' Target doc speichern als <Zeichnungsname>_<PolyID als Handle>
 
-                                    Dim myWblockDocDestXport As Database = Nothing
-                                    Dim myTrans2 As Transaction = Nothing
-                                    Try
                                         '' Vorlage einlesen
                                         If myTargetDocTemplateFileName <> "" Then
                                             ' Without default contents, since ReadDwgFile fills
@@ -340,7 +340,10 @@ Partial Public Class OOCDocCommands
                                                       "')",
                                                       ex)
                 Finally
-
+                    If Not IsNothing(myTrans) Then
+                        myTrans.Dispose()
+                        myTrans = Nothing
+                    End If
                 End Try
             Next
 
