@@ -70,6 +70,7 @@ Partial Public Class OOCDocCommands
             Else
                 _bOK = False
             End If
+            _dlg.Dispose()
         End If
 
         ' =========================================================
@@ -299,7 +300,9 @@ Partial Public Class OOCDocCommands
                         _dispProps.DisplayPropertyItems(0).FillOutlineUse = False
                         _dispProps.DisplayPropertyItems(0).FillIslandlineUse = False
                         _dispProps.DisplayPropertyItems(0).PointUse = True
-                        _geom.drawGeom(_Trans, _ms, _dispProps, _geomDR, False)
+                        If _geom IsNot Nothing Then
+                            _geom.drawGeom(_Trans, _ms, _dispProps, _geomDR, False)
+                        End If
                     Else
                         Dim _geomDS As TORTERIOGisDataset = CType(_dr("GisDS"), TORTERIOGisDataset)
                         Dim _geomDR As DataRow = CType(_dr("GeomDataRow"), DataRow)
@@ -485,9 +488,8 @@ Partial Public Class OOCDocCommands
                                             If _geomAbs.X <> 0 Then _geomAbs.X -= _geomAnnoPointBase.X
                                             If _geomAbs.Y <> 0 Then _geomAbs.Y -= _geomAnnoPointBase.Y
                                     End Select
-                                    _PointsXYZ_BaseRot_New.AddP(_geomAbs)
-
                                     If _ent IsNot Nothing Then
+                                        _PointsXYZ_BaseRot_New.AddP(_geomAbs)
                                         setEntToShpImportLayer(_Trans, AcadDoc, _ent, _geomDS.Name)
                                         _ID_New.Add(CType(_drawfunc.OOCObject.OOCTheme, OOCConfigData.OOCBaseClass).ID)
                                         _Handle_New.Add(_ent.Handle.Value)
