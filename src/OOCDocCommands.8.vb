@@ -183,6 +183,7 @@ Partial Public Class OOCDocCommands
       End If
 
     Catch ex As System.Exception
+      TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Shp-Import.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Default, False, Nothing)
 
     Finally
       KernelDoc.AcadEventsActive = AcadEventsDoc
