@@ -22,7 +22,7 @@ Partial Public Class OOCDocCommands
   ''' Moves shapefile-derived entities into the kernel in two passes over every table. The first
   ''' pass collects islands and the second collects the other geometries and point annotations. The
   ''' document transaction is committed before the kernel is called, and source entities are erased
-  ''' afterwards only when CadGeom_Delete is set. Exceptions in the outer block are not reported.
+  ''' afterwards only when CadGeom_Delete is set. Exceptions in the outer block are reported.
   ''' </summary>
   Private Shared Function transferEntsToKernel(ByRef AcadDoc As Document,
                                                ByRef KernelConnDoc As OOCKernelConnDoc,
@@ -77,7 +77,7 @@ Partial Public Class OOCDocCommands
                     ' Each island entity becomes its own kernel geometry using the theme's default
                     ' object, not the object configured for the row, and is queued for erasure.
                     For Each EntAcad In IsLands
-                      ' ThemeID, EntHandle, Points and Attrib are appended together for each
+                      ' ThemeID, EntHandle, Points, Attrib and DispRel are appended together for each
                       ' geometry. This keeps them index-aligned for Kernel_GeomAdd.
                       GeomInsOoCThemeID.Add(ConfigObject.OOCTheme.ID)
                       Dim OOCGeomInfo As New OOCGeomInfo(KernelConnDoc)
@@ -85,6 +85,7 @@ Partial Public Class OOCDocCommands
                       GeomInsEntHandle.Add(EntAcad.Handle.Value)
                       GeomInsPoints.Add(OOCDrawFunc.getPointsFromEntity(EntAcad, KernelConnDoc.Tolerance))
                       GeomInsAttrib.Add(OOCGeomInfo.OOCAttributes)
+                      GeomInsDispRel.AddP(New OOCGeomBaseXYZR(0, 0, 0))
                       GeomObjectID_del.Add(EntAcad.ObjectId)
                     Next
 
@@ -101,7 +102,8 @@ Partial Public Class OOCDocCommands
                 MessageAdd2("Zuweisungsfehler Inselobjekt", ex, MsgTypes.All, False, Nothing)
               End Try
             ElseIf CType(Ent("OOCObjectID"), Integer) >= 0 AndAlso
-            DT.Columns.Contains("EntIsIsLand") AndAlso Not IsDBNull(Ent("EntIsIsLand")) AndAlso CBool(Ent("EntIsIsland")) Then
+            DT.Columns.Contains("EntIsIsLand") AndAlso Not IsDBNull(Ent("EntIsIsLand")) AndAlso CBool(Ent("EntIsIsland")) AndAlso
+            ConfigData.OOCObjectColl.Contains(Ent("OOCObjectID").ToString) Then
               Dim ConfigObject As OOCConfigData.OOCObject = ConfigData.OOCObjectColl(Ent("OOCObjectID").ToString)
               Dim KodObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, CStr(Ent("EntHandle")))
               Dim EntFromDB As Entity = DocTrans.GetObject(KodObjectID, OpenMode.ForWrite)
@@ -113,6 +115,7 @@ Partial Public Class OOCDocCommands
                 GeomInsEntHandle.Add(EntFromDB.Handle.Value)
                 GeomInsPoints.Add(OOCDrawFunc.getPointsFromEntity(EntFromDB, KernelConnDoc.Tolerance))
                 GeomInsAttrib.Add(OOCGeomInfo.OOCAttributes)
+                GeomInsDispRel.AddP(New OOCGeomBaseXYZR(0, 0, 0))
                 GeomObjectID_del.Add(EntFromDB.ObjectId)
               Else
                 MessageAdd2("Für OOCObject '" & Ent("OOCObjectID").ToString & "' ist keine Definition/Inseldefinition vorhanden", Nothing, MsgTypes.All, False, Nothing)
@@ -138,7 +141,7 @@ Partial Public Class OOCDocCommands
             ' islands. If the EntIsIsland column is missing, every row with a non-negative
             ' OOCObjectID counts as a non-island.
             If CType(Ent("OOCObjectID"), Integer) >= 0 AndAlso
-            (Not DT.Columns.Contains("EntIsIsland") OrElse Not CBool(Ent("EntIsIsland"))) Then
+            (Not DT.Columns.Contains("EntIsIsland") OrElse IsDBNull(Ent("EntIsIsland")) OrElse Not CBool(Ent("EntIsIsland"))) Then
 
               Try
                 If ConfigData.OOCObjectColl.Contains(Ent("OOCObjectID").ToString) Then
@@ -258,8 +261,8 @@ Partial Public Class OOCDocCommands
                           End If
                         End If
 
-                        ' GeomInsDispRel gets entries only in this pass. Island entries from the
-                        ' first pass add nothing here.
+                        ' Island entries from the first pass added a zero offset to GeomInsDispRel
+                        ' in that pass.
                         GeomInsDispRel.AddP(geomIns)
                       Case GetType(OOCConfigData.OOCObjectExchangeFunc_ImportAnnotation).ToString
                         'Import Annotationen
@@ -356,7 +359,7 @@ Partial Public Class OOCDocCommands
           'Löschen der referenzierten Entities
           If My.Settings.CadGeom_Delete AndAlso GeomObjectID_del.Count > 0 Then
             ' Erasure runs in its own transaction after the kernel call. If any erase throws, the
-            ' commit is skipped and none of this batch is erased; the exception is not reported.
+            ' commit is skipped and none of this batch is erased; the exception is reported.
             Try
               DocTrans = AcadDoc.TransactionManager.StartTransaction
               For Each geomObjectID As ObjectId In GeomObjectID_del
@@ -368,6 +371,7 @@ Partial Public Class OOCDocCommands
               Next
               DocTrans.Commit()
             Catch ex As Exception
+              MessageAdd2("Fehler beim Löschen der übernommenen Elemente", ex, MsgTypes.All, False, Nothing)
             Finally
               If Not DocTrans Is Nothing Then
                 DocTrans.Dispose()
@@ -396,6 +400,7 @@ Partial Public Class OOCDocCommands
               Next
               DocTrans.Commit()
             Catch ex As Exception
+              MessageAdd2("Fehler beim Löschen der übernommenen Elemente", ex, MsgTypes.All, False, Nothing)
             Finally
               If Not DocTrans Is Nothing Then
                 DocTrans.Dispose()
@@ -405,8 +410,10 @@ Partial Public Class OOCDocCommands
           End If
         End If
       End If
+      RetValue = True
 
     Catch ex As Exception
+      MessageAdd2("Fehler bei Übergabe an den OoC-Kernel", ex, MsgTypes.All, False, Nothing)
     Finally
       If Not DocTrans Is Nothing Then
         DocTrans.Dispose()
