@@ -92,6 +92,7 @@ Partial Public Class OOCDocCommands
                 OOCCommandAfterEnd()
             End Try
         End If
+        pOOCLastCommand = ""
         Return c
     End Function
 
@@ -261,6 +262,7 @@ Partial Public Class OOCDocCommands
             Dim tFollowPoly As Teigha.DatabaseServices.DBObject =
                 TORTERIOAcadFollowLine.FollowLine(tDoc, True, OOCAcad.OOC_UiMain.OOCMainUI.OOCKernelConnDoc.Tolerance)
         Catch ex As System.Exception
+            MessageAdd2("Fehler bei Folgelinie", ex)
         Finally
             OOC_UiMain.OOCMainUI.OOCKernelConnDoc.AcadEventsActive = tEvts
         End Try
@@ -449,9 +451,11 @@ Partial Public Class OOCDocCommands
                             MessageAdd2("Versatz konnte nicht durchgeführt werden, Funktion abgebrochen.")
                             tDoTrans = False
                         End If
+                    Else
+                        MessageAdd2("Fehler bei LayerErstellung")
+                        tDoTrans = False
                     End If
                 Else
-                    MessageAdd2("Fehler bei LayerErstellung")
                     tDoTrans = False
                 End If
                 ' The distance is stored and the drawing committed together, only when no branch
