@@ -345,6 +345,7 @@ Partial Public Class OOCDrawFunc
                     ' The visibility is set in its own transaction, which is committed and
                     ' disposed before BlockDefConvertToStatic runs.
                     Dim tempTrAct As Transaction = KernelConnDoc.AcadDocDB.TransactionManager.StartTransaction
+                    Try
                     Dim tempDynBlRef As BlockReference = tempTrAct.GetObject(tempObjId, OpenMode.ForWrite)
                     Dim dynProp As Teigha.DatabaseServices.DynamicBlockReferencePropertyCollection
                     dynProp = tempDynBlRef.DynamicBlockReferencePropertyCollection
@@ -366,7 +367,9 @@ Partial Public Class OOCDrawFunc
                         Next
                     End If
                     tempTrAct.Commit()
+                    Finally
                     tempTrAct.Dispose()
+                    End Try
                     tempTrAct = Nothing
                     If Not BlockDefConvertToStatic(KernelConnDoc.AcadDocDB, tempObjId, BlockName_NewInsert, True) Then
                         MessageAdd2("Fehler bei Konvertierung dynamischem Block zu statischem Block ('" & BlockName_NewInsert & "')")
