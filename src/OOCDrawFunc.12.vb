@@ -228,8 +228,8 @@ Partial Public Class OOCDrawFunc
                                                     CType(lineAnno, Entity).TransformBy(scale)
                                                 End If
                                             End If
-                                            plTemp.Dispose()
                                         End If
+                                        plTemp.Dispose()
                                     End If
 
                                 Catch ex3 As Exception
