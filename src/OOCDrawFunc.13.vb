@@ -83,7 +83,7 @@ Partial Public Class OOCDrawFunc
                                 AttRef = TrAct.GetObject(objid, OpenMode.ForRead)
                                 AttRef.Draw()
                                 If Not AttRef.HorizontalMode = 0 AndAlso Math.Abs(AttRef.Position.X - AttRef.AlignmentPoint.X) < 0.00001 Then
-                                    AttRefMitAnno = False
+                                    AttRefMitAnno = True
                                     Exit For
                                 End If
                             Next
@@ -99,11 +99,14 @@ Partial Public Class OOCDrawFunc
                             'Diese sollen unabhängig von Auto-Skalierung der BlkRef immer mit Scale InsScale*rot. Multiplikator (Att-Height) gezeichnet werden
                             'Dann immer noch das geom. Extent von AttRefs ohne Anno und normale Attributes beachten.
                             Dim ExtPts() As Teigha.Geometry.Point3d = TORTERIOAcadConn.TORTERIOAcTools.BlockDefExtents(TrAct, blref.BlockTableRecord, False)
-                            Dim ObjExt1 As New Teigha.DatabaseServices.Extents3d(ExtPts(0), ExtPts(1))
+                            ' The definition's extents are taken into the drawing by the reference's
+                            ' transform, as the attribute extents added below are.
+                            Dim ObjExt1 As New Teigha.DatabaseServices.Extents3d(ExtPts(0).TransformBy(blref.BlockTransform), ExtPts(0).TransformBy(blref.BlockTransform))
+                            ObjExt1.AddPoint(ExtPts(1).TransformBy(blref.BlockTransform))
                             ' When the block definition has no geometric extents, both points are
                             ' the origin. The box then starts at the insertion point and grows
                             ' only from the attributes.
-                            If ObjExt1.MinPoint = Point3d.Origin AndAlso ObjExt1.MaxPoint = Point3d.Origin Then
+                            If ExtPts(0) = Point3d.Origin AndAlso ExtPts(1) = Point3d.Origin Then
                                 'Keine geometrischen Extents des BLockReferences: Einfügepunkt nehmen und dann AttRefs addieren
                                 ObjExt1 = New Teigha.DatabaseServices.Extents3d(blref.Position, blref.Position)
                             End If
@@ -158,6 +161,9 @@ Partial Public Class OOCDrawFunc
                         If Not Success Then TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Ermittlung der Extents (Handle: &h" & Hex(BaseEnt.Handle.Value) & ")")
                     Case GetType(DBText).Name
                         CType(BaseEnt, DBText).Draw()
+                        Dim TxtExt As Teigha.DatabaseServices.Extents3d = CType(BaseEnt, DBText).GeometricExtents
+                        Pt1 = TxtExt.MinPoint
+                        Pt2 = TxtExt.MaxPoint
                 End Select
             End If
 
@@ -217,10 +223,12 @@ Partial Public Class OOCDrawFunc
                     Dim VorsZahl As Double = Val(VorsZahlString.Replace(",", "."))
                     If VorsZahl > 0 Then Dist = Dist * VorsZahl
                 End If
-                ' The margin is added on both sides and follows the base block's own X and Y
-                ' scale.
-                Dim NewObjExtX As Double = BasisObjExtX + 2 * Dist * CType(BaseEnt, BlockReference).ScaleFactors.X
-                Dim NewObjExtY As Double = BasisObjExtY + 2 * Dist * CType(BaseEnt, BlockReference).ScaleFactors.Y
+                ' The margin is added on both sides and follows a base block's own X and Y
+                ' scale; text uses unit scale.
+                Dim BaseScaleX As Double = If(TypeOf BaseEnt Is BlockReference, CType(BaseEnt, BlockReference).ScaleFactors.X, 1.0)
+                Dim BaseScaleY As Double = If(TypeOf BaseEnt Is BlockReference, CType(BaseEnt, BlockReference).ScaleFactors.Y, 1.0)
+                Dim NewObjExtX As Double = BasisObjExtX + 2 * Dist * BaseScaleX
+                Dim NewObjExtY As Double = BasisObjExtY + 2 * Dist * BaseScaleY
                 ' The centre is measured at unit scale. Scaling acts about the insertion point at
                 ' the origin, so the move lands on the base centre exactly when the block
                 ' definition is centred on its base point.
@@ -238,11 +246,11 @@ Partial Public Class OOCDrawFunc
                 OOCDrawObjectSingle_BackGroundBlock = BackGroundBlockBlRef
             End If
 
-            ' Restores the base entity's original rotation after the background has been fitted.
-            If Success AndAlso Not BaseEntRotKopf = 0.0 AndAlso BaseEntRotChanged Then BaseEnt.TransformBy(Matrix3d.Rotation(BaseEntRotKopf, New Vector3d(0, 0, 1), BaseEntPosKopf))
+            ' Restores the base entity's original rotation, whether or not the background was fitted.
+            If Not BaseEntRotKopf = 0.0 AndAlso BaseEntRotChanged Then BaseEnt.TransformBy(Matrix3d.Rotation(BaseEntRotKopf, New Vector3d(0, 0, 1), BaseEntPosKopf))
 
             'Im Fehlerfall Hintergrundblock löschen
-            If Not Success AndAlso Not BackGroundBlockBlRef Is Nothing Then
+            If Not Success AndAlso Not BackGroundBlockBlRef Is Nothing AndAlso Not BackGroundBlockBlRef.IsErased Then
                 BackGroundBlockBlRef.Erase()
                 BackGroundBlockBlRef.Dispose()
                 BackGroundBlockBlRef = Nothing
@@ -462,6 +470,7 @@ Partial Public Class OOCDrawFunc
                 End If
 
                 NewPolysCollOuter = prepareBasePoly_splitPolybyNeighbour(KernelConnDoc, KernelGeomObj, KernelPolyY, KernelGeomObj.Vertizes, DrawFunc)
+                If Not NewPolysCollOuter.Contains(KernelPolyY) Then KernelPolyY.Dispose()
                 RetPolys = NewPolysCollOuter
 
                 If CalcIslands AndAlso
@@ -483,6 +492,7 @@ Partial Public Class OOCDrawFunc
                                 KernelPolyIs = Nothing
                                 IslandVertArr.Reverse()
                                 KernelPolyIs = createPLineFromVertArr(IslandKernelGeomArr, KernelConnDoc.Tolerance)
+                                If Not KernelPolyIs Is Nothing Then KernelPolyIs.Dispose()
                                 KernelPolyIs = createPLineFromVertArr(IslandVertArr, KernelConnDoc.Tolerance)
                             End If
 
@@ -490,6 +500,7 @@ Partial Public Class OOCDrawFunc
                                 ' Islands are split by neighbours the same way as the outline,
                                 ' passing their own vertex list.
                                 NewPolysCollInner = prepareBasePoly_splitPolybyNeighbour(KernelConnDoc, KernelGeomObj, KernelPolyIs, IslandVertArr, DrawFunc)
+                                If Not NewPolysCollInner.Contains(KernelPolyIs) Then KernelPolyIs.Dispose()
                                 For Each PolCurv As Teigha.DatabaseServices.Curve In NewPolysCollInner
                                     RetPolysIslands.Add(PolCurv)
                                 Next
@@ -503,7 +514,7 @@ Partial Public Class OOCDrawFunc
 
 
         Catch ex As Exception
-
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Erstellung der Basispolylinien", ex)
         End Try
         Return prepareBasePoly AndAlso (RetPolys.Count > 0 OrElse RetPolysIslands.Count > 0)
     End Function
