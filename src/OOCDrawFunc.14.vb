@@ -255,6 +255,9 @@ Partial Public Class OOCDrawFunc
                                                             SimpleOutlinePoly,
                                                             CType(DissolvedOutlines.Item(0), OOCKernel.TORTERIOArray),
                                                             DrawFunc)
+            If SimpleOutlinePoly IsNot Nothing AndAlso Not RetPolys.Contains(SimpleOutlinePoly) Then
+              SimpleOutlinePoly.Dispose() : SimpleOutlinePoly = Nothing
+            End If
 
             If CalcIslands AndAlso
                DissolvedOutlines.Count > 1 Then
@@ -290,6 +293,7 @@ Partial Public Class OOCDrawFunc
                                                              SimpleIslandPoly,
                                                              CType(DissolvedOutlines.Item(I), OOCKernel.TORTERIOArray),
                                                              DrawFunc)
+                  If Not RetIslands.Contains(SimpleIslandPoly) Then SimpleIslandPoly.Dispose()
                   ' An island piece is skipped as a duplicate when an earlier one has the same
                   ' area and length within cTestOffsetDist and contains both its start point and
                   ' the point at half its parameter range. For a polyline the parameter counts
@@ -355,7 +359,7 @@ Partial Public Class OOCDrawFunc
           For I As Integer = 0 To ExternalIDs.GetUpperBound(0)
             Dim ExternaID As String = ExternalIDs(I)
             If ExternaID.Trim.Length > 0 Then
-              ExternalIDList &= ";" & CType(Val("&h" & ExternaID.Trim), Integer).ToString
+              ExternalIDList &= ";" & CLng("&h" & ExternaID.Trim).ToString
             End If
           Next
         End If
