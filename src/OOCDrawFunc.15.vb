@@ -208,7 +208,7 @@ Partial Public Class OOCDrawFunc
 
                     If BandObj.fOffsetsOK Then BandObj.fOffsetsOK = BandObj.Offset(KernelConnDoc.AcadDoc, OffsetDistA, OffSetToOuterSign, BandObj.fPolyOffsetsA)
                     If BandObj.fOffsetsOK Then
-                        BandObj.Offset(KernelConnDoc.AcadDoc, OffsetDistB, OffSetToOuterSign, BandObj.fPolyOffsetsB)
+                        BandObj.fOffsetsOK = BandObj.Offset(KernelConnDoc.AcadDoc, OffsetDistB, OffSetToOuterSign, BandObj.fPolyOffsetsB)
                     End If
 
                 End If
@@ -355,7 +355,10 @@ Partial Public Class OOCDrawFunc
             ' HatchPatternScale 2 at DispRepScale 500 gives a pattern scale of 2 * 0.5 = 1.0.
             NewHatch.PatternScale = OOCDrawFuncPropsA.HatchPatternScale * (DispRepScale / 1000)
             If Not OOCDrawObjectSingle_SetHatchProperties(TrAct, NewHatch, OOCDrawFuncPropsA, OOCDrawFuncPropsA.HatchPatternAngle, False) Then
-
+                NewHatch.Dispose()
+                BorderA.Erase(True)
+                MessageAdd2("Band konnte nicht vollstaendig erstellt werden (Patternname '" & OOCDrawFuncPropsA.HatchPatternName & "' nicht zuweisbar)", Nothing, MsgTypes.e_critical, False, Nothing)
+                Exit Function
             End If
 
             Dim TempOIDC As New Teigha.DatabaseServices.ObjectIdCollection
