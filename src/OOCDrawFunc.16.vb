@@ -358,6 +358,8 @@ Partial Public Class OOCDrawFunc
                                 Hatch.SetHatchPattern(HatchPatternType.CustomDefined, useHatchPatternName)
                                 Hatch.PatternAngle = RotationDegree / 180 * Math.PI
                             Catch ex2 As Exception
+                                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Setzen des Schraffurmusters '" & useHatchPatternName & "'", ex2, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.Error_or_Failure, False, Nothing)
+                                RetVal = False
                             End Try
                         End Try
                         ' The angle is set again here, whichever pattern call above succeeded.
@@ -473,6 +475,7 @@ Partial Public Class OOCDrawFunc
                     ' The last point stays in the list in that case.
                     Dim closed As Boolean = (pts(0).DistanceTo(pts(pts.Count - 1)) < KernelConnDoc.Tolerance)
                     Dim newPoly As New Polyline2d(Poly2dType.SimplePoly, pts, 0.0, closed, 0.0, 0.0, bulges)
+                    RetVal.Dispose()
                     RetVal = newPoly
                 Catch ex As Exception
 
