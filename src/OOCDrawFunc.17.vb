@@ -277,6 +277,10 @@ Partial Public Class OOCDrawFunc
 													PolyOffset.Dispose()
 												Next
 												Offsets = Offsets2
+											Else
+												For Each PolyOffset As DBObject In Offsets2
+													PolyOffset.Dispose()
+												Next
 											End If
 										End If
 										fAcadDoc.SetVariable("OFFSETGAPTYPE", 0)
@@ -284,7 +288,7 @@ Partial Public Class OOCDrawFunc
 								End If
 							End If
 
-							' DestColl is created here only when the offset path is taken.
+							' DestColl is created here when the caller passed none.
 							If DestColl Is Nothing Then DestColl = New DBObjectCollection
 							For Each Poly As DBObject In Offsets
 								' Closed pieces from an open base do not belong to either side of
@@ -299,6 +303,7 @@ Partial Public Class OOCDrawFunc
 							Offset = False
 						End If
 					Else
+						If DestColl Is Nothing Then DestColl = New DBObjectCollection
 						DestColl.Add(CType(fBasePoly.Clone, DBObject))
 					End If
 				Else
