@@ -282,7 +282,7 @@ Partial Public Class OOCDrawFunc
                         If OOCDrawFuncPropsA.Width > 0.0# Then
                             Dim Multi As Double = 1.0#
                             If OOCDrawFuncPropsA.WidthMultiplyFormula.Trim.Length > 0 Then
-                                Multi = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.WidthMultiplyFormula, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing))
+                                Multi = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.WidthMultiplyFormula, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
                                 ' A formula that gives no number reads as 0, and that or a
                                 ' negative result falls back to 1.
                                 If Multi <= 0.0# Then
