@@ -128,7 +128,7 @@ Partial Public Class OOCDrawFunc
                         'recalc with FollowLineDistAMultiplierAtt
                         Dim tmpMultiplier As Double
                         If OOCDrawFuncPropsA.FollowLineDistAMultiplierAtt.Trim.Length > 0 Then
-                            tmpMultiplier = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.FollowLineDistAMultiplierAtt, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing))
+                            tmpMultiplier = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.FollowLineDistAMultiplierAtt, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
 
                             ' A multiplier of zero or less, including text Val cannot parse,
                             ' leaves the distance unchanged.
@@ -171,7 +171,7 @@ Partial Public Class OOCDrawFunc
                             Dim BlocksInArc_FollowLineDistB As Double = OOCDrawFuncPropsA.FollowLineDistB
                             'recalc with FollowLineDistBMultiplierAtt
                             If OOCDrawFuncPropsA.FollowLineDistBMultiplierAtt.Trim.Length > 0 Then
-                                Dim tmpMultiplierB As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.FollowLineDistBMultiplierAtt, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing))
+                                Dim tmpMultiplierB As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.FollowLineDistBMultiplierAtt, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
                                 If tmpMultiplierB > 0.0# Then
                                     BlocksInArc_FollowLineDistB = BlocksInArc_FollowLineDistB * tmpMultiplierB
                                 End If
@@ -182,7 +182,7 @@ Partial Public Class OOCDrawFunc
                             Else
                                 DashArr.Add(BlocksInArc_FollowLineDistB * GeneralScale * DispRepInfo.DrawScale / 1000.0#)
                             End If
-                            DashArr.Add(OOCDrawFuncPropsA.FollowLineCountB * GeneralScale)
+                            DashArr.Add(OOCDrawFuncPropsA.FollowLineCountB)
                         End If
 
                         'Add Behaviour for FollowLineDistType (count based)
