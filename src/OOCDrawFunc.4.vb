@@ -350,6 +350,7 @@ Public Partial Class OOCDrawFunc
                                 ' The band hatches come back unattached. Each one is appended here
                                 ' and registered with the transaction only if the append produced
                                 ' a valid id without an error.
+                                Err.Clear()
                                 Dim DODwg As ObjectId = BllModelSpace.AppendEntity(ThisBandOffsetHatch)
                                 If DODwg.IsValid AndAlso Err.Number = 0 Then
                                     TrAct.AddNewlyCreatedDBObject(ThisBandOffsetHatch, True)
@@ -375,7 +376,7 @@ Public Partial Class OOCDrawFunc
                                             ReturnCol.Add(ObjGeomInfo)
                                         Next
                                     End If
-                                    If Not ThisBandOffsetHatch Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode Then
+                                    If Not ThisBandOffsetHatch Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode AndAlso OOCDrawFuncPropsA.HatchPatternName.ToUpper <> "SOLID" Then
                                         ThisBandOffsetHatch.Erase()
                                         ThisBandOffsetHatch.Dispose()
                                     End If
