@@ -76,7 +76,7 @@ Partial Public Class OOCDrawFunc
 
                     Dim HatchScaleMultiplier As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.HatchScaleMultiplierAtt, _
                                                                                           KernelGeomObj.Attributes, _
-                                                                                          , DispRepInfo.DrawScale))
+                                                                                          , DispRepInfo.DrawScale).Replace(",", "."))
                     If HatchScaleMultiplier > 0 Then hatchScale *= HatchScaleMultiplier
 
                 End If
@@ -87,7 +87,7 @@ Partial Public Class OOCDrawFunc
 
                     Dim HatchAngleMultiplier As Double = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.HatchAngleAdditiveAtt, _
                                                                                               KernelGeomObj.Attributes, _
-                                                                                              , DispRepInfo.DrawScale))
+                                                                                              , DispRepInfo.DrawScale).Replace(",", "."))
                     ' Only positive values are added. Zero, negative or non-numeric results keep
                     ' the configured pattern angle.
                     If HatchAngleMultiplier > 0 Then HatchAngle += HatchAngleMultiplier
@@ -161,7 +161,12 @@ Partial Public Class OOCDrawFunc
 
                                     ' Island loops use the default loop type. With HatchStyle
                                     ' Normal the fill alternates, so islands stay empty.
-                                    newHatch.AppendLoop(HatchLoopTypes.Default, islandIds)
+                                    Try
+                                        newHatch.AppendLoop(HatchLoopTypes.Default, islandIds)
+
+                                    Catch ex As System.Exception
+
+                                    End Try
 
                                     islandIds.Dispose()
                                     islandIds = Nothing
@@ -185,7 +190,12 @@ Partial Public Class OOCDrawFunc
                                     TrAct.AddNewlyCreatedDBObject(childPLine, True)
                                     childIds.Add(childId)
 
-                                    newHatch.AppendLoop(HatchLoopTypes.Default, childIds)
+                                    Try
+                                        newHatch.AppendLoop(HatchLoopTypes.Default, childIds)
+
+                                    Catch ex As System.Exception
+
+                                    End Try
 
                                     childIds.Dispose()
                                     childIds = Nothing
@@ -286,7 +296,7 @@ Partial Public Class OOCDrawFunc
 
                         End If
 
-                        If Not newHatch Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode Then
+                        If Not newHatch Is Nothing AndAlso OOCDrawFuncPropsA.EntExplode AndAlso OOCDrawFuncPropsA.HatchPatternName.ToUpper <> "SOLID" Then
 
                             newHatch.Erase()
                             newHatch.Dispose()
