@@ -53,7 +53,7 @@ Partial Public Class OOCDrawFunc
 
         'Set Segment-Distance Evaluation-Attribute
         If OOCDrawFuncPropsA.SegHatchDistAMultiplierAtt.Trim.Length > 0 Then
-            HatchAreaAtt = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistAMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing))
+            HatchAreaAtt = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistAMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
             ' Val returns 0 for non-numeric text, so a zero, negative or unreadable attribute
             ' leaves the base spacing unchanged.
             If HatchAreaAtt > 0.0 Then
@@ -64,7 +64,7 @@ Partial Public Class OOCDrawFunc
         'Set Segment-Distance Evaluation for Outline 2
         DistMultiplier2 = 1.0
         If OOCDrawFuncPropsA.SegHatchDistBMultiplierAtt.Trim.Length > 0 Then
-            HatchAreaAtt = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistBMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing))
+            HatchAreaAtt = Val(KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.SegHatchDistBMultiplierAtt, GisGeomInfo.OOCAttributes, Nothing, DispRepInfo.DrawScale, Nothing).Replace(",", "."))
             If HatchAreaAtt > 0.0 Then
                 ' This factor replaces 1.0 and only affects the second spacing, SegHatchDist2.
                 DistMultiplier2 = HatchAreaAtt
@@ -171,6 +171,7 @@ Partial Public Class OOCDrawFunc
                             If (OutlineSelector = 1 AndAlso OOCDrawFuncPropsA.SegHatchVisible1) OrElse _
                                     (OutlineSelector = 2 AndAlso OOCDrawFuncPropsA.SegHatchVisible2) OrElse _
                                     SubObjExist Then
+                                Err.Clear()
                                 Dim acHatch As New BrxDb.Hatch()
 
                                 'Aendert Zuord. von Hatch und BOUNDARY 14.01.2011
@@ -265,12 +266,12 @@ Partial Public Class OOCDrawFunc
                                     End If
 
                                     If Not acHatch Is Nothing Then
-                                        If OOCDrawFuncPropsA.EntExplode Then
+                                        If OOCDrawFuncPropsA.EntExplode AndAlso OOCDrawFuncPropsA.HatchPatternName.ToUpper <> "SOLID" Then
                                             acHatch.Erase()
                                             acHatch.Dispose()
                                         End If
                                     End If
-                                Else
+                                ElseIf acHatch IsNot Nothing Then
                                     acHatch.Dispose()
                                     acHatch = Nothing
                                     MessageAdd2("Hatch could not be appended to ModelSpace (OutlineHandle: '" & Hex(KernelGeomObj.ExternalID) & "'", Err, MsgTypes.Err, False, Nothing)
