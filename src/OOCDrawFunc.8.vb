@@ -390,7 +390,9 @@ Partial Public Class OOCDrawFunc
                                                                 For Each BasePolyIslandRegion As Teigha.DatabaseServices.Region In PolysOffsetIslands
                                                                     ' Subtracting each island region leaves holes in the
                                                                     ' top face where the islands lie.
-                                                                    BasePolyTopRegion.BooleanOperation(Teigha.DatabaseServices.BooleanOperationType.BoolSubtract, BasePolyIslandRegion)
+                                                                    Dim IslandRegionCopy As Teigha.DatabaseServices.Region = CType(BasePolyIslandRegion.Clone(), Teigha.DatabaseServices.Region)
+                                                                    BasePolyTopRegion.BooleanOperation(Teigha.DatabaseServices.BooleanOperationType.BoolSubtract, IslandRegionCopy)
+                                                                    IslandRegionCopy.Dispose()
                                                                 Next
                                                             Next
                                                         End If
