@@ -228,6 +228,9 @@ Public Class OOCPlot
 		Else
 			MessageAdd2("Fehler bei Ploteinrichtung ('" & pPlotConfigName & "')", Nothing, MsgTypes.Err, False, Nothing)
 		End If
+		'restore the view
+		fncCOM.ActiveViewport.Target = view
+		fncCOM.ActiveViewport = fncCOM.ActiveViewport
 		' The shared field is cleared so that each call fetches or creates the named
 		' configuration again.
 		pPlotConfig = Nothing
@@ -248,6 +251,7 @@ Public Class OOCPlot
 
 				Dim TrAct As Transaction = Nothing
 				Try
+					Success = True
 					TrAct = AcadDoc.TransactionManager.StartTransaction
 
 					'Jetzt entweder Neuanlage der Layouts oder Wiederverwendung von bestehenden Layouts:
@@ -367,7 +371,7 @@ Public Class OOCPlot
 
 										'https://knowledge.autodesk.com/search-result/caas/CloudHelp/cloudhelp/2015/ENU/AutoCAD-SDS/files/GUID-D9A3C6E5-A2E6-4724-AD5E-41F46864BDDE-htm.html
 										tmp_puHatch = New Hatch
-										tmp_puHatch.SetHatchPattern(HatchPatternType.UserDefined, "SOLID")
+										tmp_puHatch.SetHatchPattern(HatchPatternType.PreDefined, "SOLID")
 										Dim tmp_puBounds As New ObjectIdCollection
 										tmp_puBounds.Add(tmp_puOutline.ObjectId)
 										tmp_puHatch.AppendLoop(HatchLoopTypes.[Default], tmp_puBounds)
@@ -434,7 +438,6 @@ Public Class OOCPlot
 						TrAct = Nothing
 					End If
 				End Try
-				Success = True
 			End If
 		End If
 		Return Success
