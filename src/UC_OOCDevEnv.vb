@@ -340,11 +340,14 @@ Public Class UC_OOCDevEnv
                     ' filtered out, writes no file.
                     If Not tGisDataset Is Nothing AndAlso tGisDataset.Count > 0 Then
                         ' The shapefile name is derived from the drawing name, e.g.
-                        ' "C:\x\plan.dwg" with theme "Nutzung" gives "C:\x\plan_Nutzung.SHP". A
-                        ' file name not ending in ".DWG" is passed on unchanged.
+                        ' "C:\x\plan.dwg" with theme "Nutzung" gives "C:\x\plan_Nutzung.SHP". Any
+                        ' other extension is dropped the same way before the suffix is added; the
+                        ' empty name of an unsaved drawing is passed on, and the save then fails.
                         Dim tFileName As String = tDoc.Database.Filename
                         If tFileName.ToUpper.EndsWith(".DWG") Then
                             tFileName = Microsoft.VisualBasic.Left(tFileName, tFileName.Length - 4) & "_" & tLayerName & ".SHP"
+                        ElseIf tFileName.Length > 0 Then
+                            tFileName = System.IO.Path.ChangeExtension(tFileName, Nothing) & "_" & tLayerName & ".SHP"
                         End If
                         tGisDataset.saveDatasetToSHP(tFileName, True, True, False, True, "")
                     End If
@@ -425,10 +428,11 @@ Public Class UC_OOCDevEnv
             Next
 
             ' All blocks are committed together. An exception outside the per-block handling skips
-            ' the commit and is not reported, so nothing is changed.
+            ' the commit and is added to the messages, so nothing is changed.
             tTrAct.Commit()
 
         Catch ex As Exception
+            TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Blockdefinitionsupdate", ex)
         Finally
             If Not tTrAct Is Nothing Then
                 tTrAct.Dispose()
@@ -672,7 +676,7 @@ Public Class UC_OOCDevEnv
 
             If tOK Then
                 For Each tObjInfo As OOCGeomInfo In tObjInfoList
-                    Dim tIndexVal As String = "unbekannt/kein Indexattribut"
+                    Dim tIndexVal As String = "unbekannt_kein Indexattribut"
 
                     If tObjInfo.OOCAttributes.Contains("TORTERIOKey_" & pAttName_INDEX) Then
                         tIndexVal = CType(tObjInfo.OOCAttributes("TORTERIOKey_" & pAttName_INDEX), OOCKernel.TORTERIOAttribute).Value.ToString
@@ -1178,7 +1182,7 @@ Public Class UC_OOCDevEnv
                     'Einfügen Block (pro Geschoß)
                     For Each tElevation As Double In Me.pElevations.Values
                         'Attribute eintragen
-                        Dim tGeomInfoList As List(Of OOCGeomInfo) = Me.findGeomInfoByGeschoss(AttName_ELEV, tElevation.ToString)
+                        Dim tGeomInfoList As List(Of OOCGeomInfo) = Me.findGeomInfoByGeschoss(AttName_ELEV, tElevation.ToString(System.Globalization.CultureInfo.InvariantCulture))
                         ' The view centre is the middle of the extents of the whole group, not of
                         ' one floor. So every sheet of this index frames the same area, and only
                         ' the layer filter differs between floors.
@@ -1208,14 +1212,12 @@ Public Class UC_OOCDevEnv
                                             Dim tAttRef As AttributeReference = CType(tDesTrAct.GetObject(tAttID, OpenMode.ForWrite), AttributeReference)
                                             Dim tStr As String = tAttRef.TextString
                                             ' Values come only from the first geometry of this
-                                            ' floor. The Contains test is case-insensitive, but
-                                            ' Replace looks for the upper-case name. So a
-                                            ' placeholder is filled only if it is written in upper
-                                            ' case in the template attribute, e.g.
-                                            ' "<<GESCHOSSNR>>".
+                                            ' floor. Both the Contains test and Replace ignore
+                                            ' case, so "<<GeschossNr>>" and "<<GESCHOSSNR>>" in
+                                            ' the template attribute are both filled.
                                             For Each tAttItem As OOCKernel.TORTERIOAttribute In tGeomInfoList(0).OOCAttributes
                                                 If tStr.ToUpper.Contains("<<" & tAttItem.Name.ToUpper & ">>") Then
-                                                    tAttRef.TextString = tAttRef.TextString.Replace("<<" & tAttItem.Name.ToUpper & ">>", tAttItem.Value.ToString)
+                                                    tAttRef.TextString = Replace(tAttRef.TextString, "<<" & tAttItem.Name & ">>", tAttItem.Value.ToString, , , vbTextCompare)
                                                 End If
                                             Next
                                             tStr = tAttRef.TextString
@@ -1411,7 +1413,7 @@ Public Class UC_OOCDevEnv
             For Each tGeomInfoItem As OOCGeomInfo In pGeomInfoList
                 If tGeomInfoItem.OOCAttributes.Contains("TORTERIOKey_" & AttName_GESCHOSSID) Then
                     Dim tGeschoBlatt As String = CType(tGeomInfoItem.OOCAttributes("TORTERIOKey_" & AttName_GESCHOSSID), OOCKernel.TORTERIOAttribute).Value.ToString
-                    If tGeschoBlatt.ToUpper = GeschossID.ToUpper Then
+                    If Val(tGeschoBlatt.Replace(",", ".")) = Val(GeschossID) Then
                         RetVal.Add(tGeomInfoItem)
                     End If
                 End If
