@@ -161,6 +161,18 @@ Public Class DisplayTests
         host.RunCommand("OOCDispRepRegen")
         Assert.Single(OnLayer("DR_WIESE_UMRISS"))
         Assert.Equal(200, Assert.IsType(Of Hatch)(Assert.Single(OnLayer("DR_WIESE_FUELLUNG"))).Area, 6)
+
+        ' a solid fill is not exploded, so it stays when exploding is on
+        SolidExploded("301", "3012")
+        host.RunCommand("OOCDispRepRegen")
+        Assert.Equal(200, Assert.IsType(Of Hatch)(Assert.Single(OnLayer("DR_WIESE_FUELLUNG"))).Area, 6)
+    End Sub
+
+    ''' <summary>Gives the draw function the pattern SOLID and turns exploding on.</summary>
+    Private Shared Sub SolidExploded(objectId As String, drawFuncId As String)
+        Dim props = CType(OOC_UiMain.OOCConfigData.OOCObjectColl(objectId).OOCDrawFuncColl(False)(drawFuncId), TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
+        props.HatchPatternName = "SOLID"
+        props.EntExplode = True
     End Sub
 
     <Fact>
@@ -169,6 +181,10 @@ Public Class DisplayTests
         AddPolyline(True, 10, 10, 30, 10, 30, 20, 10, 20)
         Assign(host, "306", "20,10")
         ' Width 2 at 1:500 gives a strip 1 wide along the 60 long outline
+        Assert.Equal(60, Assert.IsType(Of Hatch)(Assert.Single(OnLayer("DR_GEBAEUDE_BAND"))).Area, 3)
+
+        SolidExploded("306", "3061")
+        host.RunCommand("OOCDispRepRegen")
         Assert.Equal(60, Assert.IsType(Of Hatch)(Assert.Single(OnLayer("DR_GEBAEUDE_BAND"))).Area, 3)
     End Sub
 
@@ -179,6 +195,11 @@ Public Class DisplayTests
         Assign(host, "304", "20,10")
         ' strips 2 and 1 high (4 and 2 at 1:500) across the 20 × 10 area: the 2-high ones and the last are hatched
         Dim hatches = OnLayer("DR_ACKER").OfType(Of Hatch)().ToList()
+        Assert.Equal({40.0, 40.0, 40.0, 20.0}, hatches.Select(Function(h) Math.Round(h.Area, 6)).OrderByDescending(Function(a) a))
+
+        SolidExploded("304", "3041")
+        host.RunCommand("OOCDispRepRegen")
+        hatches = OnLayer("DR_ACKER").OfType(Of Hatch)().ToList()
         Assert.Equal({40.0, 40.0, 40.0, 20.0}, hatches.Select(Function(h) Math.Round(h.Area, 6)).OrderByDescending(Function(a) a))
     End Sub
 

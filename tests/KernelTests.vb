@@ -376,12 +376,13 @@ Public Class KernelTests
     <Fact>
     Public Sub RuleFile_RulesAssignTheAreasUnderTheirTextsByLayerOrXData_ALineNoRuleMatchesStaysAsItIs()
         Dim file = TempPath("KernelTests_rules.cfg")
-        IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf & "302(Bezeichnung:=<<TEXTSTRING>>);Eed:=Vermessung|1|Wald" & vbCrLf)
+        IO.File.WriteAllText(file, "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WALD" & vbCrLf & "301(Bezeichnung:=<<TEXTSTRING>>);LayerName:=TXT_WIESE" & vbCrLf & "302(Bezeichnung:=<<TEXTSTRING>>);Eed:=Vermessung|1|Wald" & vbCrLf & "302(Bezeichnung:=<<TEXTSTRING>>);LayerName:=BLK;BlockName:=WALDTAFEL;Att:=A*|WALD;Att:=B*|WALD" & vbCrLf)
         Dim host = StartPlugIn()
         Dim a = AddPolyline("GRUND", 0, 0, 100, 0, 100, 80, 0, 80)
         Dim b = AddPolyline("GRUND", 200, 0, 260, 0, 260, 50, 200, 50)
         Dim c = AddPolyline("GRUND", 400, 0, 450, 0, 450, 50, 400, 50)
-        DropObjectType(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "500,100", "", "")
+        Dim d = AddPolyline("GRUND", 600, 0, 650, 0, 650, 50, 600, 50)
+        DropObjectType(host, Wiese, "Zuweisen mehrfach (Auswahl)", "50,50", "W", "-10,-10", "700,100", "", "")
         AddText("TXT_WALD", 50, 40, "Forst")
         AddText("TXT_WIESE", 230, 20, "Anger")
         ' a text that another program marked in its XData (its application name in mixed case)
@@ -394,6 +395,23 @@ Public Class KernelTests
             tr.AddNewlyCreatedDBObject(app, True)
             Dim text = tr.GetObject(textId, Teigha.DatabaseServices.OpenMode.ForWrite)
             text.XData = New Teigha.DatabaseServices.ResultBuffer(New Teigha.DatabaseServices.TypedValue(1001, "Vermessung"), New Teigha.DatabaseServices.TypedValue(1000, "Wald"))
+            tr.Commit()
+        End Using
+        ' a block whose two attributes both meet the first attribute rule of its line, none the second
+        Using tr = Db().TransactionManager.StartTransaction()
+            Dim blocks = CType(tr.GetObject(Db().BlockTableId, Teigha.DatabaseServices.OpenMode.ForWrite), Teigha.DatabaseServices.BlockTable)
+            Dim def As New Teigha.DatabaseServices.BlockTableRecord With {.Name = "WALDTAFEL"}
+            Dim defId = blocks.Add(def)
+            tr.AddNewlyCreatedDBObject(def, True)
+            Dim ref As New Teigha.DatabaseServices.BlockReference(New Teigha.Geometry.Point3d(620, 20, 0), defId)
+            ref.LayerId = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.createLayer(tr, Db(), "BLK")
+            TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(tr, Db(), Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(ref)
+            tr.AddNewlyCreatedDBObject(ref, True)
+            For Each tag In {"A1", "A2"}
+                Dim att As New Teigha.DatabaseServices.AttributeReference With {.Tag = tag, .TextString = "Wald"}
+                ref.AttributeCollection.AppendAttribute(att)
+                tr.AddNewlyCreatedDBObject(att, True)
+            Next
             tr.Commit()
         End Using
         Dim lineHandle As Long
@@ -414,6 +432,7 @@ Public Class KernelTests
         Assert.Equal({CStr(Wiese), "Anger"}, {Att(areaB, "OOCObjectID"), Att(areaB, "Bezeichnung")})
         Dim areaC = CType(Conn().OOCKernel.GetObjectByExternalID(c), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase)
         Assert.Equal({CStr(Wald), "Hain"}, {Att(areaC, "OOCObjectID"), Att(areaC, "Bezeichnung")})
+        Assert.Equal(CStr(Wiese), Att(CType(Conn().OOCKernel.GetObjectByExternalID(d), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase), "OOCObjectID"))
         Assert.Contains("1000:Bezeichnung:Forst", XData(Entity(a)))
         Assert.Contains(DisplayOf(a), Function(e) e.Layer = "DR_WALD_FUELLUNG")
         Assert.Equal("", XData(Entity(lineHandle)))

@@ -422,13 +422,16 @@ Public Class TopologyTests
             Dim Def As New Teigha.DatabaseServices.BlockTableRecord With {.Name = "OOCReportSumLine1"}
             Dim DefId = Blocks.Add(Def)
             Tr.AddNewlyCreatedDBObject(Def, True)
-            Dim Ref As New Teigha.DatabaseServices.BlockReference(New Teigha.Geometry.Point3d(50, 50, 0), DefId)
-            TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(Tr, Db, Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(Ref)
-            Tr.AddNewlyCreatedDBObject(Ref, True)
-            For Each TagText In {({"OOCOBJIDS", "302;303(Bestand='Fichte')"}), ({"SUMME", ""})}
-                Dim A As New Teigha.DatabaseServices.AttributeReference With {.Tag = TagText(0), .TextString = TagText(1)}
-                Ref.AttributeCollection.AppendAttribute(A)
-                Tr.AddNewlyCreatedDBObject(A, True)
+            ' the second list without a filter, a blank after its semicolon
+            For Each Ids In {"302;303(Bestand='Fichte')", "302; 303"}
+                Dim Ref As New Teigha.DatabaseServices.BlockReference(New Teigha.Geometry.Point3d(50, 50, 0), DefId)
+                TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(Tr, Db, Teigha.DatabaseServices.OpenMode.ForWrite).AppendEntity(Ref)
+                Tr.AddNewlyCreatedDBObject(Ref, True)
+                For Each TagText In {({"OOCOBJIDS", Ids}), ({"SUMME", ""})}
+                    Dim A As New Teigha.DatabaseServices.AttributeReference With {.Tag = TagText(0), .TextString = TagText(1)}
+                    Ref.AttributeCollection.AppendAttribute(A)
+                    Tr.AddNewlyCreatedDBObject(A, True)
+                Next
             Next
             Tr.Commit()
         End Using
@@ -436,9 +439,9 @@ Public Class TopologyTests
         RunQueued(host, "OOCAreaReport_Update", "ALL", "")
 
         Using Tr = Db.TransactionManager.StartTransaction()
-            Dim Summe = Entities(Of Teigha.DatabaseServices.BlockReference)("0").Single().AttributeCollection.Cast(Of Teigha.DatabaseServices.ObjectId).
-                Select(Function(Id) CType(Tr.GetObject(Id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeReference)).Single(Function(A) A.Tag = "SUMME")
-            Assert.Equal("196,00", Summe.TextString)
+            Dim Summen = Entities(Of Teigha.DatabaseServices.BlockReference)("0").Select(Function(Ref) Ref.AttributeCollection.Cast(Of Teigha.DatabaseServices.ObjectId).
+                Select(Function(Id) CType(Tr.GetObject(Id, Teigha.DatabaseServices.OpenMode.ForRead), Teigha.DatabaseServices.AttributeReference)).Single(Function(A) A.Tag = "SUMME").TextString)
+            Assert.Equal({"196,00", "200,00"}, Summen)
         End Using
     End Sub
 
