@@ -39,7 +39,7 @@ Partial Public Class OOCDrawFunc
             'Verweislinie zum Rand bis zur Kante
             If OOCDrawFuncPropsA.AnnoLineToBorder Then
                 ' Objects whose theme geometry type is 2 keep their start point.
-                If Not GeomInfo.OOCThemeGeomType = 2 Then
+                If Not GeomInfo.OOCThemeGeomType = OOCAcad.OOCGeomInfo.OOCGisObjectTypes.GIS_Line Then
                     Dim colElementChild As OOCKernel.TORTERIOArray = Nothing
                     ' A theme ID of zero or less searches the area in the object's own theme.
                     If OOCDrawFuncPropsA.AnnoLineToBorderThemeID <= 0 Then

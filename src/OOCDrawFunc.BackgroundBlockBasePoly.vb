@@ -459,7 +459,7 @@ Partial Public Class OOCDrawFunc
 
             Dim NewPolysCollOuter As Teigha.DatabaseServices.DBObjectCollection
             Dim NewPolysCollInner As Teigha.DatabaseServices.DBObjectCollection
-            If KernelGeomObj.Theme.Type = 3 Then
+            If KernelGeomObj.Theme.Type = cOOCTheme.OOCThemeType.Polygon Then
                 ' The outward sign is only computed when an offset or the caller needs it, because
                 ' it costs a test offset.
                 If HasToCalcOffsetSign OrElse

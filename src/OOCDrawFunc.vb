@@ -66,7 +66,7 @@ Partial Public Class OOCDrawFunc
                                     ' The formula gets a point only for theme type 1 with exactly
                                     ' one kernel point; otherwise it is evaluated with Nothing as
                                     ' the point.
-                                    If OOCObject.OOCTheme.DefThemeTypeVID = 1 AndAlso Not (AcadGeomInfo.KernelPointColl Is Nothing) AndAlso AcadGeomInfo.KernelPointColl.Count = 1 Then
+                                    If OOCObject.OOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Point AndAlso Not (AcadGeomInfo.KernelPointColl Is Nothing) AndAlso AcadGeomInfo.KernelPointColl.Count = 1 Then
                                         vGeomPoint = CType(AcadGeomInfo.KernelPointColl.Item(0), OOCKernel.OOCGeom.OOCGeomBaseXYZR)
                                     End If
                                     Dim strFilter As String = KernelConnDoc.Kernel_FormulaEval(objOOCObjectDrawFunc.OOCDrawFuncPropsA.DrawFilterEval, AcadGeomInfo.OOCAttributes, vGeomPoint, objOOCDispRepInfo.DrawScale, Nothing)
@@ -266,14 +266,14 @@ Partial Public Class OOCDrawFunc
                                                 End If
                                             Case "SymbFollowLine".ToUpper
                                                 If Not prepareBasePoly(KernelConnDoc, KernelGeomObj, objOOCObjectDrawFunc, objBasePline, objBasePline2, True, tmpAnnoSizePerScaleFactor, _
-                                                (KernelGeomObj.Theme.Type = 3)) Then
+                                                (KernelGeomObj.Theme.Type = OOCKernel.cOOCTheme.OOCThemeType.Polygon)) Then
                                                 Else
                                                     AcadGeomInfos = New Microsoft.VisualBasic.Collection
                                                     AcadGeomInfos = OOCDrawObjectSingle_SymbFollowLine(KernelConnDoc, TrAct, AcadGeomInfo, KernelGeomObj, objOOCDispRepInfo, objOOCDrawFuncPropsA, objBasePline, objBasePline2, tmpAnnoSizePerScaleFactor, tmpText, False, False, False)
                                                 End If
                                             Case "SymbFollowLine3D".ToUpper
                                                 If Not prepareBasePoly(KernelConnDoc, KernelGeomObj, objOOCObjectDrawFunc, objBasePline, objBasePline2, True, tmpAnnoSizePerScaleFactor, _
-                                                (KernelGeomObj.Theme.Type = 3)) Then
+                                                (KernelGeomObj.Theme.Type = OOCKernel.cOOCTheme.OOCThemeType.Polygon)) Then
                                                 Else
                                                     AcadGeomInfos = New Microsoft.VisualBasic.Collection
                                                     AcadGeomInfos = OOCDrawObjectSingle_SymbFollowLine(KernelConnDoc, TrAct, AcadGeomInfo, KernelGeomObj, objOOCDispRepInfo, objOOCDrawFuncPropsA, objBasePline, objBasePline2, tmpAnnoSizePerScaleFactor, tmpText, False, False, True)
@@ -286,7 +286,7 @@ Partial Public Class OOCDrawFunc
                                                 End If
                                             Case "SetBlock_Start".ToUpper
                                                 If Not prepareBasePoly(KernelConnDoc, KernelGeomObj, objOOCObjectDrawFunc, objBasePline, objBasePline2, True, tmpAnnoSizePerScaleFactor, _
-                                                      (KernelGeomObj.Theme.Type = 3)) Then
+                                                      (KernelGeomObj.Theme.Type = OOCKernel.cOOCTheme.OOCThemeType.Polygon)) Then
                                                 Else
                                                     AcadGeomInfos = New Microsoft.VisualBasic.Collection
                                                     ' This is the same call as SymbFollowLine, apart
@@ -297,7 +297,7 @@ Partial Public Class OOCDrawFunc
                                                 End If
                                             Case "SetBlock_End".ToUpper
                                                 If Not prepareBasePoly(KernelConnDoc, KernelGeomObj, objOOCObjectDrawFunc, objBasePline, objBasePline2, True, tmpAnnoSizePerScaleFactor, _
-                                                      (KernelGeomObj.Theme.Type = 3)) Then
+                                                      (KernelGeomObj.Theme.Type = OOCKernel.cOOCTheme.OOCThemeType.Polygon)) Then
                                                 Else
                                                     AcadGeomInfos = New Microsoft.VisualBasic.Collection
                                                     AcadGeomInfos = OOCDrawObjectSingle_SymbFollowLine(KernelConnDoc, TrAct, AcadGeomInfo, KernelGeomObj, objOOCDispRepInfo, objOOCDrawFuncPropsA, objBasePline, objBasePline2, tmpAnnoSizePerScaleFactor, tmpText, False, True, False)
@@ -316,7 +316,7 @@ Partial Public Class OOCDrawFunc
                                                 End If
                                             Case "SymbAtLineVertex".ToUpper
                                                 If Not prepareBasePoly(KernelConnDoc, KernelGeomObj, objOOCObjectDrawFunc, objBasePline, objBasePline2, True, tmpAnnoSizePerScaleFactor, _
-                                                (KernelGeomObj.Theme.Type = 3)) Then
+                                                (KernelGeomObj.Theme.Type = OOCKernel.cOOCTheme.OOCThemeType.Polygon)) Then
                                                 Else
                                                     AcadGeomInfos = New Microsoft.VisualBasic.Collection
                                                     AcadGeomInfos = OOCDrawObjectSingle_SymbAtVertex(KernelConnDoc, TrAct, AcadGeomInfo, KernelGeomObj, objOOCDispRepInfo, objOOCDrawFuncPropsA, objBasePline, objBasePline2, tmpAnnoSizePerScaleFactor, tmpText)
@@ -329,7 +329,7 @@ Partial Public Class OOCDrawFunc
                                                 End If
                                             Case "Extrude".ToUpper
                                                 If Not prepareBasePoly(KernelConnDoc, KernelGeomObj, objOOCObjectDrawFunc, objBasePline, objBasePline2, True, tmpAnnoSizePerScaleFactor, _
-                                                (KernelGeomObj.Theme.Type = 3)) Then
+                                                (KernelGeomObj.Theme.Type = OOCKernel.cOOCTheme.OOCThemeType.Polygon)) Then
                                                 Else
                                                     AcadGeomInfos = New Microsoft.VisualBasic.Collection
                                                     AcadGeomInfos = OOCDrawObjectSingle_Extrude(KernelConnDoc, TrAct, AcadGeomInfo, KernelGeomObj, objOOCDispRepInfo, objOOCDrawFuncPropsA, objOOCObjectDrawFunc.ID, objBasePline, objBasePline2, tmpAnnoSizePerScaleFactor, objOOCDispRepInfo.DrawScale)
