@@ -9,8 +9,6 @@ Imports TORTERIO.TORTERIOTools
 Imports TORTERIO.OOC.OOCKernel
 Imports TORTERIO.OOC.OOCKernel.OOCGeom
 
-Imports CalCAM_MgdIsLib = TORTERIO.TORTERIOAcadConn
-
 Partial Public Class OOCDrawFunc
 
 	Friend Shared Function getPointsFromEntity(ByRef Ent As Entity, ByVal Tolerance As Double) As OOCKernel.TORTERIOArray
@@ -144,7 +142,7 @@ Partial Public Class OOCDrawFunc
 			Length = pPnt0.DistanceTo(pPnt1)
 		End Function
 		Friend Function Angle() As Double
-			Angle = CalCAM_MgdIsLib.TORTERIOAcTools.getAngle(pPnt0, pPnt1)
+			Angle = TORTERIOAcadConn.TORTERIOAcTools.getAngle(pPnt0, pPnt1)
 		End Function
 		Friend Function AngleDiff(Seg As LineSeg) As Double
 			Dim sAngle As Double
@@ -244,12 +242,12 @@ Partial Public Class OOCDrawFunc
 					' A zero distance adds a clone of the base instead of offsetting.
 					If Math.Abs(OffsetDist) > 0 Then
 						' The sign picks the side of the base the offset goes to.
-						Offsets = CalCAM_MgdIsLib.TORTERIOAcPLine.offsetCurve(AcadDoc, fBasePoly, OffsetDist * OffsetToOuterSign)
+						Offsets = TORTERIOAcadConn.TORTERIOAcPLine.offsetCurve(AcadDoc, fBasePoly, OffsetDist * OffsetToOuterSign)
 						If Not Offsets Is Nothing Then
 							' A result with several pieces counts as broken if the base is closed
 							' and any piece is open, or if the base is open at all.
 							If Offsets.Count > 1 Then
-								Dim fAcadDoc As BricscadApp.AcadDocument = CalCAM_MgdIsLib.AcadVersionSpecific.getAcadDocCOM(AcadDoc)
+								Dim fAcadDoc As BricscadApp.AcadDocument = TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(AcadDoc)
 								Dim OffsetsHasChanged As Boolean = False
 								If fBasePoly.Closed Then
 									For Each PolyOffset As Polyline In Offsets
@@ -270,7 +268,7 @@ Partial Public Class OOCDrawFunc
 									' and the first pieces are then disposed.
 									If OFFSETGAPTYPEvar = 0 Then
 										fAcadDoc.SetVariable("OFFSETGAPTYPE", 1)
-										Dim Offsets2 As DBObjectCollection = CalCAM_MgdIsLib.TORTERIOAcPLine.offsetCurve(AcadDoc, fBasePoly, OffsetDist * OffsetToOuterSign)
+										Dim Offsets2 As DBObjectCollection = TORTERIOAcadConn.TORTERIOAcPLine.offsetCurve(AcadDoc, fBasePoly, OffsetDist * OffsetToOuterSign)
 										If Not Offsets2 Is Nothing Then
 											If Offsets2.Count < Offsets.Count Then
 												For Each PolyOffset As DBObject In Offsets
