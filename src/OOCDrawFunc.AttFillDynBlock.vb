@@ -136,13 +136,13 @@ Partial Public Class OOCDrawFunc
                                             AttVertCount += 1
                                         ElseIf attTextStrArr(i).Trim.Length = 0 Then
                                             Dim strTemp As String = attTextStrArr(i)
-                                            Dim icC As Integer = 0
-                                            While icC < strTemp.Length
-                                                Dim c As Char = strTemp(icC)
+                                            Dim charIdx As Integer = 0
+                                            While charIdx < strTemp.Length
+                                                Dim c As Char = strTemp(charIdx)
 
                                                 AttVertCount += 1
 
-                                                icC += 1
+                                                charIdx += 1
                                             End While
                                         End If
                                     Next
@@ -180,21 +180,21 @@ Partial Public Class OOCDrawFunc
             If Not IsNothing(AttColl) AndAlso AttColl.Count > 0 AndAlso Not IsNothing(GeomAnno) AndAlso GeomAnno.AttMoveAnnoExists Then
                 Dim iC As Integer = 0
                 For Each ObjID As ObjectId In AttColl
-                    Dim migX As Double
-                    Dim migY As Double
+                    Dim attMoveX As Double
+                    Dim attMoveY As Double
                     Select Case iC
                         Case 0
-                            migX = GeomAnno.AttMoveX0
-                            migY = GeomAnno.AttMoveY0
+                            attMoveX = GeomAnno.AttMoveX0
+                            attMoveY = GeomAnno.AttMoveY0
                         Case 1
-                            migX = GeomAnno.AttMoveX1
-                            migY = GeomAnno.AttMoveY1
+                            attMoveX = GeomAnno.AttMoveX1
+                            attMoveY = GeomAnno.AttMoveY1
                         Case 2
-                            migX = GeomAnno.AttMoveX2
-                            migY = GeomAnno.AttMoveY2
+                            attMoveX = GeomAnno.AttMoveX2
+                            attMoveY = GeomAnno.AttMoveY2
                         Case Else
                     End Select
-                    If migX = 0 And migY = 0 Then
+                    If attMoveX = 0 And attMoveY = 0 Then
 
                     Else
                         Dim AttRef As AttributeReference = TryCast(TrAct.GetObject(ObjID, OpenMode.ForWrite, True, True), AttributeReference)
@@ -205,7 +205,7 @@ Partial Public Class OOCDrawFunc
 
                             End If 'If Not String.IsNullOrEmpty(TextStr) Then
                         End If 'If Not IsNothing(AttRef) Then
-                    End If 'If migX = 0 And migY = 0 Then
+                    End If 'If attMoveX = 0 And attMoveY = 0 Then
                 Next
             End If 'If Not IsNothing(AttColl) AndAlso AttColl.Count > 0 AndAlso Not IsNothing(GeomAnno) AndAlso GeomAnno.AttMoveAnnoExists Then
 
@@ -455,42 +455,42 @@ Partial Public Class OOCDrawFunc
             ' away moves to 3 at factor 1.5. Type 2 multiplies the attribute heights instead.
             ' Type 3 scales only. Other types, and factors of zero or less, change nothing.
             If Not OOCDrawFuncPropsA.BlockScaleAddFormula.Trim.Length = 0 Then
-                Dim tempStr_SINVString As String = OOCDrawFuncPropsA.BlockScaleAddFormula.Trim
-                If tempStr_SINVString.IndexOf(":"c) >= 0 Then
-                    tempStr_SINVString = Mid(tempStr_SINVString, tempStr_SINVString.IndexOf(":"c) + 2).Trim
+                Dim scaleFormulaStr As String = OOCDrawFuncPropsA.BlockScaleAddFormula.Trim
+                If scaleFormulaStr.IndexOf(":"c) >= 0 Then
+                    scaleFormulaStr = Mid(scaleFormulaStr, scaleFormulaStr.IndexOf(":"c) + 2).Trim
 
                 End If
-                Dim sinvstr As String = KernelConnDoc.Kernel_FormulaEval(tempStr_SINVString, KernelGeomObj.Attributes, Nothing, DispRepScale, Nothing)
-                If sinvstr.Trim.Length > 0 Then
-                    Dim sinvDbl As Double = Val(sinvstr.Trim.Replace(",", "."))
-                    If sinvDbl > 0 Then
+                Dim scaleFactorStr As String = KernelConnDoc.Kernel_FormulaEval(scaleFormulaStr, KernelGeomObj.Attributes, Nothing, DispRepScale, Nothing)
+                If scaleFactorStr.Trim.Length > 0 Then
+                    Dim scaleFactorDbl As Double = Val(scaleFactorStr.Trim.Replace(",", "."))
+                    If scaleFactorDbl > 0 Then
                         Select Case OOCDrawFuncPropsA.BlockScaleAddAttScaleType
                             Case 0
-                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * sinvDbl
+                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * scaleFactorDbl
                                 BlockRefScale(TrAct, OOCDrawObjectSingle_DynBlockInsert, tmpDbl)
                             Case 1
-                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * sinvDbl
+                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * scaleFactorDbl
                                 OOCDrawObjectSingle_DynBlockInsert.ScaleFactors = New Scale3d(tmpDbl, tmpDbl, tmpDbl)
                                 If Not IsNothing(OOCDrawObjectSingle_DynBlockInsert.AttributeCollection) AndAlso OOCDrawObjectSingle_DynBlockInsert.AttributeCollection.Count > 0 Then
                                     For Each ObjID As ObjectId In OOCDrawObjectSingle_DynBlockInsert.AttributeCollection
                                         Dim AttR As AttributeReference = TrAct.GetObject(ObjID, OpenMode.ForWrite)
                                         Dim AttPnt As Point3d = TORTERIOAcadConn.TORTERIOAcTools.getTextPositionPoint(AttR)
                                         Dim vec As Vector3d = OOCDrawObjectSingle_DynBlockInsert.Position.TORTERIOGetVectorTo(AttPnt)
-                                        Dim vecspez As Vector3d = vec.MultiplyBy(sinvDbl)
-                                        TORTERIOAcadConn.TORTERIOAcTools.setPositionPoint(AttR, OOCDrawObjectSingle_DynBlockInsert.Position + vecspez)
+                                        Dim vecScaled As Vector3d = vec.MultiplyBy(scaleFactorDbl)
+                                        TORTERIOAcadConn.TORTERIOAcTools.setPositionPoint(AttR, OOCDrawObjectSingle_DynBlockInsert.Position + vecScaled)
                                     Next
                                 End If
                             Case 2
-                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * sinvDbl
+                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * scaleFactorDbl
                                 OOCDrawObjectSingle_DynBlockInsert.ScaleFactors = New Scale3d(tmpDbl, tmpDbl, tmpDbl)
                                 If Not IsNothing(OOCDrawObjectSingle_DynBlockInsert.AttributeCollection) AndAlso OOCDrawObjectSingle_DynBlockInsert.AttributeCollection.Count > 0 Then
                                     For Each ObjID As ObjectId In OOCDrawObjectSingle_DynBlockInsert.AttributeCollection
                                         Dim AttR As AttributeReference = TrAct.GetObject(ObjID, OpenMode.ForWrite)
-                                        AttR.Height = AttR.Height * sinvDbl
+                                        AttR.Height = AttR.Height * scaleFactorDbl
                                     Next
                                 End If
                             Case 3
-                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * sinvDbl
+                                Dim tmpDbl As Double = OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X * scaleFactorDbl
                                 OOCDrawObjectSingle_DynBlockInsert.ScaleFactors = New Scale3d(tmpDbl, tmpDbl, tmpDbl)
                         End Select
 
@@ -500,17 +500,17 @@ Partial Public Class OOCDrawFunc
             ' This runs after the scale rule and sets Z to the evaluated value directly rather
             ' than multiplying it. It therefore replaces whatever Z the scale rule produced.
             If Not OOCDrawFuncPropsA.ThreeDBlockZScaleStr.Trim.Length = 0 Then
-                Dim tempStr_SINVString As String = OOCDrawFuncPropsA.ThreeDBlockZScaleStr.Trim
-                If tempStr_SINVString.IndexOf(":"c) >= 0 Then
-                    tempStr_SINVString = Mid(tempStr_SINVString, tempStr_SINVString.IndexOf(":"c) + 2).Trim
+                Dim scaleFormulaStr As String = OOCDrawFuncPropsA.ThreeDBlockZScaleStr.Trim
+                If scaleFormulaStr.IndexOf(":"c) >= 0 Then
+                    scaleFormulaStr = Mid(scaleFormulaStr, scaleFormulaStr.IndexOf(":"c) + 2).Trim
                 End If
-                Dim sinvstr As String = KernelConnDoc.Kernel_FormulaEval(tempStr_SINVString, KernelGeomObj.Attributes, Nothing, DispRepScale, Nothing)
-                If sinvstr.Trim.Length > 0 Then
-                    Dim sinvDbl As Double = Val(sinvstr.Trim.Replace(",", "."))
-                    If sinvDbl > 0 Then
+                Dim scaleFactorStr As String = KernelConnDoc.Kernel_FormulaEval(scaleFormulaStr, KernelGeomObj.Attributes, Nothing, DispRepScale, Nothing)
+                If scaleFactorStr.Trim.Length > 0 Then
+                    Dim scaleFactorDbl As Double = Val(scaleFactorStr.Trim.Replace(",", "."))
+                    If scaleFactorDbl > 0 Then
                         OOCDrawObjectSingle_DynBlockInsert.ScaleFactors = New Scale3d(OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.X,
                                                                                       OOCDrawObjectSingle_DynBlockInsert.ScaleFactors.Y,
-                                                                                      sinvDbl)
+                                                                                      scaleFactorDbl)
                     End If
                 End If
             End If
