@@ -379,10 +379,10 @@ Partial Public Class OOCDrawFunc
                                                         Next
                                                         Dim AcadAnnoItems As Microsoft.VisualBasic.Collection = Nothing
                                                         ' These gaps scale with the display mode's scale. At
-                                                        ' DrawScale 500, rectHat is 0.375 and rectHut is
+                                                        ' DrawScale 500, rectGapY is 0.375 and rectGapX is
                                                         ' 0.75 drawing units.
-                                                        Dim rectHat As Double = 0.75 * (objOOCDispRepInfo.DrawScale / 1000)
-                                                        Dim rectHut As Double = 1.5 * (objOOCDispRepInfo.DrawScale / 1000)
+                                                        Dim rectGapY As Double = 0.75 * (objOOCDispRepInfo.DrawScale / 1000)
+                                                        Dim rectGapX As Double = 1.5 * (objOOCDispRepInfo.DrawScale / 1000)
                                                         Dim rectPoly As Point2dCollection = Nothing
                                                         Dim rectPolyMin As Point3d = Point3d.Origin
                                                         ' This shared flag is set only around
@@ -415,14 +415,14 @@ Partial Public Class OOCDrawFunc
                                                                                     break = LstPts(1).X - LstPts(0).X
                                                                                     ' This shifts right past the previous rectangle. For
                                                                                     ' example, with rectPoly(1).X 10, rectPolyMin.X 8,
-                                                                                    ' rectHut 1.5 and break 4, the shift is 2 + 3 + 2 =
+                                                                                    ' rectGapX 1.5 and break 4, the shift is 2 + 3 + 2 =
                                                                                     ' 7.
-                                                                                    moveRect2Rect1 = New Vector3d(rectPoly(1).X - rectPolyMin.X + 2 * rectHut + break / 2, 0, 0)
+                                                                                    moveRect2Rect1 = New Vector3d(rectPoly(1).X - rectPolyMin.X + 2 * rectGapX + break / 2, 0, 0)
                                                                                     'Create NewTexts and move Block texts up
                                                                                     Dim newLabel As Teigha.DatabaseServices.DBText
                                                                                     ' This creates one "/" text per item. Each text is
                                                                                     ' as tall as the first pair's rectangle, centred
-                                                                                    ' vertically on its own pair, and set rectHut to the
+                                                                                    ' vertically on its own pair, and set rectGapX to the
                                                                                     ' left of the shifted item. mySubAcadAnnoItems is a
                                                                                     ' 1-based Collection while LstPts is 0-based, hence
                                                                                     ' intCount + 1.
@@ -433,7 +433,7 @@ Partial Public Class OOCDrawFunc
                                                                                         newLabel.Height = LstPts(1).Y - LstPts(0).Y
                                                                                         newLabel.HorizontalMode = TextHorizontalMode.TextMid
                                                                                         newLabel.VerticalMode = TextVerticalMode.TextVerticalMid
-                                                                                        newLabel.AlignmentPoint = New Point3d(LstPts((intCount * 2) + 0).X - rectHut + moveRect2Rect1.X, _
+                                                                                        newLabel.AlignmentPoint = New Point3d(LstPts((intCount * 2) + 0).X - rectGapX + moveRect2Rect1.X, _
                                                                                                                                 (LstPts((intCount * 2) + 1).Y + LstPts((intCount * 2) + 0).Y) / 2, _
                                                                                                                                 0 _
                                                                                                                           )
@@ -452,9 +452,9 @@ Partial Public Class OOCDrawFunc
                                                                                     break = LstPts(1).Y - LstPts(0).Y
                                                                                     ' This shifts down below the previous rectangle. For
                                                                                     ' example, with rectPoly(0).Y 20, rectPolyMin.Y 22,
-                                                                                    ' rectHat 0.75 and break 2, the shift is -2 - 0.75 -
+                                                                                    ' rectGapY 0.75 and break 2, the shift is -2 - 0.75 -
                                                                                     ' 1 = -3.75.
-                                                                                    moveRect2Rect1 = New Vector3d(0, rectPoly(0).Y - rectPolyMin.Y - rectHat - break / 2, 0)
+                                                                                    moveRect2Rect1 = New Vector3d(0, rectPoly(0).Y - rectPolyMin.Y - rectGapY - break / 2, 0)
                                                                                 End If
                                                                             Else
                                                                                 moveRect2Rect1 = New Vector3d(0, 0, 0)
@@ -491,9 +491,9 @@ Partial Public Class OOCDrawFunc
                                                                                     ' its width and its centre becomes rectPolyMin. For
                                                                                     ' example, (0,0)-(4,2) becomes (-2,0)-(2,2), with
                                                                                     ' rectPolyMin (0,1).
-                                                                                    Dim llSub1 As New Point2d(LstPts(0).X - (LstPts(1).X - LstPts(0).X) / 2, LstPts(0).Y)
+                                                                                    Dim lowerLeftShifted As New Point2d(LstPts(0).X - (LstPts(1).X - LstPts(0).X) / 2, LstPts(0).Y)
                                                                                     LstPts(1) = New Point2d(LstPts(1).X - (LstPts(1).X - LstPts(0).X) / 2, LstPts(1).Y)
-                                                                                    LstPts(0) = llSub1
+                                                                                    LstPts(0) = lowerLeftShifted
                                                                                     rectPolyMin = New Point3d((LstPts(0).X + LstPts(1).X) / 2, _
                                                                                                          (LstPts(0).Y + LstPts(1).Y) / 2, _
                                                                                                          0 _
