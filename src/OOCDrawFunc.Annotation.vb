@@ -62,7 +62,7 @@ Partial Public Class OOCDrawFunc
 
                 Try
                     Dim Scale As Double = 1.0
-                    Dim ppp As Scale3d = Nothing
+                    Dim insScale As Scale3d = Nothing
                     ' With a positive BlockScale the size follows the display scale. For example,
                     ' DrawScale 500, source X scale 1 and BlockScale 2 give 500/1000 * 1 * 2 = 1.0
                     ' on all axes. Otherwise the source scale is multiplied by the absolute
@@ -72,15 +72,15 @@ Partial Public Class OOCDrawFunc
                         ' The cast throws unless the annotation's source entity is a
                         ' BlockReference; the Catch below then skips this annotation.
                         Scale = ((DispRepInfo.DrawScale / 1000)) * CType(CurAnnoGeomInfo.AcadEnt, BlockReference).ScaleFactors.X
-                        ppp = New Scale3d(Scale, Scale, Scale) * OOCDrawFuncPropsA.BlockScale
+                        insScale = New Scale3d(Scale, Scale, Scale) * OOCDrawFuncPropsA.BlockScale
                     Else
                         Scale = CType(CurAnnoGeomInfo.AcadEnt, BlockReference).ScaleFactors.X
-                        ppp = New Scale3d(Scale, Scale, Scale) * Math.Abs(OOCDrawFuncPropsA.BlockScale)
+                        insScale = New Scale3d(Scale, Scale, Scale) * Math.Abs(OOCDrawFuncPropsA.BlockScale)
                     End If
                     ' The shift is applied in X and Y only; Z stays at the GIS position's value.
                     AnnoPos = (oAnnoBase.pAnnoPosGIS + New Vector3d(oAnnoBase.pMoveX, oAnnoBase.pMoveY, 0))
                     AcadBlkRef = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, oAnnoBase.pKernelGeomObj,
-                               OOCDrawFuncPropsA, BtrModelSpace, AnnoPos, ppp, oAnnoBase.pAnnoRot, DispRepInfo.DrawScale, Nothing)
+                               OOCDrawFuncPropsA, BtrModelSpace, AnnoPos, insScale, oAnnoBase.pAnnoRot, DispRepInfo.DrawScale, Nothing)
 
                 Catch ex As Exception
                     TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler beim Einsetzen einer Annotation (Blockname: '" & OOCDrawFuncPropsA.BlockName & "')", ex, , , )
