@@ -216,12 +216,12 @@ Partial Public Class OOCDrawFunc
                 'BackgroundBlock überlagern
                 'Bei TextBoxen Fläche verbreitern und etwas nach rechts schieben
                 If OOCDrawFuncPropsA.TxtBorderScaleMultiplierAtt.Trim.Length > 0 Then
-                    Dim VorsZahlString As String = KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.TxtBorderScaleMultiplierAtt, KernelGeomObj.Attributes)
+                    Dim BorderMultiplierString As String = KernelConnDoc.Kernel_FormulaEval(OOCDrawFuncPropsA.TxtBorderScaleMultiplierAtt, KernelGeomObj.Attributes)
                     ' Val with the comma replaced accepts both decimal separators. Text that is
                     ' not numeric gives 0, and a multiplier that is not positive leaves Dist
                     ' unchanged.
-                    Dim VorsZahl As Double = Val(VorsZahlString.Replace(",", "."))
-                    If VorsZahl > 0 Then Dist = Dist * VorsZahl
+                    Dim BorderMultiplier As Double = Val(BorderMultiplierString.Replace(",", "."))
+                    If BorderMultiplier > 0 Then Dist = Dist * BorderMultiplier
                 End If
                 ' The margin is added on both sides and follows a base block's own X and Y
                 ' scale; text uses unit scale.
@@ -448,13 +448,13 @@ Partial Public Class OOCDrawFunc
         Try
             'Polyfläche erzeugen
             'Outline und die Innenflächen (Aus ChildObjects)
-            Dim KernelPolyY As Polyline = createPLineFromVertArr(KernelGeomObj.Vertizes, KernelConnDoc.Tolerance)
+            Dim KernelPoly As Polyline = createPLineFromVertArr(KernelGeomObj.Vertizes, KernelConnDoc.Tolerance)
 
             ' 1.0 is the sign used when no offset needs it.
             OffSetToOuterSign = 1.0
             Dim OffSetToOuterSignBaseCalculated As Boolean = False
 
-            Dim KernelPolyIs As Polyline = Nothing
+            Dim KernelPolyIsland As Polyline = Nothing
             Dim IslandDissolvedOuterKontur As OOCKernel.TORTERIOArray
 
             Dim NewPolysCollOuter As Teigha.DatabaseServices.DBObjectCollection
@@ -466,11 +466,11 @@ Partial Public Class OOCDrawFunc
                    Math.Abs(DrawFunc.OOCDrawFuncPropsA.OffsetDist) > KernelConnDoc.Tolerance OrElse
                    DrawFunc.OOCDrawFuncPropsA.OffsetDistAttribute.Trim.Length > 0 Then
                     OffSetToOuterSignBaseCalculated = True
-                    OffSetToOuterSign = TORTERIOAcadConn.TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(KernelConnDoc.AcadDoc, KernelPolyY, cTestOffsetDist)
+                    OffSetToOuterSign = TORTERIOAcadConn.TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(KernelConnDoc.AcadDoc, KernelPoly, cTestOffsetDist)
                 End If
 
-                NewPolysCollOuter = prepareBasePoly_splitPolybyNeighbour(KernelConnDoc, KernelGeomObj, KernelPolyY, KernelGeomObj.Vertizes, DrawFunc)
-                If Not NewPolysCollOuter.Contains(KernelPolyY) Then KernelPolyY.Dispose()
+                NewPolysCollOuter = prepareBasePoly_splitPolybyNeighbour(KernelConnDoc, KernelGeomObj, KernelPoly, KernelGeomObj.Vertizes, DrawFunc)
+                If Not NewPolysCollOuter.Contains(KernelPoly) Then KernelPoly.Dispose()
                 RetPolys = NewPolysCollOuter
 
                 If CalcIslands AndAlso
@@ -480,27 +480,27 @@ Partial Public Class OOCDrawFunc
                     If Not IslandDissolvedOuterKontur Is Nothing AndAlso IslandDissolvedOuterKontur.Count > 0 Then
                         For Each IslandKernelGeomArr As OOCKernel.TORTERIOArray In IslandDissolvedOuterKontur
                             Dim IslandVertArr As OOCKernel.TORTERIOArray = IslandKernelGeomArr
-                            KernelPolyIs = createPLineFromVertArr(IslandVertArr, KernelConnDoc.Tolerance)
+                            KernelPolyIsland = createPLineFromVertArr(IslandVertArr, KernelConnDoc.Tolerance)
 
                             ' An island whose outward sign differs from the outline's has its
                             ' vertices reversed and is rebuilt. Outline and islands then share one
                             ' sign convention, so a single OffSetToOuterSign works for all of
                             ' them.
                             If OffSetToOuterSignBaseCalculated AndAlso
-                               Not OffSetToOuterSign = TORTERIOAcadConn.TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(KernelConnDoc.AcadDoc, KernelPolyIs, cTestOffsetDist) Then
-                                KernelPolyIs.Dispose()
-                                KernelPolyIs = Nothing
+                               Not OffSetToOuterSign = TORTERIOAcadConn.TORTERIOAcPLine.PolyOffset_getOffSetToOuterSign(KernelConnDoc.AcadDoc, KernelPolyIsland, cTestOffsetDist) Then
+                                KernelPolyIsland.Dispose()
+                                KernelPolyIsland = Nothing
                                 IslandVertArr.Reverse()
-                                KernelPolyIs = createPLineFromVertArr(IslandKernelGeomArr, KernelConnDoc.Tolerance)
-                                If Not KernelPolyIs Is Nothing Then KernelPolyIs.Dispose()
-                                KernelPolyIs = createPLineFromVertArr(IslandVertArr, KernelConnDoc.Tolerance)
+                                KernelPolyIsland = createPLineFromVertArr(IslandKernelGeomArr, KernelConnDoc.Tolerance)
+                                If Not KernelPolyIsland Is Nothing Then KernelPolyIsland.Dispose()
+                                KernelPolyIsland = createPLineFromVertArr(IslandVertArr, KernelConnDoc.Tolerance)
                             End If
 
-                            If Not KernelPolyIs Is Nothing Then
+                            If Not KernelPolyIsland Is Nothing Then
                                 ' Islands are split by neighbours the same way as the outline,
                                 ' passing their own vertex list.
-                                NewPolysCollInner = prepareBasePoly_splitPolybyNeighbour(KernelConnDoc, KernelGeomObj, KernelPolyIs, IslandVertArr, DrawFunc)
-                                If Not NewPolysCollInner.Contains(KernelPolyIs) Then KernelPolyIs.Dispose()
+                                NewPolysCollInner = prepareBasePoly_splitPolybyNeighbour(KernelConnDoc, KernelGeomObj, KernelPolyIsland, IslandVertArr, DrawFunc)
+                                If Not NewPolysCollInner.Contains(KernelPolyIsland) Then KernelPolyIsland.Dispose()
                                 For Each PolCurv As Teigha.DatabaseServices.Curve In NewPolysCollInner
                                     RetPolysIslands.Add(PolCurv)
                                 Next
@@ -509,7 +509,7 @@ Partial Public Class OOCDrawFunc
                     End If
                 End If
             Else
-                RetPolys.Add(KernelPolyY)
+                RetPolys.Add(KernelPoly)
             End If
 
 
