@@ -357,9 +357,9 @@ Partial Public Class OOCDrawFunc
         If Vertizes.TempStr IsNot Nothing AndAlso Vertizes.TempStr.Trim.Length > 0 Then
           Dim ExternalIDs() As String = Vertizes.TempStr.Split(";"c)
           For I As Integer = 0 To ExternalIDs.GetUpperBound(0)
-            Dim ExternaID As String = ExternalIDs(I)
-            If ExternaID.Trim.Length > 0 Then
-              ExternalIDList &= ";" & CLng("&h" & ExternaID.Trim).ToString
+            Dim ExternalID As String = ExternalIDs(I)
+            If ExternalID.Trim.Length > 0 Then
+              ExternalIDList &= ";" & CLng("&h" & ExternalID.Trim).ToString
             End If
           Next
         End If
@@ -395,12 +395,12 @@ Partial Public Class OOCDrawFunc
           End If
         Next
       Else
-        For Each Singiou As Teigha.DatabaseServices.Curve In SplittedPolys
+        For Each SplitCurve As Teigha.DatabaseServices.Curve In SplittedPolys
           ' EndParam 0 means a single vertex, which cannot be drawn, so it is disposed.
-          If Singiou.EndParam > 0 Then 'Sollte prüfung auf mehr als einen Punkt ersetzen...
-            RetColl.Add(Singiou)
+          If SplitCurve.EndParam > 0 Then 'Sollte prüfung auf mehr als einen Punkt ersetzen...
+            RetColl.Add(SplitCurve)
           Else
-            Singiou.Dispose() : Singiou = Nothing
+            SplitCurve.Dispose() : SplitCurve = Nothing
           End If
         Next
       End If
