@@ -79,7 +79,7 @@ Public Partial Class OOCDrawFunc
                     ' both names.
                     If SymbVertexStart_Valid Or SymbVertexEnd_Valid Then
                         ' Model space is opened for write once and reused for every insert.
-                        Dim BllModelSpace As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, BrxDATASERVICES.OpenMode.ForWrite)
+                        Dim ModelSpace As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, BrxDATASERVICES.OpenMode.ForWrite)
                         For Each BasePoly As Polyline In BasePolysTotal
                             'Get all current polyline vertexes
                             Dim PolyVertexes As New Point3dCollection
@@ -177,7 +177,7 @@ Public Partial Class OOCDrawFunc
                                                         TORTERIOAcadConn.TORTERIOAcTools.getPolarPoint(SymbolVertex, OOCDrawFuncPropsA.SymbVertexStart_DistFromStart * DispRepInfo.DrawScale / 1000, LineSegmentNext.Angle)
                                                 End If
                                                 Dim TmpBlIns As BlockReference
-                                                TmpBlIns = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA, BllModelSpace, SymbolVertex, SymbVertexStart_BlockScale, SymbolAngle, DispRepInfo.DrawScale, SymbVertexStart_BlockNameArr)
+                                                TmpBlIns = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA, ModelSpace, SymbolVertex, SymbVertexStart_BlockScale, SymbolAngle, DispRepInfo.DrawScale, SymbVertexStart_BlockNameArr)
                                                 OOCDrawObjectSingle_SetDefaultProperties(KernelConnDoc, TrAct, TmpBlIns, OOCDrawFuncPropsA, DispRepInfo, KernelGeomObj.Attributes, 0)
                                                 Dim ExplodedEntCol As New DBObjectCollection
                                                 ' When exploding, the parts of the block are
@@ -265,7 +265,7 @@ Public Partial Class OOCDrawFunc
                                                         TORTERIOAcadConn.TORTERIOAcTools.getPolarPoint(SymbolVertex, -1 * OOCDrawFuncPropsA.SymbVertexEnd_DistFromEnd * DispRepInfo.DrawScale / 1000, LineSegment.Angle)
                                                 End If
                                                 Dim TmpBlIns As BlockReference
-                                                TmpBlIns = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA, BllModelSpace, SymbolVertex, SymbVertexEnd_BlockScale, SymbolAngle, DispRepInfo.DrawScale, SymbVertexEnd_BlockNameArr)
+                                                TmpBlIns = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA, ModelSpace, SymbolVertex, SymbVertexEnd_BlockScale, SymbolAngle, DispRepInfo.DrawScale, SymbVertexEnd_BlockNameArr)
                                                 OOCDrawObjectSingle_SetDefaultProperties(KernelConnDoc, TrAct, TmpBlIns, OOCDrawFuncPropsA, DispRepInfo, KernelGeomObj.Attributes, 0)
                                                 Dim ExplodedEntCol As New DBObjectCollection
                                                 If OOCDrawFuncPropsA.EntExplode Then
@@ -329,7 +329,7 @@ Public Partial Class OOCDrawFunc
         If OOCDrawFuncPropsA.Width > 0 Then
             Dim BandOffset As Double = OffSetToOuterSign
             Dim BandOuter As Boolean = True
-            Dim BllModelSpace As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, BrxDATASERVICES.OpenMode.ForWrite)
+            Dim ModelSpace As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, KernelConnDoc.AcadDocDB, BrxDATASERVICES.OpenMode.ForWrite)
             ' The loop runs at most twice: first the outer boundaries with the given sign, then
             ' the islands.
             Do
@@ -343,7 +343,7 @@ Public Partial Class OOCDrawFunc
                 End If
                 If Not ThisBasePolys Is Nothing AndAlso ThisBasePolys.Count > 0 Then
                     Dim BandOffsetHatches As DBObjectCollection = Nothing
-                    If prepareOffsetBandHatches(KernelConnDoc, TrAct, BllModelSpace, ThisBasePolys, KernelGeomObj, OOCDrawFuncPropsA, DispRepInfo.DrawScale, BandOffset, BandOffsetHatches) Then
+                    If prepareOffsetBandHatches(KernelConnDoc, TrAct, ModelSpace, ThisBasePolys, KernelGeomObj, OOCDrawFuncPropsA, DispRepInfo.DrawScale, BandOffset, BandOffsetHatches) Then
                         If Not BandOffsetHatches Is Nothing AndAlso BandOffsetHatches.Count > 0 Then
                             For Each ThisBandOffsetHatch As Hatch In BandOffsetHatches
                                 OOCDrawObjectSingle_SetDefaultProperties(KernelConnDoc, TrAct, ThisBandOffsetHatch, OOCDrawFuncPropsA, DispRepInfo, KernelGeomObj.Attributes, 0)
@@ -351,7 +351,7 @@ Public Partial Class OOCDrawFunc
                                 ' and registered with the transaction only if the append produced
                                 ' a valid id without an error.
                                 Err.Clear()
-                                Dim DODwg As ObjectId = BllModelSpace.AppendEntity(ThisBandOffsetHatch)
+                                Dim DODwg As ObjectId = ModelSpace.AppendEntity(ThisBandOffsetHatch)
                                 If DODwg.IsValid AndAlso Err.Number = 0 Then
                                     TrAct.AddNewlyCreatedDBObject(ThisBandOffsetHatch, True)
                                     Dim ExplodedEntCol As New DBObjectCollection
