@@ -209,28 +209,28 @@ Partial Public Class OOCDrawFunc
 
                                         ' === If using the terrain and section-based heights
                                         ' then insert precalculated Z-Values of Dgm
-                                        Dim PolyStrecthPnts As Teigha.Geometry.Point3dCollection = New Teigha.Geometry.Point3dCollection
+                                        Dim PolyStretchPnts As Teigha.Geometry.Point3dCollection = New Teigha.Geometry.Point3dCollection
                                         If CreateExtrBodiesUsingDGM AndAlso OOCDrawFuncPropsA.ThreeDBaseHeightType = OOCConfig.OOCConfigData.OOCObjectDrawFuncPropA.Base3DHeightTypes.EDT_3DBase_HTEval_Abschnitte Then
                                             ' Per-point terrain Z is sampled along each offset
                                             ' polyline. The min and max come from the base
                                             ' polyline.
-                                            PolyStrecthPnts = OOCDrawObjectSingle_getDgmPntsAlongPolyline(KernelConnDoc, TrAct, CurPoly, DgmID)
+                                            PolyStretchPnts = OOCDrawObjectSingle_getDgmPntsAlongPolyline(KernelConnDoc, TrAct, CurPoly, DgmID)
                                         Else
                                             ' In every other case the polyline's own stretch
                                             ' points are used, and their Z only matters for the
                                             ' section-based type.
-                                            CurPoly.GetStretchPoints(PolyStrecthPnts)
+                                            CurPoly.GetStretchPoints(PolyStretchPnts)
                                         End If
 
-                                        If Not PolyStrecthPnts Is Nothing AndAlso PolyStrecthPnts.Count > 0 Then
+                                        If Not PolyStretchPnts Is Nothing AndAlso PolyStretchPnts.Count > 0 Then
 
                                             ' === Set Order of Points depending on Option, whether to return hte body at the inner- or outer-side
                                             If OffSetDblToOuterSign > 0 AndAlso BodiesSet = 0 Then
                                                 Dim PolyPnts As New Teigha.Geometry.Point3dCollection
-                                                For idx As Integer = PolyStrecthPnts.Count - 1 To 0 Step -1
-                                                    PolyPnts.Add(PolyStrecthPnts.Item(idx))
+                                                For idx As Integer = PolyStretchPnts.Count - 1 To 0 Step -1
+                                                    PolyPnts.Add(PolyStretchPnts.Item(idx))
                                                 Next
-                                                PolyStrecthPnts = PolyPnts
+                                                PolyStretchPnts = PolyPnts
                                                 ' === Important: Rueckwaertsrichtung nur fuer BaseBodyPolyFace beibehalten ==> NICHT fuer OffsetPolyFaceMesh!
                                             ElseIf OffSetDblToOuterSign < 0 AndAlso BodiesSet = 0 Then
 
@@ -238,10 +238,10 @@ Partial Public Class OOCDrawFunc
 
                                             ElseIf OffSetDblToOuterSign < 0 AndAlso BodiesSet = 1 Then
                                                 Dim PolyPnts As New Teigha.Geometry.Point3dCollection
-                                                For idx As Integer = PolyStrecthPnts.Count - 1 To 0 Step -1
-                                                    PolyPnts.Add(PolyStrecthPnts.Item(idx))
+                                                For idx As Integer = PolyStretchPnts.Count - 1 To 0 Step -1
+                                                    PolyPnts.Add(PolyStretchPnts.Item(idx))
                                                 Next
-                                                PolyStrecthPnts = PolyPnts
+                                                PolyStretchPnts = PolyPnts
                                             End If
 
                                             Dim CurPolyVert As Teigha.DatabaseServices.PolyFaceMeshVertex = Nothing
@@ -272,8 +272,8 @@ Partial Public Class OOCDrawFunc
                                             ' For section-based heights, bottom and top follow the
                                             ' Z of each point. For Min, Mid, Max and Abs they stay
                                             ' fixed for the whole body.
-                                            For StretchPntsIdx As Integer = 0 To PolyStrecthPnts.Count - 1
-                                                CurPoint3d = PolyStrecthPnts.Item(StretchPntsIdx)
+                                            For StretchPntsIdx As Integer = 0 To PolyStretchPnts.Count - 1
+                                                CurPoint3d = PolyStretchPnts.Item(StretchPntsIdx)
                                                 ' === Z-Values if not fix
                                                 If OOCDrawFuncPropsA.ThreeDBaseHeightType = OOCConfig.OOCConfigData.OOCObjectDrawFuncPropA.Base3DHeightTypes.EDT_3DBase_HTEval_Abschnitte Then
                                                     CurBaseBodyBottomZElev = CurPoint3d.Z + PropExtrBottomAddValue
@@ -338,7 +338,7 @@ Partial Public Class OOCDrawFunc
                                             Next
 
                                             ' ===< PolyFaceMesh-Surface Innerbody
-                                            For CountStretchPnt As Integer = 0 To PolyStrecthPnts.Count - 2
+                                            For CountStretchPnt As Integer = 0 To PolyStretchPnts.Count - 2
                                                 ' Vertices are stored in pairs, so with 1-based
                                                 ' indexes point i has its bottom at 2i+1 and its top
                                                 ' at 2i+2. Each face joins pair i to pair i+1 as
@@ -356,8 +356,8 @@ Partial Public Class OOCDrawFunc
                                             If CurPoly.Closed Then
                                                 ' === Close Loop for the PolyFaceMesh
                                                 CurPolyFaceRecord = New Teigha.DatabaseServices.FaceRecord(
-                                                    ((PolyStrecthPnts.Count - 1) * 2) + 1,
-                                                    ((PolyStrecthPnts.Count - 1) * 2) + 2,
+                                                    ((PolyStretchPnts.Count - 1) * 2) + 1,
+                                                    ((PolyStretchPnts.Count - 1) * 2) + 2,
                                                     2,
                                                     1)
                                                 BaseBodyPolyFaceInner.AppendFaceRecord(CurPolyFaceRecord)
