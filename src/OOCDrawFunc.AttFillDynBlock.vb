@@ -138,7 +138,6 @@ Partial Public Class OOCDrawFunc
                                             Dim strTemp As String = attTextStrArr(i)
                                             Dim charIdx As Integer = 0
                                             While charIdx < strTemp.Length
-                                                Dim c As Char = strTemp(charIdx)
 
                                                 AttVertCount += 1
 

@@ -115,8 +115,7 @@ Partial Public Class OOCDrawFunc
                             TmpThreeDBaseHeightAddValueStr = Mid(TmpThreeDBaseHeightAddValueStr, TmpThreeDBaseHeightAddValueStr.IndexOf(":"c) + 2).Trim()
                         End If
 
-                        Dim strErgebnis_Koord As String = KernelConnDoc.Kernel_FormulaEval(TmpThreeDBaseHeightAddValueStr, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing).Trim()
-                        Dim FormulaResultkoord As String = strErgebnis_Koord.Trim()
+                        Dim FormulaResultkoord As String = KernelConnDoc.Kernel_FormulaEval(TmpThreeDBaseHeightAddValueStr, KernelGeomObj.Attributes, Nothing, DispRepInfo.DrawScale, Nothing).Trim()
                         If FormulaResultkoord.Length > 0 Then
                             ' A comma is turned into a dot so that "1,5" reads as 1.5. Val
                             ' stops at the first character it cannot read, and text with no
@@ -165,8 +164,8 @@ Partial Public Class OOCDrawFunc
                             ' one, which then serves as the template for the background block
                             ' and the leader.
                             tmp = GisGeomInfo.Clone
-                            CType(tmp, OOCGeomInfo).AcadEnt = CType(ent, Entity)
-                            CType(tmp, OOCGeomInfo).OOCDispRepID = CInt(DispRepInfo.ID)
+                            tmp.AcadEnt = CType(ent, Entity)
+                            tmp.OOCDispRepID = CInt(DispRepInfo.ID)
                             tmp.OOCGisDispType = OOCGeomInfo.OOCGisDispTypes.DISP_Geom
                             tmp.DispRepDrawOrderFinal = OOCDrawFuncPropsA.DrawOrderFinal
 
@@ -312,7 +311,7 @@ Partial Public Class OOCDrawFunc
                         End If
 
                         Dim tmp As OOCGeomInfo = GisGeomInfo.Clone
-                        CType(tmp, OOCGeomInfo).AcadEnt = OffsetPoly
+                        tmp.AcadEnt = OffsetPoly
                         tmp.OOCGisDispType = OOCGeomInfo.OOCGisDispTypes.DISP_Geom
                         tmp.DispRepDrawOrderFinal = OOCDrawFuncPropsA.DrawOrderFinal
                         ' Base handles are set only when a string is passed. Otherwise the

@@ -321,30 +321,30 @@ Partial Public Class OOCDrawFunc
 
                                                 'rescale BlockScaleX according to distance to next block in OffsetPoly
 
-                                                If OOCDrawFuncPropsA.FollowLineDistType = 2 AndAlso CType(DashArr, System.Collections.ArrayList).Count = 1 AndAlso is3D = False Then
+                                                If OOCDrawFuncPropsA.FollowLineDistType = 2 AndAlso DashArr.Count = 1 AndAlso is3D = False Then
                                                     'only true for type 2, because Type1 gets recalculated
                                                     If tmpCount1 < tmpArrPoints.Count - 1 AndAlso tmpOOCPoint.Rotation = CType(tmpArrPoints.Item(tmpCount1 + 1), OOCKernel.OOCGeom.OOCGeomBaseXYZR).Rotation Then
                                                         Dim tmpNextPoint As OOCKernel.OOCGeom.OOCGeomBaseXYZR = CType(tmpArrPoints.Item(tmpCount1 + 1), OOCKernel.OOCGeom.OOCGeomBaseXYZR)
                                                         Dim tmpDistToNextPoint As Double = tmpDbPoint.DistanceTo(New Point3d(tmpNextPoint.X, tmpNextPoint.Y, tmpNextPoint.Z))
                                                         If tmpAlignmentDir = "X" Then
-                                                            BlockArrScale = New Scale3d(BlockArrScale.X * tmpDistToNextPoint / Val(CType(DashArr, System.Collections.ArrayList).Item(0)), _
+                                                            BlockArrScale = New Scale3d(BlockArrScale.X * tmpDistToNextPoint / Val(DashArr.Item(0)), _
                                                                     BlockArrScale.Y, _
                                                                     BlockArrScale.Z)
                                                         Else
                                                             BlockArrScale = New Scale3d(BlockArrScale.X, _
-                                                                                        BlockArrScale.Y * tmpDistToNextPoint / Val(CType(DashArr, System.Collections.ArrayList).Item(0)), _
+                                                                                        BlockArrScale.Y * tmpDistToNextPoint / Val(DashArr.Item(0)), _
                                                                                         BlockArrScale.Z)
                                                         End If
                                                     ElseIf tmpCount1 > 0 AndAlso tmpOOCPoint.Rotation = CType(tmpArrPoints.Item(tmpCount1 - 1), OOCKernel.OOCGeom.OOCGeomBaseXYZR).Rotation Then
                                                         Dim tmpNextPoint As OOCKernel.OOCGeom.OOCGeomBaseXYZR = CType(tmpArrPoints.Item(tmpCount1 - 1), OOCKernel.OOCGeom.OOCGeomBaseXYZR)
                                                         Dim tmpDistToNextPoint As Double = tmpDbPoint.DistanceTo(New Point3d(tmpNextPoint.X, tmpNextPoint.Y, tmpNextPoint.Z))
                                                         If tmpAlignmentDir = "X" Then
-                                                            BlockArrScale = New Scale3d(BlockArrScale.X * tmpDistToNextPoint / Val(CType(DashArr, System.Collections.ArrayList).Item(0)), _
+                                                            BlockArrScale = New Scale3d(BlockArrScale.X * tmpDistToNextPoint / Val(DashArr.Item(0)), _
                                                                     BlockArrScale.Y, _
                                                                     BlockArrScale.Z)
                                                         Else
                                                             BlockArrScale = New Scale3d(BlockArrScale.X, _
-                                                                                        BlockArrScale.Y * tmpDistToNextPoint / Val(CType(DashArr, System.Collections.ArrayList).Item(0)), _
+                                                                                        BlockArrScale.Y * tmpDistToNextPoint / Val(DashArr.Item(0)), _
                                                                                         BlockArrScale.Z)
                                                         End If
                                                     Else
@@ -356,12 +356,12 @@ Partial Public Class OOCDrawFunc
                                                                 Dim tmpDistToNextPoint As Double = Math.Sqrt((tmpPoint2.X - tmpPoint.X) ^ 2 + (tmpPoint2.Y - tmpPoint.Y) ^ 2)
                                                                 If tmpDistToNextPoint > (OOCDrawFuncPropsA.FollowLineDistType2MIN * GeneralScale * DispRepInfo.DrawScale / 1000.0#) Then
                                                                     If tmpAlignmentDir = "X" Then
-                                                                        BlockArrScale = New Scale3d(BlockArrScale.X * tmpDistToNextPoint / Val(CType(DashArr, System.Collections.ArrayList).Item(0)), _
+                                                                        BlockArrScale = New Scale3d(BlockArrScale.X * tmpDistToNextPoint / Val(DashArr.Item(0)), _
                                                                                                 BlockArrScale.Y, _
                                                                                                 BlockArrScale.Z)
                                                                     Else
                                                                         BlockArrScale = New Scale3d(BlockArrScale.X, _
-                                                                                                    BlockArrScale.Y * tmpDistToNextPoint / Val(CType(DashArr, System.Collections.ArrayList).Item(0)), _
+                                                                                                    BlockArrScale.Y * tmpDistToNextPoint / Val(DashArr.Item(0)), _
                                                                                                     BlockArrScale.Z)
                                                                     End If
                                                                 Else
@@ -494,8 +494,8 @@ Partial Public Class OOCDrawFunc
                                                     DrawnObject = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA, AcadDocSpace_BlRef, tmpDbPoint, BlockArrScale, tmpRotationOfPos, DispRepInfo.DrawScale, Nothing)
 
                                                     'handle Variables
-                                                    If OOCDrawFuncPropsA.AttFill.Length > 0 AndAlso ((Not CType(DrawnObject, BlockReference).AttributeCollection Is Nothing AndAlso CType(DrawnObject, BlockReference).AttributeCollection.Count > 0) OrElse OOCDrawFuncPropsA.AttFill.ToUpper.Contains("HYPERLINK")) Then
-                                                        OOCDrawObjectSingle_AttFill(KernelConnDoc, TrAct, DrawnObject, CType(DrawnObject, BlockReference).AttributeCollection, KernelGeomObj, OOCDrawFuncPropsA, Nothing, DispRepInfo.DrawScale, Nothing)
+                                                    If OOCDrawFuncPropsA.AttFill.Length > 0 AndAlso ((Not DrawnObject.AttributeCollection Is Nothing AndAlso DrawnObject.AttributeCollection.Count > 0) OrElse OOCDrawFuncPropsA.AttFill.ToUpper.Contains("HYPERLINK")) Then
+                                                        OOCDrawObjectSingle_AttFill(KernelConnDoc, TrAct, DrawnObject, DrawnObject.AttributeCollection, KernelGeomObj, OOCDrawFuncPropsA, Nothing, DispRepInfo.DrawScale, Nothing)
                                                     End If
                                                     ' doAttMove runs after the attributes are filled.
                                                     doAttMove(TrAct, DrawnObject, GisGeomInfo)
