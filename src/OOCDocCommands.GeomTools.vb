@@ -255,7 +255,7 @@ Partial Public Class OOCDocCommands
 
                         ' Case-insensitive prefix match on the block name.
                         If Blockname.ToUpper Like "OOCReportSumLine*".ToUpper Then
-                            Dim AreaBalnz As Double = 0
+                            Dim AreaBalance As Double = 0
                             Dim AttColl As AttributeCollection = CType(Ent, BlockReference).AttributeCollection
                             Dim OOCObjIds As String = ""
                             Dim OOCObjFilter As String = ""
@@ -271,7 +271,7 @@ Partial Public Class OOCDocCommands
                             Next
 
                             If OOCObjIds.Length > 0 Then
-                                AreaBalnz = 0
+                                AreaBalance = 0
                                 ' Each ';'-separated entry is an object name, optionally
                                 ' followed by a parenthesised filter. For example, "12(a=1)"
                                 ' gives name "12" and filter "(a=1)".
@@ -296,7 +296,7 @@ Partial Public Class OOCDocCommands
                                     If CInt(Val(OOCObjName)) > 0 Then
                                         If OOCConfigData.OOCObjectColl.Contains(OOCObjName) Then
                                             Dim OOCObj As OOCConfig.OOCConfigData.OOCObject = CType(OOCConfigData.OOCObjectColl(OOCObjName), OOCConfig.OOCConfigData.OOCObject)
-                                            AreaBalnz += KernelConnDoc.OOCKernel.GetAreaBalance(New OOCKernel.OOCKernelMessage, OOCObj.OOCTheme.ID, OOCObj.ID, OOCObjFilter2)
+                                            AreaBalance += KernelConnDoc.OOCKernel.GetAreaBalance(New OOCKernel.OOCKernelMessage, OOCObj.OOCTheme.ID, OOCObj.ID, OOCObjFilter2)
                                         End If
                                     End If
                                 Next
@@ -315,7 +315,7 @@ Partial Public Class OOCDocCommands
                                     ' are first normalised to '.' and then replaced by the
                                     ' configured character. For example, 1234.5 becomes
                                     ' "1234.50" and, with DecChar ",", "1234,50".
-                                    Dim areaNr As String = Format(AreaBalnz * My.Settings.AreaBal_Factor, FormatPattern).Replace(","c, "."c).Replace(".", My.Settings.AreaBal_DecChar)
+                                    Dim areaNr As String = Format(AreaBalance * My.Settings.AreaBal_Factor, FormatPattern).Replace(","c, "."c).Replace(".", My.Settings.AreaBal_DecChar)
                                     CType(AttributeRef, DBText).TextString = My.Settings.AreaBal_Prefix & areaNr & My.Settings.AreaBal_Suffix
 
                                     Exit For
@@ -406,11 +406,11 @@ Partial Public Class OOCDocCommands
 
             Dim KernelConnDoc As OOCKernelConnDoc = OOC_UiMain.KernelConnApp.KernelConnDocActive
 
-            Dim FenaP As Point3dCollection = Nothing
+            Dim WindowCorners As Point3dCollection = Nothing
 
-            ' getWindow fills FenaP with the two picked corners, used below as FenaP(0) and
-            ' FenaP(1).
-            If getWindow(AcadDoc.Editor, vbCrLf & "Fenster für Annotation-Erzeugen zeigen: ", vbCrLf & "Fenster für Annotation-Erzeugen zeigen, Punkt2: ", FenaP) Then
+            ' getWindow fills WindowCorners with the two picked corners, used below as
+            ' WindowCorners(0) and WindowCorners(1).
+            If getWindow(AcadDoc.Editor, vbCrLf & "Fenster für Annotation-Erzeugen zeigen: ", vbCrLf & "Fenster für Annotation-Erzeugen zeigen, Punkt2: ", WindowCorners) Then
                 Dim OOCObjIDsNOT As String = ""
                 Dim NoObjIds = New TORTERIOArray
                 Dim PromptResult As PromptResult
@@ -457,7 +457,7 @@ Partial Public Class OOCDocCommands
                     ' annotations in this theme.
                     setKernelAnnotationVisibleStatus(KernelConnDoc, Theme, ActiveScales)
 
-                    Dim MissAnnos = KernelConnDoc.Kernel_GetMissingAnnotationsCoords(Theme.ID, FenaP(0), FenaP(1), NoObjIds)
+                    Dim MissAnnos = KernelConnDoc.Kernel_GetMissingAnnotationsCoords(Theme.ID, WindowCorners(0), WindowCorners(1), NoObjIds)
 
                     If MissAnnos IsNot Nothing AndAlso MissAnnos.Count > 0 Then
                         For Each MissAnnoCoord As OOCGeomBaseXYZR In MissAnnos
