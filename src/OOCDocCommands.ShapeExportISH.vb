@@ -312,7 +312,6 @@ Partial Public Class OOCDocCommands
 
                                     Dim ShapeFileName As String = ""
 
-                                    Dim pr As Boolean = True
                                     ShapeFileName = drawFunc.OOCDrawFuncPropsA.ShpExchange_ShapeFileName.ToUpper
                                     ' Removing ".SHP" lets a configured name with or without the
                                     ' extension match the dictionary key. For example, "roads.shp"
@@ -342,7 +341,7 @@ Partial Public Class OOCDocCommands
                                     If Not gisDs Is Nothing Then
 
                                         Dim polys As New List(Of TORTERIOGisGeom.GisGeomBase)
-                                        Dim gagAnno As New List(Of TORTERIOGisGeom.GisPoint)
+                                        Dim annoPoints As New List(Of TORTERIOGisGeom.GisPoint)
 
                                         If drawFunc.OOCDrawFuncPropsSubType.GetType.Equals(GetType(OOCConfig.OOCConfigData.OOCObjectExchangeFunc_ImportAnnotation)) Then
                                             Dim ooc_Annos As OOCKernel.TORTERIOArray
@@ -372,7 +371,7 @@ Partial Public Class OOCDocCommands
 
                                                         If annoScaleFilterPr Then
                                                             Dim oocAnnoVert As OOCKernel.OOCGeom.OOCGeomBaseXYZR = geomAnno.Vertizes.Item(0)
-                                                            gagAnno.Add(New GisPoint(oocAnnoVert.X, oocAnnoVert.Y, oocAnnoVert.Z))
+                                                            annoPoints.Add(New GisPoint(oocAnnoVert.X, oocAnnoVert.Y, oocAnnoVert.Z))
                                                         End If
 
                                                     Next
@@ -483,12 +482,11 @@ Partial Public Class OOCDocCommands
                                             Catch ex As Exception
                                                 MessageAdd2("Fehler bei Geometrieableitung (AcadHandle: &h" & Hex(OOC_Geom.ExternalID) & ")", ex, MsgTypes.All, False, Nothing)
                                                 polys = Nothing
-                                                gagAnno = Nothing
+                                                annoPoints = Nothing
                                             End Try
                                         End If
 
-                                        Dim prExport As Boolean = Not polys Is Nothing
-                                        If prExport Then
+                                        If Not polys Is Nothing Then
                                             result = True
 
                                             For Each gisGeom As TORTERIOGisGeom.GisGeomBase In polys
@@ -522,7 +520,7 @@ Partial Public Class OOCDocCommands
                                                 End If
                                             Next
 
-                                            For Each gisGeomAnno As GisPoint In gagAnno
+                                            For Each gisGeomAnno As GisPoint In annoPoints
 
                                             Next
 
