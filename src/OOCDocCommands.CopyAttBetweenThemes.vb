@@ -109,8 +109,8 @@ Partial Public Class OOCDocCommands
 
             If isOK Then
 
-                Dim errColl As New Collection
-                Dim tiefColl As New Collection
+                Dim fromAreaColl As New Collection
+                Dim toAreaColl As New Collection
                 Dim pGeomInfo As OOCGeomInfo
                 Dim pAObjectID As ObjectId
 
@@ -126,12 +126,13 @@ Partial Public Class OOCDocCommands
                                 pGeomInfo = OOCGeomInfo.getOOCGeomInfo(KernelConnDoc, pAObjectID, AcadTRA)
                                 If pGeomInfo IsNot Nothing AndAlso pGeomInfo.IsGisGeom Then
                                     ' The base theme is tested first. If the same theme is given
-                                    ' for both, every area lands in errColl, tiefColl stays empty,
-                                    ' and the command reports that no target objects were found.
+                                    ' for both, every area lands in fromAreaColl, toAreaColl stays
+                                    ' empty, and the command reports that no target objects were
+                                    ' found.
                                     If pGeomInfo.OOCThemeID = pFromTheme.ID Then
-                                        errColl.Add(pGeomInfo)
+                                        fromAreaColl.Add(pGeomInfo)
                                     ElseIf pGeomInfo.OOCThemeID = pToTheme.ID Then
-                                        tiefColl.Add(pGeomInfo)
+                                        toAreaColl.Add(pGeomInfo)
                                     End If
                                 End If
                             Catch ex As Exception
@@ -139,31 +140,29 @@ Partial Public Class OOCDocCommands
                         End If
                     Next
 
-                    If errColl.Count > 0 AndAlso tiefColl.Count > 0 Then
+                    If fromAreaColl.Count > 0 AndAlso toAreaColl.Count > 0 Then
 
                         Dim changedColl As New Collection
 
-                        Dim sourcePGI As OOCGeomInfo
-                        For Each sourcePGI In tiefColl
+                        Dim toGeomInfo As OOCGeomInfo
+                        For Each toGeomInfo In toAreaColl
                             ' Attribute keys are stored with the "TORTERIOKey_" prefix. Target
                             ' areas without the toKey attribute are left untouched.
-                            If sourcePGI.OOCAttributes.Contains("TORTERIOKey_" & toKey) Then
-                                Dim ary As TORTERIOArray = sourcePGI.KernelPointColl
-
+                            If toGeomInfo.OOCAttributes.Contains("TORTERIOKey_" & toKey) Then
                                 ' With fewer than three vertices there is no polygon to find an
                                 ' inside point for.
-                                If ary.Count > 2 Then
+                                If toGeomInfo.KernelPointColl.Count > 2 Then
 
-                                    Dim pOOCGeomBaseXYZR As OOCGeomBaseXYZR = KernelConnDoc.OOCKernel.GetPointInPolygon(sourcePGI.KernelPointColl)
-                                    Dim isSts As TORTERIOArray = KernelConnDoc.OOCKernel.GetElementsByPoint(pFromTheme.ID, pOOCGeomBaseXYZR)
+                                    Dim pOOCGeomBaseXYZR As OOCGeomBaseXYZR = KernelConnDoc.OOCKernel.GetPointInPolygon(toGeomInfo.KernelPointColl)
+                                    Dim hitAreas As TORTERIOArray = KernelConnDoc.OOCKernel.GetElementsByPoint(pFromTheme.ID, pOOCGeomBaseXYZR)
 
                                     ' No hit or several overlapping base areas leave the target
                                     ' value unchanged. Ambiguous cases are not resolved here.
-                                    If isSts IsNot Nothing AndAlso isSts.Count = 1 Then
-                                        Dim pOOCGeomPoly As OOCGeomPoly = isSts.Item(0)
+                                    If hitAreas IsNot Nothing AndAlso hitAreas.Count = 1 Then
+                                        Dim pOOCGeomPoly As OOCGeomPoly = hitAreas.Item(0)
                                         If pOOCGeomPoly.Attributes.Contains("TORTERIOKey_" & fromKey) Then
-                                            CType(sourcePGI.OOCAttributes("TORTERIOKey_" & toKey), TORTERIOAttribute).Value = CType(pOOCGeomPoly.Attributes("TORTERIOKey_" & fromKey), TORTERIOAttribute).Value
-                                            changedColl.Add(sourcePGI)
+                                            CType(toGeomInfo.OOCAttributes("TORTERIOKey_" & toKey), TORTERIOAttribute).Value = CType(pOOCGeomPoly.Attributes("TORTERIOKey_" & fromKey), TORTERIOAttribute).Value
+                                            changedColl.Add(toGeomInfo)
                                         End If
                                     End If
 
@@ -181,9 +180,9 @@ Partial Public Class OOCDocCommands
                         End If
 
                     Else
-                        If errColl.Count = 0 Then
+                        If fromAreaColl.Count = 0 Then
                             TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine OOC-Objekte in Basisthema gefunden", True, False)
-                        ElseIf tiefColl.Count = 0 Then
+                        ElseIf toAreaColl.Count = 0 Then
                             TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage("Keine OOC-Objekte in Zielthema gefunden", True, False)
                         End If
                     End If
@@ -290,16 +289,16 @@ Partial Public Class OOCDocCommands
                                         ' several base areas, or an area of the default object
                                         ' type.
                                         Dim NewStringValue As String = ""        'lösche Wert
-                                        Dim isSts As TORTERIOArray = KernelConnDoc.OOCKernel.GetElementsByPoint(pFromTheme.ID, pOOCGeomBaseXYZR)
-                                        If isSts IsNot Nothing AndAlso isSts.Count = 1 Then
-                                            Dim pOOCGeomPoly As OOCGeomPoly = isSts.Item(0)
+                                        Dim hitAreas As TORTERIOArray = KernelConnDoc.OOCKernel.GetElementsByPoint(pFromTheme.ID, pOOCGeomBaseXYZR)
+                                        If hitAreas IsNot Nothing AndAlso hitAreas.Count = 1 Then
+                                            Dim pOOCGeomPoly As OOCGeomPoly = hitAreas.Item(0)
                                             ' A non-numeric or missing OOCObjectID throws here.
                                             ' The catch below then skips this target area.
                                             If CInt(CType(pOOCGeomPoly.Attributes("TORTERIOKey_OOCObjectID"), TORTERIOAttribute).Value) <> fromObjVID Then
                                                 NewStringValue = NewValue
                                             End If
                                         Else
-                                            If isSts IsNot Nothing AndAlso isSts.Count > 1 Then
+                                            If hitAreas IsNot Nothing AndAlso hitAreas.Count > 1 Then
                                                 TORTERIOMessaging.MessageAdd2("Mehrere Objekte in SourceTheme bei Punkt " & Format(pOOCGeomBaseXYZR.X, "0.00") & "/" & Format(pOOCGeomBaseXYZR.Y, "0.00"))
                                             End If
                                         End If
@@ -349,20 +348,20 @@ Partial Public Class OOCDocCommands
     ''' exception. For example, "12" finds theme key "12", but "12 " does not.
     ''' </summary>
     Private Shared Function getThemeFromInput(ByRef AcadDoc As Document, ByRef KernelConnDoc As OOCAcad.OOCKernelConnDoc, ByVal MsgTxt As String) As OOCConfig.OOCConfigData.OOCTheme
-        Dim pFromTheme As OOCConfig.OOCConfigData.OOCTheme = Nothing
+        Dim foundTheme As OOCConfig.OOCConfigData.OOCTheme = Nothing
         Try
             Dim pRes As PromptResult = AcadDoc.Editor.GetString(MsgTxt)
             If pRes.Status = PromptStatus.OK AndAlso Val(pRes.StringResult) > 0 _
                     AndAlso KernelConnDoc.pOOCConfigData.OOCThemeColl.Contains(pRes.StringResult) Then
-                Dim ootheme As OOCConfig.OOCConfigData.OOCTheme = CType(KernelConnDoc.pOOCConfigData.OOCThemeColl.Item(pRes.StringResult), OOCConfig.OOCConfigData.OOCTheme)
-                If ootheme IsNot Nothing Then
-                    pFromTheme = ootheme
+                Dim theme As OOCConfig.OOCConfigData.OOCTheme = CType(KernelConnDoc.pOOCConfigData.OOCThemeColl.Item(pRes.StringResult), OOCConfig.OOCConfigData.OOCTheme)
+                If theme IsNot Nothing Then
+                    foundTheme = theme
                 End If
             End If
         Catch ex As Exception
 
         End Try
-        Return pFromTheme
+        Return foundTheme
     End Function
 
 End Class
