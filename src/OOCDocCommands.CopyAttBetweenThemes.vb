@@ -234,10 +234,8 @@ Partial Public Class OOCDocCommands
             Dim pFromTheme As OOCConfig.OOCConfigData.OOCTheme = Nothing
             Dim fromObjVID As Integer = -1
             Dim pToTheme As OOCConfig.OOCConfigData.OOCTheme = Nothing
-            ' Despite the name, this is the attribute written on the target areas, not read from
-            ' the base theme.
-            Dim fromKey As String = "NutzungsUeberschreibung"
-            Dim toKey As String = ""
+            ' The attribute written on the target areas.
+            Dim toKey As String = "NutzungsUeberschreibung"
             Dim NewValue As String = "Ja"
 
 
@@ -305,8 +303,8 @@ Partial Public Class OOCDocCommands
                                         ' Only areas whose value actually changes are collected,
                                         ' so unchanged areas are not saved again. A target area
                                         ' lacking the attribute throws and is skipped.
-                                        If CType(pGeomInfo.OOCAttributes("TORTERIOKey_" & fromKey), TORTERIOAttribute).Value.ToString <> NewStringValue Then
-                                            CType(pGeomInfo.OOCAttributes("TORTERIOKey_" & fromKey), TORTERIOAttribute).Value = NewStringValue
+                                        If CType(pGeomInfo.OOCAttributes("TORTERIOKey_" & toKey), TORTERIOAttribute).Value.ToString <> NewStringValue Then
+                                            CType(pGeomInfo.OOCAttributes("TORTERIOKey_" & toKey), TORTERIOAttribute).Value = NewStringValue
                                             changedColl.Add(pGeomInfo)
                                         End If
                                     Else
