@@ -105,8 +105,8 @@ Partial Public Class OOCDocCommands
             DT.Columns.Contains("EntIsIsLand") AndAlso Not IsDBNull(Ent("EntIsIsLand")) AndAlso CBool(Ent("EntIsIsland")) AndAlso
             ConfigData.OOCObjectColl.Contains(Ent("OOCObjectID").ToString) Then
               Dim ConfigObject As OOCConfigData.OOCObject = ConfigData.OOCObjectColl(Ent("OOCObjectID").ToString)
-              Dim KodObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, CStr(Ent("EntHandle")))
-              Dim EntFromDB As Entity = DocTrans.GetObject(KodObjectID, OpenMode.ForWrite)
+              Dim EntObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, CStr(Ent("EntHandle")))
+              Dim EntFromDB As Entity = DocTrans.GetObject(EntObjectID, OpenMode.ForWrite)
               'Die OoC-Zuweisung ist hier immer der Theme-InselDefaultObject
               If Not ConfigObject.OOCTheme.DefaultObject Is Nothing Then
                 GeomInsOoCThemeID.Add(ConfigObject.OOCTheme.ID)
@@ -150,8 +150,8 @@ Partial Public Class OOCDocCommands
                   'Export-DisplayFunc zum OOCObject in Record ermitteln
                   Dim csOOCDispFunc As OOCConfigData.OOCObjectDrawFuncPropA = CType(ConfigObject.OOCDrawFuncColl(False).Item(Ent("OOCDrawFuncID").ToString), OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
                   'Typ von Exportfunc abfragen
-                  Dim KodObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, Ent("EntHandle").ToString)
-                  Dim EntFromDB As Entity = DocTrans.GetObject(KodObjectID, OpenMode.ForWrite)
+                  Dim EntObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, Ent("EntHandle").ToString)
+                  Dim EntFromDB As Entity = DocTrans.GetObject(EntObjectID, OpenMode.ForWrite)
                   If Not EntFromDB Is Nothing Then
                     ' The subtype's type name is compared as a string with the full names of the
                     ' two import classes. Any other subtype matches no case, so the entity stays
