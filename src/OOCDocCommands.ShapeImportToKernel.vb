@@ -220,7 +220,7 @@ Partial Public Class OOCDocCommands
                           ' This is the first point of the point list appended a few lines above
                           ' for this entity. The rotation formula is applied to it, while the X/Y
                           ' offsets go into geomIns.
-                          Dim geomInsMP As OOCGeomBaseXYZR = CType(CType(CType(GeomInsPoints, ArrayList)(CType(GeomInsPoints, ArrayList).Count - 1), TORTERIOArray), ArrayList)(0) 'Massenpunkt
+                          Dim geomInsMP As OOCGeomBaseXYZR = CType(GeomInsPoints(GeomInsPoints.Count - 1), TORTERIOArray)(0) 'Massenpunkt
                           If Not csOOCDispFunc.ShpIn_RotationEval Is Nothing AndAlso csOOCDispFunc.ShpIn_RotationEval.Length > 0 Then
                             Dim ValueFromFormulaTmp As String = ExChangeMain.FormulaReplaceVariables(Ent, csOOCDispFunc.ShpIn_RotationEval)
                             ' The substituted formula is wrapped in parentheses so that it is
@@ -347,9 +347,9 @@ Partial Public Class OOCDocCommands
           DocTrans = Nothing
         End If
 
-        If CType(GeomInsEntHandle, ArrayList).Count > 0 Then
+        If GeomInsEntHandle.Count > 0 Then
           'Änderungen an den Kernel übergeben
-          AcSendMessage(vbCr & CType(GeomInsEntHandle, ArrayList).Count.ToString & " Elemente werden an OoC-Kernel übergeben", True, False, True)
+          AcSendMessage(vbCr & GeomInsEntHandle.Count.ToString & " Elemente werden an OoC-Kernel übergeben", True, False, True)
           '---------------------------------------------------------------
           Dim DoChangeKODObjects As Integer
           ' The returned count is only echoed to the command line.
@@ -381,9 +381,9 @@ Partial Public Class OOCDocCommands
           End If
         End If
 
-        If CType(AnnoInsEntHandle, ArrayList).Count > 0 Then
+        If AnnoInsEntHandle.Count > 0 Then
           'Änderungen an den Kernel übergeben
-          AcSendMessage(vbCr & CType(AnnoInsEntHandle, ArrayList).Count.ToString & " Annotations werden an OoC-Kernel übergeben", True, False, True)
+          AcSendMessage(vbCr & AnnoInsEntHandle.Count.ToString & " Annotations werden an OoC-Kernel übergeben", True, False, True)
           '---------------------------------------------------------------
           Dim DoChangeKODObjects As Integer
           DoChangeKODObjects = KernelConnDoc.Kernel_GeomAnnotationAdd(AnnoInsOoCThemeID, AnnoInsEntHandle, AnnoInsPosition, True, AnnoInsDispAbs, Nothing, Nothing)
