@@ -68,7 +68,7 @@ Partial Public Class OOCDocCommands
                 If pFromTheme Is Nothing Then
                     TORTERIOMessaging.MessageAdd2("Kein Thema mit dieser ID vorhanden")
                     isOK = False
-                ElseIf pFromTheme.DefThemeTypeVID <> 3 Then
+                ElseIf pFromTheme.DefThemeTypeVID <> TORTERIOTypeDescVIDBase.DefThemeType.Polygon Then
                     TORTERIOMessaging.MessageAdd2("Thema ist kein Flächenthema")
                     isOK = False
                 End If
@@ -91,7 +91,7 @@ Partial Public Class OOCDocCommands
                 If pToTheme Is Nothing Then
                     TORTERIOMessaging.MessageAdd2("Kein Thema mit dieser ID vorhanden")
                     isOK = False
-                ElseIf pToTheme.DefThemeTypeVID <> 3 Then
+                ElseIf pToTheme.DefThemeTypeVID <> TORTERIOTypeDescVIDBase.DefThemeType.Polygon Then
                     TORTERIOMessaging.MessageAdd2("Thema ist kein Flächenthema")
                     isOK = False
                 End If
@@ -246,7 +246,7 @@ Partial Public Class OOCDocCommands
                 If pFromTheme Is Nothing Then
                     TORTERIOMessaging.MessageAdd2("Kein Thema mit dieser ID vorhanden")
                     isOK = False
-                ElseIf pFromTheme.DefThemeTypeVID <> 3 Then
+                ElseIf pFromTheme.DefThemeTypeVID <> TORTERIOTypeDescVIDBase.DefThemeType.Polygon Then
                     TORTERIOMessaging.MessageAdd2("Thema ist kein Flächenthema")
                     isOK = False
                 ElseIf pFromTheme.DefaultObjectVID <= 0 Then
@@ -262,7 +262,7 @@ Partial Public Class OOCDocCommands
                 If pToTheme Is Nothing Then
                     TORTERIOMessaging.MessageAdd2("Kein Thema mit dieser ID vorhanden")
                     isOK = False
-                ElseIf pToTheme.DefThemeTypeVID <> 3 Then
+                ElseIf pToTheme.DefThemeTypeVID <> TORTERIOTypeDescVIDBase.DefThemeType.Polygon Then
                     TORTERIOMessaging.MessageAdd2("Thema ist kein Flächenthema")
                     isOK = False
                 End If

@@ -37,7 +37,7 @@ Partial Public Class OOCDocCommands
                         Dim pOOCGeomInfo As OOCAcad.OOCGeomInfo = OOCAcad.OOCGeomInfo.getOOCGeomInfo(KernelConnDoc:=thisOOCKernelConnDOC, ObjID:=pLinzugLine.ObjectId, TrAct:=trans)
                         If Not pOOCGeomInfo Is Nothing Then
                             If pOOCGeomInfo.IsGisGeom Then
-                                If pOOCGeomInfo.OOCThemeGeomType = 2 Then
+                                If pOOCGeomInfo.OOCThemeGeomType = OOCAcad.OOCGeomInfo.OOCGisObjectTypes.GIS_Line Then
 
                                     ' Disposing without Commit rolls back this transaction,
                                     ' including the ForWrite open, so the split runs with no
@@ -122,7 +122,7 @@ Partial Public Class OOCDocCommands
                             ' Unlike the split command, display geometry is accepted here as well
                             ' as GIS geometry.
                             If pOOCGeomInfo.IsGisGeom OrElse pOOCGeomInfo.IsDispGeom Then
-                                If pOOCGeomInfo.OOCThemeGeomType = 2 Then
+                                If pOOCGeomInfo.OOCThemeGeomType = OOCAcad.OOCGeomInfo.OOCGisObjectTypes.GIS_Line Then
 
                                     ' As in the split command, the transaction is rolled back and
                                     ' cleared before the kernel call, so the kernel works on the

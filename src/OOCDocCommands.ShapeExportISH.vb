@@ -390,7 +390,7 @@ Partial Public Class OOCDocCommands
                                                 Select Case OOC_Thema.Type
                                                     ' Theme types 1, 2 and 3 are points, curves and
                                                     ' surfaces. Any other type adds no geometry.
-                                                    Case 1 'Points
+                                                    Case OOCKernel.cOOCTheme.OOCThemeType.Node 'Points
                                                         Try
                                                             t = AcadDoc.TransactionManager.StartTransaction
                                                             Dim dbPointScaleFilterPr As Boolean = True
@@ -425,7 +425,7 @@ Partial Public Class OOCDocCommands
                                                             End If
                                                         End Try
 
-                                                    Case 2 'Curves
+                                                    Case OOCKernel.cOOCTheme.OOCThemeType.Line 'Curves
                                                         Dim polyClosed As Teigha.DatabaseServices.Polyline = OOCDrawFunc.createPLineFromVertArr(OOC_Geom.Vertizes, KernelConnDoc.Tolerance)
                                                         ' A shapefile line has no closed flag, so a closed
                                                         ' polyline is reopened and its first point is
@@ -437,7 +437,7 @@ Partial Public Class OOCDocCommands
                                                         End If
                                                         polys.Add(New GisPolyline(CType(polyClosed, Teigha.DatabaseServices.Curve)))
 
-                                                    Case 3 'Surfaces
+                                                    Case OOCKernel.cOOCTheme.OOCThemeType.Polygon 'Surfaces
                                                         Dim polyClosed As Teigha.DatabaseServices.Polyline = Nothing
                                                         Dim surfaceColl As New Teigha.DatabaseServices.DBObjectCollection
                                                         Dim Holes As New Teigha.DatabaseServices.DBObjectCollection

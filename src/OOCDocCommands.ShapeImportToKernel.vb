@@ -216,7 +216,7 @@ Partial Public Class OOCDocCommands
                         'Anzeigeinfo - CSDispRecord - Geometrieinfo abhandeln
                         Dim geomIns As New OOCGeomBaseXYZR(0, 0, 0)
                         'Bei Flächen die Rotation aus dem Massenpunkt übernehmen
-                        If ConfigObject.OOCTheme.DefThemeTypeVID = 1 Then
+                        If ConfigObject.OOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Point Then
                           ' This is the first point of the point list appended a few lines above
                           ' for this entity. The rotation formula is applied to it, while the X/Y
                           ' offsets go into geomIns.
