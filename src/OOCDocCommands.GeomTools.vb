@@ -27,8 +27,6 @@ Partial Public Class OOCDocCommands
     ''' accumulated offset in the geometry info, so it can be applied again later.
     ''' </summary>
     Public Shared Sub AttMove()
-        Const functionName As String = "AttMove"
-
         Dim AcadDoc As Document = OOCDocCommands.AcadDoc
         Dim tmpAcadEventsActive As Boolean
 
@@ -167,8 +165,6 @@ Partial Public Class OOCDocCommands
 #Region "OOC-Geometry: Highlight"
 
     Public Shared Sub OOCGeom_Highlight()
-        Const functionName As String = "OOCGeom_Highlight"
-
         Try
             Dim KernelConnDoc As OOCKernelConnDoc = OOC_UiMain.KernelConnApp.KernelConnDocActive
 
@@ -203,8 +199,6 @@ Partial Public Class OOCDocCommands
 #Region "Interior: OOC-Geometry: Dissolve"
 
     Public Shared Sub OOCGeom_Dissolve()
-        Const functionName As String = "OOCGeom_Dissolve"
-
         Try
             Dim KernelConnDoc As OOCKernelConnDoc = OOC_UiMain.KernelConnApp.KernelConnDocActive
 
@@ -345,8 +339,6 @@ Partial Public Class OOCDocCommands
 #Region "OOCFindIslands"
 
     Public Shared Sub OOCFindIslands()
-        Const functionName As String = "OOCFindIslands"
-
         Try
             ' -1 means no theme is pending. The ID is reset after a run, so repeating the
             ' command does nothing until a theme is set again; after an exception it stays
@@ -377,8 +369,6 @@ Partial Public Class OOCDocCommands
 #Region "Drop/OOCDropIdentify (FlexOOCTree)"
 
     Public Shared Sub OOCDropTarget()
-        Const functionName As String = "OOCDropTarget"
-
         Try
             OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCObjectDropped(OOCLastDropped_OOCObject, OOCLastDroppedX, OOCLastDroppedY)
             ' Only the coordinates are reset after a successful drop; the dropped object stays
