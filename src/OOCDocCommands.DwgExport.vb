@@ -150,13 +150,13 @@ Partial Public Class OOCDocCommands
                         myTrans.Dispose()
                         myTrans = Nothing
                         ''' Objekte ausfiltern
-                        Dim mySoL As TORTERIOArray
-                        mySoL = myKernelDoc.OOCKernel.GetElementsByPoly(myPoints, True)
-                        If Not IsNothing(mySoL) AndAlso CType(mySoL, System.Collections.ArrayList).Count > 0 Then
+                        Dim myElementsInPoly As TORTERIOArray
+                        myElementsInPoly = myKernelDoc.OOCKernel.GetElementsByPoly(myPoints, True)
+                        If Not IsNothing(myElementsInPoly) AndAlso CType(myElementsInPoly, System.Collections.ArrayList).Count > 0 Then
 
                             Dim myObjIDs As ObjectIdCollection
                             ' If this list is empty, the outline is skipped with no message.
-                            myObjIDs = myKernelDoc.getObjIDsFromKernelObjArr(mySoL)
+                            myObjIDs = myKernelDoc.getObjIDsFromKernelObjArr(myElementsInPoly)
                             If Not IsNothing(myObjIDs) AndAlso myObjIDs.Count > 0 Then
                                 '' DEST doc oeffnen und speichern
                                 Dim myWblockDocDest As Database = Nothing
@@ -246,21 +246,21 @@ Partial Public Class OOCDocCommands
                                                    OpenMode.ForRead)
                                         '' //////////////////////////////////////////////////////////////////////////
                                         '' Alle Objekte im Modelspace
-                                        Dim myAnzObjCol As New ObjectIdCollection
+                                        Dim myModelSpaceIDs As New ObjectIdCollection
                                         ' Only entities directly in model space are collected.
                                         ' Block contents come along through their references.
                                         For Each myOID As ObjectId In myBlTblRecModelspace
-                                            myAnzObjCol.Add(myOID)
+                                            myModelSpaceIDs.Add(myOID)
                                         Next
                                         '' //////////////////////////////////////////////////////////////////////////
-                                        If myAnzObjCol.Count > 0 Then
+                                        If myModelSpaceIDs.Count > 0 Then
                                             ' Ignore keeps records the template already has under
                                             ' the same name, so template settings such as layers
                                             ' win over the copied ones. If model space is empty,
                                             ' nothing is saved and no message is shown, so the
                                             ' outline is tried again on the next run.
                                             myDocDest.Database.Wblock(myWblockDocDestXport,
-                                                                      myAnzObjCol,
+                                                                      myModelSpaceIDs,
                                                                       Point3d.Origin,
                                                                       DuplicateRecordCloning.Ignore)
 
