@@ -152,7 +152,7 @@ Partial Public Class OOCDocCommands
                         ''' Objekte ausfiltern
                         Dim myElementsInPoly As TORTERIOArray
                         myElementsInPoly = myKernelDoc.OOCKernel.GetElementsByPoly(myPoints, True)
-                        If Not IsNothing(myElementsInPoly) AndAlso CType(myElementsInPoly, System.Collections.ArrayList).Count > 0 Then
+                        If Not IsNothing(myElementsInPoly) AndAlso myElementsInPoly.Count > 0 Then
 
                             Dim myObjIDs As ObjectIdCollection
                             ' If this list is empty, the outline is skipped with no message.
@@ -212,7 +212,7 @@ Partial Public Class OOCDocCommands
 
                                         ' The whole point list is added as one element, so the
                                         ' clip array holds exactly one boundary.
-                                        myClipArr.Add(CType(myPoints, TORTERIOArray))
+                                        myClipArr.Add(myPoints)
                                         KernelConnDocActive_shared.OOCKernel.ClipObjectsAll(myClipArr,
                                                                                             True,
                                                                                             myTargetDocClipPolys,
