@@ -122,15 +122,15 @@ Partial Public Class OOCDocCommands
                                                         If Show Then
                                                             ' Vertex 0 is used as the insertion point, so the
                                                             ' geometry must have at least one vertex.
-                                                            Dim myMctrlOrigo As OOCKernel.OOCGeom.OOCGeomBaseXYZR = myOOCAnnotationObj.Vertizes.Item(0)
-                                                            Dim myOOCDBPoint As New Teigha.DatabaseServices.DBPoint(New Geometry.Point3d(myMctrlOrigo.X, myMctrlOrigo.Y, myMctrlOrigo.Z))
+                                                            Dim myInsertPoint As OOCKernel.OOCGeom.OOCGeomBaseXYZR = myOOCAnnotationObj.Vertizes.Item(0)
+                                                            Dim myOOCDBPoint As New Teigha.DatabaseServices.DBPoint(New Geometry.Point3d(myInsertPoint.X, myInsertPoint.Y, myInsertPoint.Z))
                                                             Dim myNewDR As DataRow = DS.Tables.Item(ShapeFileMainName).NewRow
                                                             myNewDR("DBEnt") = myOOCDBPoint
                                                             ' The offset is added to the insertion point. For
                                                             ' example, origin (100, 200) with move (1.5, -2)
                                                             ' gives (101.5, 198).
-                                                            myNewDR("AnnoPosX") = myMctrlOrigo.X + myGeomInfo.AnnoMoveX
-                                                            myNewDR("AnnoPosY") = myMctrlOrigo.Y + myGeomInfo.AnnoMoveY
+                                                            myNewDR("AnnoPosX") = myInsertPoint.X + myGeomInfo.AnnoMoveX
+                                                            myNewDR("AnnoPosY") = myInsertPoint.Y + myGeomInfo.AnnoMoveY
                                                             ' Each annotation object must be a BlockReference. A
                                                             ' failed cast ends the loop through the Catch, which
                                                             ' logs it, and rows collected before it are kept.
@@ -172,14 +172,14 @@ Partial Public Class OOCDocCommands
                                                             ' When the scale filter hides the node, myOOCDBEnt
                                                             ' stays Nothing and no row is added.
                                                             If Show Then
-                                                                Dim myMctrlOrigo As OOCKernel.OOCGeom.OOCGeomBaseXYZR = myOOCGeom.Vertizes.Item(0)
-                                                                Dim myOOCDBPoint As New Teigha.DatabaseServices.DBPoint(New Geometry.Point3d(myMctrlOrigo.X, myMctrlOrigo.Y, myMctrlOrigo.Z))
+                                                                Dim myInsertPoint As OOCKernel.OOCGeom.OOCGeomBaseXYZR = myOOCGeom.Vertizes.Item(0)
+                                                                Dim myOOCDBPoint As New Teigha.DatabaseServices.DBPoint(New Geometry.Point3d(myInsertPoint.X, myInsertPoint.Y, myInsertPoint.Z))
                                                                 myOOCDBEnt = DS.Tables.Item(ShapeFileMainName).NewRow
                                                                 myOOCDBEnt("DBEnt") = myOOCDBPoint
                                                                 ' Node rows are offset by the symbol move values,
                                                                 ' not the annotation move values.
-                                                                myOOCDBEnt("AnnoPosX") = myMctrlOrigo.X + myGeomInfo.SymbMoveX
-                                                                myOOCDBEnt("AnnoPosY") = myMctrlOrigo.Y + myGeomInfo.SymbMoveY
+                                                                myOOCDBEnt("AnnoPosX") = myInsertPoint.X + myGeomInfo.SymbMoveX
+                                                                myOOCDBEnt("AnnoPosY") = myInsertPoint.Y + myGeomInfo.SymbMoveY
                                                                 myOOCDBEnt("AnnoRotRad") = CType(myAcadObj, BlockReference).Rotation
                                                             End If
                                                         Catch ex As System.Exception
@@ -377,8 +377,8 @@ Partial Public Class OOCDocCommands
                                                                     ' first label object. A polygon without labels, and
                                                                     ' any other geometry type such as a line, gives 0.
                                                                     If Not MyOOCGeomPoly.LabelObjects Is Nothing AndAlso MyOOCGeomPoly.LabelObjects.Count > 0 Then
-                                                                        Dim myMemberMCtrl As OOCKernel.OOCGeom.OOCGeomAnnotation = MyOOCGeomPoly.LabelObjects(0)
-                                                                        EntRot = CType(myMemberMCtrl.Vertizes.Item(0), OOCKernel.OOCGeom.OOCGeomBaseXYZR).Rotation
+                                                                        Dim myFirstLabel As OOCKernel.OOCGeom.OOCGeomAnnotation = MyOOCGeomPoly.LabelObjects(0)
+                                                                        EntRot = CType(myFirstLabel.Vertizes.Item(0), OOCKernel.OOCGeom.OOCGeomBaseXYZR).Rotation
                                                                     Else
                                                                         EntRot = 0
                                                                     End If
@@ -396,9 +396,9 @@ Partial Public Class OOCDocCommands
                                                                 ' Val. A value of 0 or less, no points returned, or
                                                                 ' a first point that is not a node all give rotation
                                                                 ' 0.
-                                                                Dim myNR As Integer = Val(myParam)
-                                                                If myNR > 0 Then
-                                                                    Dim myPointsArr As OOCKernel.TORTERIOArray = KernelConnDoc.Kernel_GetPointsInPolygon(CType(myOOCGeom, OOCKernel.OOCGeom.OOCGeomPoly), myNR)
+                                                                Dim myPointObjectID As Integer = Val(myParam)
+                                                                If myPointObjectID > 0 Then
+                                                                    Dim myPointsArr As OOCKernel.TORTERIOArray = KernelConnDoc.Kernel_GetPointsInPolygon(CType(myOOCGeom, OOCKernel.OOCGeom.OOCGeomPoly), myPointObjectID)
                                                                     If Not myPointsArr Is Nothing AndAlso myPointsArr.Count > 0 Then
                                                                         Dim myFirstPoint As OOCKernel.OOCGeom.OOCGeomBase = myPointsArr.Item(0)
                                                                         'Return the Rotation for the first (Maybe only) Node Symbol of
@@ -519,12 +519,12 @@ Partial Public Class OOCDocCommands
                                                                                 myOOCDBEntCnt.Item(Col1Name_Pure) = toAdd
                                                                             End If
                                                                         Case GetType(Double).Name
-                                                                            Dim toaAdd As Double = Val(myFormulaEval.Replace(",", "."))
+                                                                            Dim toAdd As Double = Val(myFormulaEval.Replace(",", "."))
                                                                             ' Unlike the other numeric types, a Double zero is
                                                                             ' written, but only when the formula text is exactly
                                                                             ' "0". "0.0" evaluates to 0 but is not written, so
                                                                             ' the column keeps its default.
-                                                                            If toaAdd <> 0 OrElse myFormulaEval = "0" Then myOOCDBEntCnt.Item(Col1Name_Pure) = toaAdd
+                                                                            If toAdd <> 0 OrElse myFormulaEval = "0" Then myOOCDBEntCnt.Item(Col1Name_Pure) = toAdd
                                                                         Case GetType(Short).Name
                                                                             Dim toAdd As Short = Val(myFormulaEval.Replace(",", "."))
                                                                             If Not toAdd = 0 Then
