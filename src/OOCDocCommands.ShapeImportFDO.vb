@@ -26,7 +26,7 @@ Partial Public Class OOCDocCommands
   Friend Shared Function getImportDrawFunc(ByRef GeomDataRow As System.Data.DataRow, ByVal ShpName As String, ByVal ImportDispRepName As String, ByVal KernelConnDoc As OOCAcad.OOCKernelConnDoc, ByVal ShpImportEvalMode As Integer) As OOCConfig.OOCConfigData.OOCObjectDrawFunc
     ' liefert die Import DrawFunc Beschreibung aufgrund der EntityVom Type 'shp_<DispRepName>'
 
-    Dim FoundDf0 As OOCConfig.OOCConfigData.OOCObjectDrawFunc = Nothing
+    Dim FoundDrawFunc As OOCConfig.OOCConfigData.OOCObjectDrawFunc = Nothing
 
     Dim OOCConfigData As OOCConfig.OOCConfigData = KernelConnDoc.pOOCConfigData
     For Each tOOCObj As OOCConfig.OOCConfigData.OOCObject In OOCConfigData.OOCObjectColl
@@ -51,20 +51,20 @@ Partial Public Class OOCDocCommands
                       If EvalRes.ToString().ToUpper().Contains("SYNTAXERROR") Then
                         ' bei dieser Auswertung ist ein Fehler unterlaufen
                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import. Fehler: " & EvalRes.ToString(), Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Default, False, Nothing)
-                        FoundDf0 = Nothing
+                        FoundDrawFunc = Nothing
                       Else
                         ' TryParse accepts only "True" or "False", ignoring case. Any other
                         ' result, such as "1", counts as no match.
                         Boolean.TryParse(EvalRes.ToString(), EvalBooleanRes)
                         If EvalBooleanRes Then
                           ' den gefunden Df übernehmen
-                          FoundDf0 = tDrawFunc : Exit For
+                          FoundDrawFunc = tDrawFunc : Exit For
                         End If
                       End If
                     Else
                       ' bei dieser Auswertung ist ein Fehler unterlaufen
                       TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import. Fehler: " & Convert.ToString(EvalRes), Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Default, False, Nothing)
-                      FoundDf0 = Nothing
+                      FoundDrawFunc = Nothing
                     End If
                   End If
                 End If
@@ -72,7 +72,7 @@ Partial Public Class OOCDocCommands
 
             Catch ex As Exception
               TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Default, False, Nothing)
-              FoundDf0 = Nothing
+              FoundDrawFunc = Nothing
             End Try
           End If
         Next
@@ -80,11 +80,11 @@ Partial Public Class OOCDocCommands
 
       ' The search stops at the first match, so the order of OOCObjectColl decides between several
       ' matching objects.
-      If FoundDf0 IsNot Nothing Then
+      If FoundDrawFunc IsNot Nothing Then
         Exit For
       End If
     Next
-    Return FoundDf0
+    Return FoundDrawFunc
 
   End Function
 
@@ -217,13 +217,13 @@ Partial Public Class OOCDocCommands
         ' -------------------------------------------
         ' Polyline (existiert seid ARX R13 (z.B.:LT2000))
         PLine = CType(Ent, Teigha.DatabaseServices.Polyline)
-        Dim eleva = 1.0
+        Dim bulgeSign = 1.0
         ' The bulge is flipped when the normal points down, so that an arc keeps its turning
         ' direction as seen from +Z even though the points are read in world coordinates.
-        If (PLine.Normal.Z < 0.0) Then eleva = -1
+        If (PLine.Normal.Z < 0.0) Then bulgeSign = -1
         For i As Integer = 0 To PLine.NumberOfVertices - 1
           pnt0 = PLine.GetPoint3dAt(i)
-          res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnt0.X, pnt0.Y, pnt0.Z, 0, eleva * PLine.GetBulgeAt(i)))
+          res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnt0.X, pnt0.Y, pnt0.Z, 0, bulgeSign * PLine.GetBulgeAt(i)))
           pnt0 = Nothing
         Next
         ' The start point is appended to a closed polyline only if the last vertex is farther from
