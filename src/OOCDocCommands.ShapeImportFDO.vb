@@ -229,7 +229,7 @@ Partial Public Class OOCDocCommands
         ' The start point is appended to a closed polyline only if the last vertex is farther from
         ' it than Tolerance, so a closing point is not added twice. The appended point carries no
         ' bulge.
-        PointCreate = If(PLine.Closed, CType(PLine.GetPoint3dAt(PLine.NumberOfVertices - 1).DistanceTo(PLine.GetPoint3dAt(0)) > Tolerance, Boolean), False)
+        PointCreate = If(PLine.Closed, PLine.GetPoint3dAt(PLine.NumberOfVertices - 1).DistanceTo(PLine.GetPoint3dAt(0)) > Tolerance, False)
         If PointCreate Then
           pnt0 = PLine.GetPoint3dAt(0)
           res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnt0.X, pnt0.Y, pnt0.Z, 0))
@@ -255,7 +255,7 @@ Partial Public Class OOCDocCommands
           bulgeCor = PL.GetBulge(CType(Int(i / 3), Integer))
           res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnts(i), pnts(i + 1), pnts(i + 2), 0, bulgeCor))
         Next
-        PointCreate = If(PL.Closed, CType(start_pnt.DistanceTo(end_pnt) > Tolerance, Boolean), False)
+        PointCreate = If(PL.Closed, start_pnt.DistanceTo(end_pnt) > Tolerance, False)
         If PointCreate Then
           res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(start_pnt.X, start_pnt.Y, start_pnt.Z, 0))
         End If
@@ -275,9 +275,9 @@ Partial Public Class OOCDocCommands
 
         ' The circle becomes start point, half-parameter point and start point again, each with
         ' bulge 1.0, which makes two semicircles forming the full circle.
-        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(CType(circ.StartPoint.X, Double), CType(circ.StartPoint.Y, Double), CType(circ.StartPoint.Z, Double), 0, 1.0))
-        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(CType(circ.GetPointAtParameter(circ.EndParam * 0.5).X, Double), CType(circ.GetPointAtParameter(circ.EndParam * 0.5).Y, Double), CType(circ.GetPointAtParameter(circ.EndParam * 0.5).Z, Double), 0, 1.0))
-        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(CType(circ.StartPoint.X, Double), CType(circ.StartPoint.Y, Double), CType(circ.StartPoint.Z, Double), 0, 1.0))
+        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(circ.StartPoint.X, circ.StartPoint.Y, circ.StartPoint.Z, 0, 1.0))
+        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(circ.GetPointAtParameter(circ.EndParam * 0.5).X, circ.GetPointAtParameter(circ.EndParam * 0.5).Y, circ.GetPointAtParameter(circ.EndParam * 0.5).Z, 0, 1.0))
+        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(circ.StartPoint.X, circ.StartPoint.Y, circ.StartPoint.Z, 0, 1.0))
 
       ElseIf TypeOf Ent Is Teigha.DatabaseServices.BlockReference Then
         ' -------------------------------------------
