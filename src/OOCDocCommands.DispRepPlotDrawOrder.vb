@@ -54,8 +54,6 @@ Partial Public Class OOCDocCommands
             ' recreated with identical arguments.
             KernelConnDoc.OOCDispRepObjectsRemove(ObjIDs, OOCDispRepRegen_ThemeID, OOCDispRepRegen_ObjectID)
 
-            Dim dateDummy As DateTime = Microsoft.VisualBasic.Now
-
             KernelConnDoc.OOCDispRepObjectsCreate(ObjIDs, OOCDispRepRegen_ThemeID, OOCDispRepRegen_ObjectID)
 
         Catch ex As System.Exception
