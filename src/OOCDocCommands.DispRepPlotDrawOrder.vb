@@ -217,10 +217,10 @@ Partial Public Class OOCDocCommands
                                 ' This takes the drawing's folder, for example "C:\Proj" from
                                 ' "C:\Proj\net.dwg" (by the system's separator). Every "<DwgDir>"
                                 ' in the setting is then replaced with it, ignoring case.
-                                Dim TiffFileName As String = IO.Path.GetDirectoryName(acDoc.Name)
-                                TiffFileName = Replace(My.Settings.OOCMBPlot_TiffOutDir, "<DwgDir>", TiffFileName, 1, -1, CompareMethod.Text)
-                                If My.Computer.FileSystem.DirectoryExists(TiffFileName) = False Then
-                                    My.Computer.FileSystem.CreateDirectory(TiffFileName)
+                                Dim TiffOutDir As String = IO.Path.GetDirectoryName(acDoc.Name)
+                                TiffOutDir = Replace(My.Settings.OOCMBPlot_TiffOutDir, "<DwgDir>", TiffOutDir, 1, -1, CompareMethod.Text)
+                                If My.Computer.FileSystem.DirectoryExists(TiffOutDir) = False Then
+                                    My.Computer.FileSystem.CreateDirectory(TiffOutDir)
                                 End If
 
                                 ' The drawing's file name: "C:\Proj\net.dwg" gives "net.dwg".
@@ -230,14 +230,14 @@ Partial Public Class OOCDocCommands
                                 Dim TiffZeichName As String = IO.Path.GetFileName(acDoc.Name)
                                 TiffZeichName = Left(TiffZeichName, TiffZeichName.Length - 4) & "_" & onePrint.MblNr
 
-                                Dim FullPfadName As String = My.Computer.FileSystem.CombinePath(TiffFileName, TiffZeichName)
+                                Dim FullPfadName As String = My.Computer.FileSystem.CombinePath(TiffOutDir, TiffZeichName)
 
                                 Dim MblExtMin As Point3d = New Point3d(onePrint.ExtMin)
                                 Dim MblExtMax As Point3d = New Point3d(onePrint.ExtMax)
 
                                 ' If the format name cannot be parsed, the Catch is empty and
                                 ' the default size of 5000 by 5000 pixels is kept.
-                                Dim MblBlock As New System.Drawing.Size(5000, 5000)
+                                Dim MblImgSize As New System.Drawing.Size(5000, 5000)
                                 Try
                                     ' PageFormatName encodes the pixel size, for example
                                     ' "OOCTIFFOUT_4000X3000PX" gives 4000 by 3000. "PX" has to
@@ -246,13 +246,13 @@ Partial Public Class OOCDocCommands
                                     ' the "px" suffix case-insensitive.
                                     Dim arrSize() As String = onePrint.PageFormatName.ToUpper.Replace("OOCTIFFOUT_", "").Replace("OOCBMPOUT_", "").Replace("PX", "").Split("X"c)
 
-                                    MblBlock = New System.Drawing.Size(CInt(arrSize(0)), CInt(arrSize(1)))
+                                    MblImgSize = New System.Drawing.Size(CInt(arrSize(0)), CInt(arrSize(1)))
                                 Catch ex As System.Exception
                                 End Try
 
                                 Dim LWScaleUse As Double = My.Settings.OOCMBPlotAtt_LineweightScaleDcToPlot
                                 Dim TiffImg As System.Drawing.Image = TORTERIOAcadConn.TORTERIOAcBlockPreview.getImage(AcadDoc,
-                                                EntSpaceID, MblExtMin, MblExtMax, MblBlock, False,
+                                                EntSpaceID, MblExtMin, MblExtMax, MblImgSize, False,
                                                 ObjIDsLayer, LWScaleUse)
                                 If TiffImg IsNot Nothing Then
                                     ' The image is redrawn unscaled into a 24-bit RGB bitmap
@@ -367,8 +367,6 @@ Partial Public Class OOCDocCommands
                         Dim ObjVerts As New Point3dCollection
 
                         For Each SSobjID As ObjectId In selRes.GetObjectIds
-                            Dim NewPoint As New Point3d
-                            Dim PointFound As Boolean = False
                             ' The object is opened for write so that it can be erased once its
                             ' position has been taken.
                             Dim acDbObj As DBObject = acTrans.GetObject(SSobjID, OpenMode.ForWrite)
