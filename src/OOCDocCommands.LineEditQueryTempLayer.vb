@@ -356,8 +356,6 @@ Partial Public Class OOCDocCommands
                 Dim thisRowSort As New System.Data.DataView(pOOCGeomInfolist, "", "OOCThemeID,OOCObjectID", System.Data.DataViewRowState.CurrentRows)
 
                 Dim pOnlyMessage As Boolean = False
-                Dim sOOCThemeName As String = ""
-                Dim sOOCObjectName As String = ""
 
                 Dim pOOCGeomInfoSorted As New System.Data.DataTable
                 If pOnlyMessage Then
@@ -374,25 +372,25 @@ Partial Public Class OOCDocCommands
 
                 Dim pOOCObjectID As String = ""
                 Dim pOOCThemeID As String = ""
-                For Each idx As System.Data.DataRowView In thisRowSort
+                For Each rowView As System.Data.DataRowView In thisRowSort
 
                     ' Only a change from the previous row's theme ID or object ID adds a row. pOOCObjectID
                     ' starts empty, so the first row is always taken. Sorted rows
                     ' (1,5),(1,5),(2,5) give (1,5),(2,5), so the same object ID still appears once
                     ' for each theme it occurs in.
-                    If Not (idx.Row.ItemArray(2).ToString = pOOCObjectID AndAlso idx.Row.ItemArray(0).ToString = pOOCThemeID) Then
+                    If Not (rowView.Row.ItemArray(2).ToString = pOOCObjectID AndAlso rowView.Row.ItemArray(0).ToString = pOOCThemeID) Then
                         'get name
-                        Dim pOOCObjectName As String = CType(thisOOCKernelConnDOC.pOOCConfigData.OOCObjectColl.Item(idx.Row.ItemArray(2).ToString), OOCConfig.OOCConfigData.OOCBaseClass).Description
+                        Dim pOOCObjectName As String = CType(thisOOCKernelConnDOC.pOOCConfigData.OOCObjectColl.Item(rowView.Row.ItemArray(2).ToString), OOCConfig.OOCConfigData.OOCBaseClass).Description
 
                         If pOnlyMessage Then
                             'write sorted to command line 
-                            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(Left(idx.Row.ItemArray(0).ToString & ": " & idx.Row.ItemArray(1).ToString & Space(30), 30) & " / " & Left(idx.Row.ItemArray(2).ToString & ": " & pOOCObjectName, 47), True, False, True)
+                            TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(Left(rowView.Row.ItemArray(0).ToString & ": " & rowView.Row.ItemArray(1).ToString & Space(30), 30) & " / " & Left(rowView.Row.ItemArray(2).ToString & ": " & pOOCObjectName, 47), True, False, True)
                         Else
-                            pOOCGeomInfoSorted.Rows.Add({idx.Row.ItemArray(0), idx.Row.ItemArray(1), idx.Row.ItemArray(2), pOOCObjectName})
+                            pOOCGeomInfoSorted.Rows.Add({rowView.Row.ItemArray(0), rowView.Row.ItemArray(1), rowView.Row.ItemArray(2), pOOCObjectName})
                         End If
 
-                        pOOCObjectID = idx.Row.ItemArray(2).ToString
-                        pOOCThemeID = idx.Row.ItemArray(0).ToString
+                        pOOCObjectID = rowView.Row.ItemArray(2).ToString
+                        pOOCThemeID = rowView.Row.ItemArray(0).ToString
                     End If
                 Next
 
@@ -579,11 +577,11 @@ Partial Public Class OOCDocCommands
 
 
             'get entities
-            Dim selectedObjIDColl As Bricscad.EditorInput.SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet(thisDrawing.Editor, My.Settings.TempLayer_Name, False, False, "")
+            Dim selSet As Bricscad.EditorInput.SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet(thisDrawing.Editor, My.Settings.TempLayer_Name, False, False, "")
 
-            If Not selectedObjIDColl Is Nothing AndAlso selectedObjIDColl.GetObjectIds().Length > 0 Then
+            If Not selSet Is Nothing AndAlso selSet.GetObjectIds().Length > 0 Then
 
-                For Each selectedObject As Bricscad.EditorInput.SelectedObject In selectedObjIDColl
+                For Each selectedObject As Bricscad.EditorInput.SelectedObject In selSet
                     Dim pthisObjID As Teigha.DatabaseServices.ObjectId = selectedObject.ObjectId
                     ' Each object is highlighted through the open transaction, which is committed
                     ' afterwards.
@@ -636,11 +634,11 @@ Partial Public Class OOCDocCommands
 
 
             'get entities
-            Dim selectedObjIDColl As Bricscad.EditorInput.SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet(thisDrawing.Editor, My.Settings.TempLayer_Name, False, False, "")
+            Dim selSet As Bricscad.EditorInput.SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet(thisDrawing.Editor, My.Settings.TempLayer_Name, False, False, "")
 
-            If Not selectedObjIDColl Is Nothing AndAlso selectedObjIDColl.GetObjectIds().Length > 0 Then
+            If Not selSet Is Nothing AndAlso selSet.GetObjectIds().Length > 0 Then
 
-                For Each selectedObject As Bricscad.EditorInput.SelectedObject In selectedObjIDColl
+                For Each selectedObject As Bricscad.EditorInput.SelectedObject In selSet
                     ' Erase(True) marks each entity erased within this transaction. Nothing is
                     ' removed unless the commit below runs.
                     trans.GetObject(selectedObject.ObjectId, Teigha.DatabaseServices.OpenMode.ForWrite).Erase(True)
