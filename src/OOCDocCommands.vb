@@ -426,17 +426,17 @@ Partial Public Class OOCDocCommands
                                 If tOffsetsL IsNot Nothing AndAlso tOffsetsL.Count = 1 _
                                    AndAlso tOffsetsR IsNot Nothing AndAlso tOffsetsR.Count = 1 Then
                                     Dim tNewCurve As Teigha.DatabaseServices.Curve = tOffsetsL.Item(0)
-                                    Dim tLine1 As Teigha.DatabaseServices.Curve = tOffsetsR.Item(0)
+                                    Dim tRightCurve As Teigha.DatabaseServices.Curve = tOffsetsR.Item(0)
                                     ' Three elements, because VB array bounds are inclusive: end
                                     ' line, right offset, end line.
-                                    Dim tLine2(2) As Teigha.DatabaseServices.Curve
-                                    tLine2(0) = New Teigha.DatabaseServices.Line(tNewCurve.StartPoint, tLine1.StartPoint)
-                                    tLine2(1) = tLine1
-                                    tLine2(2) = New Teigha.DatabaseServices.Line(tNewCurve.EndPoint, tLine1.EndPoint)
+                                    Dim tJoinCurves(2) As Teigha.DatabaseServices.Curve
+                                    tJoinCurves(0) = New Teigha.DatabaseServices.Line(tNewCurve.StartPoint, tRightCurve.StartPoint)
+                                    tJoinCurves(1) = tRightCurve
+                                    tJoinCurves(2) = New Teigha.DatabaseServices.Line(tNewCurve.EndPoint, tRightCurve.EndPoint)
                                     ' Joins the left offset, a line between the start points, the
                                     ' right offset and a line between the end points into one
                                     ' outline.
-                                    tNewCurve.JoinEntities(tLine2)
+                                    tNewCurve.JoinEntities(tJoinCurves)
                                     tNewCurve.LayerId = tLayerID
                                     tBtrModelSpace.AppendEntity(tNewCurve)
                                     tTransaction.AddNewlyCreatedDBObject(tNewCurve, True)
