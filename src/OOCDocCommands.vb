@@ -242,7 +242,6 @@ Partial Public Class OOCDocCommands
 
     Public Shared Sub OOCTempGeomClosedPoly()
         Dim tDoc As Bricscad.ApplicationServices.Document = OOCDocCommands.AcadDoc
-        Dim bHasError As Boolean = True
 
         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Bereinungsaufruf, Funktion in OoC basierend auf BricsCAD (noch) nicht unterstützt.")
 
@@ -522,7 +521,6 @@ Partial Public Class OOCDocCommands
                         ' The entity is rewritten in place, so its ObjectId stays the same. Closed
                         ' is cleared first so the shape stays open while its vertices are
                         ' replaced.
-                        Dim bIsClosed As Boolean = tPolyLineUpd.Closed   'erstmal Closed-Property sichern
                         tPolyLineUpd.Closed = False
                         ' One old vertex stays as an anchor so the polyline is never empty. The
                         ' new vertices go in after it, and the anchor is removed at the end. For
@@ -544,7 +542,7 @@ Partial Public Class OOCDocCommands
                         Next
                         ' Removes the anchor vertex kept from the old shape.
                         tPolyLineUpd.RemoveVertexAt(0)
-                        ' Closed comes from the theme geometry type rather than the saved flag.
+                        ' Closed comes from the theme geometry type rather than the old flag.
                         ' Polygon themes are closed and all other types stay open.
                         If tOOCGeomInfo.OOCThemeGeomType = OOCKernel.OOCConst.cOOCThemeGeomPoly Then
                             tPolyLineUpd.Closed = True
