@@ -151,7 +151,7 @@ Partial Public Class OOCDocCommands
                                 Dim geomPoly As OOCGeomPoly = CType(Geom, OOCGeomPoly)
                                 ' Only the first label object of the polygon supplies the
                                 ' rotation. Geometry of any other type keeps rotation 0.
-                                If Not geomPoly.LabelObjects Is Nothing AndAlso CType(geomPoly.LabelObjects, ArrayList).Count > 0 Then
+                                If Not geomPoly.LabelObjects Is Nothing AndAlso geomPoly.LabelObjects.Count > 0 Then
                                     Dim geomAnnotation As OOCGeomAnnotation = CType(geomPoly.LabelObjects(0), OOCGeomAnnotation)
                                     rotation = (CType(geomAnnotation.Vertizes(0), OOCGeomBaseXYZR).Rotation)
                                 Else
