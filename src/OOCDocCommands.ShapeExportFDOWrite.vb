@@ -64,15 +64,14 @@ Partial Public Class OOCDocCommands
         Dim sShapeFileName = DispRepShpName.ToUpper
         ' DispRepShpName may list several shape names separated by "|". A later matching name
         ' overwrites sRet, so the last match wins. If nothing matches, "" is returned.
-        Dim arrT = sShapeFileName.Split("|"c)
-        For Each it In arrT
+        Dim arrShapeNames = sShapeFileName.Split("|"c)
+        For Each it In arrShapeNames
             sShapeFileName = it
             Dim blnFoundShape As Boolean = False
             ' The name is upper-cased first, so ".shp" is also stripped and the comparison
             ' with the draw function's shape name ignores case.
             If sShapeFileName.EndsWith(".SHP") Then sShapeFileName = Microsoft.VisualBasic.Left(sShapeFileName, sShapeFileName.Length - 4)
             Dim oOOCSubObject As OOCConfig.OOCConfigData.OOCObject = Nothing
-            Dim OOCAttColl As New Collection
             ' Sub-objects are only looked at when there is exactly one. The Collection is
             ' 1-based, so index 1 is that single sub-object.
             If MastGeomInfo.OOCObject.OOCSubObjects.Count = 1 Then
@@ -165,12 +164,12 @@ Partial Public Class OOCDocCommands
                     If sSubObjDrawFunc IsNot Nothing Then
                         Dim strAttList As String = sSubObjDrawFunc.OOCDrawFuncPropsA.ShpOut_AttributesEval
                         If strAttList.Length > 0 Then
-                            Dim arrT = Split(strAttList, "|||")
+                            Dim arrAttEntries = Split(strAttList, "|||")
                             ' Every matching entry of every sub-object is evaluated and
                             ' joined, not just the first.
-                            For i = arrT.GetLowerBound(0) To arrT.GetUpperBound(0)
-                                Dim sT = arrT(i)
-                                If sT.ToUpper.StartsWith(sAttName & ",") Then
+                            For i = arrAttEntries.GetLowerBound(0) To arrAttEntries.GetUpperBound(0)
+                                Dim sAttEntry = arrAttEntries(i)
+                                If sAttEntry.ToUpper.StartsWith(sAttName & ",") Then
                                     'found the wanted attribute in eval string...
 
                                     Dim AttColl As New Collection
@@ -183,7 +182,7 @@ Partial Public Class OOCDocCommands
 
 
                                     'and eval it...
-                                    Dim strExpres = If(sT.Contains(":"), Mid(sT, sT.IndexOf(":"c) + 2).Trim, "")
+                                    Dim strExpres = If(sAttEntry.Contains(":"), Mid(sAttEntry, sAttEntry.IndexOf(":"c) + 2).Trim, "")
                                     Dim strRet As String = ""
                                     If strExpres.StartsWith("=") Then
                                         'is fomula
