@@ -339,7 +339,6 @@ Partial Public Class OOCDocCommands
 
                 TORTERIOAcConn.AcSendMessage(vbCrLf & "SHP-Daten analysieren (2)", True, False, True)
                 Dim _Cnt As Integer = 0
-                Dim _RecordCount As Integer = 0
                 For Each _dr As DataRow In _GeomExportDT.Rows
                     If Not IsDBNull(_dr("DrawFunc")) Then
                         Dim _geomDS As TORTERIOGisDataset = CType(_dr("GisDS"), TORTERIOGisDataset)
@@ -407,7 +406,6 @@ Partial Public Class OOCDocCommands
                         ' one.
                         Dim _geomAbs As New OOCGeomBaseXYZR(0, 0, 0)
                         Dim _geomAnnoPointBase As OOCGeomBaseXYZR = Nothing
-                        Dim _geomAnnoPointRot As Double = 0.0
 
                         ' Rotation and offset formulas apply only to point geometries. The
                         ' base point stays Nothing unless the subtype is ImportGeom or
