@@ -27,8 +27,6 @@ Partial Public Class OOCDocCommands
     ''' accumulated offset in the geometry info, so it can be applied again later.
     ''' </summary>
     Public Shared Sub AttMove()
-        Const functionName As String = "AttMove"
-
         Dim AcadDoc As Document = OOCDocCommands.AcadDoc
         Dim tmpAcadEventsActive As Boolean
 
@@ -167,8 +165,6 @@ Partial Public Class OOCDocCommands
 #Region "OOC-Geometry: Highlight"
 
     Public Shared Sub OOCGeom_Highlight()
-        Const functionName As String = "OOCGeom_Highlight"
-
         Try
             Dim KernelConnDoc As OOCKernelConnDoc = OOC_UiMain.KernelConnApp.KernelConnDocActive
 
@@ -203,8 +199,6 @@ Partial Public Class OOCDocCommands
 #Region "Interior: OOC-Geometry: Dissolve"
 
     Public Shared Sub OOCGeom_Dissolve()
-        Const functionName As String = "OOCGeom_Dissolve"
-
         Try
             Dim KernelConnDoc As OOCKernelConnDoc = OOC_UiMain.KernelConnApp.KernelConnDocActive
 
@@ -255,7 +249,7 @@ Partial Public Class OOCDocCommands
 
                         ' Case-insensitive prefix match on the block name.
                         If Blockname.ToUpper Like "OOCReportSumLine*".ToUpper Then
-                            Dim AreaBalnz As Double = 0
+                            Dim AreaBalance As Double = 0
                             Dim AttColl As AttributeCollection = CType(Ent, BlockReference).AttributeCollection
                             Dim OOCObjIds As String = ""
                             Dim OOCObjFilter As String = ""
@@ -271,7 +265,7 @@ Partial Public Class OOCDocCommands
                             Next
 
                             If OOCObjIds.Length > 0 Then
-                                AreaBalnz = 0
+                                AreaBalance = 0
                                 ' Each ';'-separated entry is an object name, optionally
                                 ' followed by a parenthesised filter. For example, "12(a=1)"
                                 ' gives name "12" and filter "(a=1)".
@@ -296,7 +290,7 @@ Partial Public Class OOCDocCommands
                                     If CInt(Val(OOCObjName)) > 0 Then
                                         If OOCConfigData.OOCObjectColl.Contains(OOCObjName) Then
                                             Dim OOCObj As OOCConfig.OOCConfigData.OOCObject = CType(OOCConfigData.OOCObjectColl(OOCObjName), OOCConfig.OOCConfigData.OOCObject)
-                                            AreaBalnz += KernelConnDoc.OOCKernel.GetAreaBalance(New OOCKernel.OOCKernelMessage, OOCObj.OOCTheme.ID, OOCObj.ID, OOCObjFilter2)
+                                            AreaBalance += KernelConnDoc.OOCKernel.GetAreaBalance(New OOCKernel.OOCKernelMessage, OOCObj.OOCTheme.ID, OOCObj.ID, OOCObjFilter2)
                                         End If
                                     End If
                                 Next
@@ -315,7 +309,7 @@ Partial Public Class OOCDocCommands
                                     ' are first normalised to '.' and then replaced by the
                                     ' configured character. For example, 1234.5 becomes
                                     ' "1234.50" and, with DecChar ",", "1234,50".
-                                    Dim areaNr As String = Format(AreaBalnz * My.Settings.AreaBal_Factor, FormatPattern).Replace(","c, "."c).Replace(".", My.Settings.AreaBal_DecChar)
+                                    Dim areaNr As String = Format(AreaBalance * My.Settings.AreaBal_Factor, FormatPattern).Replace(","c, "."c).Replace(".", My.Settings.AreaBal_DecChar)
                                     CType(AttributeRef, DBText).TextString = My.Settings.AreaBal_Prefix & areaNr & My.Settings.AreaBal_Suffix
 
                                     Exit For
@@ -345,8 +339,6 @@ Partial Public Class OOCDocCommands
 #Region "OOCFindIslands"
 
     Public Shared Sub OOCFindIslands()
-        Const functionName As String = "OOCFindIslands"
-
         Try
             ' -1 means no theme is pending. The ID is reset after a run, so repeating the
             ' command does nothing until a theme is set again; after an exception it stays
@@ -377,8 +369,6 @@ Partial Public Class OOCDocCommands
 #Region "Drop/OOCDropIdentify (FlexOOCTree)"
 
     Public Shared Sub OOCDropTarget()
-        Const functionName As String = "OOCDropTarget"
-
         Try
             OOC_UiMain.KernelConnApp.KernelConnDocActive.OOCObjectDropped(OOCLastDropped_OOCObject, OOCLastDroppedX, OOCLastDroppedY)
             ' Only the coordinates are reset after a successful drop; the dropped object stays
@@ -406,11 +396,11 @@ Partial Public Class OOCDocCommands
 
             Dim KernelConnDoc As OOCKernelConnDoc = OOC_UiMain.KernelConnApp.KernelConnDocActive
 
-            Dim FenaP As Point3dCollection = Nothing
+            Dim WindowCorners As Point3dCollection = Nothing
 
-            ' getWindow fills FenaP with the two picked corners, used below as FenaP(0) and
-            ' FenaP(1).
-            If getWindow(AcadDoc.Editor, vbCrLf & "Fenster für Annotation-Erzeugen zeigen: ", vbCrLf & "Fenster für Annotation-Erzeugen zeigen, Punkt2: ", FenaP) Then
+            ' getWindow fills WindowCorners with the two picked corners, used below as
+            ' WindowCorners(0) and WindowCorners(1).
+            If getWindow(AcadDoc.Editor, vbCrLf & "Fenster für Annotation-Erzeugen zeigen: ", vbCrLf & "Fenster für Annotation-Erzeugen zeigen, Punkt2: ", WindowCorners) Then
                 Dim OOCObjIDsNOT As String = ""
                 Dim NoObjIds = New TORTERIOArray
                 Dim PromptResult As PromptResult
@@ -457,7 +447,7 @@ Partial Public Class OOCDocCommands
                     ' annotations in this theme.
                     setKernelAnnotationVisibleStatus(KernelConnDoc, Theme, ActiveScales)
 
-                    Dim MissAnnos = KernelConnDoc.Kernel_GetMissingAnnotationsCoords(Theme.ID, FenaP(0), FenaP(1), NoObjIds)
+                    Dim MissAnnos = KernelConnDoc.Kernel_GetMissingAnnotationsCoords(Theme.ID, WindowCorners(0), WindowCorners(1), NoObjIds)
 
                     If MissAnnos IsNot Nothing AndAlso MissAnnos.Count > 0 Then
                         For Each MissAnnoCoord As OOCGeomBaseXYZR In MissAnnos

@@ -26,7 +26,7 @@ Partial Public Class OOCDocCommands
   Friend Shared Function getImportDrawFunc(ByRef GeomDataRow As System.Data.DataRow, ByVal ShpName As String, ByVal ImportDispRepName As String, ByVal KernelConnDoc As OOCAcad.OOCKernelConnDoc, ByVal ShpImportEvalMode As Integer) As OOCConfig.OOCConfigData.OOCObjectDrawFunc
     ' liefert die Import DrawFunc Beschreibung aufgrund der EntityVom Type 'shp_<DispRepName>'
 
-    Dim FoundDf0 As OOCConfig.OOCConfigData.OOCObjectDrawFunc = Nothing
+    Dim FoundDrawFunc As OOCConfig.OOCConfigData.OOCObjectDrawFunc = Nothing
 
     Dim OOCConfigData As OOCConfig.OOCConfigData = KernelConnDoc.pOOCConfigData
     For Each tOOCObj As OOCConfig.OOCConfigData.OOCObject In OOCConfigData.OOCObjectColl
@@ -51,20 +51,20 @@ Partial Public Class OOCDocCommands
                       If EvalRes.ToString().ToUpper().Contains("SYNTAXERROR") Then
                         ' bei dieser Auswertung ist ein Fehler unterlaufen
                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import. Fehler: " & EvalRes.ToString(), Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Default, False, Nothing)
-                        FoundDf0 = Nothing
+                        FoundDrawFunc = Nothing
                       Else
                         ' TryParse accepts only "True" or "False", ignoring case. Any other
                         ' result, such as "1", counts as no match.
                         Boolean.TryParse(EvalRes.ToString(), EvalBooleanRes)
                         If EvalBooleanRes Then
                           ' den gefunden Df übernehmen
-                          FoundDf0 = tDrawFunc : Exit For
+                          FoundDrawFunc = tDrawFunc : Exit For
                         End If
                       End If
                     Else
                       ' bei dieser Auswertung ist ein Fehler unterlaufen
                       TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import. Fehler: " & Convert.ToString(EvalRes), Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Default, False, Nothing)
-                      FoundDf0 = Nothing
+                      FoundDrawFunc = Nothing
                     End If
                   End If
                 End If
@@ -72,7 +72,7 @@ Partial Public Class OOCDocCommands
 
             Catch ex As Exception
               TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Auswertung der DispRep für Shp-Import.", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Default, False, Nothing)
-              FoundDf0 = Nothing
+              FoundDrawFunc = Nothing
             End Try
           End If
         Next
@@ -80,11 +80,11 @@ Partial Public Class OOCDocCommands
 
       ' The search stops at the first match, so the order of OOCObjectColl decides between several
       ' matching objects.
-      If FoundDf0 IsNot Nothing Then
+      If FoundDrawFunc IsNot Nothing Then
         Exit For
       End If
     Next
-    Return FoundDf0
+    Return FoundDrawFunc
 
   End Function
 
@@ -217,19 +217,19 @@ Partial Public Class OOCDocCommands
         ' -------------------------------------------
         ' Polyline (existiert seid ARX R13 (z.B.:LT2000))
         PLine = CType(Ent, Teigha.DatabaseServices.Polyline)
-        Dim eleva = 1.0
+        Dim bulgeSign = 1.0
         ' The bulge is flipped when the normal points down, so that an arc keeps its turning
         ' direction as seen from +Z even though the points are read in world coordinates.
-        If (PLine.Normal.Z < 0.0) Then eleva = -1
+        If (PLine.Normal.Z < 0.0) Then bulgeSign = -1
         For i As Integer = 0 To PLine.NumberOfVertices - 1
           pnt0 = PLine.GetPoint3dAt(i)
-          res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnt0.X, pnt0.Y, pnt0.Z, 0, eleva * PLine.GetBulgeAt(i)))
+          res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnt0.X, pnt0.Y, pnt0.Z, 0, bulgeSign * PLine.GetBulgeAt(i)))
           pnt0 = Nothing
         Next
         ' The start point is appended to a closed polyline only if the last vertex is farther from
         ' it than Tolerance, so a closing point is not added twice. The appended point carries no
         ' bulge.
-        PointCreate = If(PLine.Closed, CType(PLine.GetPoint3dAt(PLine.NumberOfVertices - 1).DistanceTo(PLine.GetPoint3dAt(0)) > Tolerance, Boolean), False)
+        PointCreate = If(PLine.Closed, PLine.GetPoint3dAt(PLine.NumberOfVertices - 1).DistanceTo(PLine.GetPoint3dAt(0)) > Tolerance, False)
         If PointCreate Then
           pnt0 = PLine.GetPoint3dAt(0)
           res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnt0.X, pnt0.Y, pnt0.Z, 0))
@@ -255,7 +255,7 @@ Partial Public Class OOCDocCommands
           bulgeCor = PL.GetBulge(CType(Int(i / 3), Integer))
           res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(pnts(i), pnts(i + 1), pnts(i + 2), 0, bulgeCor))
         Next
-        PointCreate = If(PL.Closed, CType(start_pnt.DistanceTo(end_pnt) > Tolerance, Boolean), False)
+        PointCreate = If(PL.Closed, start_pnt.DistanceTo(end_pnt) > Tolerance, False)
         If PointCreate Then
           res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(start_pnt.X, start_pnt.Y, start_pnt.Z, 0))
         End If
@@ -275,9 +275,9 @@ Partial Public Class OOCDocCommands
 
         ' The circle becomes start point, half-parameter point and start point again, each with
         ' bulge 1.0, which makes two semicircles forming the full circle.
-        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(CType(circ.StartPoint.X, Double), CType(circ.StartPoint.Y, Double), CType(circ.StartPoint.Z, Double), 0, 1.0))
-        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(CType(circ.GetPointAtParameter(circ.EndParam * 0.5).X, Double), CType(circ.GetPointAtParameter(circ.EndParam * 0.5).Y, Double), CType(circ.GetPointAtParameter(circ.EndParam * 0.5).Z, Double), 0, 1.0))
-        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(CType(circ.StartPoint.X, Double), CType(circ.StartPoint.Y, Double), CType(circ.StartPoint.Z, Double), 0, 1.0))
+        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(circ.StartPoint.X, circ.StartPoint.Y, circ.StartPoint.Z, 0, 1.0))
+        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(circ.GetPointAtParameter(circ.EndParam * 0.5).X, circ.GetPointAtParameter(circ.EndParam * 0.5).Y, circ.GetPointAtParameter(circ.EndParam * 0.5).Z, 0, 1.0))
+        res.Add(New OOCKernelNS.OOCGeom.OOCGeomBaseXYZR(circ.StartPoint.X, circ.StartPoint.Y, circ.StartPoint.Z, 0, 1.0))
 
       ElseIf TypeOf Ent Is Teigha.DatabaseServices.BlockReference Then
         ' -------------------------------------------

@@ -105,8 +105,8 @@ Partial Public Class OOCDocCommands
             DT.Columns.Contains("EntIsIsLand") AndAlso Not IsDBNull(Ent("EntIsIsLand")) AndAlso CBool(Ent("EntIsIsland")) AndAlso
             ConfigData.OOCObjectColl.Contains(Ent("OOCObjectID").ToString) Then
               Dim ConfigObject As OOCConfigData.OOCObject = ConfigData.OOCObjectColl(Ent("OOCObjectID").ToString)
-              Dim KodObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, CStr(Ent("EntHandle")))
-              Dim EntFromDB As Entity = DocTrans.GetObject(KodObjectID, OpenMode.ForWrite)
+              Dim EntObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, CStr(Ent("EntHandle")))
+              Dim EntFromDB As Entity = DocTrans.GetObject(EntObjectID, OpenMode.ForWrite)
               'Die OoC-Zuweisung ist hier immer der Theme-InselDefaultObject
               If Not ConfigObject.OOCTheme.DefaultObject Is Nothing Then
                 GeomInsOoCThemeID.Add(ConfigObject.OOCTheme.ID)
@@ -150,8 +150,8 @@ Partial Public Class OOCDocCommands
                   'Export-DisplayFunc zum OOCObject in Record ermitteln
                   Dim csOOCDispFunc As OOCConfigData.OOCObjectDrawFuncPropA = CType(ConfigObject.OOCDrawFuncColl(False).Item(Ent("OOCDrawFuncID").ToString), OOCConfigData.OOCObjectDrawFunc).OOCDrawFuncPropsA
                   'Typ von Exportfunc abfragen
-                  Dim KodObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, Ent("EntHandle").ToString)
-                  Dim EntFromDB As Entity = DocTrans.GetObject(KodObjectID, OpenMode.ForWrite)
+                  Dim EntObjectID As ObjectId = getObjectIDByHandle(AcadDoc.Database, Ent("EntHandle").ToString)
+                  Dim EntFromDB As Entity = DocTrans.GetObject(EntObjectID, OpenMode.ForWrite)
                   If Not EntFromDB Is Nothing Then
                     ' The subtype's type name is compared as a string with the full names of the
                     ' two import classes. Any other subtype matches no case, so the entity stays
@@ -216,11 +216,11 @@ Partial Public Class OOCDocCommands
                         'Anzeigeinfo - CSDispRecord - Geometrieinfo abhandeln
                         Dim geomIns As New OOCGeomBaseXYZR(0, 0, 0)
                         'Bei Flächen die Rotation aus dem Massenpunkt übernehmen
-                        If ConfigObject.OOCTheme.DefThemeTypeVID = 1 Then
+                        If ConfigObject.OOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Point Then
                           ' This is the first point of the point list appended a few lines above
                           ' for this entity. The rotation formula is applied to it, while the X/Y
                           ' offsets go into geomIns.
-                          Dim geomInsMP As OOCGeomBaseXYZR = CType(CType(CType(GeomInsPoints, ArrayList)(CType(GeomInsPoints, ArrayList).Count - 1), TORTERIOArray), ArrayList)(0) 'Massenpunkt
+                          Dim geomInsMP As OOCGeomBaseXYZR = CType(GeomInsPoints(GeomInsPoints.Count - 1), TORTERIOArray)(0) 'Massenpunkt
                           If Not csOOCDispFunc.ShpIn_RotationEval Is Nothing AndAlso csOOCDispFunc.ShpIn_RotationEval.Length > 0 Then
                             Dim ValueFromFormulaTmp As String = ExChangeMain.FormulaReplaceVariables(Ent, csOOCDispFunc.ShpIn_RotationEval)
                             ' The substituted formula is wrapped in parentheses so that it is
@@ -347,9 +347,9 @@ Partial Public Class OOCDocCommands
           DocTrans = Nothing
         End If
 
-        If CType(GeomInsEntHandle, ArrayList).Count > 0 Then
+        If GeomInsEntHandle.Count > 0 Then
           'Änderungen an den Kernel übergeben
-          AcSendMessage(vbCr & CType(GeomInsEntHandle, ArrayList).Count.ToString & " Elemente werden an OoC-Kernel übergeben", True, False, True)
+          AcSendMessage(vbCr & GeomInsEntHandle.Count.ToString & " Elemente werden an OoC-Kernel übergeben", True, False, True)
           '---------------------------------------------------------------
           Dim DoChangeKODObjects As Integer
           ' The returned count is only echoed to the command line.
@@ -381,9 +381,9 @@ Partial Public Class OOCDocCommands
           End If
         End If
 
-        If CType(AnnoInsEntHandle, ArrayList).Count > 0 Then
+        If AnnoInsEntHandle.Count > 0 Then
           'Änderungen an den Kernel übergeben
-          AcSendMessage(vbCr & CType(AnnoInsEntHandle, ArrayList).Count.ToString & " Annotations werden an OoC-Kernel übergeben", True, False, True)
+          AcSendMessage(vbCr & AnnoInsEntHandle.Count.ToString & " Annotations werden an OoC-Kernel übergeben", True, False, True)
           '---------------------------------------------------------------
           Dim DoChangeKODObjects As Integer
           DoChangeKODObjects = KernelConnDoc.Kernel_GeomAnnotationAdd(AnnoInsOoCThemeID, AnnoInsEntHandle, AnnoInsPosition, True, AnnoInsDispAbs, Nothing, Nothing)

@@ -242,7 +242,6 @@ Partial Public Class OOCDocCommands
 
     Public Shared Sub OOCTempGeomClosedPoly()
         Dim tDoc As Bricscad.ApplicationServices.Document = OOCDocCommands.AcadDoc
-        Dim bHasError As Boolean = True
 
         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Bereinungsaufruf, Funktion in OoC basierend auf BricsCAD (noch) nicht unterstützt.")
 
@@ -426,17 +425,17 @@ Partial Public Class OOCDocCommands
                                 If tOffsetsL IsNot Nothing AndAlso tOffsetsL.Count = 1 _
                                    AndAlso tOffsetsR IsNot Nothing AndAlso tOffsetsR.Count = 1 Then
                                     Dim tNewCurve As Teigha.DatabaseServices.Curve = tOffsetsL.Item(0)
-                                    Dim tLine1 As Teigha.DatabaseServices.Curve = tOffsetsR.Item(0)
+                                    Dim tRightCurve As Teigha.DatabaseServices.Curve = tOffsetsR.Item(0)
                                     ' Three elements, because VB array bounds are inclusive: end
                                     ' line, right offset, end line.
-                                    Dim tLine2(2) As Teigha.DatabaseServices.Curve
-                                    tLine2(0) = New Teigha.DatabaseServices.Line(tNewCurve.StartPoint, tLine1.StartPoint)
-                                    tLine2(1) = tLine1
-                                    tLine2(2) = New Teigha.DatabaseServices.Line(tNewCurve.EndPoint, tLine1.EndPoint)
+                                    Dim tJoinCurves(2) As Teigha.DatabaseServices.Curve
+                                    tJoinCurves(0) = New Teigha.DatabaseServices.Line(tNewCurve.StartPoint, tRightCurve.StartPoint)
+                                    tJoinCurves(1) = tRightCurve
+                                    tJoinCurves(2) = New Teigha.DatabaseServices.Line(tNewCurve.EndPoint, tRightCurve.EndPoint)
                                     ' Joins the left offset, a line between the start points, the
                                     ' right offset and a line between the end points into one
                                     ' outline.
-                                    tNewCurve.JoinEntities(tLine2)
+                                    tNewCurve.JoinEntities(tJoinCurves)
                                     tNewCurve.LayerId = tLayerID
                                     tBtrModelSpace.AppendEntity(tNewCurve)
                                     tTransaction.AddNewlyCreatedDBObject(tNewCurve, True)
@@ -522,7 +521,6 @@ Partial Public Class OOCDocCommands
                         ' The entity is rewritten in place, so its ObjectId stays the same. Closed
                         ' is cleared first so the shape stays open while its vertices are
                         ' replaced.
-                        Dim bIsClosed As Boolean = tPolyLineUpd.Closed   'erstmal Closed-Property sichern
                         tPolyLineUpd.Closed = False
                         ' One old vertex stays as an anchor so the polyline is never empty. The
                         ' new vertices go in after it, and the anchor is removed at the end. For
@@ -544,7 +542,7 @@ Partial Public Class OOCDocCommands
                         Next
                         ' Removes the anchor vertex kept from the old shape.
                         tPolyLineUpd.RemoveVertexAt(0)
-                        ' Closed comes from the theme geometry type rather than the saved flag.
+                        ' Closed comes from the theme geometry type rather than the old flag.
                         ' Polygon themes are closed and all other types stay open.
                         If tOOCGeomInfo.OOCThemeGeomType = OOCKernel.OOCConst.cOOCThemeGeomPoly Then
                             tPolyLineUpd.Closed = True
