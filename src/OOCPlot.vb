@@ -157,7 +157,7 @@ Public Class OOCPlot
 				fncCOM.SetVariable("BACKGROUNDPLOT", 0)
 
 				Dim blnOldPlotHidden As Boolean = pPlotConfig.PlotHidden
-				Dim blnOldQuiteErrors As Boolean = fncCOM.Plot.QuietErrorMode
+				Dim blnOldQuietErrors As Boolean = fncCOM.Plot.QuietErrorMode
 				Dim objIDColl As ObjectIdCollection = Nothing
 				Try
 					' This relies on i still holding the index where the paper search at 127
@@ -198,9 +198,9 @@ Public Class OOCPlot
 							' With the setting on, 3 is subtracted from each paper dimension
 							' before the world file is computed; for example, 1000 x 700
 							' becomes 997 x 700.
-							Dim JabberwockyScaleShift As Integer = 3
-							PaperWidth = PaperWidth - JabberwockyScaleShift
-							PaperHeight = PaperHeight - JabberwockyScaleShift
+							Dim TiffPaperSizeCorrection As Integer = 3
+							PaperWidth = PaperWidth - TiffPaperSizeCorrection
+							PaperHeight = PaperHeight - TiffPaperSizeCorrection
 						End If
 
 						Dim CorrSize As Integer = 0 'Korrektur fuer die ersten n Pixel: 0 bedeutet: Keine Korrektur
@@ -219,7 +219,7 @@ Public Class OOCPlot
 						setLayerToPlotable(AcadDoc, objIDColl)
 					End If
 					pPlotConfig.PlotHidden = blnOldPlotHidden
-					fncCOM.Plot.QuietErrorMode = blnOldQuiteErrors
+					fncCOM.Plot.QuietErrorMode = blnOldQuietErrors
 					fncCOM.SetVariable("BACKGROUNDPLOT", backgroundPlot)
 				End Try
 			Else
@@ -581,12 +581,12 @@ Public Class OOCPlot
 							MessageAdd2("Fehler bei Formatauswertung, Wert: '" & tmp_OOCCmd & "', Format: '" & tmp_Parameter(1).Trim & "'", ex, MsgTypes.Err, False, Nothing)
 						End Try
 					End If
-					Dim tmp_OOCCmdPosase As Integer = tmp_AttValue.ToUpper.IndexOf("<<" & tmp_OOCCmd.ToUpper & ">>")
+					Dim tmp_OOCCmdPos As Integer = tmp_AttValue.ToUpper.IndexOf("<<" & tmp_OOCCmd.ToUpper & ">>")
 					' The + 5 skips the two "<<", the two ">>" and converts to the 1-based Mid
 					' start. Example: "A<<XMIN>>B" gives position 1 and length 4, so Mid
 					' starts at 10 and keeps "B". Only the first case-insensitive occurrence
 					' of each command is replaced.
-					If tmp_OOCCmdPosase >= 0 Then tmp_AttValue = Left(tmp_AttValue, tmp_OOCCmdPosase) & tmp_OOCVal & Mid(tmp_AttValue, tmp_OOCCmdPosase + tmp_OOCCmd.Length + 5)
+					If tmp_OOCCmdPos >= 0 Then tmp_AttValue = Left(tmp_AttValue, tmp_OOCCmdPos) & tmp_OOCVal & Mid(tmp_AttValue, tmp_OOCCmdPos + tmp_OOCCmd.Length + 5)
 					' RetVal is set only when at least one "<<...>>" command was found; a tag
 					' with none returns "", which clears the attribute text.
 					RetVal = tmp_AttValue
@@ -613,20 +613,20 @@ Public Class OOCPlot
 
 			' World file order: X pixel size, two rotation terms of 0, negative Y pixel size
 			' (rows run downward), then the centre of the top-left pixel.
-			Dim TfwConten As String = ""
+			Dim TfwContent As String = ""
 			' Commas are replaced so the file always uses a decimal point, whatever the
 			' culture.
-			TfwConten = TfwConten & (ScaleXCorr).ToString.Replace(",", ".") & vbCrLf
-			TfwConten = TfwConten & "0" & vbCrLf
-			TfwConten = TfwConten & "0" & vbCrLf
-			TfwConten = TfwConten & (-1 * ScaleYCorr).ToString.Replace(",", ".") & vbCrLf
-			TfwConten = TfwConten & (MblInfo.ExtMin(0) + (ScaleX * 0.5)).ToString.Replace(",", ".") & vbCrLf
-			TfwConten = TfwConten & (MblInfo.ExtMax(1) - (ScaleYCorr * 0.5)).ToString.Replace(",", ".") & vbCrLf
+			TfwContent = TfwContent & (ScaleXCorr).ToString.Replace(",", ".") & vbCrLf
+			TfwContent = TfwContent & "0" & vbCrLf
+			TfwContent = TfwContent & "0" & vbCrLf
+			TfwContent = TfwContent & (-1 * ScaleYCorr).ToString.Replace(",", ".") & vbCrLf
+			TfwContent = TfwContent & (MblInfo.ExtMin(0) + (ScaleX * 0.5)).ToString.Replace(",", ".") & vbCrLf
+			TfwContent = TfwContent & (MblInfo.ExtMax(1) - (ScaleYCorr * 0.5)).ToString.Replace(",", ".") & vbCrLf
 			Dim TfwFilename As String = TiffFileNameOhneExtension & ".tfw"
 			' With the loop bound at 0, this suffix branch never runs and ".tfw" is appended
 			' to the name passed in.
 			If CorrSize > 0 Then TfwFilename = TiffFileNameOhneExtension & "_" & CorrSize.ToString & "x" & CorrSize.ToString & ".tfw"
-			My.Computer.FileSystem.WriteAllText(TfwFilename, TfwConten, False, System.Text.Encoding.ASCII)
+			My.Computer.FileSystem.WriteAllText(TfwFilename, TfwContent, False, System.Text.Encoding.ASCII)
 		Next
 	End Sub
 
