@@ -203,7 +203,6 @@ Public Class OOCPlot
 							PaperHeight = PaperHeight - TiffPaperSizeCorrection
 						End If
 
-						Dim CorrSize As Integer = 0 'Korrektur fuer die ersten n Pixel: 0 bedeutet: Keine Korrektur
 						' A world file is written only when PlotToFile reported success.
 						If Success Then createTfwFile(MblInfo, PaperWidth, PaperHeight, PlotFileName)
 
@@ -498,7 +497,6 @@ Public Class OOCPlot
 			For OOCCmdIdx As Integer = 0 To tmp_OOCCmds.GetUpperBound(0)
 				If tmp_OOCCmds(OOCCmdIdx).IndexOf(">>") >= 0 Then
 					Dim tmp_OOCCmd As String = Left(tmp_OOCCmds(OOCCmdIdx), tmp_OOCCmds(OOCCmdIdx).IndexOf(">>"))
-					Dim tmp_Remainer As String = Mid(tmp_OOCCmds(OOCCmdIdx), tmp_OOCCmds(OOCCmdIdx).IndexOf(">>") + 3)
 					Dim tmp_Parameter() As String = tmp_OOCCmd.Trim.Split(";"c)
 					Dim tmp_OOCVal As String = ""
 					If tmp_Parameter(0).Trim.ToUpper.StartsWith("OOCATTCORNERS:") Then
@@ -577,7 +575,6 @@ Public Class OOCPlot
 							' and reported.
 							tmp_OOCVal = Format(Val(tmp_OOCVal.Replace(",", ".")), tmp_Parameter(1).Trim)
 						Catch ex As Exception
-							tmp_OOCVal = tmp_OOCVal
 							MessageAdd2("Fehler bei Formatauswertung, Wert: '" & tmp_OOCCmd & "', Format: '" & tmp_Parameter(1).Trim & "'", ex, MsgTypes.Err, False, Nothing)
 						End Try
 					End If
