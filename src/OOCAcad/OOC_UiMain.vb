@@ -174,7 +174,7 @@ Public Class OOC_UiMain
                     sqliteOK = True
                 End If
                 If IsOK Then IsOK = AcadProfileName.Length > 0
-                If IsOK Then ConfigDBName = My.Settings.OOCConfigDatabaseName.Replace("<TORTERIOAcadAppsPath>", My.Settings.TORTERIOAcadAppsPath)
+                If IsOK Then ConfigDBName = My.Settings.OOCConfigDatabaseName.Replace(OOCConfig_AppsPathPlaceholder, My.Settings.TORTERIOAcadAppsPath)
                 If IsOK Then IsOK = (ConfigDBName IsNot Nothing AndAlso ConfigDBName.Trim.Length > 0)
                 If IsOK Then ConfigDBPath = My.Computer.FileSystem.GetParentPath(ConfigDBName)
                 If IsOK Then IsOK = (ConfigDBPath IsNot Nothing AndAlso ConfigDBPath.Trim.Length > 0 AndAlso My.Computer.FileSystem.DirectoryExists(ConfigDBPath.Trim))
@@ -189,7 +189,7 @@ Public Class OOC_UiMain
                     ' A choice is made only when the folder holds more than one candidate file.
                     ' With a single file the stored setting is kept.
                     If lstFiles IsNot Nothing AndAlso lstFiles.Count > 1 Then
-                        Dim ConfigMetaDBName As String = My.Computer.FileSystem.GetName(My.Settings.OOCConfigMetaDatabaseName.Replace("<TORTERIOAcadAppsPath>", My.Settings.TORTERIOAcadAppsPath)).ToUpper.Replace(".SQLITE", "").Replace(".MDB", "")
+                        Dim ConfigMetaDBName As String = My.Computer.FileSystem.GetName(My.Settings.OOCConfigMetaDatabaseName.Replace(OOCConfig_AppsPathPlaceholder, My.Settings.TORTERIOAcadAppsPath)).ToUpper.Replace(".SQLITE", "").Replace(".MDB", "")
                         For Each sFile As String In lstFiles
                             Dim sFileCore As String = My.Computer.FileSystem.GetName(sFile).ToUpper.Replace(".SQLITE", "").Replace(".MDB", "").Trim
                             ' The meta database is excluded from the choice by its base name.
