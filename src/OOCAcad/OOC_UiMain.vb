@@ -1923,14 +1923,14 @@ Public Class OOC_UiMain
                                 If TrAct Is Nothing Then TrAct = AcadDocDB.TransactionManager.StartTransaction
                                 Dim acadBlrTblRec As BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, AcadDocDB, OpenMode.ForWrite)
                                 Dim LayerId As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(TrAct, AcadDocDB, "0", 7, -1, 0.0, "", True, True, 0)
-                                Dim pcIMG As Integer = 0
+                                Dim idxIMG As Integer = 0
                                 ' Photos fill the slots in the order GetFiles returns them. Photos
                                 ' beyond the last slot are ignored, and slots beyond the last
                                 ' photo keep their content.
                                 For Each PlotPicPath_act As String In collPlotPics
-                                    If pcIMG <= PlotBilderAttr.GetUpperBound(0) Then
+                                    If idxIMG <= PlotBilderAttr.GetUpperBound(0) Then
                                         Dim tmpOOCPlotInfoArr(2) As ObjectId
-                                        tmpOOCPlotInfoArr = CType(PlotBilderAttr(pcIMG), ObjectId())
+                                        tmpOOCPlotInfoArr = CType(PlotBilderAttr(idxIMG), ObjectId())
                                         ' The _LL attribute is read into pntIMG_UL and _UR into
                                         ' pntIMG_LR. Width and height use absolute differences, so
                                         ' the corner order does not change the size.
@@ -1958,7 +1958,7 @@ Public Class OOC_UiMain
                                         End If
                                         If PlotBilderImages Is Nothing Then PlotBilderImages = New ObjectIdCollection
                                         PlotBilderImages.Add(rimg.ObjectId)
-                                        pcIMG += 1
+                                        idxIMG += 1
                                     Else
                                         Exit For
                                     End If
@@ -2050,7 +2050,7 @@ Public Class OOC_UiMain
             Dim acadDoc As Document = Nothing
             Dim acadDocLock As DocumentLock = Nothing
             Dim acadTrans As Transaction = Nothing
-            Dim intentObg As Integer = 0
+            Dim changedObjCount As Integer = 0
             Try
                 acadDoc = BrxMgd.Application.DocumentManager.MdiActiveDocument
                 Dim selSet As SelectionSet = Nothing
@@ -2084,7 +2084,7 @@ Public Class OOC_UiMain
                                     Next
                                 End If
                                 ' Counts every object that had extended data.
-                                intentObg += 1
+                                changedObjCount += 1
                             End If
                         End If
                     Next
@@ -2093,8 +2093,8 @@ Public Class OOC_UiMain
                 End If
                 ' When nothing was selected the transaction was never started. The count is then
                 ' 0, so Commit is not reached.
-                If intentObg > 0 Then acadTrans.Commit()
-                TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbNewLine & "Objekte geändert: " & intentObg.ToString & vbNewLine, True)
+                If changedObjCount > 0 Then acadTrans.Commit()
+                TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbNewLine & "Objekte geändert: " & changedObjCount.ToString & vbNewLine, True)
             Catch ex As System.Exception
                 TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei 'OOCclearEntInfo' aufgetreten", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_Sys)
             Finally
@@ -2120,15 +2120,13 @@ Public Class OOC_UiMain
             '20180405
             Dim pMsgID As Long = MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
             Dim OOCKernelConnDoc As OOCKernelConnDoc = OOCKernelConnApp.KernelConnDocActive_shared
-            Dim ThemeIDofig800000001 As Boolean = False
-            Dim ArcofFound As Boolean = False
+            Dim HaltungFound As Boolean = False
             Dim dataString As String = ""
             If OOCKernelConnDoc IsNot Nothing Then
                 For Each foundTheme As OOCKernel.cOOCTheme In OOCKernelConnDoc.OOCKernel.Themes
                     If foundTheme.ID = 800000001 Then
-                        ThemeIDofig800000001 = True
                         For Each foundGeomArc As OOCGeomArc In foundTheme.GeomObjects
-                            ArcofFound = True
+                            HaltungFound = True
                             'OoCObjekte: FD_EW (EntwschnittAchse)
                             Dim HaltungNr As String = CType(foundGeomArc.Attributes("TORTERIOKey_HaltungNr"), TORTERIOAttribute).Value.ToString
                             ' idx runs from 1 to Count-2 and is written as the vertex number.
@@ -2142,7 +2140,7 @@ Public Class OOC_UiMain
                         Next
                     End If
                 Next
-                If ArcofFound Then
+                If HaltungFound Then
                     Try
                         Dim acadDocFullFilename As String = TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current.Filename
                         Dim acadDocDirName As String = My.Computer.FileSystem.GetFileInfo(acadDocFullFilename).Directory.FullName
@@ -2320,21 +2318,21 @@ Public Class OOC_UiMain
             ed = acadDoc.Editor
 
             Dim allProcesses As Process() = System.Diagnostics.Process.GetProcesses
-            Dim certainProzess As Process = Nothing
-            Dim ProzessNameCert As String = "FormulaTestEval"
+            Dim FormulaEvalProzess As Process = Nothing
+            Dim FormulaEvalProzessName As String = "FormulaTestEval"
             For Each processAct As Process In allProcesses
-                If processAct.ProcessName.ToUpper = ProzessNameCert.ToUpper Then
-                    certainProzess = processAct
+                If processAct.ProcessName.ToUpper = FormulaEvalProzessName.ToUpper Then
+                    FormulaEvalProzess = processAct
                     Exit For
                 End If
             Next
-            If certainProzess Is Nothing Then
+            If FormulaEvalProzess Is Nothing Then
 
                 Dim AppPath As String = My.Computer.FileSystem.CombinePath(My.Application.Info.DirectoryPath, "FormulaTestEval.exe")
                 Dim procStarted As Process
                 Try
                     procStarted = Process.Start(AppPath)
-                    If procStarted IsNot Nothing Then certainProzess = procStarted
+                    If procStarted IsNot Nothing Then FormulaEvalProzess = procStarted
                 Catch ex As System.Exception
                     ' A failed start is reported only on the command line.
                     ed.WriteMessage("OOCVBXResult-Fehler starting EXE: '" & ex.Message & "'")
