@@ -2237,14 +2237,14 @@ Public Class OOC_UiMain
                         ' Only themes with DefThemeTypeVID 3 whose name matches the filter
                         ' take part. Like compares both sides upper-cased, so case does not
                         ' matter.
-                        If OOCFlaechenThemeCfg.DefThemeTypeVID = 3 AndAlso CStr(OOCFlaechenThemeCfg.Name).ToUpper Like filter.ToUpper Then
+                        If OOCFlaechenThemeCfg.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Polygon AndAlso OOCFlaechenThemeCfg.Name.ToUpper Like filter.ToUpper Then
                             pntPrevious = New Point3d(pntPrevious.X, pntPrevious.Y - 7.5, pntPrevious.Z)
                             Dim objId_blockSumme As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.BlockRefInsert(acadTrans, acadBlockTableRecord, "OOCReportSumLine02", pntPrevious, objId_Layer, scale, 0, True, TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                             Dim SumBlockRef As BlockReference = Nothing
                             If objId_blockSumme.IsValid Then
                                 SumBlockRef = CType(acadTrans.GetObject(objId_blockSumme, OpenMode.ForRead), BlockReference)
                                 TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SumBlockRef.AttributeCollection, "OOCOBJFILTER", "")
-                                TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SumBlockRef.AttributeCollection, "TEXT", CStr(OOCFlaechenThemeCfg.Name))
+                                TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SumBlockRef.AttributeCollection, "TEXT", OOCFlaechenThemeCfg.Name)
                                 TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SumBlockRef.AttributeCollection, "SUMME", "")
                             Else
                                 TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Bilanzblock einfügen", Nothing, TORTERIOTools.TORTERIOMessaging.MsgTypes.Err_Sys)
@@ -2253,7 +2253,7 @@ Public Class OOC_UiMain
                             For Each OOCObjektThemeCfg As OOCConfig.OOCConfigData.OOCObject In OOCConfigData.OOCObjectColl
                                 ' Objects whose name contains "INSEL/ENTWIDMET" get no line and
                                 ' are not added to the sum.
-                                If OOCObjektThemeCfg.ThemeVID = OOCFlaechenThemeCfg.ID AndAlso Not CStr(OOCObjektThemeCfg.Name).ToUpper.Contains("INSEL/ENTWIDMET") Then
+                                If OOCObjektThemeCfg.ThemeVID = OOCFlaechenThemeCfg.ID AndAlso Not OOCObjektThemeCfg.Name.ToUpper.Contains("INSEL/ENTWIDMET") Then
                                     pntPrevious = New Point3d(pntPrevious.X, pntPrevious.Y - 3.75, pntPrevious.Z)
                                     Dim objId_block As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.BlockRefInsert(acadTrans, acadBlockTableRecord, "OOCReportSumLine01", pntPrevious, objId_Layer, scale, 0, True, TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
                                     If objId_block.IsValid Then
@@ -2263,9 +2263,9 @@ Public Class OOC_UiMain
                                         ' Names longer than 74 characters are cut to 74 and ended
                                         ' with "...".
                                         If OOCObjektThemeCfg.Name.Length > 74 Then
-                                            TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SummeSrcBlockRef.AttributeCollection, "TEXT", Left(CStr(OOCObjektThemeCfg.Name), 74) & "...")
+                                            TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SummeSrcBlockRef.AttributeCollection, "TEXT", Left(OOCObjektThemeCfg.Name, 74) & "...")
                                         Else
-                                            TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SummeSrcBlockRef.AttributeCollection, "TEXT", CStr(OOCObjektThemeCfg.Name))
+                                            TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SummeSrcBlockRef.AttributeCollection, "TEXT", OOCObjektThemeCfg.Name)
                                         End If
                                         TORTERIOAcadConn.TORTERIOAcTools.BlockRefSetAttValue(acadTrans, SummeSrcBlockRef.AttributeCollection, "SUMME", "")
                                         If SumBlockRef IsNot Nothing Then
