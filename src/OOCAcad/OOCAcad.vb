@@ -26,16 +26,16 @@ Public Class OOCDropTarget
     ''' </summary>
     Public Overrides Sub OnDrop(e As System.Windows.Forms.DragEventArgs)
         On Error Resume Next
-        Dim xOOCObject1 As TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject
+        Dim xDroppedObject As TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject
         'hier Bibliotheksobjekt aus der Ablage lesen
-        xOOCObject1 = CType( e.Data.GetData( GetType( TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject ) ),  _
+        xDroppedObject = CType( e.Data.GetData( GetType( TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject ) ),  _
               TORTERIO.OOC.OOCConfig.OOCConfigData.OOCObject )
 
-        If Not xOOCObject1 Is Nothing Then
+        If Not xDroppedObject Is Nothing Then
             ' The object and the drop position go into shared fields before the command starts,
             ' because the command reads them from there. DragEventArgs X and Y are screen
             ' coordinates.
-            OOCDocCommands.OOCLastDropped_OOCObject = xOOCObject1
+            OOCDocCommands.OOCLastDropped_OOCObject = xDroppedObject
             OOCDocCommands.OOCLastDroppedX = e.X
             OOCDocCommands.OOCLastDroppedY = e.Y
 
@@ -74,10 +74,10 @@ Public Class LstItemDispRep
         pM1 = M1
         ' M2 takes the ID of the first display scale whose DispScale text equals M1 exactly, as a
         ' string comparison. With no match it keeps the default 10.
-        Dim z As OOC.OOCConfig.OOCConfigData.OOCDispScale
-        For Each z In OOC_UiMain.OOCConfigData.OOCDispScaleColl
-            If CType( z, TDT2 ).Item( "DispScale" ).ToString = pM1 Then
-                pM2 = CType( z, TDT2 ).Item( "ID" )
+        Dim xOOCDispScale As OOC.OOCConfig.OOCConfigData.OOCDispScale
+        For Each xOOCDispScale In OOC_UiMain.OOCConfigData.OOCDispScaleColl
+            If xOOCDispScale.Item( "DispScale" ).ToString = pM1 Then
+                pM2 = xOOCDispScale.Item( "ID" )
                 Exit For
             End If
         Next
@@ -166,8 +166,7 @@ Public Class LstItemDispRep
                     xOOCDispScale = OOC_UiMain.OOCConfigData.OOCDispScaleColl.Item( pM2.ToString )
                     If Not xOOCDispScale Is Nothing Then
 
-                        Dim x1 As TDT2 = CType( xOOCDispScale, TDT2 )
-                        pM2Evaluated = x1( "DispScale" )
+                        pM2Evaluated = xOOCDispScale( "DispScale" )
 
                         ' The value is cached only when the conversion raised no error. A failed
                         ' read is tried again on the next access.
@@ -708,11 +707,11 @@ Public Class OOCKernelConnApp
                 pEventHandlerActivated_DocumentCreated = False
                 ' the above didn't help to avoid an error in some cases with following line...
                 If Not ACAD.DocumentManager.MdiActiveDocument Is Nothing Then
-                    Dim x1 As New OOCKernelConnDoc(Me, ACAD.DocumentManager.MdiActiveDocument, False)
+                    Dim xNewKernelConnDoc As New OOCKernelConnDoc(Me, ACAD.DocumentManager.MdiActiveDocument, False)
 
-                    If Not x1 Is Nothing Then 'irgenwo hier kommt es zur Exception Key-doesn't exist in the Col
-                        If x1.AcadDoc.IsActive Then 'funktioniert! ich geh aber schon einmal davon aus...
-                            Call UpdateDrawingProperties(x1)
+                    If Not xNewKernelConnDoc Is Nothing Then 'irgenwo hier kommt es zur Exception Key-doesn't exist in the Col
+                        If xNewKernelConnDoc.AcadDoc.IsActive Then 'funktioniert! ich geh aber schon einmal davon aus...
+                            Call UpdateDrawingProperties(xNewKernelConnDoc)
                         End If
                     End If
                 End If
