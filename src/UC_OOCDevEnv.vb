@@ -192,7 +192,7 @@ Public Class UC_OOCDevEnv
                                 ' Every attribute whose name starts with "OOCSubObj||||" is
                                 ' collected into the single text field SubObjTEXT instead of a
                                 ' field of its own.
-                                If tAtt.Name.StartsWith("OOCSubObj||||") Then
+                                If tAtt.Name.StartsWith(OOCGeomInfo.SubObjPrefix & OOCGeomInfo.SubObjSep) Then
                                     AttFieldName = "SubObjTEXT"
                                 Else
                                     AttFieldName = tAtt.Name
@@ -273,14 +273,14 @@ Public Class UC_OOCDevEnv
                             If Not tGisGeomItem Is Nothing Then
                                 Dim tGisDataRow As DataRow = tGisDataset.addRecord(tGisGeomItem)
                                 For Each tAtt As OOCKernel.TORTERIOAttribute In tGeomInfoItem.Attributes
-                                    If tAtt.Name.StartsWith("OOCSubObj||||") Then
+                                    If tAtt.Name.StartsWith(OOCGeomInfo.SubObjPrefix & OOCGeomInfo.SubObjSep) Then
                                         ' The prefix "OOCSubObj||||" is 13 characters long.
                                         ' Without a further "||||", the rest of the name is
                                         ' appended with a "||||" separator. With one, "|" and the
                                         ' value are appended. Example: names "...||||A" and then
                                         ' "...||||B" give "A||||B". The leading "||||" is stripped
                                         ' while the field is still empty.
-                                        If tAtt.Name.IndexOf("||||", 14) < 0 Then
+                                        If tAtt.Name.IndexOf(OOCGeomInfo.SubObjSep, 14) < 0 Then
                                             Dim tVal As Object = tGisDataset.getFieldVal(tGisDataRow, "SubObjTEXT")
                                             Dim TextVal As String = ""
                                             If Not tVal Is Nothing Then
