@@ -251,23 +251,23 @@ Public Class UC_OOCDevEnv
                                 Dim tPLine As Polyline = OOCDrawFunc.createPLineFromVertArr(tGeomInfoItem.Vertizes, tOOCConn.Tolerance)
                                 Dim tCurve As Curve = CType(tPLine, Curve)
                                 Dim tPolyLineItemOuter As New TORTERIOGisGeom.GisPolylineItem(tCurve)
-                                Dim tLisChildPLineItem As List(Of TORTERIOGisGeom.GisPolylineItem) = Nothing
+                                Dim tListChildPLineItem As List(Of TORTERIOGisGeom.GisPolylineItem) = Nothing
                                 ' Child outlines are passed to the polygon together with the outer
                                 ' ring. A child that yields no polyline is skipped.
                                 Dim tChildData As TORTERIOArray = tOOCKernel.GetChildDisolvedOutline(New OOCKernel.OOCKernelMessage, CType(tGeomInfoItem, OOCKernel.OOCGeom.OOCGeomPoly))
 
                                 If Not tChildData Is Nothing AndAlso tChildData.Count > 0 Then
-                                    tLisChildPLineItem = New List(Of TORTERIOGisGeom.GisPolylineItem)
+                                    tListChildPLineItem = New List(Of TORTERIOGisGeom.GisPolylineItem)
                                     For Each tChildPoints As TORTERIOArray In tChildData
                                         tPLine = OOCDrawFunc.createPLineFromVertArr(tChildPoints, tOOCConn.Tolerance)
                                         If Not tPLine Is Nothing Then
                                             tCurve = CType(tPLine, Curve)
-                                            tLisChildPLineItem.Add(New TORTERIOGisGeom.GisPolylineItem(tCurve))
+                                            tListChildPLineItem.Add(New TORTERIOGisGeom.GisPolylineItem(tCurve))
                                         End If
                                     Next
                                 End If
 
-                                tGisGeomItem = New TORTERIOGisGeom.GisPolygon(tPolyLineItemOuter, tLisChildPLineItem)
+                                tGisGeomItem = New TORTERIOGisGeom.GisPolygon(tPolyLineItemOuter, tListChildPLineItem)
                             End If
 
                             If Not tGisGeomItem Is Nothing Then
@@ -773,13 +773,13 @@ Public Class UC_OOCDevEnv
                         If tObjInfo.OOCAttributes.Contains("TORTERIOKey_" & pAttName_GESCHOSSID) Then
                             ' CInt throws on non-numeric text. The exception skips the commit, so
                             ' no polyline is changed.
-                            Dim GescossIDVal As Integer = CInt(CType(tObjInfo.OOCAttributes("TORTERIOKey_" & pAttName_GESCHOSSID), OOCKernel.TORTERIOAttribute).Value)
+                            Dim GeschossIDVal As Integer = CInt(CType(tObjInfo.OOCAttributes("TORTERIOKey_" & pAttName_GESCHOSSID), OOCKernel.TORTERIOAttribute).Value)
 
                             ' Floor 0 leaves the polyline's elevation as it is, and any other
                             ' value sets elevation to the floor number, e.g. floor 3 gives Z = 3.
-                            If GescossIDVal <> 0 Then
+                            If GeschossIDVal <> 0 Then
                                 Dim tPolyline As Polyline = CType(tTrAct.GetObject(tObjID, OpenMode.ForWrite), Polyline)
-                                tPolyline.Elevation = GescossIDVal
+                                tPolyline.Elevation = GeschossIDVal
 
                             End If
                         End If
@@ -1002,7 +1002,7 @@ Public Class UC_OOCDevEnv
 
         Friend Function createDrawing(ByVal TemplateName As String, ByVal LayoutName As String _
                     , ByRef SourceTrAct As Transaction _
-                    , ByVal DestDirName As String, ByVal DestFileNamePrafix As String _
+                    , ByVal DestDirName As String, ByVal DestFileNamePrefix As String _
                     , ByVal AttName_ELEV As String _
                     , ByVal BlockName_GeschossBlatt As String _
                     , ByVal LayerName_GeschossBlatt As String _
@@ -1042,19 +1042,19 @@ Public Class UC_OOCDevEnv
                     ' Every group holds at least one geometry, because addItem is called right
                     ' after the group is created. Index 0 therefore exists, and its database is
                     ' the source for the clone.
-                    Dim tSorcObjID As ObjectId = tObjIDs(0)
+                    Dim tSourceObjID As ObjectId = tObjIDs(0)
 
-                    Dim tSourceDB As Database = tSorcObjID.Database
+                    Dim tSourceDB As Database = tSourceObjID.Database
                     Dim tDestDB As Database = tDesDoc.Database
 
                     Dim tTrAct As Transaction = Nothing
                     Try
                         Dim tDestModID As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.getModelSpaceID(tDestDB)
-                        Dim tIDMapObjectts As IdMapping = New IdMapping
+                        Dim tIDMapObjects As IdMapping = New IdMapping
                         ' DuplicateRecordCloning.Ignore keeps the template's own definitions of
                         ' layers, blocks and styles that already exist in it. Only missing records
                         ' come from the source drawing.
-                        tSourceDB.WblockCloneObjects(tObjIDs, tDestModID, tIDMapObjectts, DuplicateRecordCloning.Ignore, False)
+                        tSourceDB.WblockCloneObjects(tObjIDs, tDestModID, tIDMapObjects, DuplicateRecordCloning.Ignore, False)
                     Catch ex As Exception
                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Unknown Error during copy to Layout-DWG occured", ex)
                         tOK = False
@@ -1188,7 +1188,7 @@ Public Class UC_OOCDevEnv
                         ' the layer filter differs between floors.
                         Dim tGeomInfoExt As Extents3d = getGeomInfoExtentsByGroup()
 
-                        Dim tCtrPachterFermate As New Point2d((tGeomInfoExt.MinPoint.X + tGeomInfoExt.MaxPoint.X) / 2, (tGeomInfoExt.MinPoint.Y + tGeomInfoExt.MaxPoint.Y) / 2)
+                        Dim tViewCenter As New Point2d((tGeomInfoExt.MinPoint.X + tGeomInfoExt.MaxPoint.X) / 2, (tGeomInfoExt.MinPoint.Y + tGeomInfoExt.MaxPoint.Y) / 2)
 
                         ' A floor whose text value matches no geometry gets no sheet, and X is not
                         ' advanced for it.
@@ -1259,7 +1259,7 @@ Public Class UC_OOCDevEnv
                                         tDestLayoutTableRecord.AppendEntity(tDestViewport)
                                         tDesTrAct.AddNewlyCreatedDBObject(tDestViewport, True)
                                         tDestViewport.On = True
-                                        tDestViewport.ViewCenter = tCtrPachterFermate
+                                        tDestViewport.ViewCenter = tViewCenter
 
                                         ' Freezing all "$AH4__$" layers and then thawing the ones
                                         ' ending in this elevation leaves only this floor visible
@@ -1301,7 +1301,7 @@ Public Class UC_OOCDevEnv
                 End If
 
                 If tOK Then
-                    Dim tFileNameAcad As String = My.Computer.FileSystem.CombinePath(DestDirName, DestFileNamePrafix & Me.pIndexStr)
+                    Dim tFileNameAcad As String = My.Computer.FileSystem.CombinePath(DestDirName, DestFileNamePrefix & Me.pIndexStr)
                     If Not tFileNameAcad.ToUpper.EndsWith(".DWG") Then
                         tFileNameAcad = tFileNameAcad & ".dwg"
                     End If
@@ -1576,23 +1576,23 @@ Public Class UC_OOCDevEnv
 
             Dim tFileName As String = My.Settings.OOCZTEXTLEGENDList_FileName
             If tOK Then
-                Dim tSfd As New System.Windows.Forms.SaveFileDialog()
-                tSfd.CheckFileExists = False
-                tSfd.CheckPathExists = True
+                Dim tSaveDialog As New System.Windows.Forms.SaveFileDialog()
+                tSaveDialog.CheckFileExists = False
+                tSaveDialog.CheckPathExists = True
 
-                tSfd.Filter = "CSV-Datei|*.csv"
-                tSfd.DefaultExt = "csv"
-                tSfd.AddExtension = True
-                tSfd.InitialDirectory = "C:\"
-                tSfd.OverwritePrompt = True
+                tSaveDialog.Filter = "CSV-Datei|*.csv"
+                tSaveDialog.DefaultExt = "csv"
+                tSaveDialog.AddExtension = True
+                tSaveDialog.InitialDirectory = "C:\"
+                tSaveDialog.OverwritePrompt = True
                 If Not String.IsNullOrEmpty(tFileName) Then
-                    tSfd.InitialDirectory = My.Computer.FileSystem.GetParentPath(tFileName)
-                    tSfd.FileName = tFileName
+                    tSaveDialog.InitialDirectory = My.Computer.FileSystem.GetParentPath(tFileName)
+                    tSaveDialog.FileName = tFileName
                 End If
-                tSfd.Title = "Pfad/Name für Ausgabedatei (CSV) wählen: "
+                tSaveDialog.Title = "Pfad/Name für Ausgabedatei (CSV) wählen: "
 
-                If tSfd.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
-                    tFileName = tSfd.FileName
+                If tSaveDialog.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
+                    tFileName = tSaveDialog.FileName
                     ' The old file is deleted here. The dialog's own overwrite prompt has already
                     ' asked the user.
                     If FileIO.FileSystem.FileExists(tFileName) Then
