@@ -1412,8 +1412,8 @@ Public Class UC_OOCDevEnv
 
             For Each tGeomInfoItem As OOCGeomInfo In pGeomInfoList
                 If tGeomInfoItem.OOCAttributes.Contains("TORTERIOKey_" & AttName_GESCHOSSID) Then
-                    Dim tGeschoBlatt As String = CType(tGeomInfoItem.OOCAttributes("TORTERIOKey_" & AttName_GESCHOSSID), OOCKernel.TORTERIOAttribute).Value.ToString
-                    If Val(tGeschoBlatt.Replace(",", ".")) = Val(GeschossID) Then
+                    Dim tGeschossVal As String = CType(tGeomInfoItem.OOCAttributes("TORTERIOKey_" & AttName_GESCHOSSID), OOCKernel.TORTERIOAttribute).Value.ToString
+                    If Val(tGeschossVal.Replace(",", ".")) = Val(GeschossID) Then
                         RetVal.Add(tGeomInfoItem)
                     End If
                 End If
@@ -1427,8 +1427,8 @@ Public Class UC_OOCDevEnv
             Dim tExtValid As Boolean
             For Each tGeomInfoItem As OOCGeomInfo In pGeomInfoList
                 If tGeomInfoItem.OOCAttributes.Contains("TORTERIOKey_" & AttName_GESCHOSSID) Then
-                    Dim tGeschoBlatt As String = CType(tGeomInfoItem.OOCAttributes("TORTERIOKey_" & AttName_GESCHOSSID), OOCKernel.TORTERIOAttribute).Value.ToString
-                    If tGeschoBlatt.ToUpper = GeschossID.ToUpper Then
+                    Dim tGeschossVal As String = CType(tGeomInfoItem.OOCAttributes("TORTERIOKey_" & AttName_GESCHOSSID), OOCKernel.TORTERIOAttribute).Value.ToString
+                    If tGeschossVal.ToUpper = GeschossID.ToUpper Then
                         For Each tPoint As OOCKernel.OOCGeom.OOCGeomBaseXYZR In tGeomInfoItem.KernelPointColl
                             Dim tPt3d As New Point3d(tPoint.X, tPoint.Y, tPoint.Z)
                             If tExtValid Then
@@ -1633,11 +1633,11 @@ Public Class UC_OOCDevEnv
                     If tObjInfo.OOCAttributes.Contains("TORTERIOKey_Z_TEXT_LEGENDE") Then
                         tVal_ZTextLegende = CType(tObjInfo.OOCAttributes("TORTERIOKey_Z_TEXT_LEGENDE"), TORTERIOAttribute).Value.ToString
                     End If
-                    Dim tVal_ThemeName As String = CType(tObjInfo.OOCObject.OOCTheme, OOCConfigData.OOCBaseClass).Description
-                    Dim tVal_ObjectGroupName As String = CType(tObjInfo.OOCObject, OOCConfigData.OOCBaseClass).Node.Parent.Text
+                    Dim tVal_ThemeName As String = tObjInfo.OOCObject.OOCTheme.Description
+                    Dim tVal_ObjectGroupName As String = tObjInfo.OOCObject.Node.Parent.Text
 
                     Dim tLine As String = tVal_ThemeName & ";" _
-                        & CType(tObjInfo.OOCObject, OOCConfigData.OOCBaseClass).Name & ";" _
+                        & tObjInfo.OOCObject.Name & ";" _
                         & tVal_Idx & ";" _
                         & tVal_ZText & ";" _
                         & tVal_ZTextLegende & ";" _
