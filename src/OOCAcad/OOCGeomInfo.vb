@@ -685,7 +685,7 @@ Public Class OOCGeomInfo
                     bRef = CType(TORTERIOAcTools.getObjectByHandle(trAct, pOOCKernelConnDoc.AcadDocDB, GisAnnoHandle, OpenMode.ForWrite), BlockReference)
                     setOOCGeomInfoSub_GISAnnotation(CType(bRef, DBObject), Hex(bRef.Handle.Value), OOCDispRepID, AnnoMoveX, AnnoMoveY, ScalesToShow, AttMoveX0, AttMoveY0, AttMoveX1, AttMoveY1, AttMoveX2, AttMoveY2)
                     saveScalesToShow = getOOCGeomInfo(pOOCKernelConnDoc, bRef.ObjectId, trAct)
-                ElseIf OOCThemeGeomType = 1 Then
+                ElseIf OOCThemeGeomType = TORTERIOTypeDescVIDBase.DefThemeGeomTyp.Point Then
 
                     '29.06.2010 now pOOCKernelConnDoc.AcadDocDB
                     Dim ent As Entity = CType(TORTERIOAcTools.getObjectByHandle(trAct, pOOCKernelConnDoc.AcadDocDB, GisGeomHandle, OpenMode.ForWrite), Entity)
@@ -718,7 +718,7 @@ Public Class OOCGeomInfo
                     bRef = CType(TORTERIOAcTools.getObjectByHandle(trAct, KernelConnDoc.AcadDocDB, GeomInfo.GisAnnoHandle, OpenMode.ForWrite), BlockReference)
                     setOOCGeomInfoSub_GISAnnotation(CType(bRef, DBObject), Hex(bRef.Handle.Value), GeomInfo.OOCDispRepID, GeomInfo.AnnoMoveX, GeomInfo.AnnoMoveY, GeomInfo.ScalesToShow, GeomInfo.AttMoveX0, GeomInfo.AttMoveY0, GeomInfo.AttMoveX1, GeomInfo.AttMoveY1, GeomInfo.AttMoveX2, GeomInfo.AttMoveY2)
                     saveScalesToShow = getOOCGeomInfo(KernelConnDoc, bRef.ObjectId, trAct)
-                ElseIf GeomInfo.OOCThemeGeomType = 1 Then
+                ElseIf GeomInfo.OOCThemeGeomType = TORTERIOTypeDescVIDBase.DefThemeGeomTyp.Point Then
                     'Geomobjekt updaten
                     '29.06.2010 now KernelConnDoc.AcadDocDB
                     Dim ent As Entity = CType(TORTERIOAcTools.getObjectByHandle(trAct, KernelConnDoc.AcadDocDB, GeomInfo.GisGeomHandle, OpenMode.ForWrite), Entity)
@@ -849,7 +849,7 @@ Public Class OOCGeomInfo
     ''' </summary>
     Public Function saveGeomMoveVector() As OOCGeomInfo
         saveGeomMoveVector = Nothing
-        If OOCTheme.DefThemeTypeVID = 1 AndAlso IsDispGeom Then
+        If OOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Point AndAlso IsDispGeom Then
 
             Dim fEnt_P As Point3d = New Point3d
             Dim fEnt_R As Double = 0
@@ -1170,7 +1170,7 @@ Public Class OOCGeomInfo
                                     ' is DispRepAnno, then DispRep, then GISAnno, then GISGeom.
                                     getOOCGeomInfo.OOCGisDispType = OOCGisDispTypes.GIS_Geom
                                     'Themenabhängige Abhängigkeiten zuweisen
-                                    If getOOCGeomInfo.OOCTheme.DefThemeTypeVID = 1 Then
+                                    If getOOCGeomInfo.OOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Point Then
                                         'Theme: PointBase  
                                         If Not TypedValues.GetUpperBound(0) < iGISGeomStart + 3 Then
                                             If Not TypedValues.GetUpperBound(0) < iGISGeomStart + 3 Then
