@@ -269,11 +269,11 @@ Public Class OOCGeomInfo
 
                         Dim nAttrib As TORTERIOAttribute = Nothing
                         'Wert nur vom alten Attribut übernehmen, wenn key gleich:
-                        If OOCAttributes IsNot Nothing AndAlso OOCAttributes.Contains("TORTERIOKey_" & CStr(OOCAttribute.Item("Name").ToString)) Then nAttrib = CType(OOCAttributes("TORTERIOKey_" & CStr(OOCAttribute.Item("Name").ToString)), TORTERIOAttribute)
+                        If OOCAttributes IsNot Nothing AndAlso OOCAttributes.Contains("TORTERIOKey_" & OOCAttribute.Item("Name").ToString) Then nAttrib = CType(OOCAttributes("TORTERIOKey_" & OOCAttribute.Item("Name").ToString), TORTERIOAttribute)
                         If nAttrib IsNot Nothing Then
                             myOOCAttributeColl.Add(nAttrib, nAttrib.Key)
                         Else
-                            myOOCAttributeColl.Add(New TORTERIOAttribute(OOCAttribute.Item("Name").ToString, OOCAttribute.Item("ValDefault").ToString), "TORTERIOKey_" & CStr(OOCAttribute.Item("Name").ToString))
+                            myOOCAttributeColl.Add(New TORTERIOAttribute(OOCAttribute.Item("Name").ToString, OOCAttribute.Item("ValDefault").ToString), "TORTERIOKey_" & OOCAttribute.Item("Name").ToString)
                         End If
                         nAttrib = Nothing
                     Next OOCAttribute
@@ -1478,7 +1478,7 @@ Public Class OOCGeomInfo
         Try
             ' Code 1071 is a 32-bit integer. The object ID and the theme geometry type are read
             ' back at +1 and +2.
-            Dim rb As New ResultBuffer(New TypedValue(1001, CStr("ISHXOOC_OOCInfo")), _
+            Dim rb As New ResultBuffer(New TypedValue(1001, "ISHXOOC_OOCInfo"), _
                                        New TypedValue(1071, OOCObjectID), _
                                        New TypedValue(1071, ThemeGeomType))
             DBObj.XData = rb
@@ -1499,11 +1499,11 @@ Public Class OOCGeomInfo
         Try
             ' The field order must match the offsets read in getOOCGeomInfo: handle (1005), symbol
             ' move X/Y (1040), scale string (1000), attribute move X/Y (1040).
-            Dim rb As New ResultBuffer(New TypedValue(1001, CStr("ISHXOOC_GISGeom")), _
-                                       New TypedValue(1005, CStr(GisGeomHandle)), _
-                                       New TypedValue(1040, CDbl(MoveX)), New TypedValue(1040, CDbl(MoveY)), _
-                                       New TypedValue(1000, CStr(ScalesToShow)), _
-                                       New TypedValue(1040, CDbl(AttMoveX)), New TypedValue(1040, CDbl(AttMoveY)))
+            Dim rb As New ResultBuffer(New TypedValue(1001, "ISHXOOC_GISGeom"), _
+                                       New TypedValue(1005, GisGeomHandle), _
+                                       New TypedValue(1040, MoveX), New TypedValue(1040, MoveY), _
+                                       New TypedValue(1000, ScalesToShow), _
+                                       New TypedValue(1040, AttMoveX), New TypedValue(1040, AttMoveY))
 
             DBObj.XData = rb
             rb = Nothing
@@ -1524,8 +1524,8 @@ Public Class OOCGeomInfo
             setOOCGeomInfoSub_DispRepBaseHandles = False
             Try
 
-                Dim rb As New ResultBuffer(New TypedValue(1001, CStr("ISHXOOC_DispRepBaseHandles")), _
-                                       New TypedValue(1071, CInt(DispRepID)))
+                Dim rb As New ResultBuffer(New TypedValue(1001, "ISHXOOC_DispRepBaseHandles"), _
+                                       New TypedValue(1071, DispRepID))
                 DBObj.XData = rb
                 rb = Nothing
 
@@ -1578,14 +1578,14 @@ Public Class OOCGeomInfo
         Try
             ' The field order must match getOOCGeomInfo: handle, DispRepID, move X/Y, scale
             ' string, then three offset pairs.
-            Dim rb As New ResultBuffer(New TypedValue(1001, CStr("ISHXOOC_GISAnno")), _
-                                New TypedValue(1005, CStr(GisAnnotationHandle)), _
-                                New TypedValue(1071, CInt(DispRepID)), _
-                                 New TypedValue(1040, CDbl(MoveX)), New TypedValue(1040, CDbl(MoveY)), _
-                                 New TypedValue(1000, CStr(ScalesToShow)), _
-                                 New TypedValue(1040, CDbl(AnnoMoveX0)), New TypedValue(1040, CDbl(AnnoMoveY0)), _
-                                 New TypedValue(1040, CDbl(AnnoMoveX1)), New TypedValue(1040, CDbl(AnnoMoveY1)), _
-                                 New TypedValue(1040, CDbl(AnnoMoveX2)), New TypedValue(1040, CDbl(AnnoMoveY2)))
+            Dim rb As New ResultBuffer(New TypedValue(1001, "ISHXOOC_GISAnno"), _
+                                New TypedValue(1005, GisAnnotationHandle), _
+                                New TypedValue(1071, DispRepID), _
+                                 New TypedValue(1040, MoveX), New TypedValue(1040, MoveY), _
+                                 New TypedValue(1000, ScalesToShow), _
+                                 New TypedValue(1040, AnnoMoveX0), New TypedValue(1040, AnnoMoveY0), _
+                                 New TypedValue(1040, AnnoMoveX1), New TypedValue(1040, AnnoMoveY1), _
+                                 New TypedValue(1040, AnnoMoveX2), New TypedValue(1040, AnnoMoveY2))
             DBObj.XData = rb
             rb = Nothing
             setOOCGeomInfoSub_GISAnnotation = True
@@ -1607,7 +1607,7 @@ Public Class OOCGeomInfo
             Try
 
                 Dim rb As New ResultBuffer
-                rb.Add(New TypedValue(1001, CStr("ISHXOOC_Attributes")))
+                rb.Add(New TypedValue(1001, "ISHXOOC_Attributes"))
                 ' The object ID is always written first from the parameter. The collection's own
                 ' "OOCObjectID" entry is skipped in the loop, so the value is not stored twice.
                 rb.Add(New TypedValue(1000, "OOCObjectID:" & OOCObjectID.ToString))
@@ -1661,8 +1661,8 @@ Public Class OOCGeomInfo
         Try
             ' The neighbour flag is stored as 1 or 0 (code 1070), and the reader treats any
             ' non-zero value as True.
-            Dim rb As New ResultBuffer(New TypedValue(1001, CStr("ISHXOOC_DispRep")), _
-                                       New TypedValue(1005, CStr(GisGeomHandle)), _
+            Dim rb As New ResultBuffer(New TypedValue(1001, "ISHXOOC_DispRep"), _
+                                       New TypedValue(1005, GisGeomHandle), _
                                        New TypedValue(1071, DispRepID), _
                                        New TypedValue(1070, DrawOrderFinal), _
                                        New TypedValue(1071, DrawFuncID), New TypedValue(1070, CShort(IIf(DrawFuncNeighbourDepending, 1, 0))))
@@ -1679,8 +1679,8 @@ Public Class OOCGeomInfo
     Public Shared Function setOOCGeomInfoSub_DispRepAnnotation(ByRef DBObj As DBObject, _
         ByVal GisGeomHandle As String, ByVal DispRepID As Integer) As Boolean
         Try
-            Dim rb As New ResultBuffer(New TypedValue(1001, CStr("ISHXOOC_DispRepAnno")), _
-                                       New TypedValue(1005, CStr(GisGeomHandle)), _
+            Dim rb As New ResultBuffer(New TypedValue(1001, "ISHXOOC_DispRepAnno"), _
+                                       New TypedValue(1005, GisGeomHandle), _
                                        New TypedValue(1071, DispRepID))
             DBObj.XData = rb
             rb = Nothing
@@ -1707,34 +1707,34 @@ Public Class OOCGeomInfo
             If Ent.IsWriteEnabled Then
 
                 Dim rb01 As New ResultBuffer
-                rb01.Add(New TypedValue(1001, CStr("ISHXOOC_OOCInfo")))
+                rb01.Add(New TypedValue(1001, "ISHXOOC_OOCInfo"))
                 ' An XData buffer that holds only an app name removes that app's group from the
                 ' entity. The other groups stay.
                 Ent.XData = rb01
                 rb01 = Nothing
 
                 Dim rb02 As New ResultBuffer
-                rb02.Add(New TypedValue(1001, CStr("ISHXOOC_GISGeom")))
+                rb02.Add(New TypedValue(1001, "ISHXOOC_GISGeom"))
                 Ent.XData = rb02
                 rb02 = Nothing
 
                 Dim rb03 As New ResultBuffer
-                rb03.Add(New TypedValue(1001, CStr("ISHXOOC_GISAnno")))
+                rb03.Add(New TypedValue(1001, "ISHXOOC_GISAnno"))
                 Ent.XData = rb03
                 rb03 = Nothing
 
                 Dim rb04 As New ResultBuffer
-                rb04.Add(New TypedValue(1001, CStr("ISHXOOC_Attributes")))
+                rb04.Add(New TypedValue(1001, "ISHXOOC_Attributes"))
                 Ent.XData = rb04
                 rb04 = Nothing
 
                 Dim rb05 As New ResultBuffer
-                rb05.Add(New TypedValue(1001, CStr("ISHXOOC_DispRep")))
+                rb05.Add(New TypedValue(1001, "ISHXOOC_DispRep"))
                 Ent.XData = rb05
                 rb05 = Nothing
 
                 Dim rb06 As New ResultBuffer
-                rb06.Add(New TypedValue(1001, CStr("ISHXOOC_DispRepAnno")))
+                rb06.Add(New TypedValue(1001, "ISHXOOC_DispRepAnno"))
                 Ent.XData = rb06
                 rb06 = Nothing
             Else
