@@ -1110,8 +1110,8 @@ Public Class OOCGeomInfo
                         Dim iOOCDispRepStart As Integer = -1
                         Dim iOOCDispRepAnnoStart As Integer = -1
                         Dim iOOCDispRepBaseHandles As Integer = -1
-                        Dim xyzCount As Integer = TypedValues.GetLength(0) - 1
-                        For i As Integer = 0 To xyzCount
+                        Dim iLastTypedValue As Integer = TypedValues.GetLength(0) - 1
+                        For i As Integer = 0 To iLastTypedValue
                             If TypedValues(i).TypeCode = 1001 Then
                                 ' Records the index of each app-name entry (group code 1001).
                                 ' Every group's values are then read by a fixed offset from that
