@@ -2053,7 +2053,6 @@ Public Class OOC_UiMain
             Dim changedObjCount As Integer = 0
             Try
                 acadDoc = BrxMgd.Application.DocumentManager.MdiActiveDocument
-                Dim selSet As SelectionSet = Nothing
                 Dim pSelOpts As New PromptSelectionOptions
                 pSelOpts.MessageForAdding = "Objekte auswählen für OoC-Objektinfo-Entfernung: "
                 Dim pSelResult As PromptSelectionResult = acadDoc.Editor.GetSelection(pSelOpts)
