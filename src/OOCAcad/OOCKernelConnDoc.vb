@@ -95,11 +95,11 @@ Namespace OOCAcad
                 If Not pKernel Is Nothing Then
                     If pKernel.IsInitialized = True Then
                         Me.InitializeKernel()
-                        ' InitializeKernel2 reads tolerance values from pDrawingInfo, which only
+                        ' InitializeKernelTolerances reads tolerance values from pDrawingInfo, which only
                         ' exists after InitializeAcadDoc has run, so these three calls must stay
                         ' in this order.
                         Me.InitializeAcadDoc()
-                        Me.InitializeKernel2()
+                        Me.InitializeKernelTolerances()
                         'Dokument nach Kernel übertragen
                         Me.OOCGeomToKernel("", RepairGeom, False)
                     End If
@@ -190,7 +190,6 @@ Namespace OOCAcad
             Dim myTa As Teigha.DatabaseServices.Transaction = Nothing
             Try
                 'Select All from Modelspace, as Extents can not be calculated by OOCGeomObjects when they are divided by Blocks
-                Dim dtStart As Date = Now
                 Dim erg As Boolean = True
                 Dim docSelSet As Teigha.DatabaseServices.ObjectIdCollection = Nothing
                 myTa = Me.AcadDocDB_TransActionAdd(True)
@@ -291,7 +290,7 @@ Namespace OOCAcad
         ''' This silently does nothing when pDrawingInfo or pKernel is missing, so the kernel then
         ''' keeps its own default tolerances.
         ''' </summary>
-        Private Sub InitializeKernel2()
+        Private Sub InitializeKernelTolerances()
             'Kernel + aktuelle zeichnungsabhängige Einstellungen (pOOCSettings) initialisieren
             If Not pDrawingInfo Is Nothing AndAlso Not pKernel Is Nothing Then
                 'Kernel mit Tolerance initialisieren:
