@@ -93,7 +93,6 @@ Partial Public Class OOCKernelConnDoc
     End If
   End Function
   Public Sub OOCAnnotation_Select()
-    Dim AcSelSet As AcadSelectionSet = Nothing
     Dim pAcTrans As Transaction = Nothing
     Try
       Dim ConnDoc As OOCKernelConnDoc = OOC_UiMain.OOCMainUI.OOCKernelConnDoc
@@ -206,7 +205,7 @@ Partial Public Class OOCKernelConnDoc
             Dim nOOCConfTheme As OOCConfig.OOCConfigData.OOCTheme = CType(pOOCConfigData.OOCThemeColl(oSelectedTheme.ID), OOCConfig.OOCConfigData.OOCTheme)
             If nOOCConfTheme IsNot Nothing Then
               ' Only themes of type 3 are handled; all others only get a message.
-              If nOOCConfTheme.DefThemeTypeVID = 3 Then 'OOC-Fläche
+              If nOOCConfTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Polygon Then 'OOC-Fläche
                 If nOOCConfTheme.DefaultObject IsNot Nothing Then
                   If createIsland Then
                     ' Creating an island assigns the theme's default object. Releasing converts
@@ -270,11 +269,11 @@ Partial Public Class OOCKernelConnDoc
         ' The popup opens at the current mouse position, near the picked point.
         Dim pPnt As System.Drawing.Point = System.Windows.Forms.Control.MousePosition
 
-        Dim wiThemeSelection As New F_ThemePopup
-        wiThemeSelection.myShow(ThemeColl, pPnt.X, pPnt.Y)
-        ThemeItem = wiThemeSelection.ThemeSelected
-        wiThemeSelection.Dispose()
-        wiThemeSelection = Nothing
+        Dim ThemePopup As New F_ThemePopup
+        ThemePopup.myShow(ThemeColl, pPnt.X, pPnt.Y)
+        ThemeItem = ThemePopup.ThemeSelected
+        ThemePopup.Dispose()
+        ThemePopup = Nothing
         If ThemeItem IsNot Nothing Then
 
           For Each Geom As OOCKernel.OOCGeom.OOCGeomBase In KernelGeoms
@@ -328,8 +327,8 @@ Partial Public Class OOCKernelConnDoc
   Private Function OOCSelectGeom_byTheme(ByRef Editor As Editor, ByVal OOCTheme As OOCConfig.OOCConfigData.OOCTheme, ByVal MsgText As String, ByVal HighLight As Boolean, ByVal Pnt As Point3d) As ObjectId
     On Error Resume Next
 
-    Dim KeoP1 As New OOCKernel.OOCGeom.OOCGeomBaseXYZR(Pnt.X, Pnt.Y, Pnt.Z)
-    Dim Geoms As OOCKernel.TORTERIOArray = Kernel_GetElementsByPoint(OOCTheme.ID, KeoP1)
+    Dim KernelPnt As New OOCKernel.OOCGeom.OOCGeomBaseXYZR(Pnt.X, Pnt.Y, Pnt.Z)
+    Dim Geoms As OOCKernel.TORTERIOArray = Kernel_GetElementsByPoint(OOCTheme.ID, KernelPnt)
     If Geoms IsNot Nothing AndAlso Geoms.Count > 0 Then
       ' Only the first hit in the theme is used, even when several objects lie at the point.
       OOCSelectGeom_byTheme = TORTERIOAcConnTools.getObjectIDByHandle(pAcadDocDB, CType(Geoms(0), OOCKernel.OOCGeom.OOCGeomBase).ExternalID)
