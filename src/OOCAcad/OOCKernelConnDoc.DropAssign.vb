@@ -50,7 +50,7 @@ Namespace OOCAcad
                 If Not OOCTheme Is Nothing Then
                     'add textobjects to textlayer
                     Dim tActiv As Transaction = Nothing
-                    Dim moBtr As BlockTableRecord = Nothing
+                    Dim ModelSpace As BlockTableRecord = Nothing
                     Try
                         ' These three lists run in parallel: entry i of each describes the same
                         ' annotation. Add to all three or none.
@@ -59,7 +59,7 @@ Namespace OOCAcad
                         Dim AnnoThemeParentColl As New TORTERIOArray
 
                         tActiv = AcadDocDB_TransActionAdd(True)
-                        moBtr = TORTERIOAcTools.getModelSpace(tActiv, AcadDocDB(), OpenMode.ForWrite)
+                        ModelSpace = TORTERIOAcTools.getModelSpace(tActiv, AcadDocDB(), OpenMode.ForWrite)
                         For Each Pnt As Point3d In PntColl
                             Dim EnvPnt As New OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR(Pnt.X, Pnt.Y, Pnt.Z)
                             ' Only the first element found at the point becomes the annotation's
@@ -68,7 +68,7 @@ Namespace OOCAcad
                             If Not ParentOOCGeoms Is Nothing Then
                                 If ParentOOCGeoms.Count > 0 Then
 
-                                    Dim OOCInfo As OOCGeomInfo = OOCAnnotation_BlockCreate(tActiv, moBtr, CType(ParentOOCGeoms(0), OOC.OOCKernel.OOCGeom.OOCGeomBase).ExternalID, Pnt, 0.0#, OOCTheme, New Vector3d(0.0#, 0.0#, 0.0#), "notDefined", -1.0#)
+                                    Dim OOCInfo As OOCGeomInfo = OOCAnnotation_BlockCreate(tActiv, ModelSpace, CType(ParentOOCGeoms(0), OOC.OOCKernel.OOCGeom.OOCGeomBase).ExternalID, Pnt, 0.0#, OOCTheme, New Vector3d(0.0#, 0.0#, 0.0#), "notDefined", -1.0#)
                                     If Not OOCInfo Is Nothing Then
                                         AnnoThemeIDColl.Add(OOCTheme.ID)
                                         AnnoThemeKeyColl.Add(OOCInfo.AcadEnt.Handle.Value)
@@ -358,7 +358,6 @@ Namespace OOCAcad
                         Dim AddBlkObj As Boolean = False
 
                         Dim PolyLineId As ObjectId = ObjectId.Null
-                        Dim ObjTraActiv As DBObjectCollection = Nothing
                         Select Case OOCObject.OOCTheme.DefThemeTypeVID
                             Case TORTERIOTypeDescVIDBase.DefThemeType.Point
                                 '---Catchobjekterstellen
@@ -528,7 +527,6 @@ Namespace OOCAcad
 
                 Else
                     '--- muss zuerst zu Geom gemacht werden
-                    Dim AttributeCount As Integer = OOCObject.OOCAttributeColl(False).Count
                     '--- objekt zu OOCGeom machen und übergeben
                     RetVal += OOCGeomToKernel_SingleGeomObject(ObjID, True, OOCObject, False, OOCAttsStr)
                 End If
