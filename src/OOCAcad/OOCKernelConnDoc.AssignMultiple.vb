@@ -67,7 +67,6 @@ Partial Public Class OOCKernelConnDoc
                         Dim tActiveSaC As Transaction = Nothing
 
                         'TORTERIOArrays für KernelGeomModified (Zuweisen von Attributen - 'Anpassungen')
-                        Dim pGisGeomHandle As New TORTERIOArray
                         ' pRefGeomIDs, pElementExtIDs and pOOCAttColls are parallel arrays: entry
                         ' n of each describes the same kernel element. They are filled together
                         ' for every accepted match. The attribute step between them catches its
@@ -290,9 +289,9 @@ Partial Public Class OOCKernelConnDoc
                     'neu 24.07.08: Zuweisen von Fdo-Objekten nach Auswahl aus externer Datenbank (Fdo-Datenbank)
                     Dim pFdoObjectsArray As Object = OOCFdoLink_internal.getFdoObjects(AcadDoc, vbCrLf & "FDO-Elemente wählen: ", False)
                     Select Case OOCObject.OOCTheme.DefThemeTypeVID
-                        Case 1
+                        Case TORTERIOTypeDescVIDBase.DefThemeType.Point
                             pGeomCollection = OOCFdoLink_internal.convertFdoGeomToAcadGeom(pFdoObjectsArray, 1, Tolerance)
-                        Case 2
+                        Case TORTERIOTypeDescVIDBase.DefThemeType.Line
                             pGeomCollection = OOCFdoLink_internal.convertFdoGeomToAcadGeom(pFdoObjectsArray, 2, Tolerance)
                     End Select
                     If Not pGeomCollection Is Nothing AndAlso pGeomCollection.Count > 0 Then
@@ -312,7 +311,7 @@ Partial Public Class OOCKernelConnDoc
                     End If
                 Else
                     Select Case OOCObject.OOCTheme.DefThemeTypeVID
-                        Case 1 'Punktobjekte: nur durch Vorauswahl
+                        Case TORTERIOTypeDescVIDBase.DefThemeType.Point 'Punktobjekte: nur durch Vorauswahl
                             ' SelectImplied does not prompt. Point themes work only on a selection
                             ' made before the command started.
                             Dim oldAcObjectIDs As Bricscad.EditorInput.PromptSelectionResult = AcadDoc.Editor.SelectImplied()
@@ -339,7 +338,7 @@ Partial Public Class OOCKernelConnDoc
                             End If
                         ' Line themes (2) accept every polyline. Area themes (3) accept only
                         ' closed ones. Open polylines are skipped silently.
-                        Case 2, 3 'für Linien wie Flächen: Gesamtpolylinie(n) übergeben
+                        Case TORTERIOTypeDescVIDBase.DefThemeType.Line, TORTERIOTypeDescVIDBase.DefThemeType.Polygon 'für Linien wie Flächen: Gesamtpolylinie(n) übergeben
 
                             Dim pCADpolyLineObjsColl As Bricscad.EditorInput.SelectionSet = Nothing
                             If ActionType = OOCActionType.AssignCADmultipleByLayer Then
@@ -359,7 +358,7 @@ Partial Public Class OOCKernelConnDoc
                                         ' "POLYLINE", which covers Polyline, Polyline2d and
                                         ' Polyline3d.
                                         If pAcObj.GetType().ToString.ToUpper Like "*POLYLINE*" Then
-                                            If OOCObject.OOCTheme.DefThemeTypeVID = 2 OrElse CType(pAcObj, Curve).Closed() Then
+                                            If OOCObject.OOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Line OrElse CType(pAcObj, Curve).Closed() Then
                                                 BoIDs_SaC.Add(pAcObj.ObjectId)
                                             End If
                                         End If
@@ -401,7 +400,7 @@ Partial Public Class OOCKernelConnDoc
                         If Not pGeomInfo Is Nothing AndAlso pGeomInfo.OOCThemeID.ToString = OOCObject.OOCTheme.ID.ToString Then
                             ' For point themes, reassigning an element of the same theme logs an
                             ' error, and this stops the whole loop.
-                            If OOCObject.OOCTheme.DefThemeTypeVID <> 1 Then
+                            If OOCObject.OOCTheme.DefThemeTypeVID <> TORTERIOTypeDescVIDBase.DefThemeType.Point Then
                                 pRefGeomIDs_AssModified.Add(OOCObject.OOCTheme.ID)
                                 ' GisGeomHandle is a hexadecimal string, for example "1A2F" gives
                                 ' 6703.
@@ -421,7 +420,7 @@ Partial Public Class OOCKernelConnDoc
 
                         Else
                             'Element wird neu zugewiesen: in GeomAdd aufnehmen
-                            If OOCObject.OOCTheme.DefThemeTypeVID <> 1 Then
+                            If OOCObject.OOCTheme.DefThemeTypeVID <> TORTERIOTypeDescVIDBase.DefThemeType.Point Then
                                 'nicht Punktobjekte
                                 pOOCThemeIDs_AssAdd.Add(OOCObject.OOCTheme.ID)
                                 pElementInfo = New OOCGeomInfo(Me)
@@ -507,7 +506,6 @@ Partial Public Class OOCKernelConnDoc
 
             Dim pGeomCollectionQuery As Microsoft.VisualBasic.Collection = Nothing
             Dim pGeomCollection As DBObjectCollection = Nothing
-            Dim pGeomCollectionArea As DBObjectCollection = Nothing
 
             'Zuweisen von Geometrie vom Typ Acad (Mehrfach)
             Dim tActiveSaC As Transaction = Nothing
