@@ -42,7 +42,7 @@ Partial Public Class OOCKernelConnDoc
 
         If Not IsNothing(OOCObject) Then
 
-            Dim Err As Integer = 0
+            Dim kernelAddResult As Integer = 0
             Dim acadTrAct As Teigha.DatabaseServices.Transaction = Nothing
 
             Dim fdoSelGeoms As VB.Collection = Nothing
@@ -76,7 +76,7 @@ Partial Public Class OOCKernelConnDoc
                             ' create array for convert
                             Dim FeaturePointIDColl As New OOCKernel.TORTERIOArray()
                             Dim FeaturePointExtIDColl As New OOCKernel.TORTERIOArray()
-                            Dim FeaturePointPoinatArrColl As New OOCKernel.TORTERIOArray()
+                            Dim FeaturePointPointArrColl As New OOCKernel.TORTERIOArray()
                             Dim FeaturePointAttrColl As New OOCKernel.TORTERIOArray()
 
                             ' create new AcadPoints for fdo points
@@ -95,7 +95,7 @@ Partial Public Class OOCKernelConnDoc
                                 Dim OOCGeomInfo As OOCGeomInfo = New OOCGeomInfo(Me)
                                 OOCGeomInfo.OOCObject = oocThemeTmpIsland
                                 FeaturePointExtIDColl.Add(acadEnt.Handle.Value)
-                                FeaturePointPoinatArrColl.Add(OOCDrawFunc.getPointsFromEntity(acadEnt, Tolerance))
+                                FeaturePointPointArrColl.Add(OOCDrawFunc.getPointsFromEntity(acadEnt, Tolerance))
                                 FeaturePointAttrColl.Add(OOCGeomInfo.OOCAttributes)
 
                                 ' erase newly added acad entity again
@@ -112,9 +112,9 @@ Partial Public Class OOCKernelConnDoc
 
                             ' pass new point objects to kernel
                             If FeaturePointIDColl.Count > 0 Then
-                                ' Err holds only the result of the last Kernel_GeomAdd. The point
+                                ' kernelAddResult holds only the result of the last Kernel_GeomAdd. The point
                                 ' result is overwritten when lines are added too.
-                                Err = Kernel_GeomAdd(FeaturePointIDColl, FeaturePointExtIDColl, FeaturePointPoinatArrColl, FeaturePointAttrColl, Nothing, Nothing, False)
+                                kernelAddResult = Kernel_GeomAdd(FeaturePointIDColl, FeaturePointExtIDColl, FeaturePointPointArrColl, FeaturePointAttrColl, Nothing, Nothing, False)
                             End If
 
                             acadTrAct = AcadDocDB_TransActionAdd(True)
@@ -133,7 +133,7 @@ Partial Public Class OOCKernelConnDoc
                             ' create array for convert
                             Dim FeaturePolyLineIDColl As New OOCKernel.TORTERIOArray()
                             Dim FeaturePolyLineExtIDColl As New OOCKernel.TORTERIOArray()
-                            Dim FeaturePolyLinePoinatArrColl As New OOCKernel.TORTERIOArray()
+                            Dim FeaturePolyLinePointArrColl As New OOCKernel.TORTERIOArray()
                             Dim FeaturePolyLineAttrColl As New OOCKernel.TORTERIOArray()
 
                             ' create new AcadPolylines for fdo lines
@@ -149,7 +149,7 @@ Partial Public Class OOCKernelConnDoc
                                 Dim OOCGeomInfo As OOCGeomInfo = New OOCGeomInfo(Me)
                                 OOCGeomInfo.OOCObject = oocThemeTmpPolyAssigned
                                 FeaturePolyLineExtIDColl.Add(acadEnt.Handle.Value)
-                                FeaturePolyLinePoinatArrColl.Add(OOCDrawFunc.getPointsFromEntity(acadEnt, Tolerance))
+                                FeaturePolyLinePointArrColl.Add(OOCDrawFunc.getPointsFromEntity(acadEnt, Tolerance))
                                 FeaturePolyLineAttrColl.Add(OOCGeomInfo.OOCAttributes)
                                 ' Only the attributes of the last line survive here, and they are
                                 ' what TmpThemeSplit receives. With no line added this stays
@@ -167,12 +167,12 @@ Partial Public Class OOCKernelConnDoc
                             AcadDocDB_TransActionStop(acadTrAct, True, True)
 
                             If FeaturePolyLineIDColl.Count > 0 Then
-                                Err = Kernel_GeomAdd(FeaturePolyLineIDColl, FeaturePolyLineExtIDColl, FeaturePolyLinePoinatArrColl, FeaturePolyLineAttrColl, Nothing, Nothing, False)
+                                kernelAddResult = Kernel_GeomAdd(FeaturePolyLineIDColl, FeaturePolyLineExtIDColl, FeaturePolyLinePointArrColl, FeaturePolyLineAttrColl, Nothing, Nothing, False)
                             End If
                         End If
 
-                        Dim tmpIDColl As New OOCKernel.TORTERIOArray
-                        tmpIDColl.Add(selFeatureAttributes)
+                        Dim tmpAttributesArr As New OOCKernel.TORTERIOArray
+                        tmpAttributesArr.Add(selFeatureAttributes)
 
                         ' add area theme attributes from selection
                         Dim newAreaGeomInfo As OOCGeomInfo = New OOCGeomInfo(Me)
@@ -180,7 +180,7 @@ Partial Public Class OOCKernelConnDoc
 
                         ' The temp polygon theme is split into OOCObject's theme, using the
                         ' attributes taken from OOCObject.
-                        Call pKernel.TmpThemeSplit(OOCConfigData.OOCTheme.TempThemePoly.ID, tmpIDColl, OOCObject.ThemeVID, newAreaGeomInfo.OOCAttributes)
+                        Call pKernel.TmpThemeSplit(OOCConfigData.OOCTheme.TempThemePoly.ID, tmpAttributesArr, OOCObject.ThemeVID, newAreaGeomInfo.OOCAttributes)
 
                         ' get newly created acad entity by kernel obj from temp theme and
                         ' erase them afterwards
@@ -218,9 +218,9 @@ Partial Public Class OOCKernelConnDoc
                 End If
             End Try
 
-            ' A positive Err is shown as the number of elements handed to the kernel.
-            If Err > 0 Then
-                AcSendMessage(Err & " Element(e) an Kernel übergeben", True, False, True)
+            ' A positive kernelAddResult is shown as the number of elements handed to the kernel.
+            If kernelAddResult > 0 Then
+                AcSendMessage(kernelAddResult & " Element(e) an Kernel übergeben", True, False, True)
             End If
 
         End If
@@ -266,27 +266,27 @@ Partial Public Class OOCKernelConnDoc
                     If acadObjIDToBreak.IsValid And Not acadObjIDToBreak.IsErased Then
                         ' ok, get start and end point here to split at once
                         ' until no other point returned from user
-                        Dim userCanceled As Boolean = False
+                        Dim pointPicked As Boolean = False
 
                         Dim selPoint1 As Teigha.Geometry.Point3d
 
                         Dim selWorldPoint1 As Teigha.Geometry.Point3d
                         Dim selWorldPoint2 As Teigha.Geometry.Point3d
 
-                        Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt 1 für Teilung/Brechen zeigen: ", selPoint1, userCanceled, 4609, False)
+                        Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt 1 für Teilung/Brechen zeigen: ", selPoint1, pointPicked, 4609, False)
 
                         ' The flag is used as "a point was given": True continues, False ends the
                         ' loop.
-                        If userCanceled Then
+                        If pointPicked Then
 
                             selWorldPoint1 = TORTERIOAcTools.getWcsPoint(AcadDoc, selPoint1)
 
-                            userCanceled = False
+                            pointPicked = False
                             ' selPoint1 is reused for the second pick because the first world
                             ' point was already taken.
-                            Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt 2 für Teilung/Brechen zeigen: ", selPoint1, userCanceled, 4609, False)
+                            Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt 2 für Teilung/Brechen zeigen: ", selPoint1, pointPicked, 4609, False)
 
-                            If userCanceled Then
+                            If pointPicked Then
 
                                 selWorldPoint2 = TORTERIOAcTools.getWcsPoint(AcadDoc, selPoint1)
 
@@ -332,17 +332,17 @@ Partial Public Class OOCKernelConnDoc
                     Dim kernelIDColl As New OOCKernel.TORTERIOArray
                     Dim breakPointColl As New VB.Collection
 
-                    Dim userCanceled As Boolean
+                    Dim pointPicked As Boolean
                     Dim selPoint As Teigha.Geometry.Point3d
 
                     ' Each pick adds one area object to cut, and the loop ends when no point is
                     ' given. The picked points are kept to find the resulting pieces later.
                     Do
 
-                        userCanceled = False
-                        Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt für Objektwahl zeigen: ", selPoint, userCanceled, 0, False)
+                        pointPicked = False
+                        Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt für Objektwahl zeigen: ", selPoint, pointPicked, 0, False)
 
-                        If Not userCanceled Then Exit Do
+                        If Not pointPicked Then Exit Do
 
                         selPoint = TORTERIOAcTools.getWcsPoint(AcadDoc, selPoint)
 
@@ -547,16 +547,16 @@ Partial Public Class OOCKernelConnDoc
             Case TORTERIO.OOC.OOCKernel.OOCKernelConst.CONST_ThemeBaseTypeArea
 
                 'loop through obj1
-                Dim Finised As Boolean = False
+                Dim Finished As Boolean = False
                 Dim tmpSelPointFirst As Boolean = True
                 Dim baseObjID_G As Teigha.DatabaseServices.ObjectId = Nothing
                 Dim tmpNoCadSelRepeats As Long
 
-                Do Until Finised
+                Do Until Finished
                     tmpNoCadSelRepeats = TORTERIOTools.TORTERIOMessaging.MessagesLastID(TORTERIOTools.TORTERIOMessaging.MsgTypes.All)
 
                     Dim worldPoint As Teigha.Geometry.Point3d
-                    Dim userCanceled As Boolean = False
+                    Dim pointPicked As Boolean = False
 
                     ' On the first pass the base point comes from the drop position without a
                     ' prompt. The flag is set as if a point had been picked.
@@ -564,18 +564,18 @@ Partial Public Class OOCKernelConnDoc
                         'when calling the dropdown menu by RMB-click then use the current mouse position 
                         'to enhance user-friendlyness with two steps selecting fucntions
                         worldPoint = TORTERIOAcConn.getWorldCoordsFromScreenCoords(DropX, DropY)
-                        userCanceled = True
+                        pointPicked = True
                     Else
-                        Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt für Objektwahl (Basisobjekt) zeigen: ", worldPoint, userCanceled, 0, False)
+                        Call TORTERIOAcTools.getPoint(AcadDocED, "Punkt für Objektwahl (Basisobjekt) zeigen: ", worldPoint, pointPicked, 0, False)
                         worldPoint = TORTERIOAcTools.getWcsPoint(AcadDoc, worldPoint)
                     End If
 
-                    If userCanceled Then
+                    If pointPicked Then
 
                         ' The base is selected again at the same point on every pass, so each
                         ' further object is joined onto whatever lies there after the previous
                         ' join.
-                        Do Until Finised
+                        Do Until Finished
 
                             Dim selObjIDColl As New OOCKernel.TORTERIOArray
 
@@ -593,7 +593,7 @@ Partial Public Class OOCKernelConnDoc
                                 If tmpSelPointFirst Then
                                     Exit Do
                                 Else
-                                    Finised = True
+                                    Finished = True
                                     Exit Do
                                 End If
                             End If
@@ -625,7 +625,7 @@ Partial Public Class OOCKernelConnDoc
 
                     Else
 
-                        Finised = True
+                        Finished = True
 
                     End If
 
@@ -722,25 +722,25 @@ Partial Public Class OOCKernelConnDoc
         ' value is put back at the end.
         Bricscad.ApplicationServices.Application.SetSystemVariable("OSMODE", 588)
 
-        Dim Finised As Boolean = False
-        Do Until Finised
+        Dim Finished As Boolean = False
+        Do Until Finished
 
-            Dim userCanceled As Boolean = False
+            Dim pointPicked As Boolean = False
             Dim selPoint As Teigha.Geometry.Point3d
 
             'getpoint
-            If Not cOOCTheme Is Nothing AndAlso cOOCTheme.DefThemeTypeVID = 3 Then
+            If Not cOOCTheme Is Nothing AndAlso cOOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Polygon Then
                 'snap off for polys - enter free point
-                Call TORTERIOAcTools.getPoint(AcadDocED, "Beschriftungsposition zeigen: ", selPoint, userCanceled, -1, False)
+                Call TORTERIOAcTools.getPoint(AcadDocED, "Beschriftungsposition zeigen: ", selPoint, pointPicked, -1, False)
             Else
                 'snap on as default for other theme-types
                 'osm_cen+osm_node+osm_insert+osm_nearest
-                Call TORTERIOAcTools.getPoint(AcadDocED, "Beschriftungsposition zeigen: ", selPoint, userCanceled, 588, False)
+                Call TORTERIOAcTools.getPoint(AcadDocED, "Beschriftungsposition zeigen: ", selPoint, pointPicked, 588, False)
             End If
 
 
             ' True means a position was given, and False ends the command.
-            If userCanceled Then
+            If pointPicked Then
 
                 Dim AnnotationPoint As Teigha.Geometry.Point3d = TORTERIOAcTools.getWcsPoint(AcadDoc, selPoint)
 
@@ -772,7 +772,7 @@ Partial Public Class OOCKernelConnDoc
                     Dim AnnoRot As Double = 0
                     ' A rotation is asked for theme type 2, or when the drawing requires rotation;
                     ' otherwise the label is placed at 0.
-                    If cOOCTheme.DefThemeTypeVID = 2 OrElse pDrawingInfo("DocRotateReq") Then
+                    If cOOCTheme.DefThemeTypeVID = TORTERIOTypeDescVIDBase.DefThemeType.Line OrElse pDrawingInfo("DocRotateReq") Then
                         ' The rotation base is the raw picked point, not the world point.
                         AnnoRot = TORTERIOAcTools.getRotAngle(AcadDocED, "Drehung: ", selPoint, True, 513)
                     End If
@@ -785,7 +785,7 @@ Partial Public Class OOCKernelConnDoc
                 End If
 
             Else
-                Finised = True
+                Finished = True
             End If
 
         Loop
