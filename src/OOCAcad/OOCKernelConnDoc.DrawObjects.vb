@@ -34,7 +34,6 @@ Namespace OOCAcad
             Dim ObjID As Long
             Dim GeomObjID As Teigha.DatabaseServices.ObjectId
             Dim TimeNow As Date
-            Dim TimeStartDrawing As Date
 
             Dim GeomEnt As Teigha.DatabaseServices.Entity
 
@@ -51,8 +50,6 @@ Namespace OOCAcad
             OOCDrawObjects = New Microsoft.VisualBasic.Collection
 
             ObjID = TORTERIOMessaging.MessagesLastID(TORTERIOMessaging.MsgTypes.All)
-
-            TimeStartDrawing = Now
 
             Dim myAcadDoc As BricscadApp.AcadDocument = TORTERIO.TORTERIOAcadConn.AcadVersionSpecific.getAcadDocCOM(AcadDoc, False)
             ' Saved here so it can be restored after drawing.
@@ -128,7 +125,7 @@ Retry_Handle:
                     ' A point's GIS entity is the point block: a point or text whose handle the kernel
                     ' took over (shape import, multiple assignment) gets its block as a new object.
                     If geomobject.IsNew OrElse Not geomobject.IsNew And geomobject.ExternalID < 0 OrElse TrAct.GetObject(getObjectIDByHandle(AcadDocDB, Hex(geomobject.ExternalID)), OpenMode.ForRead) Is Nothing OrElse
-                        geomobject.Theme.Type = 1 AndAlso Not TypeOf TrAct.GetObject(getObjectIDByHandle(AcadDocDB, Hex(geomobject.ExternalID)), OpenMode.ForRead) Is BlockReference Then
+                        geomobject.Theme.Type = cOOCTheme.OOCThemeType.Node AndAlso Not TypeOf TrAct.GetObject(getObjectIDByHandle(AcadDocDB, Hex(geomobject.ExternalID)), OpenMode.ForRead) Is BlockReference Then
                         ' NEW
 
                         GeomObjID = OOCDrawObjectSingle_CreateGISGraphic(TrAct, geomobject)
@@ -166,7 +163,7 @@ Retry_Handle:
                                             For Each curAtt As TORTERIOAttribute In geomobject.Attributes
                                                 If curAtt.Name = "OOCObjectID" OrElse ThemeGeom.OOCObject.OOCAttributeColl.Contains(curAtt.Key) Then
                                                     newAttColl.Add(curAtt, curAtt.Key)
-                                                ElseIf curAtt.Key.Contains("||||") Then
+                                                ElseIf curAtt.Key.Contains(OOCGeomInfo.SubObjSep) Then
                                                     OOCDeclarations.addAttributeToCollection(newAttColl, curAtt)
                                                 Else
                                                     TORTERIOMessaging.MessageAdd2("Attribut vorhanden, welches in Config-DB nicht vorhanden war, im Zuge der Bereinigung entfernt (Attributname: '" & curAtt.Name & "' / Handle: '&h" & Hex(ThemeGeom.ExternalID) & "')", Nothing, TORTERIOMessaging.MsgTypes.Warning, False, Nothing)
@@ -179,7 +176,7 @@ Retry_Handle:
 
                                         ' Type 1 is a point symbol; the node offsets are stored as
                                         ' symbol offsets.
-                                        If ThemeGeom.OOCThemeGeomType = 1 Then
+                                        If ThemeGeom.OOCThemeGeomType = TORTERIOTypeDescVIDBase.DefThemeGeomTyp.Point Then
                                             If My.Settings.OOCScalesToShowDefault.Length > 0 Then
                                                 ThemeGeom.ScalesToShow = My.Settings.OOCScalesToShowDefault
                                             End If
@@ -463,7 +460,7 @@ ErrExit_Handle_Next:
                 Select Case GeomObject.Theme.Type
                     Case 0
                         ' no geom -> nothing to create
-                    Case 1
+                    Case cOOCTheme.OOCThemeType.Node
                         ' With no vertices this line fails and is skipped, leaving geomObjectX
                         ' Nothing, so the message below is written.
                         Dim geomObjectX As OOCGeomBaseXYZR = GeomObject.Vertizes(0)
@@ -482,14 +479,14 @@ ErrExit_Handle_Next:
                             TORTERIOMessaging.MessageAdd2("Point to add not defined", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
 
                         End If
-                    Case 2, 3
+                    Case cOOCTheme.OOCThemeType.Line, cOOCTheme.OOCThemeType.Polygon
                         Dim myDBPline As Teigha.DatabaseServices.Polyline
 
                         myDBPline = OOCDrawFunc.createPLineFromVertArr(GeomObject.Vertizes, Me.Tolerance)
 
                         If Not myDBPline Is Nothing Then    ' Then Create Poly-Geometry From Vertizes of GeomObject
 
-                            If GeomObject.Theme.Type = 3 Then
+                            If GeomObject.Theme.Type = cOOCTheme.OOCThemeType.Polygon Then
                                 myDBPline.Closed = True
                             End If
 
@@ -540,7 +537,7 @@ ErrExit_Handle_Next:
                 Select Case GeomObject.Theme.Type
                     Case 0
                         ' no geometry
-                    Case 1
+                    Case cOOCTheme.OOCThemeType.Node
                         Dim geomObjectX As OOCGeomBaseXYZR = GeomObject.Vertizes(0)
 
                         If Not geomObjectX Is Nothing Then
@@ -550,7 +547,7 @@ ErrExit_Handle_Next:
                             TORTERIOMessaging.MessageAdd2("Position to modify point not defined", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         End If
                         OOCDrawObjectSingle_UpdateGISGraphic = acadEnt
-                    Case 2, 3
+                    Case cOOCTheme.OOCThemeType.Line, cOOCTheme.OOCThemeType.Polygon
                         Dim myDBPline As Teigha.DatabaseServices.Polyline = CType(acadEnt, Teigha.DatabaseServices.Polyline)
                         Dim myCount As Integer
                         Dim curVertex As OOCGeomBaseXYZR
@@ -584,7 +581,7 @@ ErrExit_Handle_Next:
                             Next
                             myDBPline.RemoveVertexAt(0)
 
-                            If GeomObject.Theme.Type = 3 Then
+                            If GeomObject.Theme.Type = cOOCTheme.OOCThemeType.Polygon Then
                                 myDBPline.Closed = True
                             End If
                         Else
