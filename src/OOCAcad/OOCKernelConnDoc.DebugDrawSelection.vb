@@ -128,9 +128,9 @@ Partial Public Class OOCKernelConnDoc
         ' Any failure leaves Err set; the result stays 0 and the polyline is not added.
         On Error Resume Next
 
-        Dim mPline As New Teigha.DatabaseServices.Polyline(CType(GeomObj.Vertizes, ArrayList).Count - 1)
-        For I As Integer = 0 To CType(GeomObj.Vertizes, ArrayList).Count - 1
-            Dim nextPoint As New Teigha.Geometry.Point2d(CType(GeomObj.Vertizes, ArrayList).Item(I).X, CType(GeomObj.Vertizes, ArrayList).Item(I).Y)
+        Dim mPline As New Teigha.DatabaseServices.Polyline(GeomObj.Vertizes.Count - 1)
+        For I As Integer = 0 To GeomObj.Vertizes.Count - 1
+            Dim nextPoint As New Teigha.Geometry.Point2d(GeomObj.Vertizes.Item(I).X, GeomObj.Vertizes.Item(I).Y)
             ' Each vertex gets bulge 0, so all segments are straight.
             mPline.AddVertexAt(I, nextPoint, 0.0, -1, -1)
             ' Stops at the first failing vertex.
@@ -212,7 +212,7 @@ Partial Public Class OOCKernelConnDoc
                 'letzten Node für TREE
                 Dim oLastOOCGeomInfo As OOCGeomInfo = Nothing
                 'Objekte die markiert werden sollen, nach OOCObject sortiert (Key) ---
-                Dim parrBlack As New Microsoft.VisualBasic.Collection
+                Dim colObjectsToMark As New Microsoft.VisualBasic.Collection
 
                 pAcadTr = AcadDocDB_TransActionAdd(False)
                 For Each pID As Teigha.DatabaseServices.ObjectId In ObjIDs
@@ -257,13 +257,13 @@ Partial Public Class OOCKernelConnDoc
                     ' OOCObject.
                     If oLastOOCGeomInfo IsNot Nothing AndAlso oLastOOCGeomInfo.OOCObject IsNot Nothing Then
                         'nur aufzeichnen, falls noch nicht vorhanden
-                        If Not parrBlack.Contains(oLastOOCGeomInfo.OOCObjectID.ToString) Then parrBlack.Add(oLastOOCGeomInfo.OOCObject, oLastOOCGeomInfo.OOCObjectID.ToString)
+                        If Not colObjectsToMark.Contains(oLastOOCGeomInfo.OOCObjectID.ToString) Then colObjectsToMark.Add(oLastOOCGeomInfo.OOCObject, oLastOOCGeomInfo.OOCObjectID.ToString)
                     End If
                 Next
 
                 '--- Nodes farbig markieren ---
-                If parrBlack IsNot Nothing AndAlso parrBlack.Count > 0 Then
-                    OOC_UiMain.OOCMainUI.TREE_SetNodeColorsByOOCObject(parrBlack)
+                If colObjectsToMark IsNot Nothing AndAlso colObjectsToMark.Count > 0 Then
+                    OOC_UiMain.OOCMainUI.TREE_SetNodeColorsByOOCObject(colObjectsToMark)
                 End If
 
                 '--- Node selektieren NUR 1.Node ---
@@ -289,12 +289,12 @@ Partial Public Class OOCKernelConnDoc
                     ' bound -1), so the attribute control gets an empty array.
                     Dim arrInfos(colInfos.Count - 1) As OOCGeomInfo
                     Dim nextCounter As Integer = 0
-                    Dim perfIDs As New Teigha.DatabaseServices.ObjectIdCollection
+                    Dim impliedSelIDs As New Teigha.DatabaseServices.ObjectIdCollection
 
                     'immer das Bauteil aufzeichnen
                     If colInfos.Count > 0 Then
                         For Each oInfo As OOCGeomInfo In colInfos
-                            perfIDs.Add(TORTERIOAcadConn.TORTERIOAcTools.getObjectIDByHandle(AcadDocDB, oInfo.ExternalID))
+                            impliedSelIDs.Add(TORTERIOAcadConn.TORTERIOAcTools.getObjectIDByHandle(AcadDocDB, oInfo.ExternalID))
                             arrInfos(nextCounter) = oInfo
                             nextCounter += 1
 
@@ -307,7 +307,7 @@ Partial Public Class OOCKernelConnDoc
                             Dim arrAnnos As TORTERIOArray = Kernel_GetAnnotations(oInfo.OOCThemeID, oInfo.ExternalID)
                             If arrAnnos IsNot Nothing AndAlso arrAnnos.Count > 0 Then
                                 For I As Integer = 0 To arrAnnos.Count - 1
-                                    perfIDs.Add(TORTERIOAcadConn.TORTERIOAcTools.getObjectIDByHandle(AcadDocDB, Hex(CType(arrAnnos.Item(I), OOCGeomAnnotation).ExternalID)))
+                                    impliedSelIDs.Add(TORTERIOAcadConn.TORTERIOAcTools.getObjectIDByHandle(AcadDocDB, Hex(CType(arrAnnos.Item(I), OOCGeomAnnotation).ExternalID)))
                                 Next
                             End If
 
@@ -319,16 +319,16 @@ Partial Public Class OOCKernelConnDoc
                     If My.Settings.OOCSelect_IncludeEmptyGeom Then
                         If IDsSelected.Count > 0 Then
                             For Each oID As Teigha.DatabaseServices.ObjectId In IDsSelected
-                                perfIDs.Add(oID)
+                                impliedSelIDs.Add(oID)
                             Next
                         End If
                     End If
 
                     'nur 1x Markieren!
-                    If perfIDs.Count > 0 Then
+                    If impliedSelIDs.Count > 0 Then
                         ' Sized to the exact count so CopyTo fills the whole array.
-                        Dim aryParam(perfIDs.Count - 1) As Teigha.DatabaseServices.ObjectId
-                        perfIDs.CopyTo(aryParam, 0)
+                        Dim aryParam(impliedSelIDs.Count - 1) As Teigha.DatabaseServices.ObjectId
+                        impliedSelIDs.CopyTo(aryParam, 0)
                         pAcadDoc.Editor.SetImpliedSelection(aryParam)
                     End If
 
