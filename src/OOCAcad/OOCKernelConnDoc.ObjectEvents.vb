@@ -42,7 +42,6 @@ Namespace OOCAcad
                         ' this handler and must be stopped there.
                         AutoStartStopTransaction = True
 
-                        Dim searchOnlyOnCurrentLayerView As Boolean = False
                         Dim pOOCGeomInfo As OOCGeomInfo = OOCGeomInfo.getOOCGeomInfo(Me, DBObject.ObjectId, pActTransaction)
                         If pOOCGeomInfo IsNot Nothing Then
                             If pOOCGeomInfo.IsGisGeom OrElse pOOCGeomInfo.IsGisAnno OrElse pOOCGeomInfo.IsDispAnno OrElse
@@ -272,7 +271,7 @@ Namespace OOCAcad
                         ' The first point of KernelPointColl is taken as the annotation insertion
                         ' vector. An empty point list throws here, and nothing in this method
                         ' catches it.
-                        GISAnnoModified_InsertVectorArr.Add(CType(pOOCGeomInfo.KernelPointColl, System.Collections.ArrayList).Item(0))
+                        GISAnnoModified_InsertVectorArr.Add(pOOCGeomInfo.KernelPointColl.Item(0))
                         '2011-03-11
                         '1. Vor Remove des Koll-Item's (AnnoModify) in Kernel schreiben,
                         '   da sonst bei UndoObjektModify oder UndoObjektTextModify die Kollection nicht mehr vorhanden ist
@@ -292,7 +291,7 @@ Namespace OOCAcad
                         ' The theme ID comes from the original entry, while the external ID and
                         ' insertion point come from the entry returned by saveAnnoMoveVector.
                         GISAnnoModified_ExternalIDArr.Add(pNEWOOCGeomInfo.ExternalID)
-                        GISAnnoModified_InsertVectorArr.Add(CType(pNEWOOCGeomInfo.KernelPointColl, System.Collections.ArrayList).Item(0))
+                        GISAnnoModified_InsertVectorArr.Add(pNEWOOCGeomInfo.KernelPointColl.Item(0))
                         pAcadModified_OOCObjInfoColl.Remove(i)
 
                     ElseIf pOOCGeomInfo.IsDispGeom AndAlso
@@ -323,13 +322,13 @@ Namespace OOCAcad
                 ' The kernel is called in a fixed order: annotations, then display
                 ' representations, then GIS geometry. The last argument is True only for GIS
                 ' geometry.
-                If CType(GISAnnoModified_OOCThemeIDArr, System.Collections.ArrayList).Count > 0 Then
+                If GISAnnoModified_OOCThemeIDArr.Count > 0 Then
                     Kernel_GeomAnnotationModified(GISAnnoModified_OOCThemeIDArr,
                                                       GISAnnoModified_ExternalIDArr,
                                                       GISAnnoModified_InsertVectorArr)
                 End If
 
-                If CType(GISDispRepModified_OOCThemeIDArr, System.Collections.ArrayList).Count > 0 Then
+                If GISDispRepModified_OOCThemeIDArr.Count > 0 Then
                     Kernel_GeomModified(GISDispRepModified_OOCThemeIDArr,
                                             GISDispRepModified_ExternalIDArr,
                                             GISDispRepModified_OOCKernelPoint3dCollArr,
@@ -337,7 +336,7 @@ Namespace OOCAcad
                                             False)
                 End If
 
-                If CType(GISGeomModified_OOCThemeIDArr, System.Collections.ArrayList).Count > 0 Then
+                If GISGeomModified_OOCThemeIDArr.Count > 0 Then
                     Kernel_GeomModified(GISGeomModified_OOCThemeIDArr,
                                             GISGeomModified_ExternalIDArr,
                                             GISGeomModified_OOCKernelPoint3dCollArr,
@@ -420,7 +419,7 @@ Namespace OOCAcad
                     If pOOCGeomInfo.IsGisGeom Then
                         GISGeomRemoved_ExternalIDArr.Add(pOOCGeomInfo.ExternalID)
                     ElseIf pOOCGeomInfo.IsGisAnno Then
-                        GeomObjects_HandleErased_AnnotionsRemovedAdd(pOOCGeomInfo, GISAnnoRemoved_GeomtoRedrawArr)
+                        GeomObjects_HandleErased_AnnotationsRemovedAdd(pOOCGeomInfo, GISAnnoRemoved_GeomtoRedrawArr)
 
                         ' Annotation removals go to the kernel one at a time, inside the open
                         ' transaction. GIS geometry removals are batched and sent after the
@@ -434,7 +433,7 @@ Namespace OOCAcad
 
                 AcadDocDB_TransActionStop(pActTransaction, True, False)
 
-                If CType(GISGeomRemoved_ExternalIDArr, System.Collections.ArrayList).Count > 0 Then
+                If GISGeomRemoved_ExternalIDArr.Count > 0 Then
                     Kernel_GeomRemoved(GISGeomRemoved_ExternalIDArr)     'Geometrie selbst löschen
                 End If
 
@@ -445,13 +444,13 @@ Namespace OOCAcad
         ''' This looks up the kernel elements at the annotation's first point and adds the first one
         ''' found. Any exception is swallowed, so a missing point adds nothing.
         ''' </summary>
-        Private Sub GeomObjects_HandleErased_AnnotionsRemovedAdd(ByRef AnnoRemoved As OOCGeomInfo,
+        Private Sub GeomObjects_HandleErased_AnnotationsRemovedAdd(ByRef AnnoRemoved As OOCGeomInfo,
                                                                  ByRef GeomToRedrawArr As TORTERIOArray)
             Try
                 If AnnoRemoved.KernelPointColl IsNot Nothing Then
-                    Dim pKernelPoint3d As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR = CType(CType(AnnoRemoved.KernelPointColl, System.Collections.ArrayList).Item(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
+                    Dim pKernelPoint3d As TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR = CType(AnnoRemoved.KernelPointColl.Item(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBaseXYZR)
                     Dim Geoms As TORTERIOArray = Kernel_GetElementsByPoint(AnnoRemoved.OOCThemeID, pKernelPoint3d)
-                    If Geoms IsNot Nothing AndAlso CType(Geoms, System.Collections.ArrayList).Count > 0 Then
+                    If Geoms IsNot Nothing AndAlso Geoms.Count > 0 Then
                         GeomToRedrawArr.Add(CType(Geoms.Item(0), TORTERIO.OOC.OOCKernel.OOCGeom.OOCGeomBase))
                     End If
                 End If
