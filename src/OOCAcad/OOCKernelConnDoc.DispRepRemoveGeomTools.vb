@@ -24,7 +24,7 @@ Namespace OOCAcad
                 ' XData holds the record ID as upper-case hex with no sign and no leading zeros.
                 ' The match below is a plain string comparison, so the ID must be formatted the
                 ' same way: 255 becomes "FF", and so does -255.
-                Dim GisObjExternalIDm05 As String = Hex(Math.Abs(GisObjExternalID))
+                Dim GisObjExternalIDHex As String = Hex(Math.Abs(GisObjExternalID))
                 Dim ThObjID As ObjectId
                 For Each ThObjID In DispRepObjectIDColl
                     If ThObjID.IsValid And (Not ThObjID.IsErased) Then
@@ -42,12 +42,12 @@ Namespace OOCAcad
                                         If ThTypValAr(i).TypeCode = 1001 Then
                                             Select Case ThTypValAr(i).Value.ToString
                                                 Case "ISHXOOC_DispRep"
-                                                    If ThTypValAr(i + 1).Value.ToString = GisObjExternalIDm05 Then
+                                                    If ThTypValAr(i + 1).Value.ToString = GisObjExternalIDHex Then
                                                         TrAct.GetObject(ThObjID, OpenMode.ForWrite).Erase()
                                                         Exit For
                                                     End If
                                                 Case "ISHXOOC_DispRepAnno"
-                                                    If ThTypValAr(i + 1).Value.ToString = GisObjExternalIDm05 Then
+                                                    If ThTypValAr(i + 1).Value.ToString = GisObjExternalIDHex Then
                                                         TrAct.GetObject(ThObjID, OpenMode.ForWrite).Erase()
                                                         Exit For
                                                     End If
@@ -77,12 +77,11 @@ Namespace OOCAcad
                                                 Dim ThXRec As Xrecord = TrAct.GetObject(ThObjID2, OpenMode.ForRead, True, True)
                                                 If Not ThXRec Is Nothing Then
                                                     Dim arr As TypedValue() = ThXRec.Data.AsArray
-                                                    Dim tmpStr As String = ""
                                                     If arr.GetUpperBound(0) >= 0 Then
                                                         For zz As Integer = 0 To arr.GetUpperBound(0)
                                                             ' A single matching parent entry is enough to erase
                                                             ' the object.
-                                                            If arr(zz).Value.ToString = GisObjExternalIDm05 Then
+                                                            If arr(zz).Value.ToString = GisObjExternalIDHex Then
                                                                 TrAct.GetObject(ThObjID, OpenMode.ForWrite).Erase()
                                                                 Exit For
                                                             End If
@@ -105,8 +104,8 @@ Namespace OOCAcad
         End Sub
 
         Private Sub OOCDispRepObjectsRemove(ByRef TrAct As Transaction, _
-                                            ByRef ExternelIDsFullUpdate As Microsoft.VisualBasic.Collection, _
-                                            ByRef ExternelIDsNeighbourUpdate As Microsoft.VisualBasic.Collection, _
+                                            ByRef ExternalIDsFullUpdate As Microsoft.VisualBasic.Collection, _
+                                            ByRef ExternalIDsNeighbourUpdate As Microsoft.VisualBasic.Collection, _
                                             ByRef DispRepSelSet As SelectionSet, _
                                             ByRef LookForDissolvedEnts As Boolean)
             On Error Resume Next
@@ -141,14 +140,14 @@ Namespace OOCAcad
                                                     ' before the lookup.
                                                     Dim GisObjExternalID As Long = CLng("&h" & ThTypValAr(i + 1).Value.ToString)
                                                     Dim delTheObj As Boolean = False
-                                                    If ExternelIDsFullUpdate.Contains(CStr(GisObjExternalID)) Then
+                                                    If ExternalIDsFullUpdate.Contains(CStr(GisObjExternalID)) Then
                                                         delTheObj = True
                                                     Else
                                                         ' For a neighbour update, the flag five entries
                                                         ' after the app name decides. AndAlso stops a
                                                         ' shorter XData list from being read past its end,
                                                         ' and such an object is kept.
-                                                        If ExternelIDsNeighbourUpdate.Contains(CStr(GisObjExternalID)) Then
+                                                        If ExternalIDsNeighbourUpdate.Contains(CStr(GisObjExternalID)) Then
                                                             'Masseinheit nur löschen, wenn zum Längenabschnitt gehört und nicht zum Flächennachbarn
                                                             If ThTypValAr.GetUpperBound(0) >= i + 5 AndAlso CShort(ThTypValAr(i + 5).Value) <> 0 Then
                                                                 delTheObj = True
@@ -198,13 +197,12 @@ Namespace OOCAcad
                                                     Dim ThXRec As Xrecord = TrAct.GetObject(ThObjID2, OpenMode.ForRead, True, True)
                                                     If Not ThXRec Is Nothing Then
                                                         Dim arr As TypedValue() = ThXRec.Data.AsArray
-                                                        Dim tmpStr As String = ""
                                                         If arr.GetUpperBound(0) >= 0 Then
                                                             For zz As Integer = 0 To arr.GetUpperBound(0)
                                                                 ' Each parent entry is a hex ID string and is parsed
                                                                 ' the same way as the XData value.
                                                                 Dim GisObjExternalID As Long = CLng("&h" & arr(zz).Value.ToString)
-                                                                If ExternelIDsFullUpdate.Contains(CStr(GisObjExternalID)) Then
+                                                                If ExternalIDsFullUpdate.Contains(CStr(GisObjExternalID)) Then
                                                                     TrAct.GetObject(ThObjID, OpenMode.ForWrite).Erase()
                                                                     Exit For
                                                                 End If
@@ -232,7 +230,6 @@ Namespace OOCAcad
         ''' takes precedence, and OOCThemeID is used only when OOCObjID is -1.
         ''' </summary>
         Public Sub OOCGeom_Highlight(ByVal OOCThemeID As Integer, ByVal OOCObjID As Integer)
-            Dim TmpAcadDoclock As DocumentLock = Nothing
             Dim ActTrans As Transaction = Nothing
 
             Try
@@ -402,7 +399,6 @@ lbl_ReEnter_Area:
                                         Dim ThOOCGeomInfo As OOCGeomInfo
                                         ThOOCGeomInfo = OOCGeomInfo.getOOCGeomInfo(Me, AcadID, ActTrans)
                                         If Not ThOOCGeomInfo Is Nothing AndAlso ThOOCGeomInfo.OOCThemeID = OOCThemeID Then
-                                            Dim OOCXData(0) As AcadEntity
                                             If ThAreaValue < 0 Then
                                                 SelectAcadIDColl.Add(AcadID)
                                             Else
@@ -447,14 +443,12 @@ lbl_ReEnter_Area:
                     NewFilter.ShowDialog()
                     'Wenn OK gedrückt worden ist, SQL-Condition allgemein setzen und auswerten
                     If NewFilter.ButtonPressed_OK Then
-                        Dim ObjCount As Integer = 0
                         For Each ThOOCGeomInfo As OOCGeomInfo In ExtendedFilterObjIDColl
                             If NewFilter.compareAsFilter(ThOOCGeomInfo.OOCAttributes) Then
                                 ' ExternalID is used as the entity handle, so ExternalID 42 is
                                 ' looked up as handle "2A".
                                 SelectAcadIDColl.Add(getObjectIDByHandle(AcadDocDB, Hex(ThOOCGeomInfo.ExternalID)))
                             End If
-                            ObjCount += 1
                         Next
                     End If
                 End If
@@ -468,14 +462,14 @@ lbl_ReEnter_Area:
 
             'Selektionsereignis auslösen, wenn Objekte vorhanden sind
             If Not SelectAcadIDColl Is Nothing AndAlso SelectAcadIDColl.Count > 0 Then
-                Dim tmpApathways(SelectAcadIDColl.Count - 1) As ObjectId
-                SelectAcadIDColl.CopyTo(tmpApathways, 0)
+                Dim tmpSelectedIDs(SelectAcadIDColl.Count - 1) As ObjectId
+                SelectAcadIDColl.CopyTo(tmpSelectedIDs, 0)
                 ' SelectAsGIS is forced True only for the duration of the event. It is restored in
                 ' Finally even when the handler throws, and such errors are discarded.
                 Dim TmpSelectAsGis As Boolean = OOC_UiMain.OOCMainUI.SelectAsGIS
                 OOC_UiMain.OOCMainUI.SelectAsGIS = True
                 Try
-                    pNEW_SelectionChanged(tmpApathways)
+                    pNEW_SelectionChanged(tmpSelectedIDs)
                 Catch ex As Exception
                 Finally
                     OOC_UiMain.OOCMainUI.SelectAsGIS = TmpSelectAsGis
