@@ -24,8 +24,8 @@ Namespace OOCAcad
             Try
                 '' 0..Dangle,1..Loop
                 Input.Add(ThemeID)
-                Dim HasLongFilenameCheck As Boolean = False
-                Dim ReturnArr As OOCKernel.TORTERIOArray = Me.Kernel_GetIslandPoints(Input, HasLongFilenameCheck)
+                Dim WithOutOutlinePoints As Boolean = False
+                Dim ReturnArr As OOCKernel.TORTERIOArray = Me.Kernel_GetIslandPoints(Input, WithOutOutlinePoints)
                 ' Any result other than exactly the two lists (dangles, loops) is treated as
                 ' nothing to show.
                 If ReturnArr Is Nothing OrElse ReturnArr.Count <> 2 Then
@@ -59,14 +59,14 @@ Namespace OOCAcad
                         DangleArr = DirectCast(ReturnArr.Item(0), OOCKernel.TORTERIOArray)
                         LoopArr = DirectCast(ReturnArr.Item(1), OOCKernel.TORTERIOArray)
                         For i As Integer = 0 To DangleArr.Count - 1
-                            Dim Poly1, Poly2 As OOCKernel.OOCGeom.OOCGeomBaseXYZR
-                            Poly1 = DangleArr.Item(i)
+                            Dim DanglePnt, LoopPnt As OOCKernel.OOCGeom.OOCGeomBaseXYZR
+                            DanglePnt = DangleArr.Item(i)
                             ' Dangle and loop points are paired by index, so LoopArr needs at
                             ' least as many items as DangleArr.
-                            Poly2 = LoopArr.Item(i)
+                            LoopPnt = LoopArr.Item(i)
                             Dim Pnt1, Pnt2 As Point3d
-                            Pnt1 = New Point3d(Poly1.X, Poly1.Y, 0)
-                            Pnt2 = New Point3d(Poly2.X, Poly2.Y, 0)
+                            Pnt1 = New Point3d(DanglePnt.X, DanglePnt.Y, 0)
+                            Pnt2 = New Point3d(LoopPnt.X, LoopPnt.Y, 0)
                             Dim DrawLine As Boolean = True
                             For Each Line1 As Teigha.DatabaseServices.Line In AcadLineColl
                                 ' A line counts as already drawn when its ends lie within
@@ -338,7 +338,7 @@ Namespace OOCAcad
             Private pAcBlockName As String
             Private pAcAttValues As Microsoft.VisualBasic.Collection
             Private pAcEEDValues As Microsoft.VisualBasic.Collection
-            Private pTextAllignmentCentered As Boolean
+            Private pTextAlignmentCentered As Boolean
 
             Friend pOOCAttDef As String
 
@@ -356,7 +356,7 @@ Namespace OOCAcad
                 pAcBlockName = ""
                 pAcAttValues = New Microsoft.VisualBasic.Collection
                 pAcEEDValues = New Microsoft.VisualBasic.Collection
-                pTextAllignmentCentered = False
+                pTextAlignmentCentered = False
                 pOOCAttDef = ""
                 pCreateAsAnnotation = False
             End Sub
@@ -431,7 +431,7 @@ Namespace OOCAcad
                                     '' und das gesamte Format/Position sich erst durch den Aufruf AdjustAlignment ermitteln lässt aber dieses
                                     '' wiederum eine Transaction braucht. Also in REGEL immer mit justierten Text arbeiten
 
-                                    If pTextAllignmentCentered Then
+                                    If pTextAlignmentCentered Then
                                         Dim AcDBTextExt As Extents3d = TORTERIOAcadConn.TORTERIOAcTools.getAcadOrigExtents3D(AcDBtext)
                                         ' Centre of the extents box: extents (0,0,0)-(10,2,0) give
                                         ' (5,1,0).
@@ -558,14 +558,14 @@ Namespace OOCAcad
                                                 getAssignMatchItem.pAcBlockName = ConfigString(1).Trim.ToUpper
                                             Case "TextString".ToUpper
                                                 getAssignMatchItem.pTextString = ConfigString(1)
-                                                getAssignMatchItem.pTextAllignmentCentered = False
+                                                getAssignMatchItem.pTextAlignmentCentered = False
                                             Case "TextStringC".ToUpper
                                                 '' wenn das Masspickbild mittig geplottet werden soll
                                                 getAssignMatchItem.pTextString = ConfigString(1)
                                                 ' TextString and TextStringC share one pattern, and
                                                 ' the last one on the line also decides the
                                                 ' centring.
-                                                getAssignMatchItem.pTextAllignmentCentered = True
+                                                getAssignMatchItem.pTextAlignmentCentered = True
                                             Case "Att".ToUpper
                                                 getAssignMatchItem.pAcAttValues.Add(New OOCAutoAssignMatch.AttMatchValue(ConfigString(1).Trim))
                                             Case "Eed".ToUpper
