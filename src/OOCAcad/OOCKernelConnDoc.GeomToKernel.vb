@@ -148,9 +148,9 @@ Partial Public Class OOCKernelConnDoc
 
         If pTransAct IsNot Nothing Then
             'Open Modelspace
-            Dim pBlockTable As BlockTableRecord = TORTERIOAcTools.getModelSpace(pTransAct, Me.AcadDocDB)
+            Dim pModelSpace As BlockTableRecord = TORTERIOAcTools.getModelSpace(pTransAct, Me.AcadDocDB)
 
-            If pBlockTable IsNot Nothing Then
+            If pModelSpace IsNot Nothing Then
                 Dim aObjIDList As New ArrayList
                 Dim aIDCollEnum As IEnumerator = Nothing
 
@@ -169,7 +169,7 @@ Partial Public Class OOCKernelConnDoc
                         End If
                     Else
                         'AllObjects, more time-cosuming
-                        aIDCollEnum = pBlockTable.GetEnumerator
+                        aIDCollEnum = pModelSpace.GetEnumerator
                     End If
                 Else
                     'Only Selected Objects
@@ -410,9 +410,9 @@ Partial Public Class OOCKernelConnDoc
                 'Check OOCTheme Element-Type --> Geomtype must fit with Theme
                 If pGeomTypeOK = True Then
                     'OOCObjects to Single Geoms
-                    Dim pThemeID As Long = CType(CType(NewOOCObject.OOCTheme.OOCDefThemeType, TORTERIOTools.TORTERIOTypeDescriptor.TORTERIOTypeDesc)("ID"), Long)
+                    Dim pThemeTypeID As Long = CType(CType(NewOOCObject.OOCTheme.OOCDefThemeType, TORTERIOTools.TORTERIOTypeDescriptor.TORTERIOTypeDesc)("ID"), Long)
 
-                    Select Case pThemeID
+                    Select Case pThemeTypeID
                         Case OOCConfigData.OOCBaseClass.GeomType.Point
                             If pGeomType <> GetType(DBPoint).ToString AndAlso
                             pGeomType <> GetType(BlockReference).ToString AndAlso
@@ -626,10 +626,10 @@ Partial Public Class OOCKernelConnDoc
         If IsNew = True Then
             If OOCTheme IsNot Nothing AndAlso Not KernelGisGeom Is Nothing Then
                 Dim pTransAct As Teigha.DatabaseServices.Transaction = Me.AcadDocDB_TransActionAdd(True)
-                Dim pBlockTable As BlockTableRecord = TORTERIOAcTools.getModelSpace(pTransAct, AcadDoc.Database, OpenMode.ForWrite)
+                Dim pModelSpace As BlockTableRecord = TORTERIOAcTools.getModelSpace(pTransAct, AcadDoc.Database, OpenMode.ForWrite)
 
                 Try
-                    Dim pOOCGeomInfoAnno As OOCGeomInfo = OOCAnnotation_BlockCreate(pTransAct, pBlockTable, KernelGisGeom.ExternalID, Pnt, Rot, OOCTheme)
+                    Dim pOOCGeomInfoAnno As OOCGeomInfo = OOCAnnotation_BlockCreate(pTransAct, pModelSpace, KernelGisGeom.ExternalID, Pnt, Rot, OOCTheme)
                     If pOOCGeomInfoAnno IsNot Nothing Then
                         Me.AcadDocDB_TransActionStop(pTransAct, True)
                         Dim pGeomData As New OOCKernel.OOCGeom.OOCGeomBaseXYZR(Pnt.X, Pnt.Y, Pnt.Z, Rot)
@@ -660,7 +660,7 @@ Partial Public Class OOCKernelConnDoc
 
         If OOCTheme IsNot Nothing Then
             Dim pTransAct As Teigha.DatabaseServices.Transaction = Me.AcadDocDB_TransActionAdd(True)
-            Dim pBlockTable As BlockTableRecord = TORTERIOAcTools.getModelSpace(pTransAct, AcadDoc.Database, OpenMode.ForWrite)
+            Dim pModelSpace As BlockTableRecord = TORTERIOAcTools.getModelSpace(pTransAct, AcadDoc.Database, OpenMode.ForWrite)
             Try
                 Dim pPoint3dData As New OOCKernel.OOCGeom.OOCGeomBaseXYZR(Pnt.X, Pnt.Y, Pnt.Z)
                 ' The lookup point carries no rotation; Rot is used only for the block.
@@ -668,7 +668,7 @@ Partial Public Class OOCKernelConnDoc
 
                 If pPoint3dDataColl IsNot Nothing AndAlso pPoint3dDataColl.Count > 0 Then
                     'Elemente im Kernel finden
-                    Dim pOOCGeomInfoAnno As OOCGeomInfo = OOCAnnotation_BlockCreate(pTransAct, pBlockTable, CType(pPoint3dDataColl(0), OOCKernel.OOCGeom.OOCGeomBase).ExternalID, Pnt, Rot, OOCTheme)
+                    Dim pOOCGeomInfoAnno As OOCGeomInfo = OOCAnnotation_BlockCreate(pTransAct, pModelSpace, CType(pPoint3dDataColl(0), OOCKernel.OOCGeom.OOCGeomBase).ExternalID, Pnt, Rot, OOCTheme)
                     If pOOCGeomInfoAnno IsNot Nothing Then
                         Me.AcadDocDB_TransActionStop(pTransAct, True)
                         ' GisAnnoHandle is a hex string, for example "2B" gives 43.
