@@ -499,7 +499,6 @@ Namespace OOCAcad
                     pEventHandlerSet_CommandEnded = True
                 End If
 
-                Dim tTimeStart As Date = Now
                 Dim tID As Long
                 If Kernel_BeforeStartFunction() = True Then
                     ' Only log entries written after this ID count as errors of this draw.
@@ -572,17 +571,17 @@ Namespace OOCAcad
                     Dim tTrans As Transaction = AcadDocDB_TransActionAdd(True)
                     If tTrans IsNot Nothing Then
 
-                        Dim tExtIDColl As ObjectIdCollection
+                        Dim tDispRepIDColl As ObjectIdCollection
                         Dim tOOCGeomBase As Kernel.OOCGeom.OOCGeomBase
 
                         ' All entities carrying extended data of the "ISHXOOC_DispRep" application
                         ' are selected once. The same set is handed to every removal, so the
                         ' selection is not repeated per object.
-                        tExtIDColl = TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(pAcadDoc.Editor, "ISHXOOC_DispRep")
+                        tDispRepIDColl = TORTERIOAcTools.getSelectionObjIDs_ByEEDAppName(pAcadDoc.Editor, "ISHXOOC_DispRep")
 
                         For Each tOOCGeomBase In GeomObjects
                             '# Objekt löschen
-                            OOCModify_Remove(tTrans, tOOCGeomBase.ExternalID, tExtIDColl, MsgID)
+                            OOCModify_Remove(tTrans, tOOCGeomBase.ExternalID, tDispRepIDColl, MsgID)
                         Next
 
                         AcadDocDB_TransActionStop(tTrans, True, False)
