@@ -13,7 +13,7 @@ Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcConn
 
 Namespace OOCAcad
     Partial Public Class OOCKernelConnDoc
-        Private Sub OOCDispRepObjectsRemoveSingle2(ByRef TrAct As Transaction, ByVal GisObjExternalID As Long, ByRef DispRepObjectIDColl As ObjectIdCollection)
+        Private Sub OOCDispRepObjectsRemoveSingle(ByRef TrAct As Transaction, ByVal GisObjExternalID As Long, ByRef DispRepObjectIDColl As ObjectIdCollection)
             On Error Resume Next
             If Not DispRepObjectIDColl Is Nothing AndAlso DispRepObjectIDColl.Count > 0 Then
                 ' Events are switched off while objects are erased, and the previous state is

@@ -413,7 +413,7 @@ Namespace OOCAcad
                     If pOOCGeomInfo IsNot Nothing AndAlso pOOCGeomInfo.AcadEnt IsNot Nothing Then
                         ' Display representations are removed only for entries that still have a
                         ' CAD entity.
-                        OOCDispRepObjectsRemoveSingle2(pActTransaction, pOOCGeomInfo.ExternalID, ObjIDColl)
+                        OOCDispRepObjectsRemoveSingle(pActTransaction, pOOCGeomInfo.ExternalID, ObjIDColl)
                     End If
 
                     If pOOCGeomInfo.IsGisGeom Then

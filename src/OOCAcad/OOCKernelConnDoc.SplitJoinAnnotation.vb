@@ -646,7 +646,7 @@ Partial Public Class OOCKernelConnDoc
 
             ' Display objects are removed first, even when the entity itself is not found
             ' afterwards.
-            Call OOCDispRepObjectsRemoveSingle2(TrAct, ExternalID, DispRepObjectIDColl)
+            Call OOCDispRepObjectsRemoveSingle(TrAct, ExternalID, DispRepObjectIDColl)
 
             Try
                 Dim acadEntity As Teigha.DatabaseServices.Entity = CType(TORTERIOAcTools.getObjectByHandle(TrAct, Me.AcadDocDB, ExternalID, OpenMode.ForWrite), Teigha.DatabaseServices.Entity)
