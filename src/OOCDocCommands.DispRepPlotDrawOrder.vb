@@ -418,7 +418,7 @@ Partial Public Class OOCDocCommands
 
                         Dim AnnosCreated As Integer = 0
                         If ObjVerts.Count > 0 Then
-                            AnnosCreated = KernelConnDoc.OOCGeomToKernel_MultipleAnnotationsObjNEW(ObjVerts, Theme)
+                            AnnosCreated = KernelConnDoc.OOCGeomToKernel_MultipleAnnotationsObj(ObjVerts, Theme)
                         End If
                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(AnnosCreated.ToString & " Annotations uebernommen", True, False, True)
 

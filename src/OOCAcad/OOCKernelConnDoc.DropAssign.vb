@@ -40,7 +40,7 @@ Namespace OOCAcad
         ''' registers the new blocks with the kernel. Returns 0 when there are no points, no theme
         ''' or no hits, or when an exception occurs.
         ''' </summary>
-        Friend Function OOCGeomToKernel_MultipleAnnotationsObjNEW(ByRef PntColl As Point3dCollection, ByRef OOCTheme As OOCConfigData.OOCTheme) As Integer
+        Friend Function OOCGeomToKernel_MultipleAnnotationsObj(ByRef PntColl As Point3dCollection, ByRef OOCTheme As OOCConfigData.OOCTheme) As Integer
             'Brauch dies noch???? -> diese Fct. wird innerhalb editOOCGeomFromSDFtoKernel benötigt....
 
             Dim RetVal As Integer = 0
