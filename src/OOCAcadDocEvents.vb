@@ -21,7 +21,7 @@ Public Class OOCAcadDocEvents
     'Falls ein AcadCommand aktiv ist, wird dies hier in einem String festgehalten
     Public pAcadCommandActive As String = ""
     ''' <summary>
-    ''' Set when AUDIT starts and cleared when AUDIT ends.
+    ''' Set when AUDIT starts and cleared when AUDIT ends, is cancelled or fails.
     ''' </summary>
     Private pAcadCommandActive_AUDIT As Boolean = False
 
@@ -334,8 +334,9 @@ Public Class OOCAcadDocEvents
 
     'Acad-CommandFailed-Event empfangen und verarbeiten
     Private Sub AcadCommandFailed(sender As Object, e As Bricscad.ApplicationServices.CommandEventArgs)
-        ' A failed command only resets the active command and raises no CommandEnded. The
-        ' AUDIT flag is left as it is.
+        ' A failed command only resets the active command and raises no CommandEnded. A failed
+        ' AUDIT clears its flag, as its end does.
+        If e.GlobalCommandName.ToUpper = "AUDIT" Then pAcadCommandActive_AUDIT = False
         pAcadCommandActive = ""
     End Sub
 

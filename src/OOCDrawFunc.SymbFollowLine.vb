@@ -491,7 +491,14 @@ Partial Public Class OOCDrawFunc
                                                     End If
 
 
+                                                    Err.Clear()
                                                     DrawnObject = OOCDrawObjectSingle_DynBlockInsert(KernelConnDoc, TrAct, KernelGeomObj, OOCDrawFuncPropsA, AcadDocSpace_BlRef, tmpDbPoint, BlockArrScale, tmpRotationOfPos, DispRepInfo.DrawScale, Nothing)
+                                                    ' A failed insert skips this position with a message, so the
+                                                    ' block of the previous position is not taken a second time.
+                                                    If DrawnObject Is Nothing OrElse Err.Number <> 0 Then
+                                                        TORTERIOMessaging.MessageAdd2("BlockReference could not be created", Microsoft.VisualBasic.Information.Err(), TORTERIOMessaging.MsgTypes.Err, False, Nothing)
+                                                        Continue For
+                                                    End If
 
                                                     'handle Variables
                                                     If OOCDrawFuncPropsA.AttFill.Length > 0 AndAlso ((Not DrawnObject.AttributeCollection Is Nothing AndAlso DrawnObject.AttributeCollection.Count > 0) OrElse OOCDrawFuncPropsA.AttFill.ToUpper.Contains("HYPERLINK")) Then
@@ -562,7 +569,8 @@ Partial Public Class OOCDrawFunc
                 End If
             End If
         End If
-        ' The result may hold only part of the blocks when statements were skipped earlier.
+        ' The result may hold only part of the blocks when statements were skipped earlier;
+        ' a block that could not be inserted is reported.
         Return DrawnDBObjects
         On Error GoTo 0
     End Function

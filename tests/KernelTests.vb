@@ -152,6 +152,9 @@ Public Class KernelTests
         DropObjectType(host, Wiese, "Zuweisen (CAD-Objekt)", "50,50", "100,40", "")
         Dim area = KernelObjects(300).Single()
 
+        ' an AUDIT that fails before: the commands after it still reach the kernel
+        host.RegisterPlugInCommands(GetType(FailingAudit).Assembly)
+        host.RunCommand("AUDIT")
         host.RunCommand("C")
         host.RunCommand("100,40")
         host.RunCommand("MOVE", "0,0", "1000,500")
@@ -470,6 +473,16 @@ Public Class KernelTests
         Assert.Equal({"100,Baeume,1,0,0", "200,Leitungen,2,0,0", "300,Flaechen,3,1,1"}, rows)
         StopPlugIn(host)
         Assert.True(window.IsDisposed)
+    End Sub
+
+End Class
+
+''' <summary>A command of the tests: an AUDIT that fails, as the host's own does on a drawing it cannot repair.</summary>
+Public Class FailingAudit
+
+    <Teigha.Runtime.CommandMethod("AUDIT")>
+    Public Shared Sub Audit()
+        Throw New InvalidOperationException("AUDIT failed")
     End Sub
 
 End Class

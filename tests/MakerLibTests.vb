@@ -234,4 +234,19 @@ Public Class MakerLibTests
         StopPlugIn(host)
     End Sub
 
+    <Fact>
+    Public Sub SnapToPoly_AndSnapToPoly2_EndWithoutChangesWhenADistancePromptIsCancelled()
+        Dim host = StartPlugIn()
+        AddLayers("NG")
+        Draw(Poly("NG", False, 10, 10, 40, 10, 40, 30), Poly("0", False, 10.1, 10.2, 25, 10.4, 39.8, 29.7))
+
+        host.RunCommand("OOCSnapToPoly", "25,10", "", "25,10.4", "", "0.5", "ESC")
+        host.RunCommand("OOCSnapToPoly2", "ALL", "", "1", "ESC")
+
+        Assert.Contains("10.1,10.2 25,10.4 39.8,29.7", Model(Of Polyline, String)(AddressOf Vertices))
+        Assert.Empty(Model(Of DBPoint, String)(Function(p) p.Position.ToString()))
+        Assert.Empty(Model(Of Line, String)(Function(l) l.Layer))
+        StopPlugIn(host)
+    End Sub
+
 End Class

@@ -336,7 +336,8 @@ Public Class PaletteTests
         Assert.Equal("B2", KernelAttribute(300, wiese2, "Bezeichnung"))
 
         Dim file = TempPath("PaletteTests.csv")
-        IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "C3;7" & vbCrLf)
+        ' B2's line has no value: its area keeps its Flaeche
+        IO.File.WriteAllText(file, "Bezeichnung;Flaeche" & vbCrLf & "A1;123" & vbCrLf & "B2" & vbCrLf & "C3;7" & vbCrLf)
         Dim flaecheBefore = KernelAttribute(300, wiese2, "Flaeche")
         ' the file dialog (Mono's): the file name typed, then Open
         AnswerModal = Sub(f)

@@ -133,12 +133,16 @@ Public Class OOCGeomInfo
                                     If Debugger.IsAttached Then MsgBox("Error accessing Ent while no transaction is active 1A")
                                 End Try 'ignore
                             Else
-                                ' This transaction is disposed right after reading, so the
-                                ' returned entity comes from a transaction that is already closed.
+                                ' This transaction is disposed right after reading, also when
+                                ' reading fails, so the returned entity comes from a transaction
+                                ' that is already closed.
                                 Dim pTransact As Transaction = TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current.TransactionManager.StartTransaction()
-                                ppAcadEnt = CType(pTransact.GetObject(TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current.GetObjectId(False, New Teigha.DatabaseServices.Handle(ppAcadEntExternalID), 0), OpenMode.ForRead), Entity)
-                                pAcadEnt = ppAcadEnt
-                                pTransact.Dispose()
+                                Try
+                                    ppAcadEnt = CType(pTransact.GetObject(TORTERIOAcadConn.TORTERIOAcConn.AcadDocDatabase_Current.GetObjectId(False, New Teigha.DatabaseServices.Handle(ppAcadEntExternalID), 0), OpenMode.ForRead), Entity)
+                                    pAcadEnt = ppAcadEnt
+                                Finally
+                                    pTransact.Dispose()
+                                End Try
                                 pTransact = Nothing
                                 If Debugger.IsAttached Then MsgBox("Error accessing Ent while no transaction is active 1B")
                             End If

@@ -241,6 +241,7 @@ Partial Public Class OOCKernelConnDoc
                             End If
 
                         Catch ex As Exception
+                            TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Zuweisung durch Informationen aus ConfigFile ('" & ConfigFile & "')", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.TORTERIO_Error, False, Nothing)
                         Finally
                             If Not tActiveSaC Is Nothing Then
                                 AcadDocDB_TransActionStop(tActiveSaC, False, True)
@@ -480,6 +481,7 @@ Partial Public Class OOCKernelConnDoc
                 End If
 
             Catch ex As Exception
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Mehrfachzuweisung", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.TORTERIO_Error, False, Nothing)
             Finally
                 If Not tActiveSaC Is Nothing Then
                     AcadDocDB_TransActionStop(tActiveSaC, False, True)
@@ -566,6 +568,7 @@ Partial Public Class OOCKernelConnDoc
 
                 End If
             Catch ex As System.Exception
+                TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd2("Fehler bei Zuweisung von FDO-Polygonen", ex, TORTERIO.TORTERIOTools.TORTERIOMessaging.MsgTypes.TORTERIO_Error, False, Nothing)
             Finally
                 If Not tActiveSaC Is Nothing Then
                     AcadDocDB_TransActionStop(tActiveSaC, False, True)

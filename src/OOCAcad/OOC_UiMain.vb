@@ -798,7 +798,8 @@ Public Class OOC_UiMain
 
                 If BoolOK Then
                     Dim pDistRes1 As PromptDoubleResult = acadDoc.Editor.GetDistance("Distanz (lotrecht zu Zielpoly): ")
-                    If pDistRes1.Status = PromptStatus.OK Then
+                    BoolOK = (pDistRes1.Status = PromptStatus.OK)
+                    If BoolOK Then
                         Dist1 = pDistRes1.Value
                         BoolOK = (Dist1 > IdentDistTol)
                     End If
@@ -806,7 +807,8 @@ Public Class OOC_UiMain
                 End If
                 If BoolOK Then
                     Dim pDistRes2 As PromptDoubleResult = acadDoc.Editor.GetDistance("Distanz (zu naechstem Vertex auf Zielpoly): ")
-                    If pDistRes2.Status = PromptStatus.OK Then
+                    BoolOK = (pDistRes2.Status = PromptStatus.OK)
+                    If BoolOK Then
                         Dist2 = pDistRes2.Value
                         BoolOK = (Dist2 > IdentDistTol)
                     End If
@@ -928,7 +930,8 @@ Public Class OOC_UiMain
                 End If
                 If BoolOK Then
                     Dim pDistResLine As PromptDoubleResult = acadDoc.Editor.GetDistance("Distanz, bei der Hilfslinien gezeichnet werden: ")
-                    If pDistResLine.Status = PromptStatus.OK Then
+                    BoolOK = (pDistResLine.Status = PromptStatus.OK)
+                    If BoolOK Then
                         DistLine = pDistResLine.Value
                         BoolOK = (DistLine > IdentDistTol)
                     End If
@@ -936,7 +939,8 @@ Public Class OOC_UiMain
                 End If
                 If BoolOK Then
                     Dim pDistResVert As PromptDoubleResult = acadDoc.Editor.GetDistance("Distanz, bei der autom. bereinigt wird: ")
-                    If pDistResVert.Status = PromptStatus.OK Then
+                    BoolOK = (pDistResVert.Status = PromptStatus.OK)
+                    If BoolOK Then
                         DistVert = pDistResVert.Value
                         ' DistVert must lie strictly between IdentDistTol and DistLine, because
                         ' only candidates already found within DistLine can be moved.
@@ -960,9 +964,9 @@ Public Class OOC_UiMain
                     ' and pass B land on different layers.
                     Dim ObjectId_LineLayer As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.createLayer(acadTrans, acadDoc.Database, LineLayerName, 7, -1, 0.0, "", True, True, 0)
 
-                    ' The polyline wrappers are built only in the first pass and reused in the
-                    ' second.
-                    If BoolOK AndAlso acadCurveColl Is Nothing Then
+                    ' The polyline wrappers are built in each pass from its own transaction, so
+                    ' pass B reads polylines that are open and holds the vertices moved in pass A.
+                    If BoolOK Then
                         acadCurveColl = New Collection
                         For Each Objid As ObjectId In acadSelSet.GetObjectIds
                             If Objid.IsValid AndAlso Not Objid.IsErased Then
@@ -1278,22 +1282,26 @@ Public Class OOC_UiMain
                             If oocGeomInfo_DispRep IsNot Nothing AndAlso oocGeomInfo_DispRep.OOCAttributes IsNot Nothing AndAlso oocGeomInfo_DispRep.OOCAttributes.Count > 0 Then
                                 '' get the original block-object(Linie,Punkt,Fläche) and than the attributes
                                 Dim oocGeomInfo_orig As OOCGeomInfo = OOCGeomInfo.getOOCGeomInfo(OOCKernelConnApp.KernelConnDocActive_shared, TORTERIOAcadConn.TORTERIOAcTools.getObjectIDByHandle(objId.Database, oocGeomInfo_DispRep.GisGeomHandle), acadTrans)
-                                '' Create to export necessary attributes in a dictionary
-                                Dim IFCAttributesOrig As New Dictionary(Of String, Object)
-                                For Each oocAtt As TORTERIOAttribute In oocGeomInfo_orig.OOCAttributes
-                                    ' When several attributes share a name, the first one wins.
-                                    If Not IFCAttributesOrig.ContainsKey(oocAtt.Name) Then IFCAttributesOrig.Add(oocAtt.Name, oocAtt.Value)
-                                Next
-                                ' Theme name, theme description and object type are added under
-                                ' the fixed OOCIFC* keys, unless an attribute of that name already
-                                ' exists.
-                                If Not IFCAttributesOrig.ContainsKey(key:="OOCIFCThemeName") Then IFCAttributesOrig.Add(key:="OOCIFCThemeName", value:=(CType(oocGeomInfo_orig.OOCTheme, OOCConfig.OOCConfigData.OOCBaseClass)).Name)
-                                If Not IFCAttributesOrig.ContainsKey(key:="OOCIFCThemeDesc") Then IFCAttributesOrig.Add(key:="OOCIFCThemeDesc", value:=(CType(oocGeomInfo_orig.OOCTheme, OOCConfig.OOCConfigData.OOCBaseClass)).Description)
-                                If Not IFCAttributesOrig.ContainsKey(key:="OOCIFCObjType") Then IFCAttributesOrig.Add(key:="OOCIFCObjType", value:=(CType(oocGeomInfo_orig.OOCObject, OOCConfig.OOCConfigData.OOCBaseClass)).Name)
+                                ' Without its original geometry (the handle no longer resolves), the
+                                ' display representation is exported without attributes.
+                                If oocGeomInfo_orig IsNot Nothing Then
+                                    '' Create to export necessary attributes in a dictionary
+                                    Dim IFCAttributesOrig As New Dictionary(Of String, Object)
+                                    For Each oocAtt As TORTERIOAttribute In oocGeomInfo_orig.OOCAttributes
+                                        ' When several attributes share a name, the first one wins.
+                                        If Not IFCAttributesOrig.ContainsKey(oocAtt.Name) Then IFCAttributesOrig.Add(oocAtt.Name, oocAtt.Value)
+                                    Next
+                                    ' Theme name, theme description and object type are added under
+                                    ' the fixed OOCIFC* keys, unless an attribute of that name already
+                                    ' exists.
+                                    If Not IFCAttributesOrig.ContainsKey(key:="OOCIFCThemeName") Then IFCAttributesOrig.Add(key:="OOCIFCThemeName", value:=(CType(oocGeomInfo_orig.OOCTheme, OOCConfig.OOCConfigData.OOCBaseClass)).Name)
+                                    If Not IFCAttributesOrig.ContainsKey(key:="OOCIFCThemeDesc") Then IFCAttributesOrig.Add(key:="OOCIFCThemeDesc", value:=(CType(oocGeomInfo_orig.OOCTheme, OOCConfig.OOCConfigData.OOCBaseClass)).Description)
+                                    If Not IFCAttributesOrig.ContainsKey(key:="OOCIFCObjType") Then IFCAttributesOrig.Add(key:="OOCIFCObjType", value:=(CType(oocGeomInfo_orig.OOCObject, OOCConfig.OOCConfigData.OOCBaseClass)).Name)
 
-                                ' The attribute set is keyed by the display representation's
-                                ' ObjectId, not by the original geometry's.
-                                acadAttColl.Add(objId, IFCAttributesOrig)
+                                    ' The attribute set is keyed by the display representation's
+                                    ' ObjectId, not by the original geometry's.
+                                    acadAttColl.Add(objId, IFCAttributesOrig)
+                                End If
                             End If
                             ' Matching display representations are exported even when they carry
                             ' no attributes.
@@ -1596,12 +1604,12 @@ Public Class OOC_UiMain
                                                     Dim AttTheme_Values_modified As Boolean = False
                                                     ' Values are matched by position: header field idx
                                                     ' takes value idx-1 of the row. A row with fewer
-                                                    ' values than header names throws here, and the
-                                                    ' whole import is abandoned without a commit.
+                                                    ' values than header names leaves the attributes
+                                                    ' of the missing values as they are.
                                                     For idx As Integer = 1 To tmpargs.GetUpperBound(0)
                                                         ' Header names that a geometry lacks are skipped.
                                                         ' Only the attributes it has are overwritten.
-                                                        If attColl.Contains("TORTERIOKey_" & tmpargs(idx).Trim.ToUpper) Then
+                                                        If attColl.Contains("TORTERIOKey_" & tmpargs(idx).Trim.ToUpper) AndAlso idx <= AttTheme_Values.Count Then
                                                             CType(attColl("TORTERIOKey_" & tmpargs(idx).Trim.ToUpper), TORTERIOAttribute).Value = AttTheme_Values.Item(idx - 1)
                                                             AttTheme_Values_modified = True
                                                         End If
